@@ -1,0 +1,766 @@
+Imports System.ComponentModel
+Imports System.Drawing.Drawing2D
+Imports System.IO
+Imports System.Runtime.InteropServices
+Imports System.Security.AccessControl
+Imports System.Text
+
+
+Partial Public Class Solnorix
+    Inherits System.Windows.Forms.Form
+
+
+#Region " row utilities "
+
+    Sub equalizeColumns(forceSize As Integer, colIdx As Integer)
+        If M1.isQuit Or DGV.Columns.Count < 1 Then Exit Sub
+        Dim gridFactor As Single
+        ' colWidth(21) holds the running total of the final widths, so this sizing assumes no more
+        ' than 21 grid columns.
+        Dim colWidth(21), tWidth, i, availSpace As Integer
+        Dim vis As Boolean = M1.blockEvents
+        Dim wasEmpty As Boolean
+        Dim gW As Boolean = M1.isGridBusy
+        M1.blockEvents = True
+        M1.isGridBusy = True
+        If M1.dgvRowCount < 1 Then
+            wasEmpty = True
+            ' A grid with no rows gets one placeholder row while widths are measured; it is
+            ' removed again at the end with events still blocked.
+            DGV.Rows.Add("AA,AA".Split(","))
+        End If
+
+        availSpace = DGV.Width
+        ' The two-column layout splits the width almost evenly; 1000 pixels gives 499 and 500. The
+        ' saved flags must be restored before this early exit.
+        If M1.fnPtr(M1.fileChannel, 4) = 1 And M1.fnPtr(M1.fileChannel, 3) <> 5 Then
+            tWidth = DGV.Width
+            DGV.Columns(M1.gridSourceIdx).Width = tWidth * 0.499
+            DGV.Columns(M1.gridTargetIdx).Width = tWidth * 0.5
+            M1.blockEvents = vis
+            M1.isGridBusy = gW
+            Exit Sub
+        End If
+
+        If M1.fnPtr(M1.fileChannel, 3) = 3 Then
+            While i <= 3
+                If M1.propSel(i).Length > 0 Then DGV.Columns(7 + i).HeaderText = M1.propSel(i)
+                i += 1
+            End While
+        End If
+        colWidth(21) = 0  ' width after last column
+        For i = 0 To M1.dgvColumnCount(M1.fileChannel) - 1
+            colWidth(i) = DGV.Columns(i).Width
+            ' Only when forceSize is above zero, the column at colIdx is left out of the sum and
+            ' keeps its current width.
+            If forceSize > 0 And i = colIdx Then
+            Else
+                gridFactor += colWidth(i)
+            End If
+        Next i
+        ' Scales every other column so all of them fill the width minus the reserved space; e.g.
+        ' width 1000, forceSize 200 and other columns summing 400 give (1000 - 200 - 2) / 400 =
+        ' 1.995.
+        If gridFactor > 0 Then gridFactor = (availSpace - forceSize - 2) / gridFactor
+        For i = 0 To M1.dgvColumnCount(M1.fileChannel) - 1
+            If forceSize > 0 And i = colIdx Then
+                ' do not adjust
+            Else
+                If DGV.Columns(i).Visible Then DGV.Columns(i).Width = colWidth(i) * gridFactor
+            End If
+            M1.xCol(M1.fileChannel, i) = DGV.Columns(i).Width
+            ' Stored widths never drop below 1.
+            If M1.xCol(M1.fileChannel, i) < 1 Then M1.xCol(M1.fileChannel, i) = 1
+            colWidth(21) += M1.xCol(M1.fileChannel, i)
+        Next
+        ' Whatever is left after rounding, positive or negative, goes to column 0 so the columns
+        ' add up to the grid width minus 1.
+        i = availSpace - colWidth(21) - 1
+        If i Then
+            M1.xCol(M1.fileChannel, 0) += i
+            DGV.Columns(0).Width = M1.xCol(M1.fileChannel, 0)
+        End If
+        If wasEmpty Then
+            M1.blockEvents = True
+            DGV.Rows.Clear()
+            M1.dgvRowCount = 0
+        End If
+        M1.blockEvents = vis
+        M1.isGridBusy = gW
+    End Sub
+
+
+    Function linePtrFromDecimal(decPtr As Long) As String
+        Dim i, j As Integer
+        ' Two characters encode the pointer in base 65501, each digit offset by 33; e.g. 70000
+        ' gives character codes 1 + 33 = 34 and 4499 + 33 = 4532.
+        i = (decPtr \ 65501) + 33
+        j = (decPtr Mod 65501) + 33
+        Return Convert.ToChar(i).ToString & Convert.ToChar(j).ToString
+    End Function
+
+
+    Sub selectLine()
+        If M1.fnPtr(M1.fileChannel, 3) = 5 Or M1.fnPtr(M1.fileChannel, 3) = 6 Or M1.fnPtr(M1.fileChannel, 3) = 7 Then Exit Sub
+        If M1.vbBusy Then Exit Sub
+        If DGV.CurrentCell Is Nothing Then Exit Sub
+        Dim rowN, pos, linePtrColor As Integer
+        Dim linePtr As String = ""
+        Dim linePtrText As String = ""
+        rowN = M1.fnPtr(M1.fileChannel, 0)
+        linePtr = linePtrFromDecimal(M1.linePtr(rowN, 0)) & M1.w13
+        ' pos is 1-based, so 0 means not found. The marker before the encoded pointer toggles
+        ' between w04 and w05, and the row colour follows it.
+        pos = M1.dataBlock.IndexOf(M1.w04 & linePtr) + 1
+        If pos > 0 Then
+            ' Replace changes every occurrence of this marker and pointer in the block, not only
+            ' the first.
+            M1.dataBlock = M1.dataBlock.Replace(M1.w04 & linePtr, M1.w05 & linePtr)
+            DGV.Rows(rowN).DefaultCellStyle.BackColor = M1.gridBackColor
+            ' singleBlockPtr is searched with only the two pointer characters, without w13.
+            pos = M1.singleBlockPtr.IndexOf(M1.w04 & M1.wMid(linePtr, 1, 2)) + 1
+            If pos > 0 Then M1.writeToString(M1.singleBlockPtr, pos, 1, M1.w05)
+        Else
+            pos = M1.dataBlock.IndexOf(M1.w05 & linePtr) + 1
+            If pos > 0 Then
+                M1.dataBlock = M1.dataBlock.Replace(M1.w05 & linePtr, M1.w04 & linePtr)
+                DGV.Rows(rowN).DefaultCellStyle.BackColor = M1.gridSelectedBackground
+                pos = M1.singleBlockPtr.IndexOf(M1.w05 & M1.wMid(linePtr, 1, 2)) + 1
+                If pos > 0 Then M1.writeToString(M1.singleBlockPtr, pos, 1, M1.w04)
+            End If
+        End If
+        ' singleBlock and the filter builder are rebuilt from the updated block so all three stay
+        ' in step.
+        M1.singleBlock = M1.dataBlock
+        M1.strBuildFilter = New StringBuilder(M1.singleBlockPtr)
+    End Sub
+
+
+    Function thisIsTheLastBlock() As Boolean
+        ' The block counts as last when its end comes within chunk characters of the file end;
+        ' e.g. pointer 0, block size 100000, file length 100200 and chunk 250 give 100000 > 99950,
+        ' so True.
+        Dim chunk As Integer = 250
+        If M1.fnPtr(M1.fileChannel, 6) = 1 Then chunk = 50
+        Dim lBlk As Integer = M1.dataBlock.Length
+        ' A short block still counts as a full fileBlockSize.
+        If lBlk < M1.fileBlockSize Then lBlk = M1.fileBlockSize
+        If M1.flObject(M1.fileChannel).bBlockPointer + lBlk > M1.flObject(M1.fileChannel).bFileLenChars - chunk Then Return True
+        Return False
+    End Function
+
+
+    Sub scrollLargeDown()
+        If M1.isPcom Or M1.flObject(M1.fileChannel).bStatus = 0 Then Exit Sub
+        M1.suspendDisplay = False
+        If Not dgvVerifySelectedLineColumn(False) Then Exit Sub
+        If Not WebBrowserTarget.Visible Then M1.fileLastTU = 0
+        Dim i As Integer
+        If M1.lastPageDisplayed And M1.autoMode = 0 Then
+            ' On the last page a large step only moves to the last row.
+            M1.fnPtr(M1.fileChannel, 0) = M1.dgvRowCount - 1
+            selectCell(False)
+        Else
+            ' The next page is read from the entry pointer of the last visible row.
+            M1.fnPtr(M1.fileChannel, 2) = M1.linePtr(M1.dgvRowCount - 1, 1)
+            M1.fnPtr(M1.fileChannel, 9) = M1.fnPtr(M1.fileChannel, 2)
+            Dim tempOldTag As String = M1.LineAfterEndText
+            If M1.autoMode Then M1.allowGoToLastLine = False
+            displayEditorPage(True, False)
+            If M1.autoMode Then
+                ' In auto mode the row holding the previous last line is looked for among the
+                ' first five rows; if it isn't found the cursor goes to row 0.
+                For i = 0 To 4 ' give it a bit of wiggle room
+                    If i > M1.dgvRowCount - 1 Then Exit For
+                    M1.fnPtr(M1.fileChannel, 0) = 0
+                    If DGV.Rows(i).Tag.ToString.IndexOf(tempOldTag) > -1 Then Exit For
+                Next
+                If i < 5 Then
+                    M1.fnPtr(M1.fileChannel, 0) = i
+                Else
+                    If M1.isDebugger Then M1.WfMessageBox("Sync problem after a ScrollLargeDown", 0, "+Tools")
+                    M1.fnPtr(M1.fileChannel, 0) = 0
+                End If
+                selectCell(False)
+                DGV.Refresh()
+                waitMilliSeconds(1, True)
+            End If
+            If thisIsTheLastBlock() And M1.autoMode = 0 Then
+                M1.fnPtr(M1.fileChannel, 0) = M1.dgvRowCount - 1
+                selectCell(False)
+            End If
+            M1.fnPtr(M1.fileChannel, 9) = M1.linePtr(M1.fnPtr(M1.fileChannel, 0), 0)
+        End If
+    End Sub
+
+
+    Sub scrollLargeUp()
+        Dim i, j As Integer
+        If M1.isPcom Or M1.flObject(M1.fileChannel).bStatus = 0 Then Exit Sub
+        M1.suspendDisplay = False
+        If Not WebBrowserTarget.Visible Then M1.fileLastTU = 0
+        If Not dgvVerifySelectedLineColumn(False) Then Exit Sub
+        M1.fnPtr(M1.fileChannel, 9) = M1.linePtr(M1.fnPtr(M1.fileChannel, 0), 1)
+        If M1.fnPtr(M1.fileChannel, 2) > M1.fnPtr(M1.fileChannel, 9) Then M1.fnPtr(M1.fileChannel, 2) = M1.fnPtr(M1.fileChannel, 9)
+        M1.blockEvents = True
+        ' j = -2 flags that a full page rewind through the file is needed instead of a move inside
+        ' the block.
+        j = -2
+        If M1.fnPtr(M1.fileChannel, 2) > 100 Then
+            ' The count is passed as an expression, so the ByRef argument changes only a temporary
+            ' copy and dgvRowCount stays as it is.
+            j = moveLinesBackInBlock(M1.dgvRowCount - 1, M1.linePtr(0, 1))
+            If j < M1.fnPtr(M1.fileChannel, 2) Then
+                M1.fnPtr(M1.fileChannel, 2) = j
+            Else
+                j = -2 ' could not scroll back as requested
+            End If
+        End If
+        ' Within 100 characters of the file start, both in block and file, the view jumps straight
+        ' to the start.
+        If M1.flObject(M1.fileChannel).bBlockPointer < 100 And M1.fnPtr(M1.fileChannel, 2) < 100 Then
+            scrollToStart()
+            Exit Sub
+        End If
+        ' Within the last 12000 characters of the file, hitting the last line also forces the page
+        ' rewind.
+        If M1.fnPtr(M1.fileChannel, 2) > M1.flObject(M1.fileChannel).bFileLenChars - 12000 Then
+            If weHitTheLastLine() Then j = -2  ' flagging Else we go to the end of file
+        End If
+        If j = -2 Or M1.fnPtr(M1.fileChannel, 2) < 10 And M1.FilterIsApplied(M1.fileChannel) = 0 Then
+            moveBackInFileNbrOfLines(M1.dgvRowCount - 1)  ' rewind one page
+            displayEditorPage(True, True)
+            M1.isGridBusy = False
+            M1.blockEvents = False
+        Else
+            If M1.flObject(M1.fileChannel).bBlockPointer < 100 And M1.fnPtr(M1.fileChannel, 2) < 100 Then M1.fnPtr(M1.fileChannel, 0) = 0
+            displayEditorPage(False, True)
+            M1.allowGoToLastLine = False
+            M1.blockEvents = False
+            selectCell(False)
+        End If
+    End Sub
+
+
+    Function moveInBlockForward(howManyLines As Integer) As Boolean
+        Dim i, ok, entryPtr, j, z As Integer
+        Dim linePtr As String = ""
+        Dim prevEntryPtr As Integer
+        z = 0
+        If M1.dataBlock.Length < 1 Then Return False  ' occur when last line in readonly file is blank
+        If Not WebBrowserTarget.Visible Then M1.fileLastTU = 0
+        M1.utf8Delta = 0
+        If M1.fnPtr(M1.fileChannel, 3) <> 5 Then
+            ' For bUnicode 3 the UTF-16 to UTF-8 length difference of the text before the current
+            ' pointer is kept in utf8Delta.
+            If M1.flObject(M1.fileChannel).bUnicode = 3 And M1.fnPtr(M1.fileChannel, 9) > 1 Then
+                Dim c As String = M1.wMid(M1.dataBlock, 1, M1.fnPtr(M1.fileChannel, 9))
+                M1.utf8Delta = diffUTF16toUTF8(c)
+            End If
+        End If
+        entryPtr = M1.linePtr(M1.fnPtr(M1.fileChannel, 0), 1)
+        setStartEndOfEntry(entryPtr, linePtr)
+        i = M1.fnPtr(M1.fileChannel, 9)
+        For j = 1 To howManyLines
+            ok = 0
+            prevEntryPtr = entryPtr
+            ' Up to 20 tries step the pointer on by 4 while the entry found is the same as the
+            ' previous one.
+            While ok < 20
+                setStartEndOfEntry(entryPtr, M1.thisEntry)
+                ok += 1
+                If linePtr <> M1.thisEntry Or M1.fnPtr(M1.fileChannel, 9) = 0 Then Exit While
+                M1.fnPtr(M1.fileChannel, 9) += 4
+            End While
+            linePtr = M1.thisEntry
+            If M1.fnPtr(M1.fileChannel, 9) < 1 Or entryPtr < 1 Then
+                If M1.singleBlock.Length = 0 And M1.flObject(M1.fileChannel).bBlockPointer + M1.dataBlock.Length < M1.flObject(M1.fileChannel).bFileLenChars - 20 Then
+                    addOneBlock()
+                    prevEntryPtr = entryPtr
+                    setStartEndOfEntry(entryPtr, M1.thisEntry)
+                    linePtr = M1.thisEntry
+                Else
+                    M1.fnPtr(M1.fileChannel, 9) = 0
+                    entryPtr = 0
+                End If
+            End If
+            ' No forward progress means end of file: the status is set and the caller gets False.
+            If prevEntryPtr >= entryPtr Or M1.fnPtr(M1.fileChannel, 9) < 1 Or entryPtr < 1 Or M1.fnPtr(M1.fileChannel, 9) <= i Then
+                M1.statusPrefix = "End of file!  "
+                M1.fileLastTU = 2
+                Return False
+            End If
+            ' Only entries for which lineStatusAndSplit returns 1 count towards howManyLines.
+            If lineStatusAndSplit(M1.thisEntry, True) <> 1 Then j -= 1
+            z += 1
+            If j >= howManyLines Then Exit For
+            ' At most 257 entries are examined per call, whatever howManyLines asks for.
+            If z > 256 Then Exit For
+            M1.fnPtr(M1.fileChannel, 9) = entryPtr
+        Next j
+        Return True
+    End Function
+
+
+    ''' <summary>
+    ''' Returns the start of the entry reached, or 0 when the block start is hit first or the block
+    ''' is empty. howManyLines is ByRef and comes back holding the count not yet moved.
+    ''' </summary>
+    Function moveLinesBackInBlock(ByRef howManyLines As Integer, Optional startFrom As Integer = 0) As Integer
+        Dim centerCell, lastPtr, cellEnd, cellStart, pos As Integer
+        If M1.dataBlock.Length < 1 Then Return 0  ' occur when last line in readonly file is blank
+        pos = 0
+        If startFrom > 0 And startFrom <= M1.dataBlock.Length Then centerCell = startFrom Else centerCell = M1.dataBlock.Length
+        If centerCell < 1 Then Return 0
+        centerCell = M1.posRevEndTag(M1.dataBlock, centerCell)
+        centerCell -= 16   '  length of any end tag is 16
+        If centerCell < 1 Then Return 0
+
+        ' Characters listed in w1310 before the end tag are skipped.
+        While M1.w1310.IndexOf(M1.wMid(M1.dataBlock, centerCell, 1)) > -1
+            centerCell -= 1
+            If centerCell < 1 Then Return 0
+        End While
+        Do Until centerCell <= 0
+
+            ' now move back to the start of the previous cell entry
+            lastPtr = M1.posRevStartTag(M1.dataBlock, centerCell)
+            If lastPtr < 1 Then Return 0
+            ' When fnPtr(…, 5) is 0 the entry begins one character after the start tag position
+            ' found.
+            If M1.fnPtr(M1.fileChannel, 5) = 0 Then
+                cellStart = lastPtr + 1
+            Else
+                cellStart = lastPtr
+            End If
+
+            ' find the end of this cell
+            If centerCell > cellStart + M1.endEntryTag.Length Then
+                cellEnd = M1.posEndTag(M1.dataBlock, cellStart + 1)
+                If cellEnd > 0 Then
+                    ' With fnPtr(…, 5) set, the entry is extended to take in the end tag.
+                    If M1.fnPtr(M1.fileChannel, 5) <> 0 Then cellEnd += M1.endEntryTag.Length + 1
+                    M1.thisEntry = M1.wMid(M1.dataBlock, cellStart, cellEnd - cellStart + 1)
+                    If lineStatusAndSplit(M1.thisEntry, False) = 1 Then howManyLines -= 1
+                End If
+            End If
+            While M1.w1310.IndexOf(M1.wMid(M1.dataBlock, cellStart, 1)) > -1
+                cellStart -= 1
+                If cellStart < 1 Then Return 0
+            End While
+            pos += 1
+            ' More than 99999 entries stops the walk and returns 0.
+            If pos > 99999 Then Return 0
+            centerCell = cellStart - 1
+            If howManyLines < 1 Then Exit Do
+            If centerCell > 2 Then
+                While M1.listOfWhiteSpaces.IndexOf(M1.wMid(M1.dataBlock, centerCell, 1)) > -1
+                    centerCell -= 1
+                    If centerCell < 2 Then Return 0
+                End While
+            End If
+        Loop
+        Return cellStart
+    End Function
+
+
+    Sub scrollSmallDown()
+        ' The caller's suspendDisplay is restored at the end.
+        Dim toggleAllowDisplay As Boolean = M1.suspendDisplay
+        If M1.isPcom Or M1.flObject(M1.fileChannel).bStatus = 0 Then Exit Sub
+        M1.suspendDisplay = False
+        If Not WebBrowserTarget.Visible And M1.autoMode = 0 Then M1.fileLastTU = 0
+        If M1.fnPtr(M1.fileChannel, 0) >= M1.dgvRowCount - 1 Then
+            ' in theory, we should be at the last line
+            If M1.lastPageDisplayed Then
+                M1.fnPtr(M1.fileChannel, 9) = M1.linePtr(M1.fnPtr(M1.fileChannel, 0), 1)
+                M1.statusPrefix = "End of file!  "
+                M1.fileLastTU = 2
+            Else
+                scrollPageOneLineDown()
+            End If
+        Else
+            M1.fnPtr(M1.fileChannel, 0) += 1
+        End If
+        M1.blockEvents = True
+        M1.isGridBusy = True
+        ' Exceptions from selecting the cell or updating the tool strip are ignored, so the flags
+        ' below are always cleared.
+        Try
+            If M1.fnPtr(M1.fileChannel, 0) > -1 And M1.fnPtr(M1.fileChannel, 0) < M1.dgvRowCount Then
+                DGV.Rows(M1.fnPtr(M1.fileChannel, 0)).Cells(M1.fnPtr(M1.fileChannel, 1)).Selected = True
+            End If
+            If Not WebBrowserTarget.Visible And M1.autoMode = 0 Then setToolStrip()
+        Catch ex As Exception
+        End Try
+
+        M1.blockEvents = False
+        M1.isGridBusy = False
+        M1.suspendDisplay = toggleAllowDisplay
+    End Sub
+
+
+    Function moveBackInFileNbrOfLines(howManyLines As Integer) As Boolean
+        Dim k, l, oldL As Integer
+        Dim c0 As String
+        ' An unset position falls back to fnPtr(…, 2).
+        If M1.fnPtr(M1.fileChannel, 9) < 1 Then M1.fnPtr(M1.fileChannel, 9) = M1.fnPtr(M1.fileChannel, 2)
+        oldL = M1.fnPtr(M1.fileChannel, 9)
+        k = 0
+        ' The current block is tried first; a result before the old position is success without
+        ' reading from file.
+        If M1.fnPtr(M1.fileChannel, 9) > 1 Then k = moveLinesBackInBlock(howManyLines, M1.fnPtr(M1.fileChannel, 9))
+
+        If k = 0 Then
+            If M1.flObject(M1.fileChannel).bBlockPointer < 10 Then Return False
+        End If
+        If k < oldL And k > 0 Then
+            M1.fnPtr(M1.fileChannel, 9) = k
+            If M1.fnPtr(M1.fileChannel, 2) > M1.fnPtr(M1.fileChannel, 9) Then M1.fnPtr(M1.fileChannel, 2) = M1.fnPtr(M1.fileChannel, 9) - 2
+            If M1.fnPtr(M1.fileChannel, 2) < 1 Then M1.fnPtr(M1.fileChannel, 2) = 1
+            Return True
+        End If
+        If M1.fnPtr(M1.fileChannel, 2) > M1.fnPtr(M1.fileChannel, 9) Then M1.fnPtr(M1.fileChannel, 2) = M1.fnPtr(M1.fileChannel, 9) - 2
+        If M1.fnPtr(M1.fileChannel, 2) < 1 Then M1.fnPtr(M1.fileChannel, 2) = 1
+        k = 0
+        ' At most 32 earlier reads are tried.
+        While k < 32 And howManyLines > 0
+            l = M1.fnPtr(M1.fileChannel, 2)
+            If l < 1 Then l = 1
+            ' A sample of up to 4096 characters at the old position, less its last 10, is used to
+            ' find that place again in the earlier block.
+            c0 = M1.wMid(M1.dataBlock, l, 4096)
+            If c0.Length > 10 Then c0 = M1.wMid(c0, 1, c0.Length - 10)
+            ' Each retry steps back half a block but at least 16000 characters; e.g. a 50000 block
+            ' steps back 25000.
+            l = M1.fileBlockSize / 2
+            If l < 16000 Then l = 16000
+            M1.flObject(M1.fileChannel).bBlockPointer -= l
+            If M1.flObject(M1.fileChannel).bBlockPointer > M1.flObject(M1.fileChannel).bFileLenChars - 100 Then Return False
+
+            ' The pointer is clamped at the file start, and a block under 10 characters stops the
+            ' search.
+            If M1.flObject(M1.fileChannel).bBlockPointer < 0 Then M1.flObject(M1.fileChannel).bBlockPointer = 0
+            readBinaryText(M1.flObject(M1.fileChannel).bBlockPointer, False)
+            If M1.dataBlock.Length < 10 Then Return False
+            M1.fnPtr(M1.fileChannel, 2) = M1.dataBlock.LastIndexOf(c0) + 1
+            ' If the sample is not found, the search starts from the block end.
+            If M1.fnPtr(M1.fileChannel, 2) < 1 Then M1.fnPtr(M1.fileChannel, 2) = M1.dataBlock.Length
+            If M1.fnPtr(M1.fileChannel, 9) < M1.fnPtr(M1.fileChannel, 2) Then M1.fnPtr(M1.fileChannel, 9) = M1.fnPtr(M1.fileChannel, 2)
+            If M1.fnPtr(M1.fileChannel, 9) > 1 Then
+                l = M1.fnPtr(M1.fileChannel, 9)
+                k = moveLinesBackInBlock(howManyLines, M1.fnPtr(M1.fileChannel, 9))
+            End If
+            If k < M1.fnPtr(M1.fileChannel, 9) And k > 1 Then
+                M1.fnPtr(M1.fileChannel, 9) = k
+                If M1.fnPtr(M1.fileChannel, 2) > M1.fnPtr(M1.fileChannel, 9) Then M1.fnPtr(M1.fileChannel, 2) = M1.fnPtr(M1.fileChannel, 9)
+                Return True
+            End If
+            If M1.flObject(M1.fileChannel).bBlockPointer < 10 Then Return False
+
+            k += 1
+        End While
+        Return False
+    End Function
+
+
+    Function findPreviousTransUnit(fromPos As Integer) As Integer
+        Dim startIdx, tuIdx As Integer
+        ' Returns the 1-based position of the last "<trans-unit" before fromPos, or 0. fromPos
+        ' must be between 1 and dataBlock.Length, or LastIndexOf throws.
+        startIdx = M1.dataBlock.LastIndexOf("<trans-unit", fromPos - 1) + 1
+        While startIdx > 0
+            ' special case: segment was set as untranslatable so we exit if that's the case
+            tuIdx = M1.dataBlock.IndexOf("untranslatable", startIdx - 1) + 1
+            If tuIdx = 0 Or tuIdx > startIdx Then Return startIdx
+            startIdx = M1.dataBlock.LastIndexOf("<trans-unit", startIdx - 3) + 1
+        End While
+        Return 0
+    End Function
+
+
+    Sub scrollSmallUp(Optional noRefresh As Boolean = False)
+        Dim i As Integer
+        If M1.isPcom Or M1.flObject(M1.fileChannel).bStatus = 0 Then Exit Sub
+
+        ' While a cell is being edited, the stored row is kept instead of the grid's current row.
+        If Not DGV.CurrentCell Is Nothing And M1.dgvCellEditing = 0 Then
+            M1.fnPtr(M1.fileChannel, 0) = DGV.CurrentCell.RowIndex
+        End If
+        M1.blockEvents = True
+        If M1.fnPtr(M1.fileChannel, 0) < 1 Then
+            M1.fnPtr(M1.fileChannel, 2) = M1.linePtr(0, 1)
+            ' A pointer at or past the block end is moved 1000 characters back, and never below 1.
+            If Not M1.fnPtr(M1.fileChannel, 2) < M1.dataBlock.Length Then M1.fnPtr(M1.fileChannel, 2) = M1.dataBlock.Length - 1000
+            If M1.fnPtr(M1.fileChannel, 2) < 1 Then M1.fnPtr(M1.fileChannel, 2) = 1
+            M1.fnPtr(M1.fileChannel, 9) = M1.fnPtr(M1.fileChannel, 2)
+            If Not moveBackInFileNbrOfLines(1) Then
+                If M1.singleBlock.Length > 10 Then ' we are stuck in a huge block if of only one line...we need to break out and create smaller blocks
+                    i = findPreviousTransUnit(M1.fnPtr(M1.fileChannel, 2))
+                    If i = 0 Then
+                        M1.statusPrefix = "Beginning of file!  "
+                        M1.fileLastTU = 1
+                    End If
+                Else
+                    M1.statusPrefix = "Beginning of file!  "
+                    M1.fileLastTU = 1
+                End If
+            End If
+            M1.fnPtr(M1.fileChannel, 0) = 0
+            M1.blockEvents = False  ' display would not get called otherwise
+            M1.allowGoToLastLine = False
+            displayEditorPage(False, True)
+            If M1.isGridKeyDown Then
+                M1.vbBusy = True
+                DGV.Refresh()
+                M1.vbBusy = False
+            End If
+        Else
+            M1.fnPtr(M1.fileChannel, 0) -= 1
+            If M1.fnPtr(M1.fileChannel, 0) < 0 Then M1.fnPtr(M1.fileChannel, 0) = 0
+        End If
+        If Not noRefresh Then
+            M1.blockEvents = True
+            M1.isGridBusy = True
+            ' The selection is made only when the target cell is visible.
+            If DGV.Rows(M1.fnPtr(M1.fileChannel, 0)).Cells(M1.fnPtr(M1.fileChannel, 1)).Visible Then
+                Try
+                    DGV.Rows(M1.fnPtr(M1.fileChannel, 0)).Cells(M1.fnPtr(M1.fileChannel, 1)).Selected = True
+                    If Not WebBrowserTarget.Visible Then setToolStrip()
+                Catch ex As Exception
+                End Try
+            End If
+        End If
+        M1.blockEvents = False
+        M1.isGridBusy = False
+        M1.allowGoToLastLine = False
+    End Sub
+
+
+    Function abbreviatedFile(theFile As String, theWidth As Integer) As String
+        Dim i As Integer
+        If theFile.Length > theWidth Then
+            ' Keeps the first quarter of theWidth and the tail from three quarters of theWidth;
+            ' e.g. width 40 keeps 10 characters, " (...) ", then the text from position 30.
+            ' Assigning to an Integer rounds halves to even, so width 10 keeps 2.
+            i = theWidth * 0.25
+            Return M1.wMid(theFile, 1, i) & " (...) " & M1.wMid(theFile, theWidth * 0.75, -1)
+        End If
+        Return theFile
+    End Function
+
+
+    Sub minimalDisplay()
+        showSearchBar(False)
+        ProgressBar1.Visible = False
+        LabelProgress.Visible = False
+        gridLabelTestSize.Visible = False
+        TrackBar1.Visible = False
+        Button1.Visible = False
+        setScrollersVisible(False)
+    End Sub
+
+
+    Sub updateStatusBar()
+        Dim txt, cell1, cell2, addOn As String
+        Dim w, c As Integer
+
+        ' A flashed status bar is set back to its normal colour and font before anything else.
+        If M1.wasFlashed Then
+            tButton5.BackColor = tButton4.BackColor
+            ToolStripStatusLabel1.Font = M1.uiFont
+            ToolStripStatusLabel1.ForeColor = M1.UItextColor
+            M1.wasFlashed = False
+        End If
+        w = 0
+        c = 0
+        cell1 = ""
+        cell2 = ""
+        addOn = ""
+        If M1.fileName(M1.fileChannel, 0).Length < 1 Then Exit Sub
+        If M1.fnPtr(M1.fileChannel, 0) < 0 Then M1.fnPtr(M1.fileChannel, 0) = 0
+        If ToolStripStatusLabel1.ForeColor <> ToolStripStatusLabel2.ForeColor Then
+            ToolStripStatusLabel1.ForeColor = ToolStripStatusLabel2.ForeColor
+            ToolStripStatusLabel1.Font = ToolStripStatusLabel2.Font
+        End If
+
+        ' Nothing further changes while the grid is busy.
+        If M1.isGridBusy Then Exit Sub
+        If M1.dgvRowCount < 1 And M1.fileName(M1.fileChannel, 0).Length > 0 Then
+            minimalDisplay()
+            If M1.flObject(M1.fileChannel).bStatus <> -2 Then
+                cell1 = "Sorry, no data to display"
+                cell2 = ""
+                If M1.fnPtr(M1.fileChannel, 5) <> 0 Then
+                    cell1 &= " for " & M1.flObject(M1.fileChannel).bSourceLang & " > " & M1.flObject(M1.fileChannel).bTargetLang & ". "
+                    cell2 = " with other languages"
+                Else
+                    cell1 &= ". "
+                End If
+                If M1.fileName(M1.fileChannel, 0).IndexOf("://") > -1 Then
+                    cell1 &= "Verify the connection. " & M1.w1310
+                End If
+            Else
+                If M1.fileName(M1.fileChannel, 0).IndexOf("://") = -1 Then
+                    cell1 = "This file is already used by another process. "
+                Else
+                    cell1 = "This connection failed. "
+                End If
+            End If
+            cell1 &= "To retry" & cell2 & ", click in the address bar, then press Enter."
+            ToolStripStatusLabel1.Text = cell1
+            M1.fnPtr(M1.fileChannel, 3) = 0
+            ' Tag "!" makes the message box show once; the branch below clears it when rows are
+            ' present again.
+            If ToolStripStatusLabel1.Tag.ToString <> "!" Then
+                cell1 = M1.wReplace(cell1, ". ", ".~~", 0, 0, 0)
+                M1.WfMessageBox(cell1, 0, "+Tools")
+                ToolStripStatusLabel1.Tag = "!"
+            End If
+            isFilteredFile(True)
+            ' The empty file is reset to its start, first row and first column.
+            M1.flObject(M1.fileChannel).bBlockPointer = 0
+            M1.fnPtr(M1.fileChannel, 0) = 0
+            M1.fnPtr(M1.fileChannel, 1) = 0
+            M1.isEscape = False
+            setGridColor()
+            setAddressBar(True)
+        Else
+            ToolStripStatusLabel1.Tag = ""
+            If M1.FilterIsApplied(M1.fileChannel) = 1 Then
+                addOn = "     " & M1.ctrlKey & "+C: Copy selected    " & M1.ctrlKey & "+Del: Delete selected."
+                Select Case M1.typeOfFilter(M1.fileChannel)
+                    Case 1, 2
+                        cell1 = M1.wReplace(getFilterNote(), M1.w1310, New String(" "c, 3), 0, 0, 0) & addOn
+                    Case 3
+                        cell1 = "Redundant filter" & addOn
+                    Case 7
+                        lineStatusAndSplit(DGV.Rows(M1.fnPtr(M1.fileChannel, 0)).Tag.ToString, True)
+                        cell1 = " " : cell2 = " "
+                        isSuspiciousTU(cell1, cell2)
+                        cell1 &= "  ~  " & cell2
+                End Select
+            Else    ' not filtered line or no file loaded yet
+                If M1.fnPtr(M1.fileChannel, 3) = 5 Then
+                    If WebBrowserTarget.Visible Then
+                        If M1.sourceAsSeenInBrowser.IndexOf(M1.moreThan) > -1 Then
+                            cell1 = "To place a tag, press < or / or *    " & M1.w1310
+                        Else
+                            cell1 = ""
+                        End If
+                        cell1 &= "Escape: Cancel+Close segment    F3: Toggle case    F6: Query MT"
+                    Else
+                        cell1 = "Start translating: " & M1.altKey & "+Down"
+                        If M1.catTMfile.Length > 0 Then cell1 &= "    Concordance: " & M1.ctrlKey & "+" & M1.altKey & "+C"
+                        ToolStripStatusLabel1.Tag = cell1
+                    End If
+                Else
+                    cell1 = ""
+                End If
+            End If
+            ' A prefix over 10 characters replaces the hint text.
+            If M1.statusPrefix.Length > 10 Then cell1 = ""
+            ToolStripStatusLabel1.Text = M1.statusPrefix & cell1
+            ' A long prefix gets w160 appended the first time it is shown and is cleared on the
+            ' next update unless in auto mode, so it stays visible for two updates.
+            If M1.statusPrefix.IndexOf(M1.w160) > -1 Then
+                If M1.autoMode = 0 Then M1.statusPrefix = ""
+            Else
+                If M1.statusPrefix.Length > 10 Then M1.statusPrefix &= M1.w160
+            End If
+
+            If M1.fnPtr(M1.fileChannel, 3) = 5 Then Exit Sub
+            If M1.linesInsingleBlock > 0 And M1.FilterIsApplied(M1.fileChannel) > 0 Then
+                ' Counts use a thousands separator; 12345 shows as 12,345.
+                cell1 &= "  ~  " & String.Format("{0:#,##0}", M1.linesInsingleBlock) & " lines "
+            Else
+                If M1.fnPtr(M1.fileChannel, 7) > 0 Then
+                    cell1 &= "  " & String.Format("{0:#,##0}", M1.fnPtr(M1.fileChannel, 7)) & " lines "
+                Else
+                    If cell1.Length < 4 Then
+                        cell1 &= "    Enter: edit cell  ~  Insert: add line  ~  Del: delete line  ~  F5: count lines"
+                    End If
+                End If
+            End If
+
+            ToolStripStatusLabel1.Text = cell1.Trim
+        End If
+    End Sub
+
+
+    Sub getDocumentProgress()
+        ' Progress is read only when the 100 characters from "<!--WFN" contain "-00000000B-";
+        ' otherwise the stored figures stay as they are.
+        Dim wPos As Integer = M1.dataBlock.IndexOf("<!--WFN")
+        If wPos > -1 Then
+            Dim c As String = M1.wMid(M1.dataBlock, wPos + 1, 100)
+            If c.IndexOf("-00000000B-") > -1 Then
+                ' Four fixed 8-character fields, 10 characters apart.
+                M1.catTranslatedChars = M1.wIntVal(M1.wMid(M1.dataBlock, wPos + 7, 8))
+                M1.catSourceChars = M1.wIntVal(M1.wMid(M1.dataBlock, wPos + 17, 8))
+                M1.catEmptyTargets = M1.wIntVal(M1.wMid(M1.dataBlock, wPos + 27, 8))
+                M1.fnPtr(M1.fileChannel, 7) = M1.wIntVal(M1.wMid(M1.dataBlock, wPos + 37, 8))
+            End If
+        End If
+    End Sub
+
+
+    Sub tabIndexChange(thisIndex As Integer)
+        ' Slot 11 of fileName is checked after the new file opens, and any name there is shown in
+        ' a message box.
+        Dim wasFileNumber As Integer = 11
+        ' Skipped only when all three flags are set together.
+        If M1.vbBusy And M1.blockEvents And M1.isPcom Then Exit Sub
+        If checkPreMT() Then Exit Sub
+        If M1.fnPtr(M1.fileChannel, 3) = 5 Then
+            If WebBrowserTarget.Visible Then
+                pushOpenSegment()
+            End If
+        Else
+            ' A True result from finalizeCell abandons the switch.
+            If finalizeCell(False) Then Exit Sub
+        End If
+        closeForm(tmCompanion)
+        closeForm(gloCompanion)
+        closeForm(previewCompanion)
+        ' Save file info as we push the current file further down the stack
+        pushFileVariables(M1.fileChannel, False)
+        ' The dirty block is saved and the header rewritten before the file handles are closed.
+        If M1.catBlockIsDirty > 0 Then saveBlockIfneeded(True)
+        ' rewrite the Header info
+
+        If M1.fnPtr(M1.fileChannel, 5) <> 0 Then
+            If M1.fnPtr(M1.fileChannel, 3) <> 5 Then
+                updateXMLheader()
+            End If
+        Else
+            updateTxtHeader()
+        End If
+
+        ' CHANGE FILE
+        ' all close file handles in case the path or name has changed and make sure the new file is not already open
+
+        closeBinaryFile()
+        ' closeBinaryFile takes no file argument, so fileChannel is pointed at mtFnnb for the
+        ' second close and changed to thisIndex only after it.
+        If M1.flObject(M1.mtFnnb).bStatus Then
+            M1.fileChannel = M1.mtFnnb
+            closeBinaryFile()
+        End If
+
+        ' now open the new file
+        M1.fileChannel = thisIndex
+        countReorganizeTabs()
+        OpenAnyFile()
+
+        ' complete message or blank if nothing
+        If M1.fileName(wasFileNumber, 0).Length > 0 Then M1.WfMessageBox(M1.fileName(wasFileNumber, 0), 0, "+Tools")
+
+    End Sub
+
+
+#End Region
+
+
+
+End Class

@@ -1,0 +1,12 @@
+Option Explicit On
+
+Imports System.ComponentModel
+
+Partial Public Class Solnorix
+    Inherits System.Windows.Forms.Form
+
+#Region " Windows Form Designer generated code "
+
+#End Region
+
+End Class

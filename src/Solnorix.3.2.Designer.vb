@@ -1,0 +1,4 @@
+Partial Public Class Solnorix
+    Inherits System.Windows.Forms.Form
+
+End Class
