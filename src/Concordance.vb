@@ -38,8 +38,8 @@ Public Class Concordance
             Me.Height = 750
         Else
             Me.Text = "Concordance for " & Chr(34) & findConc(fileChannel) & Chr(34)
-            Me.Height = Solnorix.DGV.Height
-            Me.Width = Solnorix.DGV.Width
+            Me.Height = Solnorix.ResultsGrid.Height
+            Me.Width = Solnorix.ResultsGrid.Width
         End If
 
         Me.BackColor = selectedTabBackColor

@@ -544,4 +544,23 @@ Partial Public Module MachineTranslation
 
     End Sub
 
+    '*** make valid file name
+    Public Function makeValidFileName(fileName As String) As String
+        ' The name is shortened to 70 by shortPathFile before replacing. "..." becomes "___", and
+        ' the listed characters, including space, become "_". An empty result gives "xx". For
+        ' example, "a b?.txt" becomes "a_b_.txt".
+        Dim illegalChars As String
+        illegalChars = "#%&{}\<>*?/$!'" & ChrW(34) & ":@+`|= "
+        fileName = shortPathFile(fileName, 70)
+
+        ReplaceIfFound(fileName, "...", "___", 0)
+        Dim i As Integer
+        For i = 1 To illegalChars.Length
+            If fileName.IndexOf(wMid(illegalChars, i, 1)) > -1 Then _
+                            fileName = wReplace(fileName, wMid(illegalChars, i, 1), "_", 0, 0, 0)
+        Next
+        If fileName.Length < 1 Then fileName = "xx"
+        Return fileName
+    End Function
+
 End Module

@@ -134,7 +134,7 @@ Partial Module MachineTranslation
         Else
             uiFont = New Drawing.Font(gridFontName, gridFontSize - 1, FontStyle.Regular)
         End If
-        uiSmallFont = New Drawing.Font(uiFont.Name, uiFont.Size * 0.85, FontStyle.Regular)
+        uiSmallFont = New Drawing.Font(uiFont.Name, CSng(uiFont.Size * 0.85), FontStyle.Regular)
         uiRatio = uiFont.Size / 10
         ' A ratio outside 0.99 to 2 resets to 1. Grid size 8 gives 7 / 10 = 0.7, which becomes 1.
         If uiRatio < 0.99 Or uiRatio > 2 Then uiRatio = 1

@@ -13,7 +13,7 @@ Partial Public Class Solnorix
 #Region " row utilities "
 
     Sub equalizeColumns(forceSize As Integer, colIdx As Integer)
-        If M1.isQuit Or DGV.Columns.Count < 1 Then Exit Sub
+        If M1.isQuit Or ResultsGrid.Columns.Count < 1 Then Exit Sub
         Dim gridFactor As Single
         ' colWidth(21) holds the running total of the final widths, so this sizing assumes no more
         ' than 21 grid columns.
@@ -27,16 +27,16 @@ Partial Public Class Solnorix
             wasEmpty = True
             ' A grid with no rows gets one placeholder row while widths are measured; it is
             ' removed again at the end with events still blocked.
-            DGV.Rows.Add("AA,AA".Split(","))
+            ResultsGrid.Rows.Add("AA,AA".Split(","))
         End If
 
-        availSpace = DGV.Width
+        availSpace = ResultsGrid.Width
         ' The two-column layout splits the width almost evenly; 1000 pixels gives 499 and 500. The
         ' saved flags must be restored before this early exit.
         If M1.fnPtr(M1.fileChannel, 4) = 1 And M1.fnPtr(M1.fileChannel, 3) <> 5 Then
-            tWidth = DGV.Width
-            DGV.Columns(M1.gridSourceIdx).Width = tWidth * 0.499
-            DGV.Columns(M1.gridTargetIdx).Width = tWidth * 0.5
+            tWidth = ResultsGrid.Width
+            ResultsGrid.Columns(M1.gridSourceIdx).Width = tWidth * 0.499
+            ResultsGrid.Columns(M1.gridTargetIdx).Width = tWidth * 0.5
             M1.blockEvents = vis
             M1.isGridBusy = gW
             Exit Sub
@@ -44,13 +44,13 @@ Partial Public Class Solnorix
 
         If M1.fnPtr(M1.fileChannel, 3) = 3 Then
             While i <= 3
-                If M1.propSel(i).Length > 0 Then DGV.Columns(7 + i).HeaderText = M1.propSel(i)
+                If M1.propSel(i).Length > 0 Then ResultsGrid.Columns(7 + i).HeaderText = M1.propSel(i)
                 i += 1
             End While
         End If
         colWidth(21) = 0  ' width after last column
         For i = 0 To M1.dgvColumnCount(M1.fileChannel) - 1
-            colWidth(i) = DGV.Columns(i).Width
+            colWidth(i) = ResultsGrid.Columns(i).Width
             ' Only when forceSize is above zero, the column at colIdx is left out of the sum and
             ' keeps its current width.
             If forceSize > 0 And i = colIdx Then
@@ -66,9 +66,9 @@ Partial Public Class Solnorix
             If forceSize > 0 And i = colIdx Then
                 ' do not adjust
             Else
-                If DGV.Columns(i).Visible Then DGV.Columns(i).Width = colWidth(i) * gridFactor
+                If ResultsGrid.Columns(i).Visible Then ResultsGrid.Columns(i).Width = colWidth(i) * gridFactor
             End If
-            M1.xCol(M1.fileChannel, i) = DGV.Columns(i).Width
+            M1.xCol(M1.fileChannel, i) = ResultsGrid.Columns(i).Width
             ' Stored widths never drop below 1.
             If M1.xCol(M1.fileChannel, i) < 1 Then M1.xCol(M1.fileChannel, i) = 1
             colWidth(21) += M1.xCol(M1.fileChannel, i)
@@ -78,11 +78,11 @@ Partial Public Class Solnorix
         i = availSpace - colWidth(21) - 1
         If i Then
             M1.xCol(M1.fileChannel, 0) += i
-            DGV.Columns(0).Width = M1.xCol(M1.fileChannel, 0)
+            ResultsGrid.Columns(0).Width = M1.xCol(M1.fileChannel, 0)
         End If
         If wasEmpty Then
             M1.blockEvents = True
-            DGV.Rows.Clear()
+            ResultsGrid.Rows.Clear()
             M1.dgvRowCount = 0
         End If
         M1.blockEvents = vis
@@ -103,7 +103,7 @@ Partial Public Class Solnorix
     Sub selectLine()
         If M1.fnPtr(M1.fileChannel, 3) = 5 Or M1.fnPtr(M1.fileChannel, 3) = 6 Or M1.fnPtr(M1.fileChannel, 3) = 7 Then Exit Sub
         If M1.vbBusy Then Exit Sub
-        If DGV.CurrentCell Is Nothing Then Exit Sub
+        If ResultsGrid.CurrentCell Is Nothing Then Exit Sub
         Dim rowN, pos, linePtrColor As Integer
         Dim linePtr As String = ""
         Dim linePtrText As String = ""
@@ -116,7 +116,7 @@ Partial Public Class Solnorix
             ' Replace changes every occurrence of this marker and pointer in the block, not only
             ' the first.
             M1.dataBlock = M1.dataBlock.Replace(M1.w04 & linePtr, M1.w05 & linePtr)
-            DGV.Rows(rowN).DefaultCellStyle.BackColor = M1.gridBackColor
+            ResultsGrid.Rows(rowN).DefaultCellStyle.BackColor = M1.gridBackColor
             ' singleBlockPtr is searched with only the two pointer characters, without w13.
             pos = M1.singleBlockPtr.IndexOf(M1.w04 & M1.wMid(linePtr, 1, 2)) + 1
             If pos > 0 Then M1.writeToString(M1.singleBlockPtr, pos, 1, M1.w05)
@@ -124,7 +124,7 @@ Partial Public Class Solnorix
             pos = M1.dataBlock.IndexOf(M1.w05 & linePtr) + 1
             If pos > 0 Then
                 M1.dataBlock = M1.dataBlock.Replace(M1.w05 & linePtr, M1.w04 & linePtr)
-                DGV.Rows(rowN).DefaultCellStyle.BackColor = M1.gridSelectedBackground
+                ResultsGrid.Rows(rowN).DefaultCellStyle.BackColor = M1.gridSelectedBackground
                 pos = M1.singleBlockPtr.IndexOf(M1.w05 & M1.wMid(linePtr, 1, 2)) + 1
                 If pos > 0 Then M1.writeToString(M1.singleBlockPtr, pos, 1, M1.w04)
             End If
@@ -173,7 +173,7 @@ Partial Public Class Solnorix
                 For i = 0 To 4 ' give it a bit of wiggle room
                     If i > M1.dgvRowCount - 1 Then Exit For
                     M1.fnPtr(M1.fileChannel, 0) = 0
-                    If DGV.Rows(i).Tag.ToString.IndexOf(tempOldTag) > -1 Then Exit For
+                    If ResultsGrid.Rows(i).Tag.ToString.IndexOf(tempOldTag) > -1 Then Exit For
                 Next
                 If i < 5 Then
                     M1.fnPtr(M1.fileChannel, 0) = i
@@ -182,7 +182,7 @@ Partial Public Class Solnorix
                     M1.fnPtr(M1.fileChannel, 0) = 0
                 End If
                 selectCell(False)
-                DGV.Refresh()
+                ResultsGrid.Refresh()
                 waitMilliSeconds(1, True)
             End If
             If thisIsTheLastBlock() And M1.autoMode = 0 Then
@@ -388,7 +388,7 @@ Partial Public Class Solnorix
         ' below are always cleared.
         Try
             If M1.fnPtr(M1.fileChannel, 0) > -1 And M1.fnPtr(M1.fileChannel, 0) < M1.dgvRowCount Then
-                DGV.Rows(M1.fnPtr(M1.fileChannel, 0)).Cells(M1.fnPtr(M1.fileChannel, 1)).Selected = True
+                ResultsGrid.Rows(M1.fnPtr(M1.fileChannel, 0)).Cells(M1.fnPtr(M1.fileChannel, 1)).Selected = True
             End If
             If Not WebBrowserTarget.Visible And M1.autoMode = 0 Then setToolStrip()
         Catch ex As Exception
@@ -484,8 +484,8 @@ Partial Public Class Solnorix
         If M1.isPcom Or M1.flObject(M1.fileChannel).bStatus = 0 Then Exit Sub
 
         ' While a cell is being edited, the stored row is kept instead of the grid's current row.
-        If Not DGV.CurrentCell Is Nothing And M1.dgvCellEditing = 0 Then
-            M1.fnPtr(M1.fileChannel, 0) = DGV.CurrentCell.RowIndex
+        If Not ResultsGrid.CurrentCell Is Nothing And M1.dgvCellEditing = 0 Then
+            M1.fnPtr(M1.fileChannel, 0) = ResultsGrid.CurrentCell.RowIndex
         End If
         M1.blockEvents = True
         If M1.fnPtr(M1.fileChannel, 0) < 1 Then
@@ -512,7 +512,7 @@ Partial Public Class Solnorix
             displayEditorPage(False, True)
             If M1.isGridKeyDown Then
                 M1.vbBusy = True
-                DGV.Refresh()
+                ResultsGrid.Refresh()
                 M1.vbBusy = False
             End If
         Else
@@ -523,9 +523,9 @@ Partial Public Class Solnorix
             M1.blockEvents = True
             M1.isGridBusy = True
             ' The selection is made only when the target cell is visible.
-            If DGV.Rows(M1.fnPtr(M1.fileChannel, 0)).Cells(M1.fnPtr(M1.fileChannel, 1)).Visible Then
+            If ResultsGrid.Rows(M1.fnPtr(M1.fileChannel, 0)).Cells(M1.fnPtr(M1.fileChannel, 1)).Visible Then
                 Try
-                    DGV.Rows(M1.fnPtr(M1.fileChannel, 0)).Cells(M1.fnPtr(M1.fileChannel, 1)).Selected = True
+                    ResultsGrid.Rows(M1.fnPtr(M1.fileChannel, 0)).Cells(M1.fnPtr(M1.fileChannel, 1)).Selected = True
                     If Not WebBrowserTarget.Visible Then setToolStrip()
                 Catch ex As Exception
                 End Try
@@ -635,7 +635,7 @@ Partial Public Class Solnorix
                     Case 3
                         cell1 = "Redundant filter" & addOn
                     Case 7
-                        lineStatusAndSplit(DGV.Rows(M1.fnPtr(M1.fileChannel, 0)).Tag.ToString, True)
+                        lineStatusAndSplit(ResultsGrid.Rows(M1.fnPtr(M1.fileChannel, 0)).Tag.ToString, True)
                         cell1 = " " : cell2 = " "
                         isSuspiciousTU(cell1, cell2)
                         cell1 &= "  ~  " & cell2

@@ -176,11 +176,11 @@ Partial Public Class Solnorix
         Me.MaximumSize = Screen.FromRectangle(Me.Bounds).WorkingArea.Size
         ' DoubleBuffered is not public, so it is set by reflection to reduce flicker while
         ' redrawing.
-        Me.DGV.GetType().InvokeMember("DoubleBuffered",
+        Me.ResultsGrid.GetType().InvokeMember("DoubleBuffered",
                                        System.Reflection.BindingFlags.NonPublic Or
                                        System.Reflection.BindingFlags.Instance Or
                                        System.Reflection.BindingFlags.SetProperty,
-                                       Nothing, Me.DGV, New Object() {True})
+                                       Nothing, Me.ResultsGrid, New Object() {True})
         Me.DataGridView2.GetType().InvokeMember("DoubleBuffered",
                                        System.Reflection.BindingFlags.NonPublic Or
                                        System.Reflection.BindingFlags.Instance Or
@@ -231,15 +231,15 @@ Partial Public Class Solnorix
         blockEvents = False
     End Sub
 
-    Private Sub DGV_Click(sender As Object, e As System.EventArgs) Handles DGV.Click
+    Private Sub DGV_Click(sender As Object, e As System.EventArgs) Handles ResultsGrid.Click
         If Not dgvVerifySelectedLineColumn(True) Then
             Exit Sub
         End If
         If WebBrowserTarget.Visible = True Or gridEditBox.Visible = True Then
             ' Reselect the stored row and column before reopening the editor.
-            DGV.Rows(fnPtr(fileChannel, 0)).Cells(fnPtr(fileChannel, 1)).Selected = True
-            Call g.waitMilliSeconds(10, False)
-            DGV.BeginEdit(False)
+            ResultsGrid.Rows(fnPtr(fileChannel, 0)).Cells(fnPtr(fileChannel, 1)).Selected = True
+            Call MachineTranslation.waitMilliSeconds(10, False)
+            ResultsGrid.BeginEdit(False)
         Else
             Call selectCell(False)
         End If
@@ -253,7 +253,7 @@ Partial Public Class Solnorix
         Dim fromTarget As String = ""
         ' Nothing is deleted when fnPtr slot 3 is 5, another operation is busy, no cell is
         ' current, or the channel's bStatus is 0.
-        If fnPtr(fileChannel, 3) = 5 Or vbBusy = True Or DGV.CurrentCell Is Nothing Or flObject(fileChannel).bStatus = 0 Then
+        If fnPtr(fileChannel, 3) = 5 Or vbBusy = True Or ResultsGrid.CurrentCell Is Nothing Or flObject(fileChannel).bStatus = 0 Then
             Exit Sub
         End If
         If Not dgvVerifySelectedLineColumn(True) Then

@@ -337,7 +337,7 @@ Partial Public Class Solnorix
 
         If catShowTMcompanion Then theFile = "1," Else theFile = "0,"
         addBooleanToString(theFile, catShowGlossaryCompanion)
-        theFile = theFile + catShowPreviewCompanion.ToString + ","
+        addBooleanToString(theFile, catShowPreviewCompanion)
         addBooleanToString(theFile, previewFloat)
         mfi += w1310 + "ShowCompanions=" + theFile
 

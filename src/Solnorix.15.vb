@@ -210,7 +210,7 @@ Partial Public Class Solnorix
 
                 ' Only for addresses passing both character tests is the saved Pwd= value decoded
                 ' and written in place of the "*****" mask.
-                If fileName(tabNo, 0).IndexOf(Convert.ToChar(58) & Convert.ToChar(47) & Convert.ToChar(47), StringComparison.OrdinalIgnoreCase) > -1 And fileName(tabNo, 0).IndexOf(Convert.ToChar(64), 0, StringComparison.OrdinalIgnoreCase) > -1 Then
+                If fileName(tabNo, 0).IndexOf(Convert.ToChar(58) & Convert.ToChar(47) & Convert.ToChar(47), StringComparison.OrdinalIgnoreCase) > -1 And fileName(tabNo, 0).IndexOf(Convert.ToChar(64).ToString, 0, StringComparison.OrdinalIgnoreCase) > -1 Then
                     paramValue = findIniParam(theText, param & "Pwd=", "")
                     truncateStr(paramValue, CStr(Convert.ToChar(122).ToString + Convert.ToChar(37).ToString + Convert.ToChar(77).ToString), 0, 0)
                     decodedPwd = wfEncrypt(paramValue, True)

@@ -251,7 +251,7 @@ Partial Public Class Solnorix
                     testSize = getTestSize(thisCellText, ResultsGrid.Columns(fnPtr(fileChannel, 1)).Width - 4, 600)
                 End If
 
-                gridEditBox.Font = New System.Drawing.Font(gridFontName, gridFontSize + 0.2, System.Drawing.FontStyle.Regular)
+                gridEditBox.Font = New System.Drawing.Font(gridFontName, CSng(gridFontSize + 0.2), System.Drawing.FontStyle.Regular)
 
                 ' The box is never shorter than one grid row.
                 If testSize.Height < dgvRowHeight Then

@@ -26,7 +26,7 @@ Partial Class Solnorix
 
     Friend WithEvents SaveFileDialog1 As SaveFileDialog
     Friend WithEvents tabSeps As Label
-    Friend WithEvents ProgressBar1 As ProgressBar
+    Friend WithEvents ProgressBar1 As System.Windows.Forms.ProgressBar
     Friend WithEvents myScrollDown As Label
     Friend WithEvents myScrollUp As Label
     Friend WithEvents gridEditBox As TextBox

@@ -119,28 +119,28 @@ Partial Public Class Solnorix
       propList(257) = "X"
       ' Menu entries replay the matching keyboard shortcut through DGV_KeyDown, so both paths run
       ' the same code.
-      DGV_KeyDown(DGV, New KeyEventArgs(Keys.Control Or Keys.S))
+      DGV_KeyDown(ResultsGrid, New KeyEventArgs(Keys.Control Or Keys.S))
       propList(257) = ""
       Exit Sub
     End If
 
     If theDGV2key.IndexOf("commit ", 0, System.StringComparison.OrdinalIgnoreCase) > -1 Then
-      DGV_KeyDown(DGV, New KeyEventArgs(Keys.Control Or Keys.F3))
+      DGV_KeyDown(ResultsGrid, New KeyEventArgs(Keys.Control Or Keys.F3))
       Exit Sub
     End If
 
     If theDGV2key.IndexOf("pretranslate", 0, System.StringComparison.OrdinalIgnoreCase) > -1 Then
-      DGV_KeyDown(DGV, New KeyEventArgs(Keys.Control Or Keys.F5)) ' pretranslate
+      DGV_KeyDown(ResultsGrid, New KeyEventArgs(Keys.Control Or Keys.F5)) ' pretranslate
       Exit Sub
     End If
 
     If theDGV2key.IndexOf("QA") > -1 Then
-      DGV_KeyDown(DGV, New KeyEventArgs(Keys.Control Or Keys.Q))
+      DGV_KeyDown(ResultsGrid, New KeyEventArgs(Keys.Control Or Keys.Q))
       Exit Sub
     End If
 
     If theDGV2key.IndexOf("Open", 0, System.StringComparison.OrdinalIgnoreCase) > -1 Then
-      DGV_KeyDown(DGV, New KeyEventArgs(Keys.Control Or Keys.E)) ' open
+      DGV_KeyDown(ResultsGrid, New KeyEventArgs(Keys.Control Or Keys.E)) ' open
       Exit Sub
     End If
 
@@ -204,7 +204,7 @@ Partial Public Class Solnorix
     ' shown in the menu.
     Select Case theDGV2key
       Case "F2"
-        DGV_KeyDown(DGV, New KeyEventArgs(Keys.F2))
+        DGV_KeyDown(ResultsGrid, New KeyEventArgs(Keys.F2))
       Case ctrlKey & "+A"
         DGV_KeyDown(DataGridView2, New KeyEventArgs(Keys.Control Or Keys.A))
       Case ctrlKey & "+B"
@@ -225,7 +225,7 @@ Partial Public Class Solnorix
         DGV_KeyDown(DataGridView2, New KeyEventArgs(Keys.Control Or Keys.V)) ' insert from clipboard
       Case "F1"
         ' F1 is forwarded only while the main grid is visible.
-        If DGV.Visible Then
+        If ResultsGrid.Visible Then
           DGV_KeyDown(DataGridView2, New KeyEventArgs(Keys.F1)) 'reminder
         End If
     End Select
@@ -241,7 +241,7 @@ Partial Public Class Solnorix
     whichBrowser = "Source"
   End Sub
 
-  Private Sub DGV_GotFocus(sender As Object, e As EventArgs) Handles DGV.GotFocus
+  Private Sub DGV_GotFocus(sender As Object, e As EventArgs) Handles ResultsGrid.GotFocus
     currentFormFocus = "Solnorix"
   End Sub
 
@@ -267,7 +267,7 @@ Partial Public Class Solnorix
     currentFormFocus = "Solnorix"
   End Sub
 
-  Private Sub DGV_CellDoubleClick(sender As Object, e As DataGridViewCellEventArgs) Handles DGV.CellDoubleClick
+  Private Sub DGV_CellDoubleClick(sender As Object, e As DataGridViewCellEventArgs) Handles ResultsGrid.CellDoubleClick
     waitMilliSeconds(1, True)
     ' If a cell is already being edited, a double-click only finalizes it when fnPtr(fileChannel,
     ' 1) is 0. Otherwise it opens the editor, unless the column is hidden.
@@ -277,12 +277,12 @@ Partial Public Class Solnorix
         finalizeCell(True)
       End If
     Else
-      If DGV.Columns(fnPtr(fileChannel, 1)).Visible = False Then Exit Sub
+      If ResultsGrid.Columns(fnPtr(fileChannel, 1)).Visible = False Then Exit Sub
       If Not WebBrowserTarget.Visible And Not gridEditBox.Visible Then
         ' Double-clicks on the header band are ignored except when fnPtr(fileChannel, 3) is 5.
         If dgvMouseY < gridColumnHeaderHeight And fnPtr(fileChannel, 3) <> 5 Then Exit Sub
         ' Columns narrower than 15 px need confirmation, and only reply 1 continues.
-        If DGV.Columns(fnPtr(fileChannel, 1)).Width < 15 Then
+        If ResultsGrid.Columns(fnPtr(fileChannel, 1)).Width < 15 Then
           If WfMessageBox("You double-clicked a narrow cell to edit it.~~Continue?~~Note: " & Chr(34) & "Escape" & Chr(34) & " cancels the edition mode, if needed.", 1, "+Tools") <> 1 Then Exit Sub
         End If
         enterCellEdit()
@@ -296,16 +296,16 @@ Partial Public Class Solnorix
   Private Sub ToolStripStatusLabel2_MouseUp(sender As Object, e As MouseEventArgs) Handles ToolStripStatusLabel2.MouseUp
   End Sub
 
-  Private Sub DGV_CellBeginEdit(sender As Object, e As DataGridViewCellCancelEventArgs) Handles DGV.CellBeginEdit
+  Private Sub DGV_CellBeginEdit(sender As Object, e As DataGridViewCellCancelEventArgs) Handles ResultsGrid.CellBeginEdit
     ' Do not let it go: if user double-clicks the very left, right or bottom of a cell, the cell will edit and comment /segment won't show
     If Not WebBrowserTarget.Visible And Not gridEditBox.Visible Then
       ' The built-in grid editor is always cancelled here. dgvCellEditing is 0 for none, 1 for the
       ' edit box and 2 for the browser.
-      DGV.ReadOnly = False
+      ResultsGrid.ReadOnly = False
       e.Cancel = True
       dgvCellEditing = 0
     Else
-      DGV.ReadOnly = True 'stops cursor
+      ResultsGrid.ReadOnly = True 'stops cursor
       If WebBrowserTarget.Visible Then
         dgvCellEditing = 2
       Else
@@ -314,8 +314,8 @@ Partial Public Class Solnorix
     End If
   End Sub
 
-  Private Sub DGV_CellEndEdit(sender As Object, e As DataGridViewCellEventArgs) Handles DGV.CellEndEdit
-    DGV.ReadOnly = False
+  Private Sub DGV_CellEndEdit(sender As Object, e As DataGridViewCellEventArgs) Handles ResultsGrid.CellEndEdit
+    ResultsGrid.ReadOnly = False
     dgvCellEditing = 0
     ' The state is rebuilt from whichever editor is visible. If both are visible, the edit box
     ' wins because it is tested last.

@@ -39,6 +39,7 @@ Partial Public Class Solnorix
         isEscape = False
 
         xmlOutsideUnitElements = ""
+        dataBlockSaved = dataBlock          ' restored when a Replace is cancelled
 
         ' A padded " n " list tests membership, and the spaces stop job 1 from matching inside 11.
         ' Here a count-type job 0 on a filtered file does nothing.

@@ -59,7 +59,7 @@ Partial Public Class Solnorix
                     searchReplaceIcon.Text = "⌕"
                     ' For a gridFontSize of 14, the icon moves up CInt(4.4) = 4 px.
                     searchReplaceIcon.Top = findNextIcon.Top - CInt((gridFontSize - 10) * 1.1)
-                    searchReplaceIcon.Font = New Font(gridFontName, gridFontSize * 1.1, FontStyle.Regular)
+                    searchReplaceIcon.Font = New Font(gridFontName, CSng(gridFontSize * 1.1), FontStyle.Regular)
                 End If
             Else
                 If searchReplaceIcon.Image Is Nothing Then

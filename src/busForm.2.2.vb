@@ -4,15 +4,7 @@ Imports PlusTools.File
 Partial Public Class busForm
     Inherits System.Windows.Forms.Form
 
-    Private isFormMouseDown As Boolean
-    Private mouseOffset As Point
 
-    Friend WithEvents Label1 As Label
-    Friend WithEvents Button2 As Button
-    Friend WithEvents CheckBox5 As CheckBox
-    Friend WithEvents TextBox5 As TextBox
-    Friend WithEvents Label4 As Label
-    Friend WithEvents ToolTip1 As ToolTip
 
     Public Sub ShowLanguageCodes(ByVal iTop As Integer, ByVal iWidth As Integer)
         Dim maxWidth As Integer

@@ -1,5 +1,14 @@
 Partial Public Class busForm
     Inherits System.Windows.Forms.Form
+    Private isFormMouseDown As Boolean
+    Private mouseOffset As Point
+    Friend WithEvents Label1 As Label
+    Friend WithEvents Button2 As Button
+    Friend WithEvents CheckBox5 As CheckBox
+    Friend WithEvents TextBox5 As TextBox
+    Friend WithEvents Label4 As Label
+    Friend WithEvents ToolTip1 As ToolTip
+
 
     Sub ShowLanguageCodes(iTop As Integer, iWidth As Integer)
         Dim iHeight, qt1, qt2, q1, ct1, ct2 As Integer
@@ -248,7 +257,7 @@ Partial Public Class busForm
         qaFullOnlyReports = ComboBox1.SelectedIndex = 4
     End Sub
 
-    Private Sub busForm_Shown(sender As Object, e As EventArgs)
+    Private Sub busForm_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         If applicationIsClosing Then Exit Sub
         doNotCloseForm = False
         ' The redraw runs once per showing, with events blocked so that filling controls does not
@@ -262,7 +271,7 @@ Partial Public Class busForm
         End If
     End Sub
 
-    Private Sub busForm_Load(sender As Object, e As EventArgs)
+    Private Sub busForm_Load(sender As Object, e As EventArgs) Handles Me.Load
         If Label1 Is Nothing Then InitializeComponent()
         Application.EnableVisualStyles()
         ToolTip1.AutoPopDelay = 10000
@@ -292,7 +301,7 @@ Partial Public Class busForm
         Label1.Text = ""
     End Sub
 
-    Private Sub busForm_MouseMove(sender As Object, e As System.Windows.Forms.MouseEventArgs)
+    Private Sub busForm_MouseMove(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
         ' Only the top 30 pixels act as a drag area for moving the form.
         If isFormMouseDown AndAlso e.Y <= 30 Then
             Me.Left = Windows.Forms.Cursor.Position.X - mouseOffset.X
@@ -300,7 +309,7 @@ Partial Public Class busForm
         End If
     End Sub
 
-    Private Sub busForm_MouseDown(sender As Object, e As System.Windows.Forms.MouseEventArgs)
+    Private Sub busForm_MouseDown(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
         If e.Y <= 30 Then
             mouseOffset.X = Windows.Forms.Cursor.Position.X - Me.Location.X
             mouseOffset.Y = Windows.Forms.Cursor.Position.Y - Me.Location.Y
@@ -564,7 +573,7 @@ Partial Public Class busForm
         Return False
     End Function
 
-    Private Sub busForm_Closing(sender As Object, e As FormClosingEventArgs)
+    Private Sub busForm_Closing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         ' Load sets doNotCloseForm and Shown clears it, so a close request that arrives before the
         ' form has been shown is cancelled.
         If doNotCloseForm Then

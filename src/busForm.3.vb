@@ -737,7 +737,7 @@ Partial Public Class busForm
     ''' Saves the dialog position for the next opening, and cancels the close while doNotCloseForm
     ''' is set.
     ''' </summary>
-    Private Sub busForm_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs)
+    Private Sub busForm_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         currentFormFocus = ""
         busFormX = Me.Left
         busFormY = Me.Top
@@ -766,6 +766,18 @@ Partial Public Class busForm
             Case "catGlo"
                 Label2.Text = "This glossary is owned and managed by the translator. It's not used for QA. It can be large in size, although one should remember that a glossary " &
                               "is not a dictionary, and if considered as such, can clog the tool and exhaust resources."
+        End Select
+    End Sub
+
+    ''' <summary>
+    ''' The glossary help text is cleared when the pointer leaves any of the five buttons, not only
+    ''' the ones that set it.
+    ''' </summary>
+    Private Sub Button_MouseLeave(sender As Object, e As EventArgs) Handles _
+        Button1.MouseLeave, Button2.MouseLeave, Button3.MouseLeave, Button4.MouseLeave, Button5.MouseLeave
+
+        Select Case subDialog
+            Case "catGlo" : Label2.Text = ""
         End Select
     End Sub
 

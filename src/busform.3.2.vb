@@ -608,16 +608,5 @@ Partial Public Class busForm
         End Select
     End Sub
 
-    ''' <summary>
-    ''' The glossary help text is cleared when the pointer leaves any of the five buttons, not only
-    ''' the ones that set it.
-    ''' </summary>
-    Private Sub Button_MouseLeave(sender As Object, e As EventArgs) Handles _
-        Button1.MouseLeave, Button2.MouseLeave, Button3.MouseLeave, Button4.MouseLeave, Button5.MouseLeave
-
-        Select Case subDialog
-            Case "catGlo" : Label2.Text = ""
-        End Select
-    End Sub
 
 End Class

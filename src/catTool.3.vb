@@ -238,9 +238,9 @@ Partial Public Module catTool
                 catTopOfAC = Solnorix.WebBrowserTarget.Top + Solnorix.WebBrowserTarget.Height + 8
                 dgv2.Top = catTopOfAC - 24
                 n = CInt(datWidest.Length * pixelsPerCharInPopup)
-                dgv2.Left = Solnorix.DGV.Left + Solnorix.DGV.Columns.Item(0).Width + 8
-                If catShowNumbers Then popupWidth = Solnorix.DGV.Columns.Item(0).Width Else popupWidth = 0
-                popupWidth = Solnorix.DGV.Width - popupWidth - 32
+                dgv2.Left = Solnorix.ResultsGrid.Left + Solnorix.ResultsGrid.Columns.Item(0).Width + 8
+                If catShowNumbers Then popupWidth = Solnorix.ResultsGrid.Columns.Item(0).Width Else popupWidth = 0
+                popupWidth = Solnorix.ResultsGrid.Width - popupWidth - 32
                 ' Text wider than the room minus 20 px switches to wrapped double-height rows.
                 ' Otherwise the popup shrinks to column 0 plus the text plus 32 px.
                 If n > popupWidth - 20 Then

@@ -307,12 +307,12 @@ Partial Public Module catTool
             Exit Sub
         End If
 
-        Dim DGV As DataGridView = Solnorix.DGV
+        Dim ResultsGrid As DataGridView = Solnorix.ResultsGrid
 
         webTuRatio = 0
 
-        fontSize = DGV.Rows(fnPtr(fileChannel, 0)).Cells(gridSourceIdx).Value.ToString
-        bigChunk = DGV.Rows(fnPtr(fileChannel, 0)).Cells(gridTargetIdx).Value.ToString
+        fontSize = ResultsGrid.Rows(fnPtr(fileChannel, 0)).Cells(gridSourceIdx).Value.ToString
+        bigChunk = ResultsGrid.Rows(fnPtr(fileChannel, 0)).Cells(gridTargetIdx).Value.ToString
         chunkLength = gridSourceIdx
         ' Blank lines are added to the longer of source and target, so the automatic row height
         ' leaves room for the browser panes placed over the row.
@@ -331,24 +331,24 @@ Partial Public Module catTool
         End If
 
         If fnPtr(fileChannel, 10) = 1 Then
-            DGV.Rows(fnPtr(fileChannel, 0)).Cells(chunkLength).Value = fontSize & textBlankLine & textBlankLine & textBlankLine
+            ResultsGrid.Rows(fnPtr(fileChannel, 0)).Cells(chunkLength).Value = fontSize & textBlankLine & textBlankLine & textBlankLine
         Else
-            DGV.Rows(fnPtr(fileChannel, 0)).Cells(chunkLength).Value = fontSize _
+            ResultsGrid.Rows(fnPtr(fileChannel, 0)).Cells(chunkLength).Value = fontSize _
                 & textBlankLine & textBlankLine & textBlankLine & textBlankLine
         End If
-        DGV.AutoSizeRowsMode = DataGridViewAutoSizeRowsMode.AllCells
-        DGV.AutoResizeRows()
+        ResultsGrid.AutoSizeRowsMode = DataGridViewAutoSizeRowsMode.AllCells
+        ResultsGrid.AutoResizeRows()
 
         y = 0
         If catShowNumbers Then
-            y = DGV.Columns(0).Width
+            y = ResultsGrid.Columns(0).Width
         Else
-            DGV.Columns(0).Visible = False
+            ResultsGrid.Columns(0).Visible = False
         End If
-        Solnorix.WebBrowserSource.Left = DGV.Left + y + 1
-        If fnPtr(fileChannel, 10) = 1 Then y += DGV.Columns(1).Width
-        Solnorix.WebBrowserTarget.Left = DGV.Left + y + 1
-        y = DGV.Rows(fnPtr(fileChannel, 0)).Height
+        Solnorix.WebBrowserSource.Left = ResultsGrid.Left + y + 1
+        If fnPtr(fileChannel, 10) = 1 Then y += ResultsGrid.Columns(1).Width
+        Solnorix.WebBrowserTarget.Left = ResultsGrid.Left + y + 1
+        y = ResultsGrid.Rows(fnPtr(fileChannel, 0)).Height
         ' With Option Strict Off, /= divides as floating point and rounds back half to even: a
         ' height of 41 gives 20 and 43 gives 22.
         If fnPtr(fileChannel, 10) <> 1 Then y /= 2
@@ -356,15 +356,15 @@ Partial Public Module catTool
         Solnorix.WebBrowserTarget.Height = y - 1
         ' The pane's top is the grid top plus the header plus the heights of all rows above the
         ' current one.
-        chunkLength = DGV.Top + gridColumnHeaderHeight + 1
+        chunkLength = ResultsGrid.Top + gridColumnHeaderHeight + 1
         For z = 0 To fnPtr(fileChannel, 0) - 1
-            chunkLength += DGV.Rows(z).Height
+            chunkLength += ResultsGrid.Rows(z).Height
         Next
         Solnorix.WebBrowserSource.Top = chunkLength
         If fnPtr(fileChannel, 10) <> 1 Then chunkLength += (y - 1)
         Solnorix.WebBrowserTarget.Top = chunkLength
 
-        y = DGV.Columns(1).Width + DGV.Columns(2).Width - 2
+        y = ResultsGrid.Columns(1).Width + ResultsGrid.Columns(2).Width - 2
         If fnPtr(fileChannel, 10) = 1 Then y /= 2
         Solnorix.WebBrowserSource.Width = y
         Solnorix.WebBrowserTarget.Width = y
@@ -373,7 +373,7 @@ Partial Public Module catTool
         Solnorix.WebBrowserTarget.Visible = True
         Solnorix.WebBrowserSource.BringToFront()
         Solnorix.WebBrowserTarget.BringToFront()
-        DGV = Nothing
+        ResultsGrid = Nothing
         blockEvents = False
         openTranslationUnit()
     End Sub

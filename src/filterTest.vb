@@ -281,6 +281,7 @@ Public Class filterTest
                     targetAsSeenInBrowser = zb1
                 End If
                 makeShortLang()
+                fileName(fileChannel, 0) = makeValidFileName(TextBox6.Text)
                 fileName(fileChannel, 0) = applicationDir & fileName(fileChannel, 0)
                 fileExists(fileName(fileChannel, 0), True)
                 fileUserInitials = TextBox5.Text.Trim
