@@ -45,7 +45,7 @@ Public Module Aligner
         End If
 
         Dim pairs As List(Of String()) = pairUnits(srcUnits, trgUnits)
-        If busformReturn = 2 Then Exit Sub
+        If pairs Is Nothing Then Exit Sub           ' cancelled in the progress bar
 
         fnPtr(fileChannel, 3) = 1      ' TXT TM
         fnPtr(fileChannel, 5) = 0
@@ -138,7 +138,8 @@ Public Module Aligner
     ''' Pairs the units in order by dynamic programming over 1-1, 1-0, 0-1, 2-1 and 1-2 groups. A
     ''' group costs by how far its target length strays from the source length times the texts'
     ''' overall ratio; numbers and tags found on both sides make a pair cheaper, on one side only
-    ''' dearer. Units left alone (1-0, 0-1) are not written.
+    ''' dearer. Units left alone (1-0, 0-1) are not written. Nothing when Cancel is clicked in the
+    ''' progress bar (busformReturn 2).
     ''' </summary>
     Public Function pairUnits(ByVal src As List(Of String), ByVal trg As List(Of String)) As List(Of String())
         Dim n As Integer = src.Count, m As Integer = trg.Count
@@ -165,7 +166,7 @@ Public Module Aligner
         For i As Integer = 0 To n
             If i Mod 200 = 0 And n > 400 Then
                 refreshProgressBar(CInt(i / n * 100), "Aligning: " & String.Format("{0:###,##0}", i) & " of " & String.Format("{0:###,##0}", n))
-                If busformReturn = 2 Then Return New List(Of String())
+                If busformReturn = 2 Then Return Nothing
             End If
             Dim center As Integer = CInt(Math.Round(i * m / Math.Max(n, 1)))
             For j As Integer = Math.Max(0, center - band) To Math.Min(m, center + band)

@@ -682,6 +682,12 @@ Partial Public Module AppState
         End If
         flObject(fileChannel).bSourceLang = sourceLang
         flObject(fileChannel).bTargetLang = targetLang
+        ' The first unit of a TMX or TBX block is left split in tuFields: grabFileDetails takes
+        ' the file's date and author from its fields 0 and 1.
+        If (fnPtr(fileChannel, 3) = 3 Or fnPtr(fileChannel, 3) = 4) And endEntryTag.Length > 2 Then
+            thePos = dataBlock.IndexOf(endEntryTag, StringComparison.Ordinal)
+            If thePos > -1 Then simpleSplitAnyLineToFields(dataBlock.Substring(0, thePos + endEntryTag.Length))
+        End If
 
         If languageReset Or sourceLang.Length < 2 Or targetLang.Length < 2 Then
             busformReturn = 1

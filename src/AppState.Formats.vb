@@ -30,11 +30,30 @@ Partial Public Module AppState
         Return xmlEscapeText(theText).Replace(ChrW(34), "&quot;")
     End Function
 
-    ' Turns the five XML entities back into characters (&amp; last).
+    ' Turns the five XML entities and the character references (&#233; &#x2019;) back into
+    ' characters, in one pass so that "&amp;lt;" gives "&lt;".
+    Private ReadOnly rxXmlEntity As New System.Text.RegularExpressions.Regex("&(lt|gt|quot|apos|amp|#[0-9]{1,7}|#x[0-9a-fA-F]{1,6});")
+
     Private Function xmlUnescapeText(ByVal theText As String) As String
         If theText Is Nothing Then Return ""
         If theText.IndexOf("&") = -1 Then Return theText
-        Return theText.Replace("&lt;", "<").Replace("&gt;", ">").Replace("&quot;", ChrW(34)).Replace("&apos;", "'").Replace("&amp;", "&")
+        Return rxXmlEntity.Replace(theText, Function(m As System.Text.RegularExpressions.Match) As String
+                                                Select Case m.Groups(1).Value
+                                                    Case "lt" : Return "<"
+                                                    Case "gt" : Return ">"
+                                                    Case "quot" : Return ChrW(34)
+                                                    Case "apos" : Return "'"
+                                                    Case "amp" : Return "&"
+                                                End Select
+                                                Dim code As Integer
+                                                If m.Groups(1).Value.StartsWith("#x") Then
+                                                    code = Convert.ToInt32(m.Groups(1).Value.Substring(2), 16)
+                                                Else
+                                                    code = CInt(m.Groups(1).Value.Substring(1))
+                                                End If
+                                                If code < 1 Or code > &H10FFFF Or (code >= &HD800 And code <= &HDFFF) Then Return m.Value
+                                                Return Char.ConvertFromUtf32(code)
+                                            End Function)
     End Function
 
     ' Strips line ends and the filter marker (w03 and after) from the end of an entry.
@@ -848,7 +867,9 @@ Partial Public Module AppState
         splitTMXfields(theLine, fields)
         tuFields = fields
         setColumnOffsets(theLine.Length, fields.Length)
-        Dim src As String = xmlUnescapeText(fields(4)), trg As String = xmlUnescapeText(fields(6))
+        ' The conversion keeps the text and loses the tags (as the program tells the user): the
+        ' TMX inline codes go with their native code, <hi> keeps its text.
+        Dim src As String = xmlUnescapeText(dropTmxInlineCodes(fields(4))), trg As String = xmlUnescapeText(dropTmxInlineCodes(fields(6)))
         If src.Trim.Length = 0 Or trg.Trim.Length = 0 Then
             tuLngError += 1
             Return ""
@@ -872,6 +893,15 @@ Partial Public Module AppState
         Next
         okCount = 1
         Return String.Join(t, parts) & fileEOL(fileChannel)
+    End Function
+
+    Private ReadOnly rxTmxInline As New System.Text.RegularExpressions.Regex("<(bpt|ept|ph|it|ut)\b[^>]*?(/>|>.*?</\1\s*>)|</?hi\b[^>]*>", System.Text.RegularExpressions.RegexOptions.Singleline)
+
+    ' A TMX segment without its inline codes (bpt, ept, ph, it, ut: the native code and any <sub>
+    ' inside go with them) and without the <hi> marks around text.
+    Private Function dropTmxInlineCodes(ByVal theSeg As String) As String
+        If theSeg.IndexOf("<") = -1 Then Return theSeg
+        Return rxTmxInline.Replace(theSeg, "")
     End Function
 
     ''' <summary>
@@ -1355,6 +1385,7 @@ Partial Public Module AppState
     End Function
 
     Private ReadOnly rxTransUnit As New System.Text.RegularExpressions.Regex("<trans-unit\b[^>]*>(.*?)</trans-unit\s*>", System.Text.RegularExpressions.RegexOptions.Singleline)
+    Private ReadOnly rxKeptXml As New System.Text.RegularExpressions.Regex("<!--WFX.*?XFW-->", System.Text.RegularExpressions.RegexOptions.Singleline)
     Private ReadOnly rxProgramComment As New System.Text.RegularExpressions.Regex("<!--WF([NCPSD])(.*?)\1FW-->|<!--WFEEFW-->", System.Text.RegularExpressions.RegexOptions.Singleline)
 
     ''' <summary>
@@ -1374,7 +1405,19 @@ Partial Public Module AppState
                                            splitXLFfields(m.Value, fields)
                                            Dim chosen As String = fields(2)
                                            If untagXLIFF_to_XML(chosen, True).Trim.Length = 0 Then chosen = fields(1)
-                                           Return untagXLIFF_to_XML(chosen, False)
+                                           ' XML kept inside the unit (catTool.segmentOpenXml puts the tags
+                                           ' that close the segment's run after <target>) stays in place.
+                                           Dim before As New StringBuilder, after As New StringBuilder
+                                           Dim srcPos As Integer = m.Value.IndexOf("<source", StringComparison.Ordinal)
+                                           For Each c As System.Text.RegularExpressions.Match In rxKeptXml.Matches(m.Value)
+                                               Dim inField As Boolean = False
+                                               For k As Integer = 1 To 2
+                                                   If fmtFieldStart(k) > -1 AndAlso c.Index >= fmtFieldStart(k) AndAlso c.Index < fmtFieldStart(k) + fmtFieldLen(k) Then inField = True
+                                               Next
+                                               If inField Then Continue For
+                                               If c.Index < srcPos Then before.Append(c.Value) Else after.Append(c.Value)
+                                           Next
+                                           Return before.ToString & untagXLIFF_to_XML(chosen, False) & after.ToString
                                        End Function)
         End If
         If s.IndexOf("<!--WFX", StringComparison.Ordinal) > -1 Then s = s.Replace("<!--WFX", "")

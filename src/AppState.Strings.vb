@@ -317,8 +317,10 @@ Partial Public Module AppState
             For k As Integer = 0 To regularTags.GetUpperBound(0)
                 If If(regularTags(k, 1), "") = tmCode Then
                     Dim docNumber As String = If(regularTags(k, 0), "")
-                    If docNumber.Length > 0 AndAlso docNumber <> tmNumber AndAlso marked.IndexOf(tmNumber, StringComparison.Ordinal) > -1 Then
-                        marked = wReplace(marked, tmNumber, w05 & ChrW(&HE000 + k) & w05, 0, 1, 0)
+                    ' Only a whole number is replaced: "1" is not taken out of "10".
+                    Dim hit As Match = Regex.Match(marked, "(?<!\d)" & Regex.Escape(tmNumber) & "(?!\d)")
+                    If docNumber.Length > 0 AndAlso docNumber <> tmNumber AndAlso hit.Success Then
+                        marked = marked.Substring(0, hit.Index) & w05 & ChrW(&HE000 + k) & w05 & marked.Substring(hit.Index + hit.Length)
                         used.Add(k)
                     End If
                     Exit For

@@ -93,6 +93,15 @@ Partial Public Class Solnorix
         Dim theName As String
         Dim savedBlockEvents As Boolean = blockEvents
 
+        ' The current tab's file is opened here when it is not open (OpenAnyFile closes it first):
+        ' its type comes from its first block and its details from its header, so that its tab
+        ' gets its icon and redrawEditor finds it ready to display.
+        If flObject(fileChannel).bStatus = 0 And fileName(fileChannel, 0).Length > 1 Then
+            openBinaryFile(False)
+            guessFileType()
+            grabFileDetails()
+        End If
+
         blockEvents = True
         For i As Integer = 0 To 4
             If fileName(i, 0).Length > 0 Or i = fileChannel Then shownTabs += 1

@@ -567,7 +567,7 @@ Partial Public Module catTool
 
                 indexBack = indexBack + 1
                 indXml = indexBack
-                While listOfWhiteSpaces.IndexOf(thePar.Substring(indXml - 1)) > -1 And indXml < work.Length - 1
+                While listOfWhiteSpaces.IndexOf(wMid(thePar, indXml, 1)) > -1 And indXml < work.Length - 1
                     indXml = indXml + 1
                 End While
 
