@@ -7,13 +7,14 @@ Partial Public Module AppState
 
     ' ---- Channels ----
     ' A channel is an index (0..22) into the per-file arrays: 0..4 the tabs (5 when all five are
-    ' full), 6 the TM (mtFnnb), 7 the TM index name, 9 the output of a job, 10 a language copy,
+    ' full), 5..10 saved positions (pushFileVariables), 7 the TM index name, 9 the output of a job,
+    ' 10 a language copy, 13 the TM (mtFnnb),
     ' 11 the aligner, 12 the DOCX name, 20 pre-translation, 21 the document on disk, 22 a new file.
     ' MT engines use channels 0..19 of flObject for their HTTP clients.
     Public fileChannel As Integer                       ' channel of the current tab or file
     Public mtChannel As Integer                         ' MT engine / HTTP channel (0..19 engines, 20..22 special)
     Public mtChannelVigil As Integer                    ' engine polled next by the MT watch timer
-    Public mtFnnb As Integer = 6                        ' channel reserved to the TM (first channel after the six tab slots)
+    Public mtFnnb As Integer = 13                       ' channel reserved to the TM (5..10 keep saved positions)
     Public oMtChannel As Integer                        ' channel whose aligned cache takes the next MT pairs
     Public firstMTindex As Integer = 50                 ' first engine with a suggestion; 50 = none yet
     Public nbrTabs As Integer                           ' number of open tabs

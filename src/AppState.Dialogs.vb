@@ -42,6 +42,10 @@ Partial Public Module AppState
                 If edIdx > 0 AndAlso theDialog.CheckBox1.Visible Then
                     If theDialog.CheckBox1.Checked Then userEducation(edIdx) = 1 Else userEducation(edIdx) = 0
                 End If
+            ElseIf theTitle.IndexOf("INPUT") = 0 Then
+                ' A cancelled input box gives no text (under Mono the form closes before its
+                ' Cancel handler clears it).
+                inputBoxDefault = ""
             End If
         Finally
             theDialog.Dispose()
@@ -331,11 +335,25 @@ Partial Public Module AppState
         progressTitle = theTitle
         msgBoxTitle = theTitle              ' progressBar hands it to processFile as the job description
         processFailedOrCancelled = False
+        Dim theOwner As Form = Solnorix
         Try
-            If progressBar.IsHandleCreated Then progressBar.Close()
-            progressBar.ShowDialog()
+            ' A closed modal form is only hidden, and its Load (which starts the job timer) runs
+            ' once per instance: the earlier instance is disposed so that a new one runs this job.
+            progressBar.Dispose()
+            ' The job closes and disposes the bar from inside the bar's own timer (processFile)
+            ' and may then show its result message, after which Mono's modal loop never returns.
+            ' So the bar is shown over the disabled main form, and this waits until it is gone.
+            Dim theBar As Form = progressBar
+            theOwner.Enabled = False
+            theBar.Show()
+            Do While Not theBar.IsDisposed AndAlso theBar.Visible
+                Application.DoEvents()
+                Threading.Thread.Sleep(1)
+            Loop
         Catch ex As Exception
             debugSub(ex)
+        Finally
+            theOwner.Enabled = True
         End Try
         progressBarShown = False
         If busformReturn = 2 Then processFailedOrCancelled = True
@@ -377,25 +395,24 @@ Partial Public Module AppState
 
 #Region "Saved file positions"
 
-    ' One record per slot: the 12 pointers fnPtr(fileChannel, 0..11), the block pointer and,
-    ' when asked, the current entry, its fields and the data block.
-    Private savedPointers(22, 11) As Long
-    Private savedBlockPointer(22) As Long
+    ' The entry, its fields and the data block saved with the position (withEntry).
     Private savedEntry(22) As String
     Private savedFields(22)() As String
     Private savedBlock(22) As String
 
     ''' <summary>
-    ''' Saves the position of the current file (its fnPtr pointers and block pointer) in slot
-    ''' theSlot, so that popFileVariables(theSlot) can go back to it. withEntry also saves
-    ''' thisEntry, tuFields and dataBlock.
+    ''' Copies the position of the current file (its fnPtr pointers and block pointer) to channel
+    ''' theSlot, so that popFileVariables(theSlot) can go back to it. The copy is that channel's
+    ''' own fnPtr: a job puts results there to outlast the pop (processFile copies the line counts
+    ''' to fnPtr(5, 7) and fnPtr(5, 8)), and channel 9, the output of a job, so takes the format of
+    ''' the current file. withEntry also saves thisEntry, tuFields and dataBlock.
     ''' </summary>
     Public Sub pushFileVariables(ByVal theSlot As Integer, Optional ByVal withEntry As Boolean = False)
         If theSlot < 0 Or theSlot > 22 Then Exit Sub
         For i As Integer = 0 To 11
-            savedPointers(theSlot, i) = fnPtr(fileChannel, i)
+            fnPtr(theSlot, i) = fnPtr(fileChannel, i)
         Next
-        savedBlockPointer(theSlot) = flObject(fileChannel).bBlockPointer
+        flObject(theSlot).bBlockPointer = flObject(fileChannel).bBlockPointer
         If withEntry Then
             savedEntry(theSlot) = thisEntry
             If tuFields Is Nothing Then savedFields(theSlot) = Nothing Else savedFields(theSlot) = CType(tuFields.Clone(), String())
@@ -403,13 +420,14 @@ Partial Public Module AppState
         End If
     End Sub
 
-    ''' <summary>Puts back in the current file the position saved by pushFileVariables(theSlot).</summary>
+    ''' <summary>Puts back in the current file the position kept in channel theSlot by
+    ''' pushFileVariables(theSlot).</summary>
     Public Sub popFileVariables(ByVal theSlot As Integer, Optional ByVal withEntry As Boolean = False)
         If theSlot < 0 Or theSlot > 22 Then Exit Sub
         For i As Integer = 0 To 11
-            fnPtr(fileChannel, i) = savedPointers(theSlot, i)
+            fnPtr(fileChannel, i) = fnPtr(theSlot, i)
         Next
-        flObject(fileChannel).bBlockPointer = savedBlockPointer(theSlot)
+        flObject(fileChannel).bBlockPointer = flObject(theSlot).bBlockPointer
         If withEntry Then
             If savedEntry(theSlot) IsNot Nothing Then thisEntry = savedEntry(theSlot)
             If savedFields(theSlot) IsNot Nothing Then tuFields = CType(savedFields(theSlot).Clone(), String())

@@ -1076,6 +1076,7 @@ Partial Public Class Solnorix
         Me.WebBrowserTarget.Size = New System.Drawing.Size(444, 36)
         Me.WebBrowserTarget.TabIndex = 207
         Me.WebBrowserTarget.WebBrowserShortcutsEnabled = False
+        Me.WebBrowserTarget.Visible = False
         '
         'tabBack
         '
@@ -1169,6 +1170,7 @@ Partial Public Class Solnorix
         Me.WebBrowserSource.Size = New System.Drawing.Size(444, 36)
         Me.WebBrowserSource.TabIndex = 227
         Me.WebBrowserSource.WebBrowserShortcutsEnabled = False
+        Me.WebBrowserSource.Visible = False
         '
         'Panel1
         '

@@ -27,6 +27,11 @@ Partial Public Class busForm
         If applicationIsClosing Then Exit Sub
         blockEvents = True
         resetControls(Me, True)
+        ' A layout may disable a control (the second filter row, a text box behind a checkbox):
+        ' the next layout starts with every control enabled again.
+        For Each theControl As Control In Controls
+            theControl.Enabled = True
+        Next
         Me.BackColor = dialogFormBackColor(0)
         Me.ClientSize = New Size(reZoom(560), reZoom(400))
         fullWidth = ClientSize.Width - reZoom(20)
@@ -324,8 +329,10 @@ Partial Public Class busForm
                 y += reZoom(56)
                 setCtrl(CheckBox4, y, -10, -80, -23, "AND")
                 setCtrl(CheckBox5, y, reZoom(100), -80, -23, "OR")
+                ' Neither ticked: one condition only, and the second row is disabled (errorInFilter
+                ' asks for an operand in an enabled second row).
                 CheckBox5.Checked = findFilter(fileChannel, 1) = "OR"
-                CheckBox4.Checked = Not CheckBox5.Checked
+                CheckBox4.Checked = findFilter(fileChannel, 1) = "AND"
                 y += reZoom(30)
                 setCtrl(ComboBox3, y, -10, -150, -23)
                 populateComboBox(ComboBox3, String.Join("|", busFilterFields) & "|")
@@ -334,7 +341,10 @@ Partial Public Class busForm
                 setCtrl(TextBox2, y, reZoom(320), fullWidth - reZoom(310), -23, filterOperande(fileChannel + 10))
                 ComboBox3.SelectedIndex = Math.Max(0, Math.Min(filterField(fileChannel + 10), ComboBox3.Items.Count - 1))
                 ComboBox4.SelectedIndex = Math.Max(0, Math.Min(filterOperator(fileChannel + 10), ComboBox4.Items.Count - 1))
-                setCtrl(Label3, y + reZoom(30), -10, fullWidth, -19, "Leave the second operand empty to use one condition only.")
+                ComboBox3.Enabled = CheckBox4.Checked Or CheckBox5.Checked
+                ComboBox4.Enabled = ComboBox3.Enabled
+                TextBox2.Enabled = ComboBox3.Enabled
+                setCtrl(Label3, y + reZoom(30), -10, fullWidth, -19, "Tick AND or OR to add a second condition.")
                 ' The "Test" boxes and the sample text are shown for wildcards and regex.
                 showTestFilter()
 
@@ -405,10 +415,17 @@ Partial Public Class busForm
                 setCtrl(Label3, y + reZoom(33), -10, -90, -19, "Replace:")
                 setCtrl(TextBox2, y + reZoom(30), reZoom(100), fullWidth - reZoom(90), -23, FR_ReplaceText(fileChannel))
                 y += reZoom(64)
-                ' The field list gives doReplaceIdx = index - 1 (0 is the whole unit, stored as 99).
+                ' The field list gives doReplaceIdx = index - 1 (0 is the whole unit, stored as 99),
+                ' the index of the field in tuFields: a TM (TXT, TMX) lists its fields up to the
+                ' target (source 4, target 6, language codes 3 and 5), a glossary has source 0 and
+                ' target 1, and a CAT document is mapped by buildFindReplace.
                 setCtrl(Label4, y + reZoom(3), -10, -90, -19, "In:")
                 setCtrl(ComboBox1, y, reZoom(100), -180, -23)
-                populateComboBox(ComboBox1, "Whole unit|Source|Target|")
+                If fnPtr(fileChannel, 3) = 1 Or fnPtr(fileChannel, 3) = 3 Or fnPtr(fileChannel, 3) = 6 Then
+                    populateComboBox(ComboBox1, "Whole unit|Date|User|Usage count|Source language|Source|Target language|Target|")
+                Else
+                    populateComboBox(ComboBox1, "Whole unit|Source|Target|")
+                End If
                 fieldIdx = doReplaceIdx(fileChannel)
                 If fieldIdx = 99 Then
                     fieldIdx = 0

@@ -8,7 +8,7 @@ Partial Public Class busForm
     ''' Stores the pattern filter tab (subDialog "filter") into the filter of fileChannel. Filter 1:
     ''' ComboBox1 field, ComboBox2 operator, TextBox1 operand (slot fileChannel); filter 2, when its
     ''' operator box is shown and enabled: ComboBox3, ComboBox4, TextBox2 (slot fileChannel + 10),
-    ''' combined with filter 1 by OR when CheckBox5 is ticked, by AND otherwise (CheckBox4). An
+    ''' combined with filter 1 by OR when CheckBox5 is ticked, by AND when CheckBox4 is (neither: filter 1 alone). An
     ''' operand holding commas is a list (filterIsList1 / 2), except for wildcards and regex.
     ''' TextBox3 is the sample text of the test. The whole definition goes into
     ''' findFilter(fileChannel, 0), saved with the file settings: field, operator, operand of
@@ -29,10 +29,13 @@ Partial Public Class busForm
             filterOperator(second) = 0
             filterOperande(second) = ""
         End If
+        ' Neither AND nor OR ticked: one condition only.
         If CheckBox5.Checked Then
             findFilter(fileChannel, 1) = "OR"
-        Else
+        ElseIf CheckBox4.Checked Then
             findFilter(fileChannel, 1) = "AND"
+        Else
+            findFilter(fileChannel, 1) = ""
         End If
         filterIsList1 = filterOperator(fileChannel) < 5 And filterOperande(fileChannel).IndexOf(",") > -1
         filterIsList2 = filterOperator(second) < 5 And filterOperande(second).IndexOf(",") > -1
