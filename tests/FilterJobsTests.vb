@@ -98,9 +98,8 @@ Public Class FilterJobsTests
     End Function
 
     ''' <summary>Presses a key in the main grid (DGV_KeyDown, the handler of all the shortcuts).</summary>
-    ''' The target web editor, shown only while a CAT segment is edited, is hidden first: the
-    ''' designer leaves it visible from the start, and DGV_KeyDown ignores every key but Ctrl+S
-    ''' while it is visible (reported).
+    ''' The target web editor, shown only while a CAT segment is edited, is hidden first, as it is
+    ''' outside CAT mode: DGV_KeyDown ignores every key but Ctrl+S while it is visible.
     Private Sub pressKey(ByVal theKey As Keys)
         fx.Run(Sub()
                    Dim browser As Control = DirectCast(GetType(Solnorix).GetProperty("WebBrowserTarget", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fx.Main), Control)
@@ -176,9 +175,8 @@ Public Class FilterJobsTests
             End Sub)
     End Sub
 
-    ''' <summary>F5 counts the units of an unfiltered file (job 1) and tells the user how many.
-    ''' Fails now: popFileVariables(5) at the end of processFile puts back the count saved before
-    ''' the job (reported).</summary>
+    ''' <summary>F5 counts the units of an unfiltered file (job 1) and tells the user how many: the
+    ''' count outlasts popFileVariables(5) at the end of processFile in channel 5.</summary>
     <Fact>
     Public Sub CountingGivesTheNumberOfUnits()
         withTm("tm.txt", txtTm(),
@@ -186,6 +184,27 @@ Public Class FilterJobsTests
                 pressKey(Keys.F5)
                 Assert.Single(fx.Messages)
                 Assert.StartsWith("WfDialog: +Tools: Approximately 5 lines found.~~", fx.Messages(0))
+            End Sub)
+    End Sub
+
+    ''' <summary>Ctrl+Del on a filtered file (job 4, run in the progress bar): once confirmed, the
+    ''' filtered units leave the file, the others stay, and the user is told how many went.</summary>
+    <Fact>
+    Public Sub DeleteSelectedRemovesTheFilteredUnits()
+        withTm("tm.txt", txtTm(),
+            Sub(tmPath)
+                applyFilter(0, 0, "cat")
+                fx.Messages.Clear()
+                fx.Answer = Function(f)
+                                If Not TypeOf f Is WfDialog OrElse Not f.Controls.Find("Label1", True)(0).Text.StartsWith("Delete all selected") Then Return False
+                                fx.Reply(f, 1)
+                                Return True
+                            End Function
+                pressKey(Keys.Control Or Keys.Delete)
+                ' The rewritten header keeps its room: what it no longer fills is a line of tabs.
+                Assert.Equal(New String() {"Two dogs run.", "Good night."}, unitLines(tmPath).Where(Function(l) l.Trim(ControlChars.Tab).Length > 0).Select(Function(l) l.Split(ControlChars.Tab)(4)).ToArray)
+                Assert.Contains(ControlChars.Tab & "%L=0000000002" & ControlChars.Tab, File.ReadAllText(tmPath))
+                Assert.Contains(fx.Messages, Function(m) m.Contains("3 lines were deleted."))
             End Sub)
     End Sub
 

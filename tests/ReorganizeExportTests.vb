@@ -4,9 +4,7 @@ Imports System.Windows.Forms
 
 ''' <summary>Whole-file jobs of processFile as the menu starts them: reorganize (job 3), custom
 ''' export (job 12) and find-replace over the whole file (job 13, Ctrl+H).
-''' The menu runs each job in the progress bar (processEntireFile); here the job runs as the progress
-''' bar runs it (processFile), because under Mono the progress bar never returns once a message box
-''' has followed its closing inside processFile (see the report of this file's author).</summary>
+''' Each job runs as the menu runs it, in the progress bar (processEntireFile).</summary>
 <Collection("Program")>
 Public Class ReorganizeExportTests
     Private ReadOnly fx As ProgramFixture
@@ -107,11 +105,11 @@ Public Class ReorganizeExportTests
                     End Function
     End Sub
 
-    ''' <summary>Runs job theJob as the progress bar of processEntireFile runs it.</summary>
+    ''' <summary>Runs job theJob as the menu does: in the progress bar (processEntireFile).</summary>
     Private Sub runJob(ByVal job As Integer, ByVal description As String)
         fx.Run(Sub()
                    theJob = job
-                   fx.Main.processFile(description)
+                   fx.Main.processEntireFile(description)
                    theJob = 0
                End Sub)
     End Sub
