@@ -39,7 +39,7 @@ Partial Public Module MachineTranslation
         ' Old % and ! prefixes are stripped here so they are not doubled when cS is added
         ' again below.
         listReplaceChars(xs, "%!")
-        zh = wMid(xs & " ", y).Split(cTab)
+        zh = wMid(xs & " ", 1).Split(cTab)
         ' This guarantees fields 0 to 6 exist; the memory branch grows the array to 11.
         ReDim Preserve zh(6)
         If fnPtr(fileChannel, 6) = 0 Then

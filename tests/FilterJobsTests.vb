@@ -203,6 +203,8 @@ Public Class FilterJobsTests
                 pressKey(Keys.Control Or Keys.Delete)
                 ' The rewritten header keeps its room: what it no longer fills is a line of tabs.
                 Assert.Equal(New String() {"Two dogs run.", "Good night."}, unitLines(tmPath).Where(Function(l) l.Trim(ControlChars.Tab).Length > 0).Select(Function(l) l.Split(ControlChars.Tab)(4)).ToArray)
+                ' The header keeps its date and user, and counts the units left.
+                Assert.StartsWith("%20240105~101500" & ControlChars.Tab & "%TT" & ControlChars.Tab, File.ReadAllText(tmPath))
                 Assert.Contains(ControlChars.Tab & "%L=0000000002" & ControlChars.Tab, File.ReadAllText(tmPath))
                 Assert.Contains(fx.Messages, Function(m) m.Contains("3 lines were deleted."))
             End Sub)
