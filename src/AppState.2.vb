@@ -27,7 +27,7 @@ Partial Public Module AppState
     ' 6 translated DOCX.
     Public fileName(,) As String = newStringTable(22, 6)
     Public flObject(22) As FileChannelObject            ' open file / HTTP client of each channel
-    Public mtProperties(22) As MtEngineProperties       ' 0..19 engines, 20..22 work slots (22 = last request)
+    Public mtProperties() As MtEngineProperties = newMtProperties(22) ' 0..19 engines, 20..22 work slots (22 = last request)
     Public fileEOL() As String = Enumerable.Repeat(ChrW(13) & ChrW(10), 23).ToArray() ' line end of each file
     Public isOnlyLF(22) As Boolean                      ' file uses bare LF line ends
     Public fileDetails() As String = Enumerable.Repeat("", 23).ToArray() ' 0 kind, 1 encoding, 2 header text
@@ -277,6 +277,19 @@ Partial Public Module AppState
             For c As Integer = 0 To cols
                 t(r, c) = ""
             Next
+        Next
+        Return t
+    End Function
+
+    ''' <summary>Engine slots whose texts start as "": the settings dialog and the MT code read them
+    ''' before an engine's definition is parsed.</summary>
+    Private Function newMtProperties(ByVal upper As Integer) As MtEngineProperties()
+        Dim t(upper) As MtEngineProperties
+        For i As Integer = 0 To upper
+            With t(i)
+                .mtDef = "" : .mtName = "" : .mtVisibleName = "" : .mtUrl = "" : .mtPost = "" : .mtHeader = ""
+                .mtJson = "" : .mtApiKey = "" : .mtSession = "" : .mtPrompt = "" : .mtTagPlaceHolder = "" : .mtTimeOut = ""
+            End With
         Next
         Return t
     End Function
