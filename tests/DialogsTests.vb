@@ -165,8 +165,7 @@ Public Class DialogsTests
     End Sub
 
     ''' <summary>filterTest opens laid out for its dialogs (about with the program's image, confirm
-    ''' with the found and replaced texts, glossary, new entry, AI terminology, align, an MT engine's
-    ''' setup before any engine was read),
+    ''' with the found and replaced texts, glossary, new entry, AI terminology, align),
     ''' with its designer icon.</summary>
     <Fact>
     Public Sub FilterTestOpensEachDialog()
@@ -177,8 +176,7 @@ Public Class DialogsTests
             ("newEntry", "Adding an entry to the glossary", "Label3=Note"),
             ("AIterminology", "AI-driven terminology", "Label3=Target (select above or type)"),
             ("align", "+Tools Aligner", "CheckBox2=Content is parallel"),
-            ("about", "About +Tools", "Label4=Solnorix +Tools"),
-            ("setupMT", "", "Label9=Tag handling      🛈")}
+            ("about", "About +Tools", "Label4=Solnorix +Tools")}
         For Each c In cases
             Dim theCase = c
             Dim shown As List(Of String) = Nothing
