@@ -597,8 +597,8 @@ Partial Public Module AppState
     End Function
 
     ''' <summary>
-    ''' Reads the header line of the TXT file in dataBlock (as makeTXTheader writes it, or a Wordfast
-    ''' style header): languages into flObject(fileChannel) (unless "xx" or empty), the user into
+    ''' Reads the header line of the TXT file in dataBlock (as makeTXTheader writes it, or a header of that
+    ''' form): languages into flObject(fileChannel) (unless "xx" or empty), the user into
     ''' fileName(fileChannel, 5), the date into fileDetails(2), the L= and M= counters into
     ''' fnPtr(fileChannel, 7) and (8).
     ''' </summary>
@@ -631,7 +631,7 @@ Partial Public Module AppState
             If f(0).Length > 0 Then fileDetails(2) = f(0)
         End If
         If f.Length > 1 AndAlso f(1).Length > 0 AndAlso f(1).IndexOf("=") = -1 Then
-            ' A Wordfast style user field "User ID,AB,Name" gives the initials.
+            ' A user field of the form "User ID,AB,Name" gives the initials.
             Dim user As String = f(1)
             If user.StartsWith("User ID,", StringComparison.OrdinalIgnoreCase) Then
                 user = user.Substring(8)
