@@ -319,6 +319,13 @@ Partial Public Module AppState
         filterDialog = dialogName
         Try
             If filterTest.IsHandleCreated Then filterTest.Close()
+            ' filterTest builds its controls in its Load (InitializeComponent), when its window
+            ' already exists. Under Mono, ShowInTaskbar changing there recreates the window inside
+            ' Load, which runs Load again and leaves a second window tied to this instance: once
+            ' the instance is disposed, that window still gets paint messages (ObjectDisposed-
+            ' Exception, which ends the main form's thread). Set beforehand, as the designer sets
+            ' it, it does not change in Load, and the window is created once.
+            filterTest.ShowInTaskbar = False
             filterTest.ShowDialog()
         Catch ex As Exception
             debugSub(ex)

@@ -165,7 +165,8 @@ Public Class DialogsTests
     End Sub
 
     ''' <summary>filterTest opens laid out for its dialogs (about with the program's image, confirm
-    ''' with the found and replaced texts, glossary, new entry, AI terminology, align),
+    ''' with the found and replaced texts, glossary, new entry, AI terminology, align, an MT
+    ''' engine's setup),
     ''' with its designer icon.</summary>
     <Fact>
     Public Sub FilterTestOpensEachDialog()
@@ -176,7 +177,8 @@ Public Class DialogsTests
             ("newEntry", "Adding an entry to the glossary", "Label3=Note"),
             ("AIterminology", "AI-driven terminology", "Label3=Target (select above or type)"),
             ("align", "+Tools Aligner", "CheckBox2=Content is parallel"),
-            ("about", "About +Tools", "Label4=Solnorix +Tools")}
+            ("about", "About +Tools", "Label4=Solnorix +Tools"),
+            ("setupMT", "", "Label9=Tag handling      🛈")}
         For Each c In cases
             Dim theCase = c
             Dim shown As List(Of String) = Nothing
@@ -228,9 +230,7 @@ Public Class DialogsTests
         Dim savedMinimal As Boolean = catMinimalSetup
         Dim savedReturns() As String = QAreturns
         Try
-            ' previewCompanion is left out: opened and hidden here, it makes the main form lose its
-            ' handle when the about dialog opens next under Mono (reported).
-            For Each companion As String In {"gloCompanion"}
+            For Each companion As String In {"gloCompanion", "previewCompanion"}
                 Dim theName As String = companion
                 fx.Run(Sub()
                            Assert.NotEqual(FormWindowState.Maximized, fx.Main.WindowState)
@@ -355,7 +355,7 @@ Public Class DialogsTests
 
     ''' <summary>Issue 7: aligning two small parallel texts in the align dialog writes the TM into
     ''' the settings folder and opens it in the grid, pair by pair in order.</summary>
-    <Fact(Skip:="Passes alone (-method ...AlignDialogWritesATmThatOpensPairByPair). Afterwards, under Mono, the next filterTest dialog of the run gets paint messages for the disposed old filterTest (ObjectDisposedException) and the main form loses its handle, which breaks the later Program tests.")>
+    <Fact>
     Public Sub AlignDialogWritesATmThatOpensPairByPair()
         Dim texts()() As String = parallelTexts()
         Dim tmName As String = "aligned-en-fr-" & Guid.NewGuid.ToString("N").Substring(0, 6) & ".txt"
@@ -395,7 +395,7 @@ Public Class DialogsTests
     ''' <summary>The align dialog's checks: texts under 1,000 characters, or language codes that
     ''' are not valid (empty target, source starting with the target), give a message and the
     ''' dialog refuses to close; no TM is written.</summary>
-    <Fact(Skip:="Passes alone (-method ...AlignDialogRefusesShortTextsAndBadLanguageCodes). Afterwards, under Mono, the next filterTest dialog of the run gets paint messages for the disposed old filterTest (ObjectDisposedException) and the main form loses its handle, which breaks the later Program tests.")>
+    <Fact>
     Public Sub AlignDialogRefusesShortTextsAndBadLanguageCodes()
         Dim texts()() As String = parallelTexts()
         Dim longSource As String = String.Join(vbCrLf, texts(0))

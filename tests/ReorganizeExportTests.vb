@@ -159,17 +159,9 @@ Public Class ReorganizeExportTests
                    Dim myFind As String = findText(fileChannel)
                    findText(fileChannel) = FR_FindText(fileChannel)
                    theJob = 13
-                   fx.Main.processFile("Find-replace")
+                   fx.Main.processEntireFile("Find-replace")
                    theJob = 0
                    findText(fileChannel) = myFind
-                   ' Under Mono a paint message can still be queued for the disposed confirmation
-                   ' dialog; it is dispatched here, where its exception cannot end the form's thread.
-                   For k As Integer = 1 To 5
-                       Try
-                           Application.DoEvents()
-                       Catch ex As ObjectDisposedException
-                       End Try
-                   Next
                End Sub)
     End Sub
 
@@ -304,7 +296,7 @@ Public Class ReorganizeExportTests
     ''' <summary>Ctrl+H, replace "chat" by "chien" in the target, "replace all" at the first
     ''' confirmation: every target changes, sources do not; the message counts lines examined and
     ''' replaced; the old file is kept as .bak.</summary>
-    <Fact(Skip:="Under Mono the confirmation dialog (filterTest) is disposed with a paint message pending, which ends the main form's thread for every later test; see the report.")>
+    <Fact>
     Public Sub ReplaceAllInTheTarget()
         withFile("tm.txt", {Header, unit("The chat room.", "Le chat dort."), unit("Two dogs.", "Deux chiens."), unit("A cat.", "Un chat.")},
             Sub(tmPath)
@@ -318,7 +310,7 @@ Public Class ReorganizeExportTests
 
     ''' <summary>The replace options: match case skips other cases, whole words skips a word inside
     ''' another, a regular expression replaces with its groups, in the whole unit.</summary>
-    <Fact(Skip:="Under Mono the confirmation dialog (filterTest) is disposed with a paint message pending, which ends the main form's thread for every later test; see the report.")>
+    <Fact>
     Public Sub ReplaceHonoursCaseWholeWordsAndRegex()
         withFile("tm.txt", {Header, unit("Cat and cat.", "Chat et chat."), unit("A catalog.", "Un catalogue.")},
             Sub(tmPath)
@@ -331,7 +323,7 @@ Public Class ReorganizeExportTests
 
     ''' <summary>Cancel at the confirmation: the whole replace is cancelled, the file keeps its
     ''' text, and the message says so.</summary>
-    <Fact(Skip:="Under Mono the confirmation dialog (filterTest) is disposed with a paint message pending, which ends the main form's thread for every later test; see the report.")>
+    <Fact>
     Public Sub ReplaceCancelledKeepsTheFile()
         Dim original() As String = {Header, unit("The cat.", "Le chat."), unit("A cat.", "Un chat.")}
         withFile("tm.txt", original,
