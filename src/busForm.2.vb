@@ -556,7 +556,7 @@ Partial Public Class busForm
                     testLine = TextBox2.Text.Trim
                     If Not ComboBox4.Enabled Or Not ComboBox4.Visible Or Not ComboBox4.SelectedIndex = iOp Or testLine.Length < 1 Then Exit Do
                 End If
-                errorInFilter = False
+                filterError = False
                 If ctr = 2 Then
                     ' The second filter is tested with filterOffset 10 and the extra 10, 100
                     ' arguments. The first uses 0, 0.
@@ -565,7 +565,7 @@ Partial Public Class busForm
                 Else
                     passFilter("12 cats, but not a single" & w160 & "DOG!", 0, 0, False, 1)
                 End If
-                If errorInFilter Then WfMessageBox(testLine & w1310 & w1310 & " raises an error!", , "Testing condition # " & ctr)
+                If filterError Then WfMessageBox(testLine & w1310 & w1310 & " raises an error!", , "Testing condition # " & ctr)
                 ctr += 1
             Loop While ctr < 3
             iOp += 1

@@ -252,6 +252,26 @@ Public Class FilterJobsTests
             End Sub)
     End Sub
 
+    ''' <summary>The same regex with OK alone (no test): checking the conditions before the filter
+    ''' runs tells the user which condition raises an error.</summary>
+    <Fact>
+    Public Sub BadRegexIsNamedOnOk()
+        withTm("tm.txt", txtTm(),
+            Sub(tmPath)
+                fx.Answer = Function(f)
+                                If Not TypeOf f Is busForm OrElse busFormDialogName <> "filter" Then Return False
+                                ctl(Of ComboBox)(f, "ComboBox2").SelectedIndex = 6
+                                ctl(Of TextBox)(f, "TextBox1").Text = "(cat"
+                                click(f, "Button1")
+                                Return True
+                            End Function
+                pressKey(Keys.Control Or Keys.L)
+                Assert.Equal("busForm: Filtering: filter", fx.Messages(0))
+                Assert.StartsWith("WfDialog: Testing condition # 1: (cat", fx.Messages(1))
+                Assert.EndsWith(" raises an error!", fx.Messages(1))
+            End Sub)
+    End Sub
+
     ''' <summary>The operators of a condition, on the sample text of the filter dialog (tested as it
     ''' is, case ignored), and lists of operands.</summary>
     <Fact>
