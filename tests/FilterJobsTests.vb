@@ -262,6 +262,7 @@ Public Class FilterJobsTests
                                 If Not TypeOf f Is busForm OrElse busFormDialogName <> "filter" Then Return False
                                 ctl(Of ComboBox)(f, "ComboBox2").SelectedIndex = 6
                                 ctl(Of TextBox)(f, "TextBox1").Text = "(cat"
+                                ctl(Of CheckBox)(f, "CheckBox1").Checked = False
                                 click(f, "Button1")
                                 Return True
                             End Function
