@@ -161,9 +161,9 @@ Partial Public Module AppState
     Public timeStpProgress As String = ""               ' "mmss" of the last progress update
     ' Column 0 the OpenXML run property, 1 the HTML opening tag or attribute name, 2 the closing
     ' tag or CSS property.
-    Public prevFormats(,) As String = blankStringGrid(256, 2)
+    Public prevFormats(,) As String = newStringTable(256, 2)
     ' Parts of a .docx: column 0 the opening tag, column 1 the part name.
-    Public xmlChunks(,) As String = blankStringGrid(9, 1)
+    Public xmlChunks(,) As String = newStringTable(9, 1)
     Public paragraphStyle As String = ""
     Public paraOpeningTags As String = ""
     Public paraClosingTags As String = ""
@@ -248,12 +248,12 @@ Partial Public Module AppState
     Public srcWords() As String = {}
     Public srcRawWords() As String = {}
     Public segHasNumbers As Boolean
-    Public sourcePlaceables(,) As String = blankStringGrid(299, 2)
+    Public sourcePlaceables(,) As String = newStringTable(299, 2)
     Public totalPlaceables As Integer
-    Public tagList(,) As String = blankStringGrid(299, 1)   ' rows 1.. source tags, 100 + n target tags
-    Public tagHiddenList(,) As String = blankStringGrid(299, 1)
-    Public tagWysi(,) As String = blankStringGrid(299, 1)
-    Public regularTags(,) As String = blankStringGrid(99, 3)   ' paired tags; columns rank and rank + 1
+    Public tagList(,) As String = newStringTable(299, 1)   ' rows 1.. source tags, 100 + n target tags
+    Public tagHiddenList(,) As String = newStringTable(299, 1)
+    Public tagWysi(,) As String = newStringTable(299, 1)
+    Public regularTags(,) As String = newStringTable(99, 3)   ' paired tags; columns rank and rank + 1
     Public whichGlo As Integer                          ' 0 client glossary, 1 translator glossary
     Public wasLngWarned As Boolean
     Public wasWarnedForTags As Boolean
@@ -286,17 +286,6 @@ Partial Public Module AppState
     Public timeNow As Stopwatch = Stopwatch.StartNew()  ' time since start, for the logs
     Public thisListLine As Integer = -1                 ' list line to select again in busForm
     Public yesButton As String = ""                     ' caption of WfDialog's Yes button, "" for the default
-
-    ''' <summary>A table of empty strings; rows and cols are the last indexes.</summary>
-    Private Function blankStringGrid(ByVal rows As Integer, ByVal cols As Integer) As String(,)
-        Dim t(rows, cols) As String
-        For r As Integer = 0 To rows
-            For c As Integer = 0 To cols
-                t(r, c) = ""
-            Next
-        Next
-        Return t
-    End Function
 
 End Module
 

@@ -427,6 +427,22 @@ Partial Public Module AppState
     Private filterListCache As New Dictionary(Of Integer, String())
 
     ''' <summary>
+    ''' True when the entry passes filter 1 and, when filter 2 has an operand, filter 2 too (or
+    ''' either of them, when findFilter(fileChannel, 1) is "OR").
+    ''' </summary>
+    Private Function passesFilters(ByVal theEntry As String) As Boolean
+        Dim passes As Boolean = passFilter(theEntry, 0, 0, filterIsList1, 1)
+        If filterOperande(fileChannel + 10).Length > 0 Then
+            If findFilter(fileChannel, 1) = "OR" Then
+                passes = passes Or passFilter(theEntry, 10, 100, filterIsList2, 1)
+            Else
+                passes = passes And passFilter(theEntry, 10, 100, filterIsList2, 1)
+            End If
+        End If
+        Return passes
+    End Function
+
+    ''' <summary>
     ''' True when the text passes the filter held at fileChannel + opOffset (0 filter 1, 10 filter
     ''' 2). When the text is a whole entry (a tab-delimited line or an XML unit, already split into
     ''' tuFields), the field chosen for the filter is tested; any other text (the sample of the
@@ -676,16 +692,7 @@ Partial Public Module AppState
         End If
 
         If suspiciousRunFilter AndAlso filterOperande(fileChannel).Length > 0 Then
-            Dim entry As String = joinArray(tuFields, w09)
-            Dim passes As Boolean = passFilter(entry, 0, 0, filterIsList1, 1)
-            If filterOperande(fileChannel + 10).Length > 0 Then
-                If findFilter(fileChannel, 1) = "OR" Then
-                    passes = passes Or passFilter(entry, 10, 100, filterIsList2, 1)
-                Else
-                    passes = passes And passFilter(entry, 10, 100, filterIsList2, 1)
-                End If
-            End If
-            If passes Then
+            If passesFilters(joinArray(tuFields, w09)) Then
                 reasons.Add("Matches the filter")
                 advices.Add("check the filtered text")
             End If

@@ -439,15 +439,7 @@ Partial Public Module AppState
         Try
             Select Case typeOfFilter(fileChannel)
                 Case 1
-                    ' Filter 2 (slots fileChannel + 10) combines as findFilter(fileChannel, 1) says.
-                    passes = passFilter(theLine, 0, 0, filterIsList1, 1)
-                    If filterOperande(fileChannel + 10).Length > 0 Then
-                        If findFilter(fileChannel, 1) = "OR" Then
-                            passes = passes Or passFilter(theLine, 10, 100, filterIsList2, 1)
-                        Else
-                            passes = passes And passFilter(theLine, 10, 100, filterIsList2, 1)
-                        End If
-                    End If
+                    passes = passesFilters(theLine)
                 Case 2
                     Dim srcText As String = ""
                     If tuSourceIdx < fields.Length Then srcText = fields(tuSourceIdx)

@@ -118,14 +118,8 @@ Partial Public Module AppState
     Public concordanceChoice As Integer
     Public dictationMode As Boolean
     Public allCommands As String = ""                   ' dictation commands "key=spoken,forms|..."
-    Public dicCommands(,) As String = (Function() As String(,)
-                                           ' 52 rows: row 0 the wake word, then up to 50 commands and 2 blank end rows; column 0 key, 1 spoken forms
-                                           Dim t(51, 1) As String
-                                           For r As Integer = 0 To 51
-                                               t(r, 0) = "" : t(r, 1) = ""
-                                           Next
-                                           Return t
-                                       End Function)()
+    ' 52 rows: row 0 the wake word, then up to 50 commands and 2 blank end rows; column 0 key, 1 spoken forms
+    Public dicCommands(,) As String = newStringTable(51, 1)
     Public dicCall As String = ""
     Public dicTarget As String = ""
     Public catProgress As Boolean = True
