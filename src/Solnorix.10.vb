@@ -222,6 +222,7 @@ Partial Public Class Solnorix
 
         addressBox.Visible = True
         addressBox.BringToFront()
+        iconHamburger.BringToFront()
         searchBox.Visible = (nbrTabs > 0)
         If nbrTabs < 1 Then addressBox.Text = "" : searchBox.Text = ""
         blockEvents = True

@@ -599,6 +599,7 @@ Partial Public Class Solnorix
             gridFontSize = CSng(wVal(zh(1), False))
             winGridFontName = gridFontName
             winGridFontSize = gridFontSize
+            setFonts()
 
             ' ENDING the loading of wfInit file;
 

@@ -448,6 +448,14 @@ Partial Public Class Solnorix
             setActiveControl(False)
             e.SuppressKeyPress = True
         End If
+        If e.KeyCode = Keys.Enter Then
+            closeBinaryFile()
+            fileName(fileChannel, 0) = addressBox.Text.Trim
+            countReorganizeTabs()
+            flObject(fileChannel).bSourceLang = ""
+            flObject(fileChannel).bTargetLang = ""
+            userOpensFile(fileName(fileChannel, 0))
+        End If
     End Sub
     Function saveFileAs(defaultFile As String, theFilter As String) As String
         Dim fDir As String = "", fName As String = defaultFile, fTitle As String = "",

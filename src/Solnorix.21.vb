@@ -61,6 +61,7 @@ Partial Public Class Solnorix
                 '   --tabs not openen
                 DGV2rowsAdd("Open a file=Ctrl+O")
                 DGV2rowsAdd("Align=")
+                DGV2rowsAdd("New document from scratch=")
                 DGV2rowsAdd("-")
                 DGV2rowsAdd("About=F1")
             Else

@@ -139,7 +139,7 @@ Partial Public Class Solnorix
       Exit Sub
     End If
 
-    If theDGV2key.IndexOf("Open", 0, System.StringComparison.OrdinalIgnoreCase) > -1 Then
+    If theDGV2key.IndexOf("Open in", 0, System.StringComparison.OrdinalIgnoreCase) > -1 Then
       DGV_KeyDown(ResultsGrid, New KeyEventArgs(Keys.Control Or Keys.E)) ' open
       Exit Sub
     End If
@@ -175,6 +175,12 @@ Partial Public Class Solnorix
       showBusForm("document")
       convertText2xml()
       OpenAnyFile()
+      Exit Sub
+    End If
+
+    ' The aligner starts through timer function -17, as from the welcome page.
+    If theDGV2key.IndexOf("Align", 0, System.StringComparison.OrdinalIgnoreCase) > -1 Then
+      timerFunctionNumber = -17
       Exit Sub
     End If
 
@@ -221,13 +227,12 @@ Partial Public Class Solnorix
         DGV_KeyDown(DataGridView2, New KeyEventArgs(Keys.Control Or Keys.T Or Keys.Alt))
       Case ctrlKey & "+C"
         DGV_KeyDown(DataGridView2, New KeyEventArgs(Keys.Control Or Keys.C))
+      Case ctrlKey & "+O"
+        DGV_KeyDown(DataGridView2, New KeyEventArgs(Keys.Control Or Keys.O))
       Case ctrlKey & "+V"
         DGV_KeyDown(DataGridView2, New KeyEventArgs(Keys.Control Or Keys.V)) ' insert from clipboard
       Case "F1"
-        ' F1 is forwarded only while the main grid is visible.
-        If ResultsGrid.Visible Then
-          DGV_KeyDown(DataGridView2, New KeyEventArgs(Keys.F1)) 'reminder
-        End If
+        DGV_KeyDown(DataGridView2, New KeyEventArgs(Keys.F1)) 'reminder
     End Select
   End Sub
 
@@ -473,6 +478,7 @@ Partial Public Class Solnorix
     If finalizeCell(True) Then
       ' OK
     End If
+    If Not e.Cancel Then closeAll()
   End Sub
 
   Private Sub tButton4_MouseUp(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles tButton4.MouseUp
