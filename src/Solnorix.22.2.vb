@@ -173,6 +173,7 @@ Partial Public Class Solnorix
     If theDGV2key.IndexOf("scratch", 0, System.StringComparison.OrdinalIgnoreCase) > -1 Then
       HideModeless()
       showBusForm("document")
+      If busformReturn = 2 Then Exit Sub
       convertText2xml()
       OpenAnyFile()
       Exit Sub

@@ -60,7 +60,8 @@ Public Class ProgramFixture
     Private guard As System.Windows.Forms.Timer
 
     Public Sub New()
-        AppDir = Path.Combine(Path.GetTempPath(), "PlusTools-app-" & Guid.NewGuid.ToString("N"))
+        ' An application domain may name the folder (data "PlusTools.AppDir"), to start again with it.
+        AppDir = If(TryCast(AppDomain.CurrentDomain.GetData("PlusTools.AppDir"), String), Path.Combine(Path.GetTempPath(), "PlusTools-app-" & Guid.NewGuid.ToString("N")))
         Directory.CreateDirectory(AppDir)
         applicationDir = AppDir & "/"
         uiThread = New Thread(AddressOf runProgram)

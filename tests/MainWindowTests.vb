@@ -1,0 +1,233 @@
+Imports System.Windows.Forms
+
+''' <summary>Starting and closing the program, and the main window's entry points: the address bar
+''' and the ☰ menu, as a user's keys and clicks reach them.</summary>
+<Collection("Program")>
+Public Class MainWindowTests
+    Private ReadOnly fx As ProgramFixture
+
+    Public Sub New(fx As ProgramFixture)
+        Me.fx = fx
+        fx.Messages.Clear()
+    End Sub
+
+    ''' <summary>A control or handler of the main form (Friend and Private members, by reflection).</summary>
+    Private Shared Function member(ByVal theName As String) As Reflection.MemberInfo
+        Return GetType(Solnorix).GetMember(theName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance)(0)
+    End Function
+
+    Private Shared Function control(Of T As Control)(ByVal main As Solnorix, ByVal theName As String) As T
+        Return DirectCast(DirectCast(member(theName), Reflection.PropertyInfo).GetValue(main), T)
+    End Function
+
+    Private Shared Sub handle(ByVal main As Solnorix, ByVal handler As String, ByVal sender As Object, ByVal e As EventArgs)
+        DirectCast(member(handler), Reflection.MethodInfo).Invoke(main, {sender, e})
+    End Sub
+
+    ''' <summary>A TMX of three units, written into dir.</summary>
+    Private Shared Function writeTmx(ByVal dir As String) As String
+        Dim tmx As String = Path.Combine(dir, "tm.tmx")
+        Dim units As String = ""
+        For Each pair As String() In {({"The cat sleeps.", "Le chat dort."}), ({"Two dogs run.", "Deux chiens courent."}), ({"Good night.", "Bonne nuit."})}
+            units &= "<tu><tuv xml:lang=""en-US""><seg>" & pair(0) & "</seg></tuv><tuv xml:lang=""fr-FR""><seg>" & pair(1) & "</seg></tuv></tu>" & vbCrLf
+        Next
+        File.WriteAllText(tmx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & "<tmx version=""1.4"">" & vbCrLf &
+                          "<header creationtool=""test"" segtype=""sentence"" o-tmf=""txt"" adminlang=""en-US"" srclang=""en-US"" datatype=""plaintext""/>" & vbCrLf &
+                          "<body>" & vbCrLf & units & "</body>" & vbCrLf & "</tmx>" & vbCrLf)
+        Return tmx
+    End Function
+
+    ''' <summary>Types thePath into the address bar and presses Enter (addressBox_KeyUp); the languages
+    ''' of the TMX are confirmed with OK.</summary>
+    Private Shared Sub typeAddress(ByVal f As ProgramFixture, ByVal thePath As String)
+        f.Answer = Function(d)
+                       If Not TypeOf d Is busForm OrElse busFormDialogName <> "languagesTMX" Then Return False
+                       DirectCast(d.Controls.Find("Button1", True)(0), Button).PerformClick()
+                       Return True
+                   End Function
+        f.Run(Sub()
+                  Dim box As TextBox = control(Of TextBox)(f.Main, "addressBox")
+                  box.Text = thePath
+                  handle(f.Main, "addressBox_KeyUp", box, New KeyEventArgs(Keys.Enter))
+              End Sub)
+    End Sub
+
+    ''' <summary>Closes every tab and stops the main timer (which a menu click starts).</summary>
+    Private Sub closeTabs()
+        fx.Run(Sub()
+                   For i As Integer = 0 To 4
+                       fileChannel = i
+                       closeBinaryFile()
+                       fileName(i, 0) = ""
+                   Next
+                   fileChannel = 0
+                   countReorganizeTabs()
+                   DirectCast(DirectCast(member("Timer1"), Reflection.PropertyInfo).GetValue(fx.Main), Timer).Stop()
+               End Sub)
+    End Sub
+
+    ''' <summary>Clicks the ☰ icon and then the menu row theLabel: the row's CellMouseUp and the tick
+    ''' of the main timer that runs the chosen entry.</summary>
+    Private Sub clickMenu(ByVal theLabel As String)
+        fx.Run(Sub()
+                   Dim icon As Label = control(Of Label)(fx.Main, "iconHamburger")
+                   handle(fx.Main, "hamburgerMenu_MouseUp", icon, New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+                   Dim menu As DataGridView = control(Of DataGridView)(fx.Main, "DataGridView2")
+                   Dim row As DataGridViewRow = menu.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells(1).Value).Trim = theLabel)
+                   menu.ClearSelection()
+                   row.Selected = True
+                   handle(fx.Main, "DataGridView2_CellMouseUp", menu, New DataGridViewCellMouseEventArgs(1, row.Index, 5, 5, New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0)))
+                   fx.Main.Timer1_Tick(Nothing, EventArgs.Empty)
+               End Sub)
+    End Sub
+
+    ''' <summary>With no file open, a ☰ entry opens its dialog (closed by the guard), and only it.</summary>
+    Private Sub menuEntryOpens(ByVal theLabel As String, ByVal dialog As String)
+        closeTabs()
+        Try
+            clickMenu(theLabel)
+            Assert.Equal(dialog, String.Join(" | ", fx.Messages))
+        Finally
+            closeTabs()
+        End Try
+    End Sub
+
+    ''' <summary>A typed path + Enter in the address bar opens the file in the grid.</summary>
+    <Fact>
+    Public Sub AddressBarOpensTheTypedPath()
+        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-main-" & Guid.NewGuid.ToString("N"))).FullName
+        Try
+            closeTabs()
+            Dim tmx As String = writeTmx(dir)
+            typeAddress(fx, tmx)
+            Assert.Equal({tmx, "1", "3", "Deux chiens courent."}, fx.Run(Function() {fileName(fileChannel, 0), CStr(nbrTabs), CStr(fx.Grid.RowCount), fx.RowText(1)(gridTargetIdx)}))
+        Finally
+            closeTabs()
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    ''' <summary>Once a TM is open the ☰ icon lies over the grid, where a click reaches it, and its
+    ''' menu entries run: Custom export writes the units.</summary>
+    <Fact>
+    Public Sub MenuIsOverTheGridAndItsEntriesRun()
+        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-main-" & Guid.NewGuid.ToString("N"))).FullName
+        Try
+            closeTabs()
+            typeAddress(fx, writeTmx(dir))
+            fx.Run(Sub()
+                       Dim icon As Label = control(Of Label)(fx.Main, "iconHamburger")
+                       Dim center As New Drawing.Point(icon.Left + icon.Width \ 2, icon.Top + icon.Height \ 2)
+                       Assert.Same(icon, fx.Main.GetChildAtPoint(center))
+                   End Sub)
+            fx.Messages.Clear()
+            fx.Answer = Function(f)
+                            If Not TypeOf f Is busForm OrElse busFormDialogName <> "customExport" Then Return False
+                            DirectCast(f.Controls.Find("CheckBox1", True)(0), CheckBox).Checked = True
+                            DirectCast(f.Controls.Find("CheckBox2", True)(0), CheckBox).Checked = True
+                            DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()
+                            Return True
+                        End Function
+            clickMenu("Custom export")
+            Assert.Equal("The cat sleeps." & vbTab & "Le chat dort.", File.ReadAllLines(applicationDir & "clipboard.tmp.txt")(0))
+            clickMenu("Reorganize file")
+            clickMenu("Append a TM")
+            Dim expected As String() = {"busForm: Custom export: customExport", "WfDialog: custom export (all lines): done: 3 lines", "busForm: Reorganize: reorganize", "DialogForm: Open"}
+            Assert.Equal(expected.Length, fx.Messages.Count)
+            For i As Integer = 0 To expected.Length - 1
+                Assert.StartsWith(expected(i), fx.Messages(i))
+            Next
+        Finally
+            closeTabs()
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub MenuOpenAFileShowsTheOpenDialog()
+        menuEntryOpens("Open a file", "DialogForm: Open")
+    End Sub
+
+    <Fact>
+    Public Sub MenuAlignOpensTheAligner()
+        menuEntryOpens("Align", "filterTest: +Tools Aligner")
+    End Sub
+
+    <Fact>
+    Public Sub MenuAboutOpensWithNoFile()
+        menuEntryOpens("About", "filterTest: About +Tools")
+    End Sub
+
+    ''' <summary>☰ New document from scratch: the pasted text becomes a document, one paragraph a row;
+    ''' Cancel makes none.</summary>
+    <Fact>
+    Public Sub NewDocumentFromScratchShowsThePastedText()
+        Dim paragraphs As String() = {"The first paragraph of the new document is here. It has two sentences.", "The second paragraph follows, long enough to pass the limit of one hundred characters."}
+        closeTabs()
+        Try
+            clickMenu("New document from scratch")
+            Assert.Equal("busForm: Paste or type the text: document", String.Join(" | ", fx.Messages))
+            Assert.Equal("", fx.Run(Function() fileName(0, 0)))
+            fx.Answer = Function(f)
+                            If Not TypeOf f Is busForm Then Return False
+                            If busFormDialogName = "document" Then DirectCast(f.Controls.Find("TextBox1", True)(0), TextBox).Text = String.Join(vbCrLf, paragraphs)
+                            DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()
+                            Return True
+                        End Function
+            clickMenu("New document from scratch")
+            Dim rows As String() = fx.Run(Function() fx.Grid.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells(gridSourceIdx).Value)).ToArray)
+            Assert.Equal(applicationDir & "pToolsDoc.xml", fx.Run(Function() fileName(fileChannel, 0)))
+            Assert.Contains(rows, Function(r) r.Contains(paragraphs(0)))
+            Assert.Contains(rows, Function(r) r.Contains(paragraphs(1)))
+        Finally
+            closeTabs()
+        End Try
+    End Sub
+
+    ''' <summary>Closing the window (as Alt+F4 through the window manager does) keeps the settings and
+    ''' tabs; the program then starts a second and a third time with them. Each start runs in an
+    ''' application domain of its own, so it begins from the program's first state as a new process
+    ''' does, with the same settings folder.</summary>
+    <Fact>
+    Public Sub StartsAgainWithTheTabsOfTheLastSession()
+        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-start-" & Guid.NewGuid.ToString("N"))).FullName
+        Try
+            Dim tmx As String = writeTmx(dir)
+            Dim shown As String = tmx & " 3 rows Le chat dort. 2"
+            Assert.Equal(shown, startInDomain(dir, tmx))
+            Assert.Contains("File#1PathName=" & tmx, File.ReadAllText(Path.Combine(dir, "PlusTools.ini")))
+            Assert.Equal(shown, startInDomain(dir, ""))
+            Assert.Equal(shown, startInDomain(dir, ""))
+        Finally
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    Private Shared Function startInDomain(ByVal dir As String, ByVal typedPath As String) As String
+        Dim setup As New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, .ConfigurationFile = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile}
+        Dim domain As AppDomain = AppDomain.CreateDomain("PlusTools start", Nothing, setup)
+        Try
+            domain.SetData("PlusTools.AppDir", dir)
+            Dim run As ProgramRun = DirectCast(domain.CreateInstanceAndUnwrap(GetType(ProgramRun).Assembly.FullName, GetType(ProgramRun).FullName), ProgramRun)
+            Return run.StartAndClose(typedPath)
+        Finally
+            AppDomain.Unload(domain)
+        End Try
+    End Function
+
+    ''' <summary>One run of the program in its own application domain.</summary>
+    Public Class ProgramRun
+        Inherits MarshalByRefObject
+
+        ''' <summary>Starts the program, types typedPath into the address bar when given, and closes the
+        ''' window. Returns the open file, its rows and first target, and the system chosen (osType).</summary>
+        Public Function StartAndClose(ByVal typedPath As String) As String
+            Dim f As New ProgramFixture()
+            If typedPath <> "" Then typeAddress(f, typedPath)
+            Dim shown As String = f.Run(Function() fileName(fileChannel, 0) & " " & f.Grid.RowCount & " rows " & f.RowText(0)(gridTargetIdx) & " " & osType)
+            f.Run(Sub() f.Main.Close())
+            Return shown
+        End Function
+    End Class
+
+End Class
