@@ -52,7 +52,8 @@ Public Class MainWindowTests
               End Sub)
     End Sub
 
-    ''' <summary>Closes every tab and stops the main timer (which a menu click starts).</summary>
+    ''' <summary>Closes every tab, as closing them leaves the window (the welcome page), and stops the
+    ''' main timer (which a menu click starts).</summary>
     Private Sub closeTabs()
         fx.Run(Sub()
                    For i As Integer = 0 To 4
@@ -62,6 +63,7 @@ Public Class MainWindowTests
                    Next
                    fileChannel = 0
                    countReorganizeTabs()
+                   fx.Main.OpenAnyFile()
                    DirectCast(DirectCast(member("Timer1"), Reflection.PropertyInfo).GetValue(fx.Main), Timer).Stop()
                End Sub)
     End Sub
@@ -199,7 +201,8 @@ Public Class MainWindowTests
             Assert.Equal(shown, startInDomain(dir, ""))
             Assert.Equal(shown, startInDomain(dir, ""))
         Finally
-            Directory.Delete(dir, True)
+            ' A start that fails deletes the folder itself (ProgramFixture).
+            If Directory.Exists(dir) Then Directory.Delete(dir, True)
         End Try
     End Sub
 
