@@ -52,20 +52,36 @@ Public Class MainWindowTests
               End Sub)
     End Sub
 
-    ''' <summary>Closes every tab, as closing them leaves the window (the welcome page), and stops the
-    ''' main timer (which a menu click starts).</summary>
-    Private Sub closeTabs()
-        fx.Run(Sub()
-                   For i As Integer = 0 To 4
-                       fileChannel = i
-                       closeBinaryFile()
-                       fileName(i, 0) = ""
-                   Next
-                   fileChannel = 0
-                   countReorganizeTabs()
-                   fx.Main.OpenAnyFile()
-                   DirectCast(DirectCast(member("Timer1"), Reflection.PropertyInfo).GetValue(fx.Main), Timer).Stop()
-               End Sub)
+    ''' <summary>Runs test from the welcome page: every tab is closed before and after, as its x
+    ''' closes it (closeTab), and the main timer that a menu click starts is stopped.</summary>
+    Private Sub fromWelcomePage(ByVal test As Action)
+        Dim closeTabs As Action = Sub() fx.Run(Sub()
+                                                   countReorganizeTabs()
+                                                   For i As Integer = 4 To 0 Step -1
+                                                       If fileName(i, 0).Length > 0 Then fx.Main.closeTab(i, "")
+                                                   Next
+                                                   DirectCast(DirectCast(member("Timer1"), Reflection.PropertyInfo).GetValue(fx.Main), Timer).Stop()
+                                               End Sub)
+        closeTabs()
+        Try
+            test()
+        Finally
+            closeTabs()
+        End Try
+    End Sub
+
+    ''' <summary>Runs test(tmx) with a TMX of three units open, typed into the address bar.</summary>
+    Private Sub withTmOpen(ByVal test As Action(Of String))
+        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-main-" & Guid.NewGuid.ToString("N"))).FullName
+        Try
+            fromWelcomePage(Sub()
+                                Dim tmx As String = writeTmx(dir)
+                                typeAddress(fx, tmx)
+                                test(tmx)
+                            End Sub)
+        Finally
+            Directory.Delete(dir, True)
+        End Try
     End Sub
 
     ''' <summary>Clicks the ☰ icon and then the menu row theLabel: the row's CellMouseUp and the tick
@@ -85,64 +101,46 @@ Public Class MainWindowTests
 
     ''' <summary>With no file open, a ☰ entry opens its dialog (closed by the guard), and only it.</summary>
     Private Sub menuEntryOpens(ByVal theLabel As String, ByVal dialog As String)
-        closeTabs()
-        Try
-            clickMenu(theLabel)
-            Assert.Equal(dialog, String.Join(" | ", fx.Messages))
-        Finally
-            closeTabs()
-        End Try
+        fromWelcomePage(Sub()
+                            clickMenu(theLabel)
+                            Assert.Equal(dialog, String.Join(" | ", fx.Messages))
+                        End Sub)
     End Sub
 
     ''' <summary>A typed path + Enter in the address bar opens the file in the grid.</summary>
     <Fact>
     Public Sub AddressBarOpensTheTypedPath()
-        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-main-" & Guid.NewGuid.ToString("N"))).FullName
-        Try
-            closeTabs()
-            Dim tmx As String = writeTmx(dir)
-            typeAddress(fx, tmx)
-            Assert.Equal({tmx, "1", "3", "Deux chiens courent."}, fx.Run(Function() {fileName(fileChannel, 0), CStr(nbrTabs), CStr(fx.Grid.RowCount), fx.RowText(1)(gridTargetIdx)}))
-        Finally
-            closeTabs()
-            Directory.Delete(dir, True)
-        End Try
+        withTmOpen(Sub(tmx) Assert.Equal({tmx, "1", "3", "Deux chiens courent."}, fx.Run(Function() {fileName(fileChannel, 0), CStr(nbrTabs), CStr(fx.Grid.RowCount), fx.RowText(1)(gridTargetIdx)})))
     End Sub
 
     ''' <summary>Once a TM is open the ☰ icon lies over the grid, where a click reaches it, and its
-    ''' menu entries run: Custom export writes the units.</summary>
+    ''' menu entries run: Custom export writes the units, Reorganize and Append open their dialogs.</summary>
     <Fact>
     Public Sub MenuIsOverTheGridAndItsEntriesRun()
-        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-main-" & Guid.NewGuid.ToString("N"))).FullName
-        Try
-            closeTabs()
-            typeAddress(fx, writeTmx(dir))
-            fx.Run(Sub()
-                       Dim icon As Label = control(Of Label)(fx.Main, "iconHamburger")
-                       Dim center As New Drawing.Point(icon.Left + icon.Width \ 2, icon.Top + icon.Height \ 2)
-                       Assert.Same(icon, fx.Main.GetChildAtPoint(center))
+        withTmOpen(Sub(tmx)
+                       fx.Run(Sub()
+                                  Dim icon As Label = control(Of Label)(fx.Main, "iconHamburger")
+                                  Dim center As New Drawing.Point(icon.Left + icon.Width \ 2, icon.Top + icon.Height \ 2)
+                                  Assert.Same(icon, fx.Main.GetChildAtPoint(center))
+                              End Sub)
+                       fx.Messages.Clear()
+                       fx.Answer = Function(f)
+                                       If Not TypeOf f Is busForm OrElse busFormDialogName <> "customExport" Then Return False
+                                       DirectCast(f.Controls.Find("CheckBox1", True)(0), CheckBox).Checked = True
+                                       DirectCast(f.Controls.Find("CheckBox2", True)(0), CheckBox).Checked = True
+                                       DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()
+                                       Return True
+                                   End Function
+                       clickMenu("Custom export")
+                       Assert.Equal("The cat sleeps." & vbTab & "Le chat dort.", File.ReadAllLines(applicationDir & "clipboard.tmp.txt")(0))
+                       clickMenu("Reorganize file")
+                       clickMenu("Append a TM")
+                       Dim expected As String() = {"busForm: Custom export: customExport", "WfDialog: custom export (all lines): done: 3 lines", "busForm: Reorganize: reorganize", "DialogForm: Open"}
+                       Assert.Equal(expected.Length, fx.Messages.Count)
+                       For i As Integer = 0 To expected.Length - 1
+                           Assert.StartsWith(expected(i), fx.Messages(i))
+                       Next
                    End Sub)
-            fx.Messages.Clear()
-            fx.Answer = Function(f)
-                            If Not TypeOf f Is busForm OrElse busFormDialogName <> "customExport" Then Return False
-                            DirectCast(f.Controls.Find("CheckBox1", True)(0), CheckBox).Checked = True
-                            DirectCast(f.Controls.Find("CheckBox2", True)(0), CheckBox).Checked = True
-                            DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()
-                            Return True
-                        End Function
-            clickMenu("Custom export")
-            Assert.Equal("The cat sleeps." & vbTab & "Le chat dort.", File.ReadAllLines(applicationDir & "clipboard.tmp.txt")(0))
-            clickMenu("Reorganize file")
-            clickMenu("Append a TM")
-            Dim expected As String() = {"busForm: Custom export: customExport", "WfDialog: custom export (all lines): done: 3 lines", "busForm: Reorganize: reorganize", "DialogForm: Open"}
-            Assert.Equal(expected.Length, fx.Messages.Count)
-            For i As Integer = 0 To expected.Length - 1
-                Assert.StartsWith(expected(i), fx.Messages(i))
-            Next
-        Finally
-            closeTabs()
-            Directory.Delete(dir, True)
-        End Try
     End Sub
 
     <Fact>
@@ -165,25 +163,22 @@ Public Class MainWindowTests
     <Fact>
     Public Sub NewDocumentFromScratchShowsThePastedText()
         Dim paragraphs As String() = {"The first paragraph of the new document is here. It has two sentences.", "The second paragraph follows, long enough to pass the limit of one hundred characters."}
-        closeTabs()
-        Try
-            clickMenu("New document from scratch")
-            Assert.Equal("busForm: Paste or type the text: document", String.Join(" | ", fx.Messages))
-            Assert.Equal("", fx.Run(Function() fileName(0, 0)))
-            fx.Answer = Function(f)
-                            If Not TypeOf f Is busForm Then Return False
-                            If busFormDialogName = "document" Then DirectCast(f.Controls.Find("TextBox1", True)(0), TextBox).Text = String.Join(vbCrLf, paragraphs)
-                            DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()
-                            Return True
-                        End Function
-            clickMenu("New document from scratch")
-            Dim rows As String() = fx.Run(Function() fx.Grid.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells(gridSourceIdx).Value)).ToArray)
-            Assert.Equal(applicationDir & "pToolsDoc.xml", fx.Run(Function() fileName(fileChannel, 0)))
-            Assert.Contains(rows, Function(r) r.Contains(paragraphs(0)))
-            Assert.Contains(rows, Function(r) r.Contains(paragraphs(1)))
-        Finally
-            closeTabs()
-        End Try
+        fromWelcomePage(Sub()
+                            clickMenu("New document from scratch")
+                            Assert.Equal("busForm: Paste or type the text: document", String.Join(" | ", fx.Messages))
+                            Assert.Equal("", fx.Run(Function() fileName(0, 0)))
+                            fx.Answer = Function(f)
+                                            If Not TypeOf f Is busForm Then Return False
+                                            If busFormDialogName = "document" Then DirectCast(f.Controls.Find("TextBox1", True)(0), TextBox).Text = String.Join(vbCrLf, paragraphs)
+                                            DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()
+                                            Return True
+                                        End Function
+                            clickMenu("New document from scratch")
+                            Dim rows As String() = fx.Run(Function() fx.Grid.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells(gridSourceIdx).Value)).ToArray)
+                            Assert.Equal(applicationDir & "pToolsDoc.xml", fx.Run(Function() fileName(fileChannel, 0)))
+                            Assert.Contains(rows, Function(r) r.Contains(paragraphs(0)))
+                            Assert.Contains(rows, Function(r) r.Contains(paragraphs(1)))
+                        End Sub)
     End Sub
 
     ''' <summary>Closing the window (as Alt+F4 through the window manager does) keeps the settings and
