@@ -348,9 +348,9 @@ Partial Public Class Solnorix
                 languageTolerance = 6
             End If
             fileUserInitials = findIniParam(theText, "UserInitials,Email=", "")
-            ' The value is split only when a comma appears after the first character; the third
-            ' field, the user ID, is optional.
-            If fileUserInitials.IndexOf(",") > 0 Then
+            ' The value is split at its commas, also when the initials before the first one are
+            ' empty; the third field, the user ID, is optional.
+            If fileUserInitials.IndexOf(",") > -1 Then
                 zh = fileUserInitials.Split(",")
                 fileUserInitials = zh(0)
                 fileUserEmail = zh(1)

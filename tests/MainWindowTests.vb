@@ -190,7 +190,7 @@ Public Class MainWindowTests
         Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-start-" & Guid.NewGuid.ToString("N"))).FullName
         Try
             Dim tmx As String = writeTmx(dir)
-            Dim shown As String = tmx & " 3 rows Le chat dort. 2"
+            Dim shown As String = tmx & " 3 rows Le chat dort. 2 []"
             Assert.Equal(shown, startInDomain(dir, tmx))
             Assert.Contains("File#1PathName=" & tmx, File.ReadAllText(Path.Combine(dir, "PlusTools.ini")))
             Assert.Equal(shown, startInDomain(dir, ""))
@@ -218,11 +218,12 @@ Public Class MainWindowTests
         Inherits MarshalByRefObject
 
         ''' <summary>Starts the program, types typedPath into the address bar when given, and closes the
-        ''' window. Returns the open file, its rows and first target, and the system chosen (osType).</summary>
+        ''' window. Returns the open file, its rows and first target, the system chosen (osType)
+        ''' and the user's initials (none given).</summary>
         Public Function StartAndClose(ByVal typedPath As String) As String
             Dim f As New ProgramFixture()
             If typedPath <> "" Then typeAddress(f, typedPath)
-            Dim shown As String = f.Run(Function() fileName(fileChannel, 0) & " " & f.Grid.RowCount & " rows " & f.RowText(0)(gridTargetIdx) & " " & osType)
+            Dim shown As String = f.Run(Function() fileName(fileChannel, 0) & " " & f.Grid.RowCount & " rows " & f.RowText(0)(gridTargetIdx) & " " & osType & " [" & fileUserInitials & "]")
             f.Run(Sub() f.Main.Close())
             Return shown
         End Function
