@@ -48,6 +48,8 @@ Partial Public Class busForm
                     showBusTabs(New String() {"General", "View", "Stop words", "Abbreviations", "Anonymize"})
                     subDialog = New String() {"settings", "view", "stopwords", "abbreviations", "anonymize"}(TabControl1.SelectedIndex)
                 End If
+                ' The tab shown is the one whose entries the next tab change saves.
+                lastBusFormTab = TabControl1.SelectedIndex
                 Me.Text = "Settings"
                 y = TabControl1.Top + TabControl1.Height + reZoom(12)
             Case "filter"
