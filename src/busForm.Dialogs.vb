@@ -555,6 +555,8 @@ Partial Public Class busForm
 
             Case "createTM", "createGLO"
                 If subDialog = "createTM" Then Me.Text = "New translation memory" Else Me.Text = "New glossary"
+                ' Cancel goes back to the settings of the channel that opened this dialog.
+                fnPtr(22, 8) = fileChannel
                 If subDialog = "createTM" Then
                     ComboBox1.Items.Clear()
                     ComboBox2.Items.Clear()
