@@ -244,6 +244,9 @@ Partial Public Class Solnorix
         ' The new file takes the line endings of the current tab.
         fileEOL(22) = fileEOL(fileChannel)
         fileChannel = 22
+        ' The header counts the new file's own entry and marks, not those of the file made before.
+        fnPtr(fileChannel, 7) = 1
+        fnPtr(fileChannel, 8) = 0
         ' fnPtr(,5) = 0 gives a TXT file, otherwise TMX or TBX. fnPtr(,6) = 1 means a glossary.
         ' fnPtr(,3) gets 1 to 4 for TXT TM, TXT glossary, TMX and TBX.
         If fnPtr(fileChannel, 5) = 0 Then
@@ -274,6 +277,13 @@ Partial Public Class Solnorix
         tempo &= fileEOL(fileChannel) & currentLine & fileEOL(fileChannel)
         ' Only the TMX and TBX formats get a footer.
         If fnPtr(fileChannel, 5) = 1 Then tempo &= addFooter()
+        ' The TXT header's size is the new file's, known only now: UTF-16 as written below, with
+        ' the BOM that openBinaryFile puts first (one unit). The header keeps its width.
+        If fnPtr(fileChannel, 5) = 0 Then
+            flObject(fileChannel).bUnicode = -2
+            flObject(fileChannel).bFileLenChars = tempo.Length + 1
+            tempo = makeTXTheader() & tempo.Substring(tempo.IndexOf(fileEOL(fileChannel)))
+        End If
         fileSaved = saveFileAs(suggestedFileName, filter)
         ' An empty name means the save dialog was cancelled.
         If fileSaved.Length >= 1 Then
