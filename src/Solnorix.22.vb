@@ -374,6 +374,10 @@ Partial Public Class Solnorix
             Else
                 fileChannel = currentFileChannel
                 If canBeDefault Then fnPtr(fileChannel, 3) = 5   ' restore it
+                ' The TM channel was closed for the writing: the TM in use is opened again, and a TM
+                ' made active is loaded (indexed) at once, as Browse TM loads it, so it is searched.
+                If newFileIsConfigured And fnPtr(22, 6) = 0 Then thisTMindex(0) = ""
+                If canBeDefault Then openTMloadIndex()
             End If
             If newFileIsConfigured Then busFormDialogTab = bptr + 100
         End If
