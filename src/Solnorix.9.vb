@@ -42,6 +42,7 @@ Partial Public Class Solnorix
             ToolTip1.SetToolTip(searchReplaceIcon, "Find-replace (Ctrl+H)")
             searchBox.Visible = True
             searchBox.BringToFront()
+            findNextIcon.BringToFront() : findPrevIcon.BringToFront() : findCaseIcon.BringToFront() : findWholeIcon.BringToFront()
             ' Visible reads false while a parent is hidden, so the box is cleared then, even on a
             ' show request.
             If findNextIcon.Visible Then searchBox.Text = findText(fileChannel) Else searchBox.Text = ""
