@@ -253,8 +253,8 @@ Partial Public Class Solnorix
 
 
                         'Ctrl+up, Ctrl+down, Ctrl+p, Ctrl+r
-                        'Arrow up, arrow down, P, R
-                        If " 38 40 80 82 ".IndexOf(" " & ix & " ") > -1 And e.Control And Not e.Alt Then
+                        'Arrow up, arrow down, P, R (Ctrl+R on a filter is Reverse select, below)
+                        If " 38 40 80 82 ".IndexOf(" " & ix & " ") > -1 And e.Control And Not e.Alt And Not (ix = 82 And FilterIsApplied(fileChannel) = 1) Then
                             ' SuppressKeyPress is set before forwarding the same key arguments to
                             ' the search box handler, so the grid does not also move.
                             e.SuppressKeyPress = True 'Stop the grid from moving focus away further to next line
