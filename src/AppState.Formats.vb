@@ -555,7 +555,7 @@ Partial Public Module AppState
     ''' <summary>
     ''' The first line of a new TXT file of the current channel, without line end: for a TM
     ''' (fnPtr(fileChannel, 6) = 0) "%date~time, %user, %S=size, %source language, %L=lines,
-    ''' %target language, %M=marked, Solnorix Classic TM"; for a glossary the same with "!" and the
+    ''' %target language, %M=marked, %Solnorix Classic TM"; for a glossary the same with "!" and the
     ''' name "!Solnorix Glossary" first. Counters have 10 digits, as updateTxtHeader rewrites them.
     ''' </summary>
     Public Function makeTXTheader() As String
@@ -573,7 +573,7 @@ Partial Public Module AppState
         If fnPtr(fileChannel, 6) = 0 Then
             cS = "%"
             f(0) = cS & Date.Now.ToString("yyyyMMdd~hhmmss")
-            f(7) = "Solnorix Classic TM"
+            f(7) = cS & "Solnorix Classic TM"
         Else
             cS = "!"
             f(0) = cS & "Solnorix Glossary"

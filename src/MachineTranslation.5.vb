@@ -36,6 +36,8 @@ Partial Public Module MachineTranslation
         End If
         ' With less than 20 characters of room, the header is left as it is.
         If k < 20 Then GoTo wh111
+        ' The name field (index 7) is written back as it is read, with or without its prefix.
+        Dim nameField() As String = xs.Split(cTab)
         ' Old % and ! prefixes are stripped here so they are not doubled when cS is added
         ' again below.
         listReplaceChars(xs, "%!")
@@ -55,9 +57,9 @@ Partial Public Module MachineTranslation
             If zh(1).Length < 1 Then zh(1) = fileUserInitials
             If zh(1).Length < 1 Then zh(1) = "X"
             zh(3) = flObject(fileChannel).bSourceLang : zh(5) = flObject(fileChannel).bTargetLang
-            zh(7) = "Solnorix Classic TM"
+            If nameField.Length > 7 AndAlso nameField(7).Trim.Length > 0 Then zh(7) = nameField(7).Trim Else zh(7) = "Solnorix Classic TM"
         Else 'Glossary:
-            cS = "!" : zh(0) = cS & "Solnorix Glossary"
+            cS = "!" : zh(0) = "Solnorix Glossary"
         End If
         zh(0) = cS & zh(0) : zh(1) = cS & zh(1) : zh(3) = cS & zh(3) : zh(5) = cS & zh(5)
         i = flObject(fileChannel).bFileLenChars
@@ -67,13 +69,14 @@ Partial Public Module MachineTranslation
         ' Each counter is zero-padded to 10 digits so the header keeps the same width while
         ' the numbers change.
         zh(2) = cS & "S=" & CStr(i).PadLeft(10, "0") : zh(4) = cS & "L=" & CStr(fnPtr(fileChannel, 7)).PadLeft(10, "0") : zh(6) = cS & "M=" & CStr(fnPtr(fileChannel, 8)).PadLeft(10, "0")
-        ' y is the spare room. The steps below shorten the header until it fits: first labels
+        ' y is the spare room of the header without its empty last fields; one that fits exactly
+        ' (y = 0) is kept whole. The steps below shorten the header until it fits: first labels
         ' and padding zeros are removed, then fields are blanked.
-        sx = joinArray(zh, w09) : y = k - sx.Length
-        If y < 1 Then listReplaceSpecial(sx, "^009 ^009, ^009:^009," & w09.PadRight(3, cTab) & ":^009,Solnorix:,Classic:,Glossary:,=0000:=,=000:=,=00:=,=0:=,,", 1) : zh = sx.Split(cTab) : y = k - sx.Length
-        If y < 1 Then sx = wReplace(sx, "=000", "=") : y = k - sx.Length
-        If y < 1 Then sx = wReplace(sx, "=00", "=") : y = k - sx.Length
-        If y < 1 Then
+        sx = joinArray(zh, w09) : trimTU(sx) : y = k - sx.Length
+        If y < 0 Then listReplaceSpecial(sx, "^009 ^009, ^009:^009," & w09.PadRight(3, cTab) & ":^009,Solnorix:,Classic:,Glossary:,=0000:=,=000:=,=00:=,=0:=,,", 1) : zh = sx.Split(cTab) : y = k - sx.Length
+        If y < 0 Then sx = wReplace(sx, "=000", "=") : y = k - sx.Length
+        If y < 0 Then sx = wReplace(sx, "=00", "=") : y = k - sx.Length
+        If y < 0 Then
             If fnPtr(fileChannel, 3) = 2 Then
                 zh(0) = "!W" : zh(1) = "!X" : zh(3) = "" : zh(5) = ""
                 For j = 6 To zh.Length - 1 : zh(j) = "" : Next
@@ -88,8 +91,8 @@ Partial Public Module MachineTranslation
         trimTU(sx)
         y = k - sx.Length
         ' The header is rewritten only if there is more spare room than one EOL, or if the
-        ' first line lacks the current L count.
-        If y > fileEOL(fileChannel).Length Or (xs.IndexOf(CStr(fnPtr(fileChannel, 7))) + 1) = 0 Then
+        ' first line lacks the current L count (its "L=" field, not the digits anywhere).
+        If y > fileEOL(fileChannel).Length Or (xs.IndexOf("L=" & CStr(fnPtr(fileChannel, 7)).PadLeft(10, "0")) + 1) = 0 Then
             If y < 0 Then y = 0
             ' The header is padded to exactly k characters so the text after it is neither
             ' overwritten nor shifted. For example, with k = 120, sx at 100 characters and a

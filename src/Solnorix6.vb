@@ -301,9 +301,6 @@ Partial Public Class Solnorix
         trimWhiteSpaces(header, "", 0)
         ' A header of 10 characters or fewer after trimming leaves strBuild1 as it was.
         If header.Length > 10 Then
-            If fnPtr(fileChannel, 5) = 0 Then
-                header = header & w09.PadRight(8, cTab)
-            End If
             strBuild1 = New System.Text.StringBuilder(header & fileEOL(fileChannel))
         End If
         Return True

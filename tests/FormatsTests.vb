@@ -117,7 +117,7 @@ Public Class FormatsTests
         Dim header As String = makeTXTheader()
         Dim f() As String = header.Split(ChrW(9))
         Assert.Matches("^%\d{8}~\d{6}$", f(0))
-        Assert.Equal({"%JD", "%S=0000001234", "%en-US", "%L=0000000012", "%fr-FR", "%M=0000000003", "Solnorix Classic TM"}, f.Skip(1).ToArray)
+        Assert.Equal({"%JD", "%S=0000001234", "%en-US", "%L=0000000012", "%fr-FR", "%M=0000000003", "%Solnorix Classic TM"}, f.Skip(1).ToArray)
         Assert.Equal(0, lineStatusAndSplit(header & CrLf, True))
 
         fileName(Ch, 5) = "" : fnPtr(Ch, 7) = 0 : fnPtr(Ch, 8) = 0
