@@ -242,7 +242,8 @@ Partial Public Class Solnorix
                 mfi += xCol(fileChannel, x).ToString + ","
             Next x
 
-            If findCase(fileChannel) = StringComparison.OrdinalIgnoreCase Then
+            ' "1" is match case on, as loadConfig reads it back.
+            If findCase(fileChannel) = StringComparison.Ordinal Then
                 theFile = "1,"
             Else
                 theFile = "0,"
