@@ -68,7 +68,7 @@ Public Class FilterJobsTests
     End Sub
 
     ' No filter left from another test (as after the filter's Cancel).
-    Private Sub resetFilter()
+    Friend Sub resetFilter()
         fx.Main.resetsingleBlock()
         singleBlock = ""
         singleBlockPtr = ""
@@ -110,7 +110,7 @@ Public Class FilterJobsTests
 
     ''' <summary>Ctrl+L with the filter tab filled in: field, operator, operand of condition 1 and,
     ''' when operand2 is given, condition 2 joined by AND or OR; then Apply (Button1).</summary>
-    Private Sub applyFilter(ByVal field1 As Integer, ByVal op1 As Integer, ByVal operand1 As String,
+    Friend Sub applyFilter(ByVal field1 As Integer, ByVal op1 As Integer, ByVal operand1 As String,
                             Optional ByVal useOr As Boolean = False,
                             Optional ByVal field2 As Integer = 0, Optional ByVal op2 As Integer = 0, Optional ByVal operand2 As String = "")
         fx.Answer = Function(f)
@@ -201,8 +201,7 @@ Public Class FilterJobsTests
                                 Return True
                             End Function
                 pressKey(Keys.Control Or Keys.Delete)
-                ' The rewritten header keeps its room: what it no longer fills is a line of tabs.
-                Assert.Equal(New String() {"Two dogs run.", "Good night."}, unitLines(tmPath).Where(Function(l) l.Trim(ControlChars.Tab).Length > 0).Select(Function(l) l.Split(ControlChars.Tab)(4)).ToArray)
+                Assert.Equal(New String() {"Two dogs run.", "Good night."}, unitLines(tmPath).Select(Function(l) l.Split(ControlChars.Tab)(4)).ToArray)
                 ' The header keeps its date and user, and counts the units left.
                 Assert.StartsWith("%20240105~101500" & ControlChars.Tab & "%TT" & ControlChars.Tab, File.ReadAllText(tmPath))
                 Assert.Contains(ControlChars.Tab & "%L=0000000002" & ControlChars.Tab, File.ReadAllText(tmPath))

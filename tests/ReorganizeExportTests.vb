@@ -43,7 +43,7 @@ Public Class ReorganizeExportTests
 
     ''' <summary>Writes the lines (TXT: UTF-16, TMX: UTF-8 with BOM; CRLF) into a new temp folder,
     ''' opens the file as the browse icon does, runs the test and cleans up.</summary>
-    Private Sub withFile(ByVal fileTitle As String, ByVal lines() As String, ByVal test As Action(Of String))
+    Friend Sub withFile(ByVal fileTitle As String, ByVal lines() As String, ByVal test As Action(Of String))
         Dim dir As String = Path.Combine(Path.GetTempPath(), "PlusTools-reorg-" & Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(dir)
         Try
@@ -71,7 +71,7 @@ Public Class ReorganizeExportTests
 
     ''' <summary>A control of a form as its code sees it: the designer field (Friend, read by
     ''' reflection); filterTest runs InitializeComponent at each Load, so older copies linger.</summary>
-    Private Shared Function control(ByVal f As Form, ByVal theName As String) As Control
+    Friend Shared Function control(ByVal f As Form, ByVal theName As String) As Control
         Return DirectCast(f.GetType().GetProperty(theName, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).GetValue(f), Control)
     End Function
 

@@ -26,54 +26,24 @@ Public Class SearchHeaderTests
         Return String.Join(T, "20240105~101500", "TT", "0", "en-US", src, "fr-FR", trg, "", "", "", "", "")
     End Function
 
-    ''' <summary>Writes the TM (UTF-16, CRLF) in a temp folder, opens it as the browse icon does,
-    ''' runs the test, then closes the file, the search bar and the filter and deletes the folder.</summary>
+    ''' <summary>Opens the TM (UTF-16, CRLF, in a temp folder) as the reorganize tests do, runs the
+    ''' test, then closes the file and leaves no search option, search bar or filter behind.</summary>
     Private Sub withTm(ByVal test As Action(Of String))
-        Dim dir As String = Path.Combine(Path.GetTempPath(), "PlusTools-search-" & Guid.NewGuid.ToString("N"))
-        Directory.CreateDirectory(dir)
         Try
-            Dim thePath As String = Path.Combine(dir, "tm.txt")
-            File.WriteAllText(thePath, Header & vbCrLf & String.Join(vbCrLf, units) & vbCrLf, New UnicodeEncoding(False, True))
-            fx.Answer = Function(f)
-                            If Not TypeOf f Is busForm OrElse busFormDialogName <> "languagesTMX" Then Return False
-                            click(f, "Button1")
-                            Return True
-                        End Function
-            fx.Run(Sub()
-                       closeBinaryFile()
-                       fileName(fileChannel, 0) = thePath
-                       flObject(fileChannel).bSourceLang = ""
-                       flObject(fileChannel).bTargetLang = ""
-                       fx.Main.userOpensFile(thePath)
-                   End Sub)
-            fx.Messages.Clear()
-            test(thePath)
+            Call New ReorganizeExportTests(fx).withFile("tm.txt", {Header}.Concat(units).ToArray, test)
         Finally
             fx.Run(Sub()
                        findCase(fileChannel) = StringComparison.OrdinalIgnoreCase
                        findWW(fileChannel) = False
                        fx.Main.showSearchBar(False)
-                       fx.Main.resetsingleBlock()
-                       singleBlock = ""
-                       singleBlockPtr = ""
-                       dataBlock = ""
-                       FilterIsApplied(fileChannel) = 0
-                       typeOfFilter(fileChannel) = 0
-                       closeBinaryFile()
+                       Call New FilterJobsTests(fx).resetFilter()
                    End Sub)
-            Directory.Delete(dir, True)
         End Try
     End Sub
 
     ''' <summary>A control of the main form (its designer field is Friend: read by reflection).</summary>
     Private Function control(Of TControl As Control)(ByVal theName As String) As TControl
         Return DirectCast(GetType(Solnorix).GetProperty(theName, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(fx.Main), TControl)
-    End Function
-
-    ''' <summary>A control of a dialog as its code sees it: the designer field (filterTest and
-    ''' busForm lay out their controls again, so older copies linger in Controls).</summary>
-    Private Shared Function formControl(Of TControl As Control)(ByVal f As Form, ByVal theName As String) As TControl
-        Return DirectCast(f.GetType().GetProperty(theName, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).GetValue(f), TControl)
     End Function
 
     ' Clicks a button of a dialog after the guard's tick, so that a message box it opens is met.
@@ -200,17 +170,9 @@ Public Class SearchHeaderTests
                End Sub)
     End Sub
 
-    ''' <summary>Ctrl+L with "Source contains cat", as the user fills in the filter dialog.</summary>
+    ''' <summary>Ctrl+L with "Source contains cat", as the filter tests fill in the dialog.</summary>
     Private Sub applyCatFilter()
-        fx.Answer = Function(f)
-                        If Not TypeOf f Is busForm OrElse busFormDialogName <> "filter" Then Return False
-                        DirectCast(f.Controls.Find("ComboBox1", True)(0), ComboBox).SelectedIndex = 0
-                        DirectCast(f.Controls.Find("ComboBox2", True)(0), ComboBox).SelectedIndex = 0
-                        DirectCast(f.Controls.Find("TextBox1", True)(0), TextBox).Text = "cat"
-                        click(f, "Button1")
-                        Return True
-                    End Function
-        pressKey(Keys.Control Or Keys.L)
+        Call New FilterJobsTests(fx).applyFilter(0, 0, "cat")
         Assert.Equal(3, fx.Run(Function() fx.Grid.RowCount))
         fx.Messages.Clear()
     End Sub
@@ -292,16 +254,16 @@ Public Class SearchHeaderTests
         withTm(Sub(tmPath)
                    fx.Answer = Function(f)
                                    If TypeOf f Is busForm AndAlso busFormDialogName = "find" Then
-                                       formControl(Of TextBox)(f, "TextBox1").Text = "chat"
-                                       formControl(Of TextBox)(f, "TextBox2").Text = "chien"
-                                       formControl(Of ComboBox)(f, "ComboBox1").SelectedIndex = 7
-                                       formControl(Of Button)(f, "Button1").PerformClick()
+                                       DirectCast(ReorganizeExportTests.control(f, "TextBox1"), TextBox).Text = "chat"
+                                       DirectCast(ReorganizeExportTests.control(f, "TextBox2"), TextBox).Text = "chien"
+                                       DirectCast(ReorganizeExportTests.control(f, "ComboBox1"), ComboBox).SelectedIndex = 7
+                                       DirectCast(ReorganizeExportTests.control(f, "Button1"), Button).PerformClick()
                                        Return True
                                    End If
                                    If TypeOf f Is filterTest AndAlso filterDialog = "confirm" Then
                                        ' filterTest swallows the first close after its layout: the user's click closes it.
                                        GetType(filterTest).GetField("cancelClosing", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(f, False)
-                                       formControl(Of Button)(f, "Button4").PerformClick()
+                                       DirectCast(ReorganizeExportTests.control(f, "Button4"), Button).PerformClick()
                                        Return True
                                    End If
                                    Return False
