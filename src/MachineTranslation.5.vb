@@ -153,6 +153,7 @@ wh111:
                 ' A remote read that starts within 1000 characters of the end is moved back to
                 ' 15000 characters before the end.
                 If startingAt > flObject(fileChannel).bFileLenChars - 1000 Then startingAt = flObject(fileChannel).bFileLenChars - 15000 : nF = 1
+                If startingAt + iSize > flObject(fileChannel).bFileLenChars - 2 Then isLastBlock = True
                 cbp = 0
 readFromWFS:
                 If startingAt < 0 Then startingAt = 0

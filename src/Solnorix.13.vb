@@ -220,8 +220,10 @@ NextLine:   Next
     ' readBinaryText replaces dataBlock, so the kept part is put back in front of the new data.
     Dim savedDataBlock$ = dataBlock
     If fileName(fileChannel, 0).IndexOf("://") > -1 Then ResultsGrid.Refresh()
+    ' dataBlock still starts where the kept part starts.
+    Dim blockStart& = flObject(fileChannel).bBlockPointer
     readBinaryText(fileOffset, True)
-    flObject(fileChannel).bBlockPointer = ptr2EndOfOneEntry
+    flObject(fileChannel).bBlockPointer = blockStart
     dataBlock = savedDataBlock & dataBlock
   End Sub
   ''' <summary>
@@ -376,6 +378,12 @@ NextLine:   Next
           grabPageBackward(60)
         End If
         If fnPtr(fileChannel, 2) < 1 Then fnPtr(fileChannel, 2) = 1
+      End If
+      ' A page starting past the block read (its block was extended by addOneBlock) is read from
+      ' its own start.
+      If fnPtr(fileChannel, 2) > dataBlock.Length - 100 And Not isLastBlock And flObject(fileChannel).bBlockPointer + fnPtr(fileChannel, 2) < flObject(fileChannel).bFileLenChars Then
+        flObject(fileChannel).bBlockPointer += fnPtr(fileChannel, 2) - 2
+        readBinaryText(flObject(fileChannel).bBlockPointer, True)
       End If
       If fnPtr(fileChannel, 2) > dataBlock.Length - 100 Then fnPtr(fileChannel, 2) = 1
       'find the start of a new page, at newPtr
