@@ -150,10 +150,9 @@ wh111:
                 If flObject(mtChannel).bHttpClient Is Nothing Or flObject(mtChannel).bStatus < -1 Then dataBlock = "" : GoTo wh221
                 If fnPtr(fileChannel, 3) = 7 Then ix = 77 Else ix = 26
                 Dim nF As Integer = 0
-                ' A remote read that starts within 1000 characters of the end is moved back to
-                ' 15000 characters before the end.
-                If startingAt > flObject(fileChannel).bFileLenChars - 1000 Then startingAt = flObject(fileChannel).bFileLenChars - 15000 : nF = 1
-                If startingAt + iSize > flObject(fileChannel).bFileLenChars - 2 Then isLastBlock = True
+                ' A remote read that starts within 1000 characters of the end is moved back so that
+                ' its block still holds the end, unless it goes on from the block just read.
+                If startingAt > flObject(fileChannel).bFileLenChars - 1000 And startingAt <> flObject(fileChannel).bNextBlockPointer Then startingAt = flObject(fileChannel).bFileLenChars - iSize + 1000 : nF = 1
                 cbp = 0
 readFromWFS:
                 If startingAt < 0 Then startingAt = 0
@@ -317,6 +316,8 @@ disk111:
                         flObject(fileChannel).bBlockPointer = totalFileLen - (ix - 1)
                     End If
                     flObject(fileChannel).bNextBlockPointer = flObject(fileChannel).bBlockPointer + dataBlock.Length
+                    ' As on disk, a block that reaches the file's end (its BOM aside) is the last one.
+                    If flObject(fileChannel).bNextBlockPointer > flObject(fileChannel).bFileLenChars - 4 Then isLastBlock = True
                 Else
                     ' A reply of 8 characters or fewer sets the next pointer past the end, so
                     ' no further block is asked for.

@@ -382,8 +382,11 @@ NextLine:   Next
       ' A page starting past the block read (its block was extended by addOneBlock) is read from
       ' its own start.
       If fnPtr(fileChannel, 2) > dataBlock.Length - 100 And Not isLastBlock And flObject(fileChannel).bBlockPointer + fnPtr(fileChannel, 2) < flObject(fileChannel).bFileLenChars Then
-        flObject(fileChannel).bBlockPointer += fnPtr(fileChannel, 2) - 2
+        Dim pageStart& = flObject(fileChannel).bBlockPointer + fnPtr(fileChannel, 2) - 2
+        flObject(fileChannel).bBlockPointer = pageStart
         readBinaryText(flObject(fileChannel).bBlockPointer, True)
+        ' The block read may start earlier (a remote one starts at a line start).
+        fnPtr(fileChannel, 2) = CInt(pageStart - flObject(fileChannel).bBlockPointer) + 1
       End If
       If fnPtr(fileChannel, 2) > dataBlock.Length - 100 Then fnPtr(fileChannel, 2) = 1
       'find the start of a new page, at newPtr
