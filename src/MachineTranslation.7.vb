@@ -252,11 +252,8 @@ Partial Public Module MachineTranslation
                     Case 26
                         helpStr = "The password is not valid."
                     Case 27
-                        errNumber = fileURL.IndexOf("://") + 1
-                        helpStr = ""
-                        If errNumber > 0 Then helpStr = wMid(fileURL, errNumber + 2)
-                        truncateStr(helpStr, "@")
-                        helpStr = "Account " & helpStr & " does not exist."
+                        ' fileURL holds no account (makeURL cut it out into tempFName).
+                        helpStr = "Account " & tempFName & " does not exist."
                     Case 23
                         helpStr = "Too many users connected."
                     Case 7

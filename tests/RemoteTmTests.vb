@@ -1,0 +1,243 @@
+Imports System.Diagnostics
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Windows.Forms
+
+''' <summary>A TM on the remote TM server (WFS), opened as wf://user@127.0.0.1:PORT through the
+''' program's own client (connectWFR, postCommandWFR), against the stand-in of stubs/RemoteTmServer
+''' started on a free loopback port for each test.</summary>
+<Collection("Program")>
+Public Class RemoteTmTests
+    Implements IDisposable
+
+    Private ReadOnly fx As ProgramFixture
+    Private ReadOnly dir As String
+    Private ReadOnly tmPath As String
+    Private ReadOnly port As Integer
+    Private ReadOnly server As Process
+    ' The requests the stand-in received, one a line ("<session> cmd=N&para=...").
+    Private ReadOnly requests As New List(Of String)
+
+    Public Sub New(fx As ProgramFixture)
+        Me.fx = fx
+        fx.Messages.Clear()
+        dir = Path.Combine(Path.GetTempPath(), "PlusTools-wfs-" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(dir)
+        tmPath = Path.Combine(dir, "user.txt")
+        File.WriteAllText(tmPath, txtTm(300), New UnicodeEncoding(False, True))
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        port = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Dim exe As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs/RemoteTmServer/bin/Debug/net48/RemoteTmServer.exe"))
+        server = New Process With {.StartInfo = New ProcessStartInfo("mono", """" & exe & """ " & port & " """ & tmPath & """") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True}}
+        Dim started As New Threading.ManualResetEventSlim(False)
+        AddHandler server.OutputDataReceived, Sub(s, e)
+                                                   If e.Data Is Nothing Then Exit Sub
+                                                   SyncLock requests
+                                                       If e.Data.StartsWith("Serving") Then started.Set() Else requests.Add(e.Data)
+                                                   End SyncLock
+                                               End Sub
+        server.Start()
+        server.BeginOutputReadLine()
+        Assert.True(started.Wait(TimeSpan.FromSeconds(30)), "The stand-in did not start.")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            fx.Run(Sub()
+                       closeBinaryFile()
+                       fx.Main.resetsingleBlock()
+                       FilterIsApplied(fileChannel) = 0
+                       typeOfFilter(fileChannel) = 0
+                       findConc(fileChannel) = ""
+                       fileName(fileChannel, 0) = ""
+                       fnPtr(fileChannel, 3) = 0
+                       flObject(fileChannel).bStatus = 0
+                       fx.Main.OpenAnyFile()
+                   End Sub)
+        Finally
+            server.Kill()
+            server.WaitForExit(5000)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    Private Const TxtHeader As String = "%20240105~101500" & vbTab & "%TT" & vbTab & "%S=0000000000" & vbTab & "%en-US" & vbTab & "%L=0000000000" & vbTab & "%fr-FR" & vbTab & "%M=0000000000" & vbTab & "%Solnorix Classic TM"
+
+    Private Shared Function source(ByVal n As Integer) As String
+        Return "Sentence number " & n.ToString("000") & " about cats."
+    End Function
+
+    ' A TXT TM of count units (UTF-16, as the program writes it): the nth unit's source is source(n).
+    Private Shared Function txtTm(ByVal count As Integer) As String
+        Dim tm As New StringBuilder(TxtHeader & vbCrLf)
+        For n As Integer = 1 To count
+            tm.Append("20240105~101500" & vbTab & "TT" & vbTab & "0" & vbTab & "en-US" & vbTab & source(n) & vbTab & "fr-FR" & vbTab & "Phrase numéro " & n.ToString("000") & " sur les chats." & vbTab & vbTab & vbTab & vbTab & vbTab & vbCrLf)
+        Next
+        Return tm.ToString
+    End Function
+
+    ' The requests the stand-in received so far.
+    Private Function received() As List(Of String)
+        SyncLock requests
+            Return requests.ToList
+        End SyncLock
+    End Function
+
+    ' Opens wf://ACCOUNT@127.0.0.1:PORT as a typed address is opened (userOpensFile), the "Remote
+    ' file" form answered with OK (translation memory server).
+    Private Sub openRemote(ByVal theAccount As String)
+        Dim url As String = "wf://" & theAccount & "@127.0.0.1:" & port
+        fx.Answer = Function(f)
+                        If Not TypeOf f Is busForm OrElse busFormDialogName <> "password" Then Return False
+                        DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()
+                        Return True
+                    End Function
+        fx.Run(Sub()
+                   closeBinaryFile()
+                   fileName(fileChannel, 0) = url
+                   fx.Main.userOpensFile(url)
+               End Sub)
+    End Sub
+
+    ' Presses a key in the main grid (DGV_KeyDown, the handler of the grid's shortcuts).
+    Private Sub pressKey(ByVal theKey As Keys)
+        fx.Run(Sub() fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(theKey)))
+    End Sub
+
+    ' Runs a private key handler of the main form (searchBox_KeyUp, gridEditBox_KeyUp ...).
+    Private Sub handler(ByVal theName As String, ByVal theKey As Keys)
+        fx.Run(Sub() GetType(Solnorix).GetMethod(theName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(fx.Main, New Object() {fx.Main, New KeyEventArgs(theKey)}))
+    End Sub
+
+    Private Function control(Of T As Control)(ByVal theName As String) As T
+        Return fx.Run(Function() DirectCast(GetType(Solnorix).GetProperty(theName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fx.Main), T))
+    End Function
+
+    ' The source texts of the grid rows.
+    Private Function gridSources() As List(Of String)
+        Return fx.Run(Function() fx.Grid.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells(gridSourceIdx).Value)).ToList)
+    End Function
+
+    <Fact>
+    Public Sub OpenedRemoteTmShowsEachUnitOnceWhilePagingToTheEnd()
+        openRemote("user")
+        Assert.Equal({"busForm: Remote file: password"}, fx.Messages)
+        Dim seen As New List(Of String)(gridSources())
+        Assert.Equal(source(1), seen(0))
+        For page As Integer = 1 To 40
+            If seen.Last = source(300) Then Exit For
+            pressKey(Keys.PageDown)
+            Dim rows = gridSources()
+            Assert.Equal(rows.Count, rows.Distinct.Count)
+            ' A page starts with the last row of the page before.
+            seen.AddRange(If(rows(0) = seen.Last, rows.Skip(1), rows))
+        Next
+        Assert.Equal(Enumerable.Range(1, 300).Select(Function(n) source(n)), seen)
+        Assert.Contains(received(), Function(r) r.EndsWith(" cmd=22&para=user"))
+    End Sub
+
+    <Fact>
+    Public Sub UnknownAccountGivesTheProgramsMessage()
+        openRemote("bob")
+        Assert.Contains(fx.Messages, Function(m) m.Contains("Account bob does not exist."))
+        Assert.Equal(0, fx.Run(Function() fx.Grid.RowCount))
+    End Sub
+
+    <Fact>
+    Public Sub ConcordanceFilterShowsTheServersMatchingUnits()
+        openRemote("user")
+        fx.Answer = Function(f)
+                        If Not TypeOf f Is busForm OrElse busFormDialogName <> "filter" Then Return False
+                        DirectCast(f.Controls.Find("TextBox1", True)(0), TextBox).Text = "number 29"
+                        f.BeginInvoke(New Action(Sub() DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()))
+                        Return True
+                    End Function
+        pressKey(Keys.Control Or Keys.L)
+        Assert.Equal(Enumerable.Range(290, 10).Select(Function(n) source(n)), gridSources())
+        Assert.Contains(received(), Function(r) r.EndsWith(" cmd=15&para=number 29"))
+    End Sub
+
+    <Fact>
+    Public Sub SearchFindsAUnitOnALaterPage()
+        openRemote("user")
+        fx.Run(Sub() control(Of TextBox)("searchBox").Text = "number 250")
+        handler("searchBox_KeyUp", Keys.Return)
+        Assert.Contains(received(), Function(r) r.Contains(" cmd=80&para=-id;") And r.EndsWith(";number 250"))
+        Assert.Equal(source(250), fx.RowText(fx.Run(Function() fnPtr(fileChannel, 0)))(gridSourceIdx))
+    End Sub
+
+    ''' <summary>A target cell saved (afterEditEntry, as the grid's edit box saves it): the old
+    ''' entry is deleted on the server (command 11) and the new one added (command 10), in the
+    ''' server's file.</summary>
+    <Fact>
+    Public Sub EditedTargetIsReplacedInTheServersFile()
+        openRemote("user")
+        fx.Run(Sub()
+                   fnPtr(fileChannel, 0) = 2
+                   thisEntry = fx.Grid.Rows(2).Tag.ToString
+                   lineStatusAndSplit(thisEntry, True)
+                   ' The target column: field 6 of a TXT TM line.
+                   fnPtr(fileChannel, 1) = 6
+                   editedCellText = "Phrase modifiée."
+                   afterEditEntry(True)
+               End Sub)
+        Dim onDisk As String = File.ReadAllText(tmPath)
+        Assert.Contains(vbTab & source(3) & vbTab & "fr-FR" & vbTab & "Phrase modifiée." & vbCrLf, onDisk)
+        Assert.DoesNotContain("Phrase numéro 003", onDisk)
+        Assert.Equal(301, onDisk.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries).Length)
+        Assert.Contains(received(), Function(r) r.Contains(" cmd=11&para=20240105~101500" & vbTab & "TT"))
+        Assert.Empty(fx.Messages.Skip(1))
+    End Sub
+
+    <Fact>
+    Public Sub SendCommandShowsTheServersReplyAndStatus()
+        openRemote("user")
+        Dim replyText As String = ""
+        Dim statusText As String = ""
+        fx.Answer = Function(f)
+                        If Not TypeOf f Is busForm OrElse busFormDialogName <> "wfserver" Then Return False
+                        DirectCast(f.Controls.Find("TextBox1", True)(0), TextBox).Text = "1"
+                        DirectCast(f.Controls.Find("Button3", True)(0), Button).PerformClick()
+                        replyText = f.Controls.Find("TextBox3", True)(0).Text
+                        statusText = f.Controls.Find("Label2", True)(0).Text
+                        Return True
+                    End Function
+        pressKey(Keys.Control Or Keys.Alt Or Keys.T)
+        Dim fileLength As Long = New FileInfo(tmPath).Length
+        Assert.StartsWith("1,2,0,0,", replyText)
+        ' The dialog shows each CR of the reply as a line break.
+        Assert.Contains("," & fileLength & vbCrLf & vbLf & "IsUnicode=2", replyText)
+        Assert.Contains("Command status (error code): 1.OK", statusText)
+    End Sub
+
+    <Fact>
+    Public Sub ClosingTheTabLogsOutOfTheServer()
+        openRemote("user")
+        Dim session As String = received().Last.Split(" "c)(0)
+        Dim before As Integer = received().Count
+        pressKey(Keys.Control Or Keys.W)
+        Assert.Contains(session & " cmd=25", received().Skip(before))
+    End Sub
+
+    <Fact>
+    Public Sub CloseAllLogsOutOfTheServer()
+        openRemote("user")
+        Dim session As String = received().Last.Split(" "c)(0)
+        Dim before As Integer = received().Count
+        Try
+            fx.Run(Sub() fx.Main.closeAll())
+            Assert.Contains(session & " cmd=25", received().Skip(before))
+        Finally
+            fx.Run(Sub()
+                       applicationIsClosing = False
+                       isQuit = False
+                       isEscape = False
+                   End Sub)
+        End Try
+    End Sub
+
+End Class
