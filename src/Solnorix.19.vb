@@ -58,6 +58,8 @@ Partial Public Class Solnorix
             ' A "://" in the file name marks a server-hosted file. The server builds the filtered
             ' lines, and a reply of 10 characters or fewer counts as no data.
             dataBlock = postCommandWFR(15, findConc(fileChannel))
+            ' The filter job (6) is done, as runFilterOnFile ends it for a local file.
+            theJob = 0
 
             If dataBlock.Length > 10 Then
 

@@ -159,6 +159,10 @@ Public Class RemoteTmTests
         pressKey(Keys.Control Or Keys.L)
         Assert.Equal(Enumerable.Range(290, 10).Select(Function(n) source(n)), gridSources())
         Assert.Contains(received(), Function(r) r.EndsWith(" cmd=15&para=number 29"))
+        ' F8 leaves the filter: the TM's units again.
+        pressKey(Keys.F8)
+        Assert.Equal(0, fx.Run(Function() FilterIsApplied(fileChannel)))
+        Assert.Contains(gridSources(), Function(t) Not t.Contains("number 29"))
     End Sub
 
     <Fact>
