@@ -315,7 +315,8 @@ disk111:
                         End If
                         flObject(fileChannel).bBlockPointer = totalFileLen - (ix - 1)
                     End If
-                    flObject(fileChannel).bNextBlockPointer = flObject(fileChannel).bBlockPointer + dataBlock.Length
+                    ' In file units, as on disk: UTF-8 counts bytes.
+                    flObject(fileChannel).bNextBlockPointer = flObject(fileChannel).bBlockPointer + dataBlock.Length + diffUTF16toUTF8(dataBlock)
                     ' As on disk, a block that reaches the file's end (its BOM aside) is the last one.
                     If flObject(fileChannel).bNextBlockPointer > flObject(fileChannel).bFileLenChars - 4 Then isLastBlock = True
                 Else

@@ -546,6 +546,11 @@ Partial Public Class Solnorix
                 doNotOpenFile()
                 Exit Sub
             Else
+                ' As a local file below, the remote file is shown from its start.
+                flObject(fileChannel).bBlockPointer = 0
+                fnPtr(fileChannel, 9) = 1
+                fnPtr(fileChannel, 2) = 1
+                fnPtr(fileChannel, 0) = 0
                 showBusForm("password")
                 ResultsGrid.Visible = True
                 setActiveControl(False)

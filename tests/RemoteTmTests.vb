@@ -122,8 +122,13 @@ Public Class RemoteTmTests
         Return fx.Run(Function() fx.Grid.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells(gridSourceIdx).Value)).ToList)
     End Function
 
-    <Fact>
-    Public Sub OpenedRemoteTmShowsEachUnitOnceWhilePagingToTheEnd()
+    ''' <summary>Paging (PageDown) through the remote TM, UTF-16 or UTF-8 (whose offsets are bytes):
+    ''' each unit is shown once, up to the last one.</summary>
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub OpenedRemoteTmShowsEachUnitOnceWhilePagingToTheEnd(ByVal utf8 As Boolean)
+        If utf8 Then File.WriteAllText(tmPath, txtTm(300), New UTF8Encoding(True))
         openRemote("user")
         Assert.Equal({"busForm: Remote file: password"}, fx.Messages)
         Dim seen As New List(Of String)(gridSources())
@@ -138,6 +143,9 @@ Public Class RemoteTmTests
         Next
         Assert.Equal(Enumerable.Range(1, 300).Select(Function(n) source(n)), seen)
         Assert.Contains(received(), Function(r) r.EndsWith(" cmd=22&para=user"))
+        ' Opened again from the last page, it is shown from its start.
+        openRemote("user")
+        Assert.Equal(source(1), gridSources()(0))
     End Sub
 
     <Fact>

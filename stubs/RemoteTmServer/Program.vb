@@ -8,7 +8,8 @@
 ' The account is the TM file's name without its extension (user.txt is account "user").
 ' Every request is a GET of "/?now=..&cmd=N[&para=..]" (or "&getstatus", "&getdata=N") with a
 ' "From:" header naming the session. Replies are plain text; an error is "[NN.text".
-' Offsets are in the file's units: characters for UTF-16, bytes for UTF-8 (BOM not counted).
+' Offsets are in the file's units: characters for UTF-16, bytes for UTF-8 (BOM not counted);
+' a page is the text from the offset, as read from disk (the program skips a first part line).
 ' Each request is written to the console, one line each.
 Imports System.Net
 
@@ -174,27 +175,31 @@ Module RemoteTmServer
             "IsUnicode=" & If(isUtf8, 4, 2) & vbCrLf & "TMFileFormat=" & If(isUtf8, "UTF8", "Unicode") & vbCrLf
     End Function
 
-    ' Command 26, "blockSize,offset": the lines from the one holding the offset, up to blockSize
-    ' units (one line at least), then CR and the position of the block's last unit.
+    ' Command 26, "blockSize,offset": the text from the offset, up to blockSize units, cut after its
+    ' last line break unless it reaches the end; then CR and the position of its last unit.
     Private Function page(ByVal para As String) As String
         Dim parts() As String = (para & ",").Split(","c)
-        Dim blockSize As Long = CLng(Val(parts(0)))
+        Dim blockSize As Integer = CInt(Val(parts(0)))
         Dim offset As Long = CLng(Val(parts(1)))
-        Dim lines = tmLines(readTm())
-        Dim pos As Long = 0
-        Dim start As Long = -1
-        Dim block As New StringBuilder
-        For Each line In lines
-            If start < 0 AndAlso pos + units(line) > offset Then start = pos
-            If start > -1 Then
-                If block.Length > 0 AndAlso units(block.ToString & line) > blockSize Then Exit For
-                block.Append(line)
-            End If
-            pos += units(line)
-        Next
-        If start < 0 Then Return ""
-        If Not block.ToString.EndsWith(vbLf) AndAlso Not block.ToString.EndsWith(vbCr) Then block.Append(lineBreak(lines))
-        Return block.ToString & vbCr & (start + units(block.ToString) - 1)
+        Dim text As String = readTm()
+        Dim data() As Byte = If(isUtf8, Encoding.UTF8.GetBytes(text), Encoding.Unicode.GetBytes(text))
+        Dim unitSize As Integer = If(isUtf8, 1, 2)
+        Dim total As Long = data.Length \ unitSize
+        Dim start As Long = Math.Max(0, Math.Min(offset, total))
+        ' A UTF-8 offset inside a character moves on to the next one.
+        Do While isUtf8 AndAlso start < total AndAlso (data(CInt(start)) And &HC0) = &H80
+            start += 1
+        Loop
+        Dim finish As Long = Math.Min(start + Math.Max(blockSize, 1), total)
+        If finish < total Then
+            For i As Long = finish - 1 To start Step -1
+                If data(CInt(i * unitSize)) = 10 AndAlso (unitSize = 1 OrElse data(CInt(i * unitSize + 1)) = 0) Then finish = i + 1 : Exit For
+            Next
+        End If
+        Dim block As String = If(isUtf8, Encoding.UTF8, Encoding.Unicode).GetString(data, CInt(start * unitSize), CInt((finish - start) * unitSize))
+        If block.Length = 0 Then Return ""
+        If Not block.EndsWith(vbLf) AndAlso Not block.EndsWith(vbCr) Then block &= lineBreak(tmLines(text))
+        Return block & vbCr & (start + units(block) - 1)
     End Function
 
     ' getdata=N: the next lines of the filter's result, up to N characters (one line at least);
