@@ -226,23 +226,24 @@ Public Class RemoteTmTests
         Assert.Contains("Command status (error code): 1.OK", statusText)
     End Sub
 
-    <Fact>
-    Public Sub ClosingTheTabLogsOutOfTheServer()
+    ' Opens the remote TM, runs closing and tells whether its session logged out (command 25).
+    Private Function logsOut(ByVal closing As Action) As Boolean
         openRemote("user")
         Dim session As String = received().Last.Split(" "c)(0)
         Dim before As Integer = received().Count
-        pressKey(Keys.Control Or Keys.W)
-        Assert.Contains(session & " cmd=25", received().Skip(before))
+        closing()
+        Return received().Skip(before).Contains(session & " cmd=25")
+    End Function
+
+    <Fact>
+    Public Sub ClosingTheTabLogsOutOfTheServer()
+        Assert.True(logsOut(Sub() pressKey(Keys.Control Or Keys.W)))
     End Sub
 
     <Fact>
     Public Sub CloseAllLogsOutOfTheServer()
-        openRemote("user")
-        Dim session As String = received().Last.Split(" "c)(0)
-        Dim before As Integer = received().Count
         Try
-            fx.Run(Sub() fx.Main.closeAll())
-            Assert.Contains(session & " cmd=25", received().Skip(before))
+            Assert.True(logsOut(Sub() fx.Run(Sub() fx.Main.closeAll())))
         Finally
             fx.Run(Sub()
                        applicationIsClosing = False
