@@ -380,12 +380,12 @@ NextLine:   Next
         If fnPtr(fileChannel, 2) < 1 Then fnPtr(fileChannel, 2) = 1
       End If
       ' A page starting past the block read (its block was extended by addOneBlock) is read from
-      ' its own start.
+      ' the line break before it (the first, part line of a block is not shown).
       If fnPtr(fileChannel, 2) > dataBlock.Length - 100 And Not isLastBlock And flObject(fileChannel).bBlockPointer + fnPtr(fileChannel, 2) < flObject(fileChannel).bFileLenChars Then
         Dim pageStart& = flObject(fileChannel).bBlockPointer + fnPtr(fileChannel, 2) - 2
         flObject(fileChannel).bBlockPointer = pageStart
         readBinaryText(flObject(fileChannel).bBlockPointer, True)
-        ' The block read may start earlier (a remote one starts at a line start).
+        ' The block read may start earlier (a remote read near the file's end is moved back).
         fnPtr(fileChannel, 2) = CInt(pageStart - flObject(fileChannel).bBlockPointer) + 1
       End If
       If fnPtr(fileChannel, 2) > dataBlock.Length - 100 Then fnPtr(fileChannel, 2) = 1
