@@ -289,11 +289,13 @@ Partial Public Module AppState
 
 End Module
 
-''' <summary>autoMode values that dgvVerifySelectedLineColumn and scrollPageOneLineDown test.</summary>
+''' <summary>autoMode values that dgvVerifySelectedLineColumn and scrollPageOneLineDown test: None is
+''' interactive editing; Simple and Mid are values no job sets, so every automatic pass (1 to 7, 99)
+''' keeps the row it moved to.</summary>
 Public Enum xlfAutoTextChars
     None = 0
-    Simple = 2
-    Mid = 3
+    Simple = -1
+    Mid = -3
 End Enum
 
 ''' <summary>Commands posted to a remote file through postCommandWFR.</summary>

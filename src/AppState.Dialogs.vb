@@ -591,6 +591,9 @@ Partial Public Module AppState
     ''' editor, that is the target segment of a document (CAT mode: read from the target browser
     ''' and put into the unit) or a grid cell (editedCellText into field fnPtr(fileChannel, 1));
     ''' otherwise thisEntry already holds the whole new entry. The caller redisplays the page.
+    ''' The automatic passes over a document have no browser: Commit all (autoMode 3) adds the
+    ''' unit to the TM, Pretranslation (autoMode 2) fills its empty target from the TM match at
+    ''' mtThreshold, or with the source when catCopySource is ticked.
     ''' </summary>
     Public Sub afterEditEntry(ByVal fromEditor As Boolean)
         Dim targetColumn As Integer
@@ -600,8 +603,24 @@ Partial Public Module AppState
         If fromEditor Then
             If fnPtr(fileChannel, 3) = 5 Then
                 ' Document mode: only a segment opened in the browsers has a target to save.
-                If docSourceXLIFF.Length < 1 Or Not Solnorix.WebBrowserTarget.Visible Then Exit Sub
-                targetSegmentInnerHTML = catTool.getBrowserSegmentInnerHTML(Solnorix.WebBrowserTarget)
+                If docSourceXLIFF.Length < 1 Then Exit Sub
+                If autoMode = 3 Then
+                    commitUnitToTM()
+                    Exit Sub
+                ElseIf autoMode = 2 Then
+                    If wIntVal(wMid(tmTUs(0), 4, 3)) >= mtThreshold Then
+                        targetSegmentInnerHTML = Solnorix.makeTargetSegment(tmTUs(0))
+                    ElseIf catCopySource Then
+                        targetSegmentInnerHTML = docSourceXLIFF
+                    Else
+                        Exit Sub
+                    End If
+                    If targetSegmentInnerHTML.Length < 1 Then Exit Sub
+                ElseIf Solnorix.WebBrowserTarget.Visible Then
+                    targetSegmentInnerHTML = catTool.getBrowserSegmentInnerHTML(Solnorix.WebBrowserTarget)
+                Else
+                    Exit Sub
+                End If
                 newTargetAsSeenInBrowser = untagHTMLtoXLIFF(targetSegmentInnerHTML, 0)
                 insertTargetIntoThisEntry()
                 ' The target column moves right by one when the number column is shown.
@@ -616,6 +635,40 @@ Partial Public Module AppState
         End If
         If thisEntry = thisEntryBeforeEdit And Not fromEditor Then Exit Sub
         updateLineInBlockAndDisk()
+    End Sub
+
+    ''' <summary>
+    ''' Adds the current unit of the document (source and translation with the TM's {n} tags, as
+    ''' CATLoad made them) at the end of the CAT TM, unless it has no translation or the TM holds
+    ''' it already (the best match, tmTUs(0), is 100% with the same target).
+    ''' </summary>
+    Private Sub commitUnitToTM()
+        Dim savedChannel As Integer = fileChannel
+        Dim savedBlock As String = dataBlock
+        Dim savedEntry As String = thisEntry
+        Dim endPtr As Long
+        Dim lastChar As String = ""
+        Dim newEntry As String
+        If docTargetWFC.Trim(allWhite).Length < 1 Then Exit Sub
+        If wIntVal(wMid(tmTUs(0), 4, 3)) = 100 Then
+            ' makeTargetSegment splits the TM entry of the match into zh.
+            Solnorix.makeTargetSegment(tmTUs(0))
+            If zh.Length > 6 AndAlso zh(6) = docTargetWFC Then Exit Sub
+        End If
+        fileChannel = mtFnnb
+        If flObject(fileChannel).bStatus < 1 Then openBinaryFile(False)
+        RefreshLenOfFile()
+        ' File offsets leave out the BOM (counted in characters in a UTF-16 file).
+        endPtr = flObject(fileChannel).bFileLenChars - If(flObject(fileChannel).bUnicode Mod 2 = 0, flObject(fileChannel).bBomSize \ 2, flObject(fileChannel).bBomSize)
+        newEntry = Solnorix.createNewEntry(fileUserInitials, docSourceWFCTags, docTargetWFC)
+        ' A TM whose last line has no line end (a new TM is its header alone) gets one first.
+        readBinaryTextRaw(endPtr - 1, 1, lastChar)
+        If lastChar <> w10 Then newEntry = fileEOL(fileChannel) & newEntry
+        Solnorix.insertLineAtPointer(newEntry, endPtr)
+        RefreshLenOfFile()
+        fileChannel = savedChannel
+        dataBlock = savedBlock
+        thisEntry = savedEntry
     End Sub
 
     ''' <summary>

@@ -1329,6 +1329,7 @@ Partial Public Class Solnorix
         Me.WebSrcWYSIWYG.ScriptErrorsSuppressed = True
         Me.WebSrcWYSIWYG.Size = New System.Drawing.Size(444, 36)
         Me.WebSrcWYSIWYG.TabIndex = 232
+        Me.WebSrcWYSIWYG.Visible = False
         Me.WebSrcWYSIWYG.WebBrowserShortcutsEnabled = False
         '
         'WebTrgWYSIWYG
@@ -1343,6 +1344,7 @@ Partial Public Class Solnorix
         Me.WebTrgWYSIWYG.ScriptErrorsSuppressed = True
         Me.WebTrgWYSIWYG.Size = New System.Drawing.Size(444, 36)
         Me.WebTrgWYSIWYG.TabIndex = 233
+        Me.WebTrgWYSIWYG.Visible = False
         Me.WebTrgWYSIWYG.WebBrowserShortcutsEnabled = False
         '
         'Solnorix

@@ -64,7 +64,8 @@ Partial Public Class Solnorix
                 theFoundPosition = 1
             End If
 
-            If Not autoMode = 6 And Not autoMode = 1 Then
+            ' Translate to fuzzy (1) loads the row it starts on, so that row is tried too.
+            If Not autoMode = 6 Then
                 enterCellEdit()
             Else
                 If theFoundPosition = 0 And Not autoMode = 1 Then scrollToStart()
@@ -156,7 +157,8 @@ Partial Public Class Solnorix
                 fnPtr(fileChannel, 9) = linePtr(fnPtr(fileChannel, 0), 1)  ' back to the top of the segment
                 scrollSmallDown()
             End If
-            If autoMode = 4 Or autoMode = 2 Or autoMode = 3 Or autoMode = 1 Then
+            ' Translate to fuzzy tries the loaded row before it moves down, so its first pass stays.
+            If autoMode = 4 Or autoMode = 2 Or autoMode = 3 Or (autoMode = 1 And sleepCounter > 0) Then
                 processSpecialKeys(40, True, False, False)                          ' 40 = arrow down
                 ' No movement alone ends the loop only when the status says end of file or
                 ' fileLastTU is 2. Otherwise the next pass tries again.
@@ -211,20 +213,7 @@ Partial Public Class Solnorix
                         setDGVcellValue(fnPtr(fileChannel, 0), theFoundPosition, newTargetAsSeenInBrowser)
                         updateLineInBlockAndDisk()
                     End If
-                    suspendDisplay = True
-                    blockEvents = True
-                    vbBusy = True
-                    theFoundPosition = busformReturn
-
-                    scrollSmallDown()
-                    blockEvents = False
-                    vbBusy = False
-                    If statusPrefix.IndexOf("End of file!  ") = -1 And fileLastTU = 0 Then
-                        enterCellEdit()                                          ' enter edit mode for normal commit all or pre-translate.
-                        busformReturn = theFoundPosition
-                    Else
-                        Exit Do
-                    End If
+                    ' The next pass moves down to the next row and loads it.
                 End If
             End If
             suspendDisplay = False
