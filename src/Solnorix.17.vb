@@ -64,6 +64,9 @@ Partial Public Class Solnorix
                             ' counting pass.
                             WfMessageBox("Approximately " & String.Format("{0:#,##0}", fnPtr(fileChannel, 7)) & r, 0, "+Tools")
                         End If
+                    Else
+                        ' In a document, F5 is "Analyze document" of the menu.
+                        analyseOneFile()
                     End If
                     e.SuppressKeyPress = True
                     GoTo doneKeydown

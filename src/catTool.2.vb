@@ -403,13 +403,13 @@ Partial Public Module catTool
     ' Numbers are compared by digits only, so "1,000.50" and "1000.50" both become "100050".
     anodizeSegmentPlaceables(sourceSeg)
     anodizeSegmentPlaceables(targetSeg)
+    ' The segments swap on each pass: the numbers of the target are looked for in the source,
+    ' then those of the source in the target.
     For k = 1 To 2
-      If k = 1 Then
-        lowerCapCheck = targetSeg
-        targetSeg = sourceSeg
-        sourceSeg = lowerCapCheck
-        targetSeg = " " & targetSeg & " "
-      End If
+      lowerCapCheck = targetSeg
+      targetSeg = sourceSeg
+      sourceSeg = lowerCapCheck
+      targetSeg = " " & targetSeg & " "
       zh = sourceSeg.Split(" "c)
       For i = 0 To zh.Length - 1
         j = 0
@@ -424,9 +424,9 @@ Partial Public Module catTool
         End If
       Next i
     Next k
-    ' qaReportedPlaceables starts as a single space, so a trimmed length above 1 means something
-    ' was reported.
-    If qaReportedPlaceables.Trim.Length > 1 Then
+    ' qaReportedPlaceables starts as a single space, so any trimmed length means something was
+    ' reported.
+    If qaReportedPlaceables.Trim.Length > 0 Then
       lowerCapCheck = "Untranslatable " & qaReportedPlaceables
       If warnIfBad Then
         If qaTotalWarnings.IndexOf(lowerCapCheck) = -1 Then qaTotalWarnings &= lowerCapCheck & w1310

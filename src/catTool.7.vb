@@ -505,6 +505,9 @@ itsatape:
             ' Autoresize
             QAform.BackColor = locColor
             locW.AutoResizeRows()
+            ' The report takes its stored place and size, fitted to its rows (the form was shown
+            ' before its title named it a report, so Shown placed it as the post-it).
+            QAform.qaFormPosition()
             If currentTheme = 1 Then
                 locW.Columns(0).DefaultCellStyle.ForeColor = Color.LightBlue
             Else
