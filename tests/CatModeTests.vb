@@ -14,7 +14,7 @@ Public Class CatModeTests
 
     Private ReadOnly fx As ProgramFixture
     Private ReadOnly docDir As String = Path.Combine(Path.GetTempPath(), "PlusTools-cat-" & Guid.NewGuid.ToString("N"))
-    Private ReadOnly keep As (fuzzy As Integer, mt As Integer, copySource As Boolean, withMT As Boolean)
+    Private ReadOnly keep As (fuzzy As Integer, mt As Integer, copySource As Boolean, withMT As Boolean, sourceLang As String, targetLang As String)
 
     Private Shared ReadOnly Paragraphs As String() = {
         "<w:r><w:t>The cat sleeps on the mat.</w:t></w:r>",
@@ -37,7 +37,7 @@ Public Class CatModeTests
         Me.fx = fx
         fx.Messages.Clear()
         Directory.CreateDirectory(docDir)
-        keep = (autoFuzzyThreshold, mtThreshold, catCopySource, catPretranslateToolWithMT)
+        keep = (autoFuzzyThreshold, mtThreshold, catCopySource, catPretranslateToolWithMT, userSourceLang, userTargetLang)
     End Sub
 
     ''' <summary>Closes the open segment, the document, the TM and the report windows.</summary>
@@ -64,6 +64,9 @@ Public Class CatModeTests
                    mtThreshold = keep.mt
                    catCopySource = keep.copySource
                    catPretranslateToolWithMT = keep.withMT
+                   ' The languages chosen when the document opened.
+                   userSourceLang = keep.sourceLang
+                   userTargetLang = keep.targetLang
                End Sub)
         For Each f In Directory.GetFiles(fx.AppDir).Where(Function(p) p.Contains("MinimalTM_en-fr.") Or p.EndsWith(".ptxlf"))
             File.Delete(f)
