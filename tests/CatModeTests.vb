@@ -118,15 +118,20 @@ Public Class CatModeTests
                         If TypeOf f Is WfDialog Then fx.Reply(f, 1) : Return True
                         Return False
                     End Function
-        fx.Run(Sub()
-                   closeBinaryFile()
-                   fileName(fileChannel, 0) = docPath
-                   fx.Main.userOpensFile(docPath)
-               End Sub)
-        Assert.Equal(6, fx.Run(Function() fx.Grid.RowCount))
+        openAsUser(docPath, 6)
         fx.Messages.Clear()
         Return docPath
     End Function
+
+    ''' <summary>Opens a file as the browse icon does (userOpensFile); theRows units show.</summary>
+    Private Sub openAsUser(ByVal thePath As String, ByVal theRows As Integer)
+        fx.Run(Sub()
+                   closeBinaryFile()
+                   fileName(fileChannel, 0) = thePath
+                   fx.Main.userOpensFile(thePath)
+               End Sub)
+        Assert.Equal(theRows, fx.Run(Function() fx.Grid.RowCount))
+    End Sub
 
     ' A pass that never ends fails the test instead of holding the run.
     Private Sub runOrFail(ByVal action As Action)
@@ -244,12 +249,7 @@ Public Class CatModeTests
             "</body>" & vbCrLf & "</file>" & vbCrLf & "</xliff>" & vbCrLf, New UTF8Encoding(False))
         seedTM()
         fx.Answer = AddressOf answerOK
-        fx.Run(Sub()
-                   closeBinaryFile()
-                   fileName(fileChannel, 0) = xlf
-                   fx.Main.userOpensFile(xlf)
-               End Sub)
-        Assert.Equal(4, fx.Run(Function() fx.Grid.RowCount))
+        openAsUser(xlf, 4)
         menu("Translate to fuzzy", Function(f)
                                        If Not TypeOf f Is WfDialog Then Return False
                                        If msgBoxText = "Fuzzy threshold" Then f.Controls.Find("TextBox1", True)(0).Text = "70"
