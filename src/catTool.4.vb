@@ -668,10 +668,11 @@ Partial Public Module catTool
             End If
 
             If valueok > 1 And valueok < AppState.thisTMindex(idxL).Length - 2 Then
-                ' The value read from the next two characters is split in two. The high byte is
+                ' The code of the third character after the w01 marker (the last of the entry,
+                ' so the last entry of the index has no more) is split in two. The high byte is
                 ' compared with catSignatureLength and the low byte with catSegLength, so 2565
                 ' gives 10 and 5.
-                ptrIdxTemp = AppState.wAscW(AppState.thisTMindex(idxL).Substring(valueok + 2, 2))
+                ptrIdxTemp = AppState.wAscW(AppState.thisTMindex(idxL).Substring(valueok + 2, 1))
                 Seg2CopProp = ptrIdxTemp \ 256
                 If AppState.catSignatureLength < 8 Then
                     ' A signature under 8 characters allows a length gap of 2, a longer one a gap

@@ -24,14 +24,13 @@ Public Class CatModeTests
         "<w:r><w:t xml:space=""preserve"">Read the </w:t></w:r><w:r><w:rPr><w:b/></w:rPr><w:t>manual</w:t></w:r><w:r><w:t xml:space=""preserve""> first.</w:t></w:r>",
         "<w:r><w:t>This sentence has no match at all.</w:t></w:r>"}
 
-    ' The TM: two exact matches, one fuzzy (92%) and "Press 5 buttons now." with a 6 in its target.
-    ' The TM lookup does not reach the last entry of a TM, so one more entry closes it.
+    ' The TM: two exact matches, one fuzzy (92%) and, as its last entry, "Press 5 buttons now." with
+    ' a 6 in its target.
     Private Shared ReadOnly TmPairs As String()() = {
         ({"The cat sleeps on the mat.", "Le chat dort sur le tapis."}),
         ({"Open the door slowly.", "Ouvrez la porte lentement."}),
         ({"Close the red windows carefully.", "Fermez les fenetres rouges avec soin."}),
-        ({"Press 5 buttons now.", "Appuyez sur 6 boutons maintenant."}),
-        ({"Good night.", "Bonne nuit."})}
+        ({"Press 5 buttons now.", "Appuyez sur 6 boutons maintenant."})}
 
     Public Sub New(fx As ProgramFixture)
         Me.fx = fx
