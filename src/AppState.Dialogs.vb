@@ -590,14 +590,15 @@ Partial Public Module AppState
     ''' Saves an edited entry into the block and the file. fromEditor: the edit comes from an
     ''' editor, that is the target segment of a document (CAT mode: read from the target browser
     ''' and put into the unit) or a grid cell (editedCellText into field fnPtr(fileChannel, 1));
-    ''' otherwise thisEntry already holds the whole new entry. The caller redisplays the page.
+    ''' otherwise thisEntry already holds the whole new entry, and thisEntryBeforeEdit (set by the
+    ''' caller) the one it replaces. The caller redisplays the page.
     ''' </summary>
     Public Sub afterEditEntry(ByVal fromEditor As Boolean)
         Dim targetColumn As Integer
         If flObject(fileChannel).bStatus = 0 Then Exit Sub
         If thisEntry Is Nothing Then thisEntry = ""
-        thisEntryBeforeEdit = thisEntry
         If fromEditor Then
+            thisEntryBeforeEdit = thisEntry
             If fnPtr(fileChannel, 3) = 5 Then
                 ' Document mode: only a segment opened in the browsers has a target to save.
                 If docSourceXLIFF.Length < 1 Or Not Solnorix.WebBrowserTarget.Visible Then Exit Sub
@@ -616,6 +617,8 @@ Partial Public Module AppState
         End If
         If thisEntry = thisEntryBeforeEdit And Not fromEditor Then Exit Sub
         updateLineInBlockAndDisk()
+        ' The page of a TM or glossary, held while the cell was edited, is shown again by the caller.
+        If fnPtr(fileChannel, 3) <> 5 Then suspendDisplay = False
     End Sub
 
     ''' <summary>

@@ -84,7 +84,8 @@ Partial Public Class Solnorix
                 suspendDisplay = True
                 modelessFormRunning = 1
 
-                trimWhiteSpaces(thisEntry, "", 0)
+                ' A TM or glossary line keeps its trailing empty fields: only its line end is cut.
+                If fnPtr(fileChannel, 3) = 5 Then trimWhiteSpaces(thisEntry, "", 0) Else thisEntry = thisEntry.TrimEnd(ChrW(13), ChrW(10))
                 fnPtr(fileChannel, 9) = linePtr(fnPtr(fileChannel, 0), 1)
 
                 'here, save the source entry
@@ -591,7 +592,7 @@ Partial Public Class Solnorix
             If goGetOneTU() = True Then
                 thisPointerBeforeEdit = linePtr(fnPtr(fileChannel, 0), 0)
 
-                trimWhiteSpaces(thisEntry, "", 0)
+                thisEntry = thisEntry.TrimEnd(ChrW(13), ChrW(10))
                 thisEntryBeforeEdit = thisEntry
 
                 ' The edit area is sized to 80% of the grid width and of the maximum grid height.
