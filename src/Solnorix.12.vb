@@ -516,10 +516,10 @@ Partial Public Class Solnorix
 		ResultsGrid.Rows.Add(tuFields)
 		If fnPtr(fileChannel, 4) = 1 Then
 			ResultsGrid.AutoSizeRowsMode = DataGridViewAutoSizeRowsMode.AllCells
+			ResultsGrid.AutoResizeRows()
 		Else
 			ResultsGrid.AutoSizeRowsMode = DataGridViewAutoSizeRowsMode.None
 		End If
-		ResultsGrid.AutoResizeRows()
 		dgvRowCount = ResultsGrid.Rows.Count
 		If dgvRowCount >= 2 Then
 			Dim k As Integer = dgvRowCount - 1

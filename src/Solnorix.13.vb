@@ -207,13 +207,14 @@ NextLine:   Next
     'a Filter typically has many TUs and overshoots the buffer in the environment so it does not
     'work well on large files. For that reason allow 2000000 characters only
     If dataBlock.Length > 2000000 Then Exit Sub
-    fnPtr(fileChannel, 9) = dataBlock.Length
     ' Keep dataBlock only up to the end of its last complete entry, so the next read starts on an
     ' entry boundary.
     Dim ptr2EndOfOneEntry% = dataBlock.LastIndexOf(endEntryTag) + 1
     If ptr2EndOfOneEntry > 0 And ptr2EndOfOneEntry + endEntryTag.Length < dataBlock.Length - 1 Then
       dataBlock = wMid(dataBlock, 1, ptr2EndOfOneEntry + endEntryTag.Length)
     End If
+    ' The entry cut by the block end is read again from its start, once the next block is added.
+    fnPtr(fileChannel, 9) = dataBlock.Length
     ' utf8Delta is applied once to this offset and then cleared.
     Dim fileOffset& = flObject(fileChannel).bBlockPointer + dataBlock.Length + utf8Delta
     utf8Delta = 0
@@ -221,7 +222,7 @@ NextLine:   Next
     Dim savedDataBlock$ = dataBlock
     If fileName(fileChannel, 0).IndexOf("://") > -1 Then ResultsGrid.Refresh()
     readBinaryText(fileOffset, True)
-    flObject(fileChannel).bBlockPointer = ptr2EndOfOneEntry
+    ' dataBlock still starts at bBlockPointer, the kept part coming first.
     dataBlock = savedDataBlock & dataBlock
   End Sub
   ''' <summary>

@@ -595,7 +595,8 @@ done:
                     fnPtr(fileChannel, 1) < ResultsGrid.ColumnCount Then
                     'this will never select a hidden cell
                     If ResultsGrid.Columns(fnPtr(fileChannel, 1)).Visible Then
-                        ResultsGrid.Rows(fnPtr(fileChannel, 0)).Cells(fnPtr(fileChannel, 1)).Selected = True
+                        ' The cell becomes the grid's current cell, which the key and mouse handlers read back.
+                        ResultsGrid.CurrentCell = ResultsGrid.Rows(fnPtr(fileChannel, 0)).Cells(fnPtr(fileChannel, 1))
                     End If
                 End If
 
