@@ -139,8 +139,8 @@ Partial Public Module AppState
     ''' (same BOM), and opens it for writing. The kind of output is given by newExt:
     ''' ".tmp": a work copy beside the source (folder, name, theExt, ".tmp", e.g. "big.tmx.tmp"),
     ''' which processFile renames to the source once done (the source becomes ".bak");
-    ''' ".clip": the +Tools clipboard, applicationDir &amp; "clipboard.tmp" plus theExt (the source
-    ''' extension; for a custom export ".csv" or ".txt"), e.g. "clipboard.tmp.tmx";
+    ''' ".clip": the +Tools clipboard, applicationDir &amp; "Clipboard.tmp", which Paste reads; a custom
+    ''' export (job 12) goes to "clipboard.tmp" plus theExt (the source extension, or ".csv" or ".txt");
     ''' any other extension: the converted file beside the source with that extension, e.g. ".TMX";
     ''' an existing file is overwritten only when the user agrees.
     ''' Returns False when the file cannot be created or the user cancels.
@@ -157,11 +157,15 @@ Partial Public Module AppState
             Case ".tmp"
                 thePath = fileName(srcChannel, 2) & fileName(srcChannel, 3) & theExt & ".tmp"
             Case ".clip"
-                ' The export has no source extension: it is a table, comma- or tab-separated.
-                If theExt.Length < 2 Then
-                    If theJob = 12 And exportCSV Then theExt = ".csv" Else theExt = ".txt"
+                ' The copied lines (job 5) are the file that Paste (appendTM) reads.
+                thePath = applicationDir & "Clipboard.tmp"
+                If theJob = 12 Then
+                    ' The export has no source extension: it is a table, comma- or tab-separated.
+                    If theExt.Length < 2 Then
+                        If exportCSV Then theExt = ".csv" Else theExt = ".txt"
+                    End If
+                    thePath = applicationDir & "clipboard.tmp" & theExt
                 End If
-                thePath = applicationDir & "clipboard.tmp" & theExt
             Case Else
                 thePath = fileName(srcChannel, 2) & fileName(srcChannel, 3) & newExt
                 If thePath.Equals(fileName(srcChannel, 0), StringComparison.OrdinalIgnoreCase) Then

@@ -229,6 +229,11 @@ Partial Public Class Solnorix
                     readBinaryTextRaw(filterPtr, 1024, fileExt)
                     ptr0 = fileExt.IndexOf("</body>") + 1
                     If (ptr0 > 0) Then strPtr = filterPtr + ptr0 - 1 + diffUTF16toUTF8(fileExt)
+                Else
+                    ' A TXT file that ends with its line end gets the entries from there: the line end that
+                    ' the first entry brings replaces it, so no empty line comes between.
+                    readBinaryTextRaw(strPtr - 1, 1, fileExt)
+                    If (fileExt = w10) Then strPtr -= fileEOL(fileChannel).Length
                 End If
                 ''''''''''''''''''
                 writeBuilder(9) = True
@@ -530,7 +535,8 @@ Partial Public Class Solnorix
                                 fnPtr(fileChannel, 7) += 1 ' this filtered line is confirmed to export
                             End If
                         Case 5
-                            strBuild1.Append(thisEntry & w1310) ' each line is a complete TU in any mode
+                            ' The w03 left by the filter's marker is not part of the TU.
+                            strBuild1.Append(thisEntry.Replace(w03, "") & w1310) ' each line is a complete TU in any mode
                             needToWrite9 = True
                             processedLineCnt = processedLineCnt + 1
                         Case 6
