@@ -206,10 +206,12 @@ Partial Public Class Solnorix
                         Exit Sub
                     End If
                 End If
-                fileDetails(2) = tuFields(0)
+                ' A TMX unit gives the date (0) and the user (1); a TBX entry gives terms there (0 source, 1
+                ' target), and no date or user.
+                If fnPtr(fileChannel, 3) = 3 Then fileDetails(2) = tuFields(0) Else fileDetails(2) = ""
 
                 ' A blank tuFields(1) falls back to the user's initials.
-                If tuFields(1).Trim.Length > 0 Then
+                If fnPtr(fileChannel, 3) = 3 AndAlso tuFields(1).Trim.Length > 0 Then
                     fileName(fileChannel, 5) = tuFields(1)
                 Else
                     fileName(fileChannel, 5) = fileUserInitials
