@@ -1,0 +1,279 @@
+Imports System.Text
+Imports System.Windows.Forms
+
+''' <summary>The jobs of the main grid run as a user runs them, through the handlers the keys and
+''' clicks reach: editing a cell of a UTF-16 TXT TM (click, Enter, text, Enter), browsing a
+''' 20,000-entry TM one line at a time (Down/Up), copying filtered lines and pasting them into
+''' another TM (Ctrl+C, Ctrl+V), converting a TBX to TXT (Ctrl+Alt+T). Files are checked on disk.</summary>
+<Collection("Program")>
+Public Class GridJobsTests
+    Private ReadOnly fx As ProgramFixture
+    Private Shared ReadOnly T As String = ChrW(9)
+    Private Shared ReadOnly CrLf As String = ChrW(13) & ChrW(10)
+    Private Const TmHeader As String = "%20240105~101500" & vbTab & "%AB" & vbTab & "%S=0000000000" & vbTab & "%en-US" & vbTab & "%L=0000000000" & vbTab & "%fr-FR" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM"
+    Private Shared ReadOnly pairs As String()() = {
+        New String() {"The cat sleeps.", "Le chat dort."},
+        New String() {"Two cats run.", "Deux chats."},
+        New String() {"Good night.", "Bonne nuit."},
+        New String() {"Open the door.", "Ouvrez la porte."},
+        New String() {"Thank you.", "Merci."}}
+
+    Public Sub New(fx As ProgramFixture)
+        Me.fx = fx
+        fx.Messages.Clear()
+    End Sub
+
+    ' ---- helpers ----
+
+    ' A TXT TM line of 12 fields: stamp, user, usage, languages and texts, five empty attributes.
+    Private Shared Function tmLine(ByVal user As String, ByVal src As String, ByVal trg As String) As String
+        Return String.Join(T, "20240105~101500", user, "0", "en-US", src, "fr-FR", trg, "", "", "", "", "")
+    End Function
+
+    Private Shared Function tmText(ByVal user As String, ByVal units As IEnumerable(Of String())) As String
+        Return TmHeader & CrLf & String.Concat(units.Select(Function(u) tmLine(user, u(0), u(1)) & CrLf))
+    End Function
+
+    ' The lines of a UTF-16 file, the header first.
+    Private Shared Function fileLines(ByVal thePath As String) As String()
+        Return File.ReadAllText(thePath, Encoding.Unicode).TrimEnd(ChrW(13), ChrW(10)).Split({CrLf}, StringSplitOptions.None)
+    End Function
+
+    ''' <summary>A temp folder for one test; every tab is closed, the filter dropped and the
+    ''' folder deleted afterwards.</summary>
+    Private Sub inTempDir(ByVal test As Action(Of String))
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "PlusTools-grid-" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(dir)
+        Try
+            test(dir)
+        Finally
+            fx.Run(Sub()
+                       For i As Integer = 0 To 4
+                           fileChannel = i
+                           FilterIsApplied(i) = 0
+                           typeOfFilter(i) = 0
+                           closeBinaryFile()
+                           fileName(i, 0) = ""
+                       Next
+                       fileChannel = 0
+                       singleBlock = ""
+                       singleBlockPtr = ""
+                       dataBlock = ""
+                       countReorganizeTabs()
+                   End Sub)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    ''' <summary>Opens theFile in the current tab as the browse icon does; the languages of a
+    ''' TBX are confirmed with OK.</summary>
+    Private Sub openAsUser(ByVal theFile As String)
+        fx.Answer = Function(f)
+                        If Not TypeOf f Is busForm OrElse busFormDialogName <> "languagesTMX" Then Return False
+                        DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()
+                        Return True
+                    End Function
+        fx.Run(Sub()
+                   closeBinaryFile()
+                   fileName(fileChannel, 0) = theFile
+                   flObject(fileChannel).bSourceLang = ""
+                   flObject(fileChannel).bTargetLang = ""
+                   fx.Main.userOpensFile(theFile)
+               End Sub)
+        fx.Messages.Clear()
+    End Sub
+
+    ' A private handler of the main form, called as its event calls it.
+    Private Sub handler(ByVal theName As String, ByVal sender As Object, ByVal e As EventArgs)
+        GetType(Solnorix).GetMethod(theName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(fx.Main, {sender, e})
+    End Sub
+
+    ' A key pressed and released in the grid: DGV_KeyDown, then DGV_KeyUp. The target web editor,
+    ' which the designer leaves visible and which takes every key but Ctrl+S, is hidden first.
+    ' (released elsewhere when keyUp is False).
+    Private Sub gridKey(ByVal theKey As Keys, Optional ByVal keyUp As Boolean = True)
+        DirectCast(GetType(Solnorix).GetProperty("WebBrowserTarget", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fx.Main), Control).Visible = False
+        fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(theKey))
+        If keyUp Then handler("DGV_KeyUp", fx.Grid, New KeyEventArgs(theKey))
+    End Sub
+
+    ' A click on a grid cell: the cell becomes current and DGV_MouseUp reads it.
+    Private Sub clickCell(ByVal row As Integer, ByVal col As Integer)
+        fx.Grid.CurrentCell = fx.Grid.Rows(row).Cells(col)
+        handler("DGV_MouseUp", fx.Grid, New MouseEventArgs(MouseButtons.Left, 1, 10, 10, 0))
+    End Sub
+
+    ''' <summary>Click on a target cell, Enter, the new text, Enter (the cell edit box).</summary>
+    Private Sub editCell(ByVal row As Integer, ByVal newText As String)
+        fx.Run(Sub()
+                   clickCell(row, tuTargetIdx)
+                   gridKey(Keys.Enter, False)
+                   Dim box As TextBox = DirectCast(GetType(Solnorix).GetProperty("gridEditBox", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fx.Main), TextBox)
+                   Assert.True(box.Visible)
+                   ' The key-up of the Enter that opened the box reaches the box first.
+                   handler("gridEditBox_KeyUp", box, New KeyEventArgs(Keys.Enter))
+                   box.Text = newText
+                   handler("gridEditBox_KeyDown", box, New KeyEventArgs(Keys.Enter))
+                   handler("gridEditBox_KeyUp", box, New KeyEventArgs(Keys.Enter))
+                   Assert.False(box.Visible)
+               End Sub)
+    End Sub
+
+    Private Function gridTargets() As String()
+        Return fx.Run(Function() fx.Grid.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells(tuTargetIdx).Value)).ToArray)
+    End Function
+
+    ' Answers the WfDialogs of a job by their title and text: 1 OK, 6 Yes, 7 No, 0 cancel.
+    Private Sub answer(ByVal reply As Func(Of String, Integer))
+        fx.Answer = Function(f)
+                        If Not TypeOf f Is WfDialog Then Return False
+                        Dim r As Integer = reply(msgBoxTitle & ": " & msgBoxText)
+                        If r > 0 Then fx.Reply(f, r) : Return True
+                        Return False
+                    End Function
+    End Sub
+
+    ' ---- edit, insert, delete ----
+
+    ''' <summary>Editing a target cell of a UTF-16 TM: the line is replaced whole on disk (all 12
+    ''' fields, one line), the grid shows the new text, and so does the file opened again; a
+    ''' longer and a shorter text both.</summary>
+    <Fact>
+    Public Sub EditedCellReplacesItsLineWhole()
+        inTempDir(Sub(dir)
+                      Dim tm As String = Path.Combine(dir, "tm.txt")
+                      File.WriteAllText(tm, tmText("AB", pairs), Encoding.Unicode)
+                      openAsUser(tm)
+                      editCell(1, "Deux chats courent.")
+                      editCell(3, "Porte.")
+                      Assert.Empty(fx.Messages)
+                      Assert.Equal({"Le chat dort.", "Deux chats courent.", "Bonne nuit.", "Porte.", "Merci."}, gridTargets())
+
+                      ' The old lines are blanked (spaces), the new ones have all their fields.
+                      Dim units = fileLines(tm).Skip(1).Where(Function(l) l.Trim.Length > 0).ToArray
+                      Assert.Equal({tmLine("AB", "The cat sleeps.", "Le chat dort."), tmLine("AB", "Two cats run.", "Deux chats courent."), tmLine("AB", "Good night.", "Bonne nuit."),
+                                    tmLine("AB", "Open the door.", "Porte."), tmLine("AB", "Thank you.", "Merci.")}, units)
+
+                      openAsUser(tm)
+                      Assert.Equal({"Le chat dort.", "Deux chats courent.", "Bonne nuit.", "Porte.", "Merci."}, gridTargets())
+                  End Sub)
+    End Sub
+
+    ' ---- browse ----
+
+    ''' <summary>Down on the last visible row of a 20,000-entry TM moves the page one line, the
+    ''' rows keep their height and text, and Down walks on line by line across the ends of the
+    ''' blocks read from the file (the first at about line 1,900); Up walks back to the first line.</summary>
+    <Fact>
+    Public Sub DownAndUpWalkALargeFileLineByLine()
+        inTempDir(Sub(dir)
+                      Dim tm As String = Path.Combine(dir, "big.txt")
+                      File.WriteAllText(tm, tmText("AB", Enumerable.Range(1, 20000).Select(Function(i) New String() {"Source sentence number " & i & ".", "Phrase cible numero " & i & "."})), Encoding.Unicode)
+                      openAsUser(tm)
+                      Const steps As Integer = 4000
+                      Dim failure As String = fx.Run(Function()
+                                                         clickCell(0, tuSourceIdx)
+                                                         Dim rowHeight As Integer = fx.Grid.Rows(0).Height
+                                                         For i As Integer = 1 To steps
+                                                             gridKey(Keys.Down)
+                                                             Dim r As Integer = fnPtr(fileChannel, 0)
+                                                             If fx.Grid.CurrentCell.RowIndex <> r Then Return "Down " & i & ": current row " & fx.Grid.CurrentCell.RowIndex & ", stored " & r
+                                                             If CStr(fx.Grid.Rows(r).Cells(tuSourceIdx).Value) <> "Source sentence number " & (i + 1) & "." Then Return "Down " & i & ": " & CStr(fx.Grid.Rows(r).Cells(tuSourceIdx).Value)
+                                                             If fx.Grid.Rows(0).Height <> rowHeight Then Return "Down " & i & ": row height " & fx.Grid.Rows(0).Height & " instead of " & rowHeight
+                                                         Next
+                                                         For i As Integer = steps - 1 To 0 Step -1
+                                                             gridKey(Keys.Up)
+                                                             Dim r As Integer = fnPtr(fileChannel, 0)
+                                                             If CStr(fx.Grid.Rows(r).Cells(tuSourceIdx).Value) <> "Source sentence number " & (i + 1) & "." Then Return "Up to " & (i + 1) & ": " & CStr(fx.Grid.Rows(r).Cells(tuSourceIdx).Value)
+                                                         Next
+                                                         Return ""
+                                                     End Function)
+                      Assert.Equal("", failure)
+                      Assert.Empty(fx.Messages)
+                  End Sub)
+    End Sub
+
+    ' ---- copy and paste through the +Tools clipboard ----
+
+    ''' <summary>Ctrl+C on a filter ("source contains o") writes the +Tools clipboard; Ctrl+V in
+    ''' another UTF-16 TM adds the copied units after its last line: no empty line, no marker, each
+    ''' unit one line with its fields, and the grid shows them.</summary>
+    <Fact>
+    Public Sub CopiedLinesArePastedIntoAnotherTm()
+        inTempDir(Sub(dir)
+                      Dim tm As String = Path.Combine(dir, "tm.txt")
+                      Dim other As String = Path.Combine(dir, "other.txt")
+                      File.WriteAllText(tm, tmText("AB", pairs), Encoding.Unicode)
+                      File.WriteAllText(other, tmText("CD", {New String() {"Blue sky.", "Ciel bleu."}}), Encoding.Unicode)
+                      Dim clip As String = fx.Run(Function() applicationDir & "Clipboard.tmp")
+                      Try
+                          openAsUser(tm)
+                          fx.Answer = Function(f)
+                                          If Not TypeOf f Is busForm OrElse busFormDialogName <> "filter" Then Return False
+                                          DirectCast(f.Controls.Find("TextBox1", True)(0), TextBox).Text = "o"
+                                          f.BeginInvoke(New Action(Sub() DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()))
+                                          Return True
+                                      End Function
+                          fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
+                          answer(Function(m) If(m.Contains("new tab"), 7, 0))
+                          fx.Run(Sub() gridKey(Keys.Control Or Keys.C))
+                          Assert.Contains("4 lines were copied to the clipboard.", fx.Messages.Last)
+                          Assert.True(File.Exists(clip))
+                          ' F8 disengages the filter.
+                          fx.Run(Sub() gridKey(Keys.F8))
+
+                          openAsUser(other)
+                          answer(Function(m) 1)
+                          fx.Run(Sub() gridKey(Keys.Control Or Keys.V))
+                          Assert.Contains("Copying data from clipboard: done: 4 lines were added from~~Clipboard.tmp~~to~~other.txt.", fx.Messages.Last)
+
+                          Dim lines() As String = fileLines(other)
+                          Assert.Equal(6, lines.Length)
+                          Assert.Equal(tmLine("CD", "Blue sky.", "Ciel bleu."), lines(1))
+                          Dim copied = pairs.Skip(1).ToArray
+                          For k As Integer = 0 To 3
+                              Assert.Equal(tmLine("AB", copied(k)(0), copied(k)(1)).Split(ChrW(9)).Take(7).ToArray, lines(k + 2).Split(ChrW(9)).Take(7).ToArray)
+                              Assert.Equal(-1, lines(k + 2).IndexOfAny({ChrW(0), ChrW(3)}))
+                          Next
+                          Assert.Equal({"Blue sky.", "Two cats run.", "Good night.", "Open the door.", "Thank you."},
+                                       fx.Run(Function() fx.Grid.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells(tuSourceIdx).Value)).ToArray))
+                      Finally
+                          File.Delete(clip)
+                      End Try
+                  End Sub)
+    End Sub
+
+    ' ---- conversion TBX to TXT ----
+
+    ''' <summary>Ctrl+Alt+T on a TBX glossary: the TXT glossary's header holds the user's initials
+    ''' and the two languages, its lines the term pairs.</summary>
+    <Fact>
+    Public Sub TbxConvertsToTxtWithTheUserInTheHeader()
+        inTempDir(Sub(dir)
+                      Dim tbx As String = Path.Combine(dir, "glo.tbx")
+                      Dim entry = Function(id As String, src As String, trg As String) "<conceptEntry id=""" & id & """>" & CrLf &
+                                      "<langSec xml:lang=""en-US""><termSec><term>" & src & "</term></termSec></langSec>" & CrLf &
+                                      "<langSec xml:lang=""fr-FR""><termSec><term>" & trg & "</term></termSec></langSec>" & CrLf & "</conceptEntry>" & CrLf
+                      File.WriteAllText(tbx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & CrLf &
+                                        "<tbx type=""TBX-Basic"" style=""dca"" xml:lang=""en-US"" xmlns=""urn:iso:std:iso:30042:ed-2"">" & CrLf &
+                                        "<tbxHeader><fileDesc><sourceDesc><p>test</p></sourceDesc></fileDesc></tbxHeader>" & CrLf &
+                                        "<text>" & CrLf & "<body>" & CrLf & entry("c1", "tree", "arbre") & entry("c2", "house", "maison") &
+                                        "</body>" & CrLf & "</text>" & CrLf & "</tbx>" & CrLf, New UTF8Encoding(True))
+                      Dim initials As String = fx.Run(Function() fileUserInitials)
+                      Try
+                          fx.Run(Sub() fileUserInitials = "EF")
+                          openAsUser(tbx)
+                          answer(Function(m) If(m.Contains("new tab"), 7, 0))
+                          fx.Run(Sub() gridKey(Keys.Control Or Keys.Alt Or Keys.T))
+                          Assert.Contains("2 lines were converted from~~glo.tbx~~to:~~glo.txt.", fx.Messages.Last)
+                          Dim lines() As String = File.ReadAllText(Path.Combine(dir, "glo.txt")).TrimStart(ChrW(&HFEFF)).Split({CrLf}, StringSplitOptions.RemoveEmptyEntries)
+                          Dim header() As String = lines(0).Split(ChrW(9))
+                          Assert.Equal({"!Solnorix Glossary", "!EF", "!en-US", "!fr-FR"}, {header(0), header(1), header(3), header(5)})
+                          Assert.Equal({"tree" & T & "arbre", "house" & T & "maison"}, lines.Skip(1).Select(Function(l) String.Join(T, l.Split(ChrW(9)).Take(2))).ToArray)
+                      Finally
+                          fx.Run(Sub() fileUserInitials = initials)
+                      End Try
+                  End Sub)
+    End Sub
+
+End Class
