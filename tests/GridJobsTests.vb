@@ -159,6 +159,31 @@ Public Class GridJobsTests
                   End Sub)
     End Sub
 
+    ''' <summary>Ctrl+Enter edits the whole unit (busForm "Edit the unit", OK): the entry the edit
+    ''' replaces is kept apart from the new one, so the new line is saved whole and shown.</summary>
+    <Fact>
+    Public Sub FreeEditOfAUnitIsSaved()
+        inTempDir(Sub(dir)
+                      Dim tm As String = Path.Combine(dir, "tm.txt")
+                      File.WriteAllText(tm, tmText("AB", pairs), Encoding.Unicode)
+                      openAsUser(tm)
+                      fx.Answer = Function(f)
+                                      If Not TypeOf f Is busForm OrElse busFormDialogName <> "http" Then Return False
+                                      Dim box As TextBox = DirectCast(f.Controls.Find("TextBox1", True)(0), TextBox)
+                                      box.Text = box.Text.Replace("Good night.", "Good night, all.")
+                                      f.BeginInvoke(New Action(Sub() DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()))
+                                      Return True
+                                  End Function
+                      fx.Run(Sub()
+                                 clickCell(2, tuSourceIdx)
+                                 gridKey(Keys.Control Or Keys.Enter)
+                             End Sub)
+                      Assert.Equal({"busForm: Edit the unit: http"}, fx.Messages)
+                      Assert.Equal(tmLine("AB", "Good night, all.", "Bonne nuit."), fileLines(tm).Skip(1).Where(Function(l) l.Trim.Length > 0).ElementAt(2))
+                      Assert.Equal("Good night, all.", fx.RowText(2)(tuSourceIdx))
+                  End Sub)
+    End Sub
+
     ' ---- browse ----
 
     ''' <summary>Down on the last visible row of a 20,000-entry TM moves the page one line, the
