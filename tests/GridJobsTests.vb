@@ -65,23 +65,19 @@ Public Class GridJobsTests
         End Try
     End Sub
 
-    ''' <summary>Opens theFile in the current tab as the browse icon does; the languages of a
-    ''' TBX are confirmed with OK.</summary>
+    ''' <summary>Opens theFile in the current tab as the browse icon does (OpenFileTests).</summary>
     Private Sub openAsUser(ByVal theFile As String)
-        fx.Answer = Function(f)
-                        If Not TypeOf f Is busForm OrElse busFormDialogName <> "languagesTMX" Then Return False
-                        DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()
-                        Return True
-                    End Function
-        fx.Run(Sub()
-                   closeBinaryFile()
-                   fileName(fileChannel, 0) = theFile
-                   flObject(fileChannel).bSourceLang = ""
-                   flObject(fileChannel).bTargetLang = ""
-                   fx.Main.userOpensFile(theFile)
-               End Sub)
+        OpenFileTests.openAsUser(fx, theFile)
         fx.Messages.Clear()
     End Sub
+
+    ' The five-unit UTF-16 TM of the edit tests, opened.
+    Private Function openFiveUnitTm(ByVal dir As String) As String
+        Dim tm As String = Path.Combine(dir, "tm.txt")
+        File.WriteAllText(tm, tmText("AB", pairs), Encoding.Unicode)
+        openAsUser(tm)
+        Return tm
+    End Function
 
     ' A private handler of the main form, called as its event calls it.
     Private Sub handler(ByVal theName As String, ByVal sender As Object, ByVal e As EventArgs)
@@ -141,9 +137,7 @@ Public Class GridJobsTests
     <Fact>
     Public Sub EditedCellReplacesItsLineWhole()
         inTempDir(Sub(dir)
-                      Dim tm As String = Path.Combine(dir, "tm.txt")
-                      File.WriteAllText(tm, tmText("AB", pairs), Encoding.Unicode)
-                      openAsUser(tm)
+                      Dim tm As String = openFiveUnitTm(dir)
                       editCell(1, "Deux chats courent.")
                       editCell(3, "Porte.")
                       Assert.Empty(fx.Messages)
@@ -164,9 +158,7 @@ Public Class GridJobsTests
     <Fact>
     Public Sub FreeEditOfAUnitIsSaved()
         inTempDir(Sub(dir)
-                      Dim tm As String = Path.Combine(dir, "tm.txt")
-                      File.WriteAllText(tm, tmText("AB", pairs), Encoding.Unicode)
-                      openAsUser(tm)
+                      Dim tm As String = openFiveUnitTm(dir)
                       fx.Answer = Function(f)
                                       If Not TypeOf f Is busForm OrElse busFormDialogName <> "http" Then Return False
                                       Dim box As TextBox = DirectCast(f.Controls.Find("TextBox1", True)(0), TextBox)

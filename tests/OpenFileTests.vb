@@ -14,7 +14,7 @@ Public Class OpenFileTests
 
     ''' <summary>Opens theFile in the current tab as iconBrowse_Click does. TMX and TBX files ask for
     ''' their languages (busForm "languagesTMX"): OK is clicked, keeping what the program found.</summary>
-    Private Sub openAsUser(ByVal theFile As String)
+    Friend Shared Sub openAsUser(ByVal fx As ProgramFixture, ByVal theFile As String)
         fx.Answer = Function(f)
                         If Not TypeOf f Is busForm OrElse busFormDialogName <> "languagesTMX" Then Return False
                         DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()
@@ -36,7 +36,7 @@ Public Class OpenFileTests
         Try
             Dim thePath As String = Path.Combine(dir, fileTitle)
             writeIt(thePath)
-            openAsUser(thePath)
+            openAsUser(fx, thePath)
             check()
         Finally
             fx.Run(Sub() closeBinaryFile())
