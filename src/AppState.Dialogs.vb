@@ -590,7 +590,8 @@ Partial Public Module AppState
     ''' Saves an edited entry into the block and the file. fromEditor: the edit comes from an
     ''' editor, that is the target segment of a document (CAT mode: read from the target browser
     ''' and put into the unit) or a grid cell (editedCellText into field fnPtr(fileChannel, 1));
-    ''' otherwise thisEntry already holds the whole new entry. The caller redisplays the page.
+    ''' otherwise thisEntry already holds the whole new entry, and thisEntryBeforeEdit (set by the
+    ''' caller) the one it replaces. The caller redisplays the page.
     ''' The automatic passes over a document have no browser: Commit all (autoMode 3) adds the
     ''' unit to the TM, Pretranslation (autoMode 2) fills its empty target from the TM match at
     ''' mtThreshold, or with the source when catCopySource is ticked.
@@ -599,8 +600,8 @@ Partial Public Module AppState
         Dim targetColumn As Integer
         If flObject(fileChannel).bStatus = 0 Then Exit Sub
         If thisEntry Is Nothing Then thisEntry = ""
-        thisEntryBeforeEdit = thisEntry
         If fromEditor Then
+            thisEntryBeforeEdit = thisEntry
             If fnPtr(fileChannel, 3) = 5 Then
                 ' Document mode: only a segment opened in the browsers has a target to save.
                 If docSourceXLIFF.Length < 1 Then Exit Sub
@@ -635,6 +636,8 @@ Partial Public Module AppState
         End If
         If thisEntry = thisEntryBeforeEdit And Not fromEditor Then Exit Sub
         updateLineInBlockAndDisk()
+        ' The page of a TM or glossary, held while the cell was edited, is shown again by the caller.
+        If fnPtr(fileChannel, 3) <> 5 Then suspendDisplay = False
     End Sub
 
     ''' <summary>
