@@ -518,6 +518,7 @@ Partial Public Class Solnorix
         If fileExists(theName, False) Then
             closeBinaryFile()
             fileName(fileChannel, 0) = theName
+            countReorganizeTabs()
             ' The languages are cleared so the new file sets its own.
             flObject(fileChannel).bSourceLang = ""
             flObject(fileChannel).bTargetLang = ""

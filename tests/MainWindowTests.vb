@@ -143,9 +143,27 @@ Public Class MainWindowTests
                    End Sub)
     End Sub
 
+    ''' <summary>☰ Open a file shows the open dialog; the file chosen there opens in the tab, which is
+    ''' counted, so closing keeps it.</summary>
     <Fact>
-    Public Sub MenuOpenAFileShowsTheOpenDialog()
+    Public Sub MenuOpenAFileOpensTheChosenFile()
         menuEntryOpens("Open a file", "DialogForm: Open")
+        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-main-" & Guid.NewGuid.ToString("N"))).FullName
+        Try
+            fromWelcomePage(Sub()
+                                Dim tmx As String = writeTmx(dir)
+                                fx.Answer = Function(f)
+                                                If SettingsNewTmTests.answerSaveAs(f, tmx, "Open", "Open") Then Return True
+                                                If Not TypeOf f Is busForm OrElse busFormDialogName <> "languagesTMX" Then Return False
+                                                DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()
+                                                Return True
+                                            End Function
+                                clickMenu("Open a file")
+                                Assert.Equal({tmx, "1", "3"}, fx.Run(Function() {fileName(fileChannel, 0), CStr(nbrTabs), CStr(fx.Grid.RowCount)}))
+                            End Sub)
+        Finally
+            Directory.Delete(dir, True)
+        End Try
     End Sub
 
     <Fact>

@@ -26,13 +26,14 @@ Public Class SettingsNewTmTests
         Return found
     End Function
 
-    ''' <summary>Answers Mono's "Save As" dialog as a user: the file name typed, then Save.</summary>
-    Private Shared Function answerSaveAs(ByVal f As Form, ByVal thePath As String) As Boolean
-        If f.Text <> "Save As" Then Return False
+    ''' <summary>Answers Mono's "Save As" dialog (or another file dialog, by its title and button) as a
+    ''' user: the file name typed, then Save.</summary>
+    Friend Shared Function answerSaveAs(ByVal f As Form, ByVal thePath As String, Optional ByVal title As String = "Save As", Optional ByVal button As String = "Save") As Boolean
+        If f.Text <> title Then Return False
         Dim all As List(Of Control) = allControls(f)
         Dim nameLabel As Control = all.First(Function(c) TypeOf c Is Label AndAlso c.Text = "File name:")
         all.OfType(Of ComboBox).OrderBy(Function(c) Math.Abs(c.Top - nameLabel.Top)).First.Text = thePath
-        all.OfType(Of Button).First(Function(b) b.Text = "Save").PerformClick()
+        all.OfType(Of Button).First(Function(b) b.Text = button).PerformClick()
         Return True
     End Function
 
