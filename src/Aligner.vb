@@ -68,7 +68,11 @@ Public Module Aligner
     Public Sub afterAlign(ByVal previousChannel As Integer)
         Dim alignedTM As String = fileName(11, 0)
         fileChannel = previousChannel
-        If busformReturn <> 1 Or alignedTM.Length < 1 Then Exit Sub
+        If busformReturn <> 1 Or alignedTM.Length < 1 Then
+            ' With no file open, the welcome text (hidden by its "click here to align") comes back.
+            If fileName(fileChannel, 0).Length < 2 Then Solnorix.showFirstHelp(True)
+            Exit Sub
+        End If
         If Not MachineTranslation.fileExists(alignedTM, False) Then Exit Sub
         fileName(11, 0) = ""
         If fileName(0, 0).Length < 4 Then nbrTabs = 0

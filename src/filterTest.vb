@@ -1115,14 +1115,14 @@ Public Class filterTest
         TextBox7.PasswordChar = "*"c
     End Sub
 
-    Private Sub TextBox_KeyUp(sender As Object, e As KeyEventArgs) Handles TextBox3.KeyUp, TextBox4.KeyUp
+    Private Sub TextBox_KeyUp(sender As Object, e As KeyEventArgs) Handles TextBox1.KeyUp, TextBox2.KeyUp, TextBox3.KeyUp, TextBox4.KeyUp
         If filterDialog = "align" Then
-            If TextBox6.Text.IndexOf("ALIGNED_") + 1 = 1 Then                           ' rename aligner output file (unless it was alterd by user)
-                flObject(fileChannel).bSourceLang = TextBox3.Text                       ' use temporarily the codes entered by user
-                flObject(fileChannel).bTargetLang = TextBox4.Text
+            If TextBox6.Text.IndexOf("ALIGN") + 1 = 1 Then                              ' rename aligner output file (unless it was alterd by user: the default is ALIGN_...)
+                flObject(fileChannel).bSourceLang = TextBox1.Text                       ' use temporarily the codes entered by user
+                flObject(fileChannel).bTargetLang = TextBox2.Text
                 makeShortLang()
+                TextBox6.Text = "ALIGNED_" & flObject(fileChannel).b2SrcLng & "_" & flObject(fileChannel).b2TrgLng & Date.Now.ToString("_yyMMdd-hhmm") & ".txt"
             End If
-            TextBox6.Text = "ALIGNED_" & flObject(fileChannel).b2SrcLng & "_" & flObject(fileChannel).b2TrgLng & Date.Now.ToString("_yyMMdd-hhmm") & ".txt"
         End If
     End Sub
 

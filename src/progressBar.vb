@@ -78,7 +78,9 @@ Public Class progressBar
             End If
 
             progressTimer1.Stop()
-            Me.Close()
+            ' Mono ignores Close while another modal form (the dialog that started the job) is
+            ' the active form: closeForm also disposes the bar, which ends showProgressBar's wait.
+            closeForm(Me)
         End If
     End Sub
 

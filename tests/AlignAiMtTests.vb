@@ -1,0 +1,251 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Windows.Forms
+
+''' <summary>Issue 14: the aligner ends with its TM in a tab, "AI deep search" sends the keywords to
+''' the AI engine and writes the chosen term to the glossary, and the MT setup dialog tests an
+''' engine again and again. The engines are the stand-in of stubs/EngineStandIn, started on a free
+''' loopback port with a glossary file and stopped at the end.</summary>
+<Collection("Program")>
+Public Class AlignAiMtTests
+    Private ReadOnly fx As ProgramFixture
+
+    Public Sub New(fx As ProgramFixture)
+        Me.fx = fx
+        fx.Messages.Clear()
+    End Sub
+
+    Private Shared Function findControl(Of T As Control)(ByVal f As Form, ByVal theName As String) As T
+        Return DirectCast(f.GetType().GetProperty(theName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance).GetValue(f), T)
+    End Function
+
+    ''' <summary>Runs onTick on the form's thread every 50 ms while action runs (for the dialogs that
+    ''' open inside a dialog the guard is answering).</summary>
+    Private Shared Sub whileRunning(ByVal onTick As Action, ByVal action As Action)
+        Dim helper As New Timer With {.Interval = 50}
+        AddHandler helper.Tick, Sub() onTick()
+        helper.Start()
+        Try
+            action()
+        Finally
+            helper.Stop()
+            helper.Dispose()
+        End Try
+    End Sub
+
+    ''' <summary>The glossary the stand-in translates from, written as the program writes files.</summary>
+    Private Function writeGlossary(ByVal ParamArray pairs() As String) As String
+        Dim thePath As String = Path.Combine(fx.AppDir, "standin-" & Guid.NewGuid.ToString("N").Substring(0, 6) & ".txt")
+        writeStringIntoFile(thePath, String.Join(vbCrLf, pairs.Select(Function(p) p.Replace("=", vbTab) & vbTab)) & vbCrLf)
+        Return thePath
+    End Function
+
+    Private Shared Function freePort() As Integer
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port As Integer = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Return port
+    End Function
+
+    ''' <summary>Starts the stand-in engine on a free loopback port and waits until it answers.</summary>
+    Private Shared Function startStandIn(ByVal theFile As String, ByRef port As Integer) As Process
+        port = freePort()
+        Dim exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EngineStandIn.exe")
+        Dim p As Process = Process.Start(New ProcessStartInfo("mono", """" & exe & """ " & port & " """ & theFile & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim clock As Stopwatch = Stopwatch.StartNew
+        Do
+            Try
+                Using c As New TcpClient()
+                    c.Connect(IPAddress.Loopback, port)
+                End Using
+                Return p
+            Catch ex As SocketException
+                If clock.ElapsedMilliseconds > 20000 Then Throw
+                Threading.Thread.Sleep(100)
+            End Try
+        Loop
+    End Function
+
+    Private Shared Sub stopStandIn(ByVal p As Process)
+        If p Is Nothing Then Exit Sub
+        If Not p.HasExited Then p.Kill()
+        p.WaitForExit(5000)
+        p.Dispose()
+    End Sub
+
+    ' ---------------------------------------------------------------------------------------
+    ' 1. Align
+
+    Private Shared Function parallel(ByVal first As String, ByVal n As Integer) As String
+        Return String.Join(vbCrLf, Enumerable.Range(1, n).Select(Function(i) String.Format(first, i)))
+    End Function
+
+    ''' <summary>Align with the progress bar opened from inside the modal aligner, while the aligner
+    ''' stays the active form (as the window manager may leave it): the bar still goes when its job
+    ''' is done, the dialog closes and the TM opens in its tab. The name's language part comes from
+    ''' the codes typed, not from the pasted texts.</summary>
+    <Fact>
+    Public Sub AlignEndsWithItsTmInATabWhileTheAlignerIsActive()
+        Dim savedChannel As Integer = fileChannel
+        Dim tmName As String = ""
+        Dim barStuck As Boolean
+        Try
+            fx.Answer = Function(f)
+                            If Not TypeOf f Is filterTest Then Return False
+                            findControl(Of TextBox)(f, "TextBox1").Text = "en"
+                            findControl(Of TextBox)(f, "TextBox2").Text = "fr"
+                            Dim source As TextBox = findControl(Of TextBox)(f, "TextBox3")
+                            source.Text = parallel("Line {0} says the cat sleeps on the warm windowsill for the whole afternoon.", 14)
+                            findControl(Of TextBox)(f, "TextBox4").Text = parallel("La ligne {0} dit que le chat dort sur le rebord chaud tout l'après-midi.", 14)
+                            findControl(Of CheckBox)(f, "CheckBox2").Checked = True
+                            ' A paste ends with a key released in the text box.
+                            source.GetType().GetMethod("OnKeyUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(source, {New KeyEventArgs(Keys.V Or Keys.Control)})
+                            tmName = findControl(Of TextBox)(f, "TextBox6").Text
+                            Dim barSeen As Stopwatch = Nothing
+                            whileRunning(Sub()
+                                             Dim bar As Form = Application.OpenForms.OfType(Of progressBar).FirstOrDefault(Function(b) b.Visible)
+                                             If bar Is Nothing Then Exit Sub
+                                             If barSeen Is Nothing Then barSeen = Stopwatch.StartNew
+                                             f.Activate()
+                                             If barSeen.ElapsedMilliseconds > 8000 Then
+                                                 barStuck = True
+                                                 bar.Dispose()
+                                             End If
+                                         End Sub,
+                                         Sub() findControl(Of Button)(f, "Button1").PerformClick())
+                            Return True
+                        End Function
+            fx.Run(Sub()
+                       timerFunctionNumber = -17
+                       fx.Main.processTimerFunctionNumber()
+                   End Sub)
+            Assert.False(barStuck, "the progress bar stayed open after its job")
+            Assert.StartsWith("ALIGNED_en_fr_", tmName)
+            Assert.Equal(Path.Combine(fx.AppDir, tmName), fileName(fileChannel, 0))
+            Assert.Equal(14, fx.Run(Function() fx.Grid.RowCount))
+            Assert.Equal({"filterTest: +Tools Aligner"}, fx.Messages.Select(Function(m) m.Substring(0, Math.Min(m.Length, 26))))
+        Finally
+            fx.Run(Sub()
+                       MachineTranslation.closeBinaryFile()
+                       DirectCast(GetType(Solnorix).GetProperty("Timer1", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fx.Main), Timer).Stop()
+                   End Sub)
+            If tmName.Length > 0 Then File.Delete(Path.Combine(fx.AppDir, tmName))
+            fileName(fileChannel, 0) = ""
+            fileChannel = savedChannel
+        End Try
+    End Sub
+
+    ''' <summary>With no file open, "click here to align" on the welcome text opens the aligner;
+    ''' after Cancel the welcome text is back, so the aligner can be reached again.</summary>
+    <Fact>
+    Public Sub CancelledAlignerGivesBackTheWelcomeText()
+        Dim welcome As Label = fx.Run(Function() DirectCast(GetType(Solnorix).GetProperty("ToolStripStatusLabel1", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fx.Main), Label))
+        Dim savedName As String = fileName(fileChannel, 0)
+        Try
+            fx.Run(Sub()
+                       fileName(fileChannel, 0) = ""
+                       fx.Main.showFirstHelp(True)
+                       welcome.GetType().GetMethod("OnMouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(welcome, {New MouseEventArgs(MouseButtons.Left, 1, 20, welcome.Height - 2, 0)})
+                   End Sub)
+            ' The main form's timer opens the aligner; the guard cancels it.
+            Dim clock As Stopwatch = Stopwatch.StartNew
+            Do Until fx.Messages.Count > 0 And fx.Run(Function() welcome.Visible) Or clock.ElapsedMilliseconds > 10000
+                Threading.Thread.Sleep(100)
+            Loop
+            Assert.Equal({"filterTest: +Tools Aligner"}, fx.Messages)
+            Assert.True(fx.Run(Function() welcome.Visible), "no welcome text after Cancel")
+            Assert.Contains("or click here to align", fx.Run(Function() welcome.Text))
+        Finally
+            fx.Run(Sub()
+                       fx.Main.showFirstHelp(False)
+                       DirectCast(GetType(Solnorix).GetProperty("Timer1", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fx.Main), Timer).Stop()
+                   End Sub)
+            fileName(fileChannel, 0) = savedName
+        End Try
+    End Sub
+
+    ' ---------------------------------------------------------------------------------------
+    ' 3 and 4. MT setup Test against the stand-in
+
+    ''' <summary>Opens the MT setup of channel (as Customize... does), points it at url with a key,
+    ''' clicks Test, then Test again, then Test with wrongUrl; gives what the result window showed
+    ''' each time, and whether the dialog was enabled and on screen.</summary>
+    Private Function testInSetup(ByVal channel As Integer, ByVal url As String, ByVal wrongUrl As String) As List(Of String)
+        Dim shown As New List(Of String)
+        fx.Answer = Function(f)
+                        If Not TypeOf f Is filterTest Then Return False
+                        shown.Add("left " & If(f.Left >= 0, "on screen", f.Left.ToString))
+                        findControl(Of TextBox)(f, "TextBox3").Text = url
+                        findControl(Of TextBox)(f, "TextBox7").Text = "any-key-the-user-types"
+                        For Each theUrl As String In {url, url, wrongUrl}
+                            findControl(Of TextBox)(f, "TextBox3").Text = theUrl
+                            Dim result As String = "no result window"
+                            whileRunning(Sub()
+                                             For Each c As Form In Application.OpenForms.OfType(Of tmCompanion).Where(Function(w) w.Visible).ToList
+                                                 result = thisEntry
+                                                 c.Close()
+                                             Next
+                                         End Sub,
+                                         Sub() findControl(Of Button)(f, "Button3").PerformClick())
+                            Application.DoEvents()
+                            shown.Add(result)
+                            shown.Add("enabled " & (f.Enabled And f.Visible And findControl(Of Button)(f, "Button3").Enabled))
+                        Next
+                        findControl(Of Button)(f, "Button2").PerformClick()
+                        Return True
+                    End Function
+        fx.Run(Sub()
+                   mtChannel = channel
+                   showFilterTest("setupMT")
+               End Sub)
+        Return shown
+    End Function
+
+    ''' <summary>The MT setup's Test with the DeepL, ChatGPT and MyMemory templates pointed at the
+    ''' stand-in shows the translation computed from its file, twice in a row, with the dialog
+    ''' usable in between; a port where nothing listens gives "No answer from the engine."</summary>
+    <Fact>
+    Public Sub MtSetupTestsTheEngineAgainAndAgain()
+        Dim glossary As String = writeGlossary("This=Cette", "sentence=phrase", "tests=teste", "the=la", "machine translation=traduction automatique", "engine=moteur")
+        Dim port As Integer
+        Dim standIn As Process = startStandIn(glossary, port)
+        Dim savedDefs() As String = mtProperties.Select(Function(m) m.mtDef).ToArray
+        Dim savedLangs As String() = {flObject(fileChannel).bSourceLang, flObject(fileChannel).bTargetLang}
+        Dim savedSource As String = sourceAsSeenInBrowser
+        Try
+            fx.Run(Sub()
+                       flObject(fileChannel).bSourceLang = "en"
+                       flObject(fileChannel).bTargetLang = "fr"
+                       sourceAsSeenInBrowser = "This sentence tests the machine translation engine."
+                   End Sub)
+            Dim wrongUrl As String = "http://127.0.0.1:" & freePort() & "/v2/translate"
+            For Each engine In {(2, "deepl", "/v2/translate"), (7, "openai", "/v1/chat/completions"), (4, "mymemory", "/api/get?langpair={sl}|{tl}&q={ss}")}
+                Dim theEngine = engine
+                fx.Messages.Clear()
+                fx.Run(Sub() resetMT(theEngine.Item2))
+                Dim shown As List(Of String) = testInSetup(theEngine.Item1, "http://127.0.0.1:" & port & theEngine.Item3, wrongUrl)
+                Dim what As String = theEngine.Item2 & ": " & String.Join(" | ", shown) & " / " & String.Join(" | ", fx.Messages)
+                Assert.True(shown.Count = 7, what)
+                Assert.True(shown(0) = "left on screen", what)
+                For Each i As Integer In {1, 3}
+                    Assert.True(shown(i).Contains("Cette phrase teste la traduction automatique moteur."), what)
+                    Assert.True(shown(i + 1) = "enabled True", what)
+                Next
+                Assert.True(shown(5).Contains("No answer from the engine."), what)
+                Assert.True(shown(6) = "enabled True", what)
+            Next
+        Finally
+            stopStandIn(standIn)
+            For i As Integer = 0 To savedDefs.Length - 1
+                mtProperties(i).mtDef = savedDefs(i)
+                mtProperties(i).mtUrl = ""
+            Next
+            flObject(fileChannel).bSourceLang = savedLangs(0)
+            flObject(fileChannel).bTargetLang = savedLangs(1)
+            sourceAsSeenInBrowser = savedSource
+            File.Delete(glossary)
+        End Try
+    End Sub
+
+End Class
