@@ -778,9 +778,10 @@ Partial Public Module catTool
             Try
                 ' Only a form without a handle is shown. An open form just has its layout toggled.
                 If Not companionForm.IsHandleCreated Then
-                    If busFormDialogName.Length > 2 And "reSegment,mtThisSegment,".IndexOf(busFormDialogName) > -1 Then
-                        ' These two dialogs are modal, so ShowDialog returns only once the dialog
-                        ' closes.
+                    If busFormDialogName.Length > 2 And "reSegment,".IndexOf(busFormDialogName) > -1 Then
+                        ' This dialog is modal, so ShowDialog returns only once the dialog closes.
+                        ' The MT test result (mtThisSegment) is not: the MT setup dialog that
+                        ' asked for it stays usable for the next test, which refreshes it.
                         companionForm.ShowDialog()
                         companionForm.BringToFront()
                         Exit Sub

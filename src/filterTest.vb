@@ -338,9 +338,9 @@ Public Class filterTest
         Dim j As Integer
         Dim ts As String = ""
         For j = 1 To 8
-            ' The lookup is by control name, so TextBox1 to TextBox8 must keep these names in
-            ' Controls.
-            ts = Controls("TextBox" & CStr(j)).Text
+            ' The boxes are read through their fields: Load runs InitializeComponent each time the
+            ' dialog opens, so Controls also holds the boxes of earlier openings under these names.
+            ts = {TextBox1, TextBox2, TextBox3, TextBox4, TextBox5, TextBox6, TextBox7, TextBox8}(j - 1).Text
             ' Fields 4, 5, 6 and 8 (session, header, post, prompt) may hold several lines. LF is
             ' dropped, CR becomes the two characters \n, and square brackets become &#91; / &#93;.
             ' This keeps each value inside one [name=...] field of mtDef, which is read back by

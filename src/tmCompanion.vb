@@ -49,6 +49,9 @@ Partial Public Class tmCompanion
     ''' InitializeComponent is not called here. Load calls it when Label1 is Nothing.
     ''' </summary>
     Public Sub New()
+        ' Set as the designer sets it: changed in Load, once the window exists, Mono would create
+        ' the window again and leave the first one getting messages after the form is disposed.
+        ShowInTaskbar = False
     End Sub
 
     Public Sub tmCompanionShown()

@@ -180,16 +180,17 @@ Public Class AlignAiMtTests
                         findControl(Of TextBox)(f, "TextBox7").Text = "any-key-the-user-types"
                         For Each theUrl As String In {url, url, wrongUrl}
                             findControl(Of TextBox)(f, "TextBox3").Text = theUrl
-                            Dim result As String = "no result window"
+                            ' A result window that holds the dialog up (modal) is closed and noted.
+                            Dim modal As Boolean
                             whileRunning(Sub()
-                                             For Each c As Form In Application.OpenForms.OfType(Of tmCompanion).Where(Function(w) w.Visible).ToList
-                                                 result = thisEntry
+                                             For Each c As Form In Application.OpenForms.OfType(Of tmCompanion).Where(Function(w) w.Visible And w.Modal).ToList
+                                                 modal = True
                                                  c.Close()
                                              Next
                                          End Sub,
                                          Sub() findControl(Of Button)(f, "Button3").PerformClick())
                             Application.DoEvents()
-                            shown.Add(result)
+                            shown.Add(If(modal, "modal result window", If(Application.OpenForms.OfType(Of tmCompanion).Any(Function(w) w.Visible), thisEntry, "no result window")))
                             shown.Add("enabled " & (f.Enabled And f.Visible And findControl(Of Button)(f, "Button3").Enabled))
                         Next
                         findControl(Of Button)(f, "Button2").PerformClick()
@@ -198,6 +199,9 @@ Public Class AlignAiMtTests
         fx.Run(Sub()
                    mtChannel = channel
                    showFilterTest("setupMT")
+                   For Each c As Form In Application.OpenForms.OfType(Of tmCompanion).ToList
+                       MachineTranslation.closeForm(c)
+                   Next
                End Sub)
         Return shown
     End Function
