@@ -350,11 +350,14 @@ Partial Public Class Solnorix
         Return theMatch
     End Function
 
-    Sub runAIterminology()
+    Sub runAIterminology(Optional ByVal theText As String = "")
         Dim i%
         Dim savepromptForService = catMinimalSetup, savemtChannel = mtChannel
 
-        catClipText = grabSelectedTerm()
+        ' theText is what the caller asks about (the keywords of "AI deep search"); without it, the
+        ' text selected in the segment.
+        catClipText = theText
+        If catClipText.Length < 2 Then catClipText = grabSelectedTerm()
         ' A selection under 2 characters counts as nothing selected. The user may then send the
         ' whole source segment with its +Tools tags removed.
         If catClipText.Length < 2 Then
@@ -499,6 +502,11 @@ USEAI:
             End If
 
             If busformReturn = 2 Or findConc(fileChannel).Length < 1 Then Exit Sub
+            ' "AI deep search" (the dialog's second choice) asks the AI about the keywords.
+            If concordanceChoice = 1 Then
+                runAIterminology(findConc(fileChannel))
+                Exit Sub
+            End If
 
             'save current document parameters
             lastFileBlock = dataBlock

@@ -512,7 +512,11 @@ Public Class filterTest
     ''' </summary>
     Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
         Select Case filterDialog
-            Case "align", "glossary", "connectWFR", "inputbox", "confirm", "AIterminology"
+            Case "AIterminology"
+                ' OK writes the terms to the ticked glossaries as Paste does, and pastes nothing.
+                Button1_Click(sender, e)
+                busformReturn = 2
+            Case "align", "glossary", "connectWFR", "inputbox", "confirm"
                 busformReturn = 2
                 modelessFormRunning = 0
         End Select

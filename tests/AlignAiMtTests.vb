@@ -166,6 +166,79 @@ Public Class AlignAiMtTests
     End Sub
 
     ' ---------------------------------------------------------------------------------------
+    ' 2. AI deep search
+
+    ''' <summary>The CAT concordance dialog with "AI deep search" chosen sends its keywords to the
+    ''' AI engine (A1 pointed at the stand-in); the reply shows in the "AI-driven terminology"
+    ''' dialog, and its OK, with "Add to critical glossary" ticked, writes the term to the glossary
+    ''' file.</summary>
+    <Fact>
+    Public Sub AiDeepSearchSendsTheKeywordsAndOkWritesTheTerm()
+        Dim engineFile As String = writeGlossary("dog=chien", "Text=Texte")
+        Dim clientGlossary As String = writeGlossary("cat=chat")
+        Dim port As Integer
+        Dim standIn As Process = startStandIn(engineFile, port)
+        Dim savedDefs() As String = mtProperties.Select(Function(m) m.mtDef).ToArray
+        Dim savedLangs As String() = {flObject(fileChannel).bSourceLang, flObject(fileChannel).bTargetLang}
+        Dim saved As Object() = {tuFields, catGlossaryFile(0), CatGloContent(0), CatGloIndex(0), CatGloIndexCase(0), concordanceChoice, theGeneralPrompt, theContext, findConc(fileChannel), catMinimalSetup, gloAddToCritical}
+        Dim reply As String = Nothing
+        Try
+            fx.Run(Sub()
+                       resetMT("openai")
+                       mtProperties(7).mtDef = mtProperties(7).mtDef.Replace("[active=no]", "[active=yes]").Replace("https://api.openai.com/v1/chat/completions", "http://127.0.0.1:" & port & "/openai/v1/chat/completions").Replace("[key=]", "[key=any-key-the-user-types]")
+                       mtProperties(7).mtUrl = ""
+                       flObject(fileChannel).bSourceLang = "en"
+                       flObject(fileChannel).bTargetLang = "fr"
+                       catMinimalSetup = False
+                       theContext = ""
+                       concordanceChoice = 0
+                       ' The fields of a unit, as a segment of an open document leaves them.
+                       tuFields = Enumerable.Repeat("", 31).ToArray
+                       catGlossaryFile(0) = clientGlossary
+                       readFileIntoString(clientGlossary, CatGloContent(0), "")
+                   End Sub)
+            fx.Answer = Function(f)
+                            If TypeOf f Is busForm AndAlso busFormDialogName = "CATconcordance" Then
+                                findControl(Of ComboBox)(f, "ComboBox1").SelectedIndex = 1
+                                findControl(Of TextBox)(f, "TextBox1").Text = "dog"
+                                findControl(Of Button)(f, "Button1").PerformClick()
+                                Return True
+                            End If
+                            If TypeOf f Is filterTest AndAlso f.Text = "AI-driven terminology" Then
+                                reply = findControl(Of TextBox)(f, "TextBox1").Text
+                                findControl(Of TextBox)(f, "TextBox3").Text = "chien"
+                                findControl(Of CheckBox)(f, "CheckBox1").Checked = True
+                                findControl(Of Button)(f, "Button2").PerformClick()
+                                Return True
+                            End If
+                            Return False
+                        End Function
+            fx.Run(Sub() fx.Main.runCatConcordance())
+            Dim what As String = String.Join(" | ", fx.Messages)
+            Assert.True(reply IsNot Nothing, "no AI-driven terminology dialog: " & what)
+            ' The stand-in translated the prompt, whose text is the keyword.
+            Assert.True(reply.Contains("Texte: chien"), reply & " / " & what)
+            Dim written As String = ""
+            readFileIntoString(clientGlossary, written, "")
+            Assert.True(written.Contains(vbCrLf & "dog" & vbTab & "chien" & vbTab), written & " / " & reply & " / " & what)
+            Assert.Contains("cat" & vbTab & "chat", written)
+        Finally
+            stopStandIn(standIn)
+            For i As Integer = 0 To savedDefs.Length - 1
+                mtProperties(i).mtDef = savedDefs(i)
+                mtProperties(i).mtUrl = ""
+            Next
+            flObject(fileChannel).bSourceLang = savedLangs(0)
+            flObject(fileChannel).bTargetLang = savedLangs(1)
+            tuFields = saved(0) : catGlossaryFile(0) = saved(1) : CatGloContent(0) = saved(2) : CatGloIndex(0) = saved(3) : CatGloIndexCase(0) = saved(4)
+            concordanceChoice = saved(5) : theGeneralPrompt = saved(6) : theContext = saved(7) : findConc(fileChannel) = saved(8)
+            catMinimalSetup = saved(9) : gloAddToCritical = saved(10)
+            File.Delete(engineFile)
+            File.Delete(clientGlossary)
+        End Try
+    End Sub
+
+    ' ---------------------------------------------------------------------------------------
     ' 3 and 4. MT setup Test against the stand-in
 
     ''' <summary>Opens the MT setup of channel (as Customize... does), points it at url with a key,
