@@ -174,6 +174,9 @@ Public Class AlignAiMtTests
     ''' file.</summary>
     <Fact>
     Public Sub AiDeepSearchSendsTheKeywordsAndOkWritesTheTerm()
+        ' The first tab, where a document is open.
+        Dim savedChannel As Integer = fileChannel
+        fileChannel = 0
         Dim engineFile As String = writeGlossary("dog=chien", "Text=Texte")
         Dim clientGlossary As String = writeGlossary("cat=chat")
         Dim port As Integer
@@ -233,6 +236,7 @@ Public Class AlignAiMtTests
             tuFields = saved(0) : catGlossaryFile(0) = saved(1) : CatGloContent(0) = saved(2) : CatGloIndex(0) = saved(3) : CatGloIndexCase(0) = saved(4)
             concordanceChoice = saved(5) : theGeneralPrompt = saved(6) : theContext = saved(7) : findConc(fileChannel) = saved(8)
             catMinimalSetup = saved(9) : gloAddToCritical = saved(10)
+            fileChannel = savedChannel
             File.Delete(engineFile)
             File.Delete(clientGlossary)
         End Try
@@ -284,6 +288,9 @@ Public Class AlignAiMtTests
     ''' usable in between; a port where nothing listens gives "No answer from the engine."</summary>
     <Fact>
     Public Sub MtSetupTestsTheEngineAgainAndAgain()
+        ' The first tab, where a document is open.
+        Dim savedChannel As Integer = fileChannel
+        fileChannel = 0
         Dim glossary As String = writeGlossary("This=Cette", "sentence=phrase", "tests=teste", "the=la", "machine translation=traduction automatique", "engine=moteur")
         Dim port As Integer
         Dim standIn As Process = startStandIn(glossary, port)
@@ -321,6 +328,7 @@ Public Class AlignAiMtTests
             flObject(fileChannel).bSourceLang = savedLangs(0)
             flObject(fileChannel).bTargetLang = savedLangs(1)
             sourceAsSeenInBrowser = savedSource
+            fileChannel = savedChannel
             File.Delete(glossary)
         End Try
     End Sub
