@@ -53,6 +53,7 @@ Public Class AlignAiMtTests
         port = freePort()
         Dim exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EngineStandIn.exe")
         Dim p As Process = Process.Start(New ProcessStartInfo("mono", """" & exe & """ " & port & " """ & theFile & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        p.BeginOutputReadLine()
         Dim clock As Stopwatch = Stopwatch.StartNew
         Do
             Try
@@ -216,7 +217,19 @@ Public Class AlignAiMtTests
                             End If
                             Return False
                         End Function
-            fx.Run(Sub() fx.Main.runCatConcordance())
+            fx.Run(Sub()
+                       ' Mono's WinForms synchronization context posts through one control made on
+                       ' the first thread that had one, which in a test run may be another test's
+                       ' thread with no message loop: the reply's continuation runs on the thread
+                       ' pool instead, as the program's single UI thread would have it run.
+                       Dim context As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
+                       Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
+                       Try
+                           fx.Main.runCatConcordance()
+                       Finally
+                           Threading.SynchronizationContext.SetSynchronizationContext(context)
+                       End Try
+                   End Sub)
             Dim what As String = String.Join(" | ", fx.Messages)
             Assert.True(reply IsNot Nothing, "no AI-driven terminology dialog: " & what)
             ' The stand-in translated the prompt, whose text is the keyword.
@@ -274,8 +287,12 @@ Public Class AlignAiMtTests
                         Return True
                     End Function
         fx.Run(Sub()
+                   ' As in the AI test: the replies' continuations run on the thread pool.
+                   Dim context As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
+                   Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
                    mtChannel = channel
                    showFilterTest("setupMT")
+                   Threading.SynchronizationContext.SetSynchronizationContext(context)
                    For Each c As Form In Application.OpenForms.OfType(Of tmCompanion).ToList
                        MachineTranslation.closeForm(c)
                    Next

@@ -196,8 +196,9 @@ Module EngineStandIn
         context.Response.StatusCode = status
         context.Response.ContentType = "application/json; charset=utf-8"
         context.Response.ContentLength64 = bytes.Length
+        context.Response.KeepAlive = False
         context.Response.OutputStream.Write(bytes, 0, bytes.Length)
-        context.Response.OutputStream.Close()
+        context.Response.Close()
     End Sub
 
 End Module
