@@ -184,7 +184,7 @@ Public Class AlignAiMtTests
         Dim standIn As Process = startStandIn(engineFile, port)
         Dim savedDefs() As String = mtProperties.Select(Function(m) m.mtDef).ToArray
         Dim savedLangs As String() = {flObject(fileChannel).bSourceLang, flObject(fileChannel).bTargetLang}
-        Dim saved As Object() = {tuFields, catGlossaryFile(0), CatGloContent(0), CatGloIndex(0), CatGloIndexCase(0), concordanceChoice, theGeneralPrompt, theContext, findConc(fileChannel), catMinimalSetup, gloAddToCritical}
+        Dim saved As Object() = {tuFields, catGlossaryFile(0), CatGloContent(0), CatGloIndex(0), CatGloIndexCase(0), concordanceChoice, theGeneralPrompt, theContext, findConc(fileChannel), catMinimalSetup, gloAddToCritical, typeOfFilter(fileChannel), findConcExact(fileChannel), concordanceIndex(fileChannel), thisPrompt}
         Dim reply As String = Nothing
         Try
             fx.Run(Sub()
@@ -248,7 +248,8 @@ Public Class AlignAiMtTests
             flObject(fileChannel).bTargetLang = savedLangs(1)
             tuFields = saved(0) : catGlossaryFile(0) = saved(1) : CatGloContent(0) = saved(2) : CatGloIndex(0) = saved(3) : CatGloIndexCase(0) = saved(4)
             concordanceChoice = saved(5) : theGeneralPrompt = saved(6) : theContext = saved(7) : findConc(fileChannel) = saved(8)
-            catMinimalSetup = saved(9) : gloAddToCritical = saved(10)
+            catMinimalSetup = saved(9) : gloAddToCritical = saved(10) : typeOfFilter(fileChannel) = saved(11)
+            findConcExact(fileChannel) = saved(12) : concordanceIndex(fileChannel) = saved(13) : thisPrompt = saved(14)
             fileChannel = savedChannel
             File.Delete(engineFile)
             File.Delete(clientGlossary)
@@ -266,10 +267,13 @@ Public Class AlignAiMtTests
         fx.Answer = Function(f)
                         If Not TypeOf f Is filterTest Then Return False
                         shown.Add("left " & If(f.Left >= 0, "on screen", f.Left.ToString))
+                        Dim context As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
                         findControl(Of TextBox)(f, "TextBox3").Text = url
                         findControl(Of TextBox)(f, "TextBox7").Text = "any-key-the-user-types"
                         For Each theUrl As String In {url, url, wrongUrl}
                             findControl(Of TextBox)(f, "TextBox3").Text = theUrl
+                            ' As in the AI test: the reply's continuation runs on the thread pool.
+                            Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
                             ' A result window that holds the dialog up (modal) is closed and noted.
                             Dim modal As Boolean
                             whileRunning(Sub()
@@ -283,16 +287,13 @@ Public Class AlignAiMtTests
                             shown.Add(If(modal, "modal result window", If(Application.OpenForms.OfType(Of tmCompanion).Any(Function(w) w.Visible), thisEntry, "no result window")))
                             shown.Add("enabled " & (f.Enabled And f.Visible And findControl(Of Button)(f, "Button3").Enabled))
                         Next
+                        Threading.SynchronizationContext.SetSynchronizationContext(context)
                         findControl(Of Button)(f, "Button2").PerformClick()
                         Return True
                     End Function
         fx.Run(Sub()
-                   ' As in the AI test: the replies' continuations run on the thread pool.
-                   Dim context As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
-                   Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
                    mtChannel = channel
                    showFilterTest("setupMT")
-                   Threading.SynchronizationContext.SetSynchronizationContext(context)
                    For Each c As Form In Application.OpenForms.OfType(Of tmCompanion).ToList
                        MachineTranslation.closeForm(c)
                    Next
