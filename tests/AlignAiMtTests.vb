@@ -15,10 +15,6 @@ Public Class AlignAiMtTests
         fx.Messages.Clear()
     End Sub
 
-    Private Shared Function findControl(Of T As Control)(ByVal f As Form, ByVal theName As String) As T
-        Return DirectCast(f.GetType().GetProperty(theName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance).GetValue(f), T)
-    End Function
-
     ''' <summary>Runs onTick on the form's thread every 50 ms while action runs (for the dialogs that
     ''' open inside a dialog the guard is answering).</summary>
     Private Shared Sub whileRunning(ByVal onTick As Action, ByVal action As Action)
@@ -68,11 +64,17 @@ Public Class AlignAiMtTests
         Loop
     End Function
 
-    Private Shared Sub stopStandIn(ByVal p As Process)
-        If p Is Nothing Then Exit Sub
+    ''' <summary>Stops the stand-in, and puts back the engine setups and the languages of the tab.</summary>
+    Private Shared Sub stopStandIn(ByVal p As Process, ByVal savedDefs() As String, ByVal savedLangs() As String)
         If Not p.HasExited Then p.Kill()
         p.WaitForExit(5000)
         p.Dispose()
+        For i As Integer = 0 To savedDefs.Length - 1
+            mtProperties(i).mtDef = savedDefs(i)
+            mtProperties(i).mtUrl = ""
+        Next
+        flObject(fileChannel).bSourceLang = savedLangs(0)
+        flObject(fileChannel).bTargetLang = savedLangs(1)
     End Sub
 
     ' ---------------------------------------------------------------------------------------
@@ -94,15 +96,15 @@ Public Class AlignAiMtTests
         Try
             fx.Answer = Function(f)
                             If Not TypeOf f Is filterTest Then Return False
-                            findControl(Of TextBox)(f, "TextBox1").Text = "en"
-                            findControl(Of TextBox)(f, "TextBox2").Text = "fr"
-                            Dim source As TextBox = findControl(Of TextBox)(f, "TextBox3")
+                            DialogsTests.findControl(Of TextBox)(f, "TextBox1").Text = "en"
+                            DialogsTests.findControl(Of TextBox)(f, "TextBox2").Text = "fr"
+                            Dim source As TextBox = DialogsTests.findControl(Of TextBox)(f, "TextBox3")
                             source.Text = parallel("Line {0} says the cat sleeps on the warm windowsill for the whole afternoon.", 14)
-                            findControl(Of TextBox)(f, "TextBox4").Text = parallel("La ligne {0} dit que le chat dort sur le rebord chaud tout l'après-midi.", 14)
-                            findControl(Of CheckBox)(f, "CheckBox2").Checked = True
+                            DialogsTests.findControl(Of TextBox)(f, "TextBox4").Text = parallel("La ligne {0} dit que le chat dort sur le rebord chaud tout l'après-midi.", 14)
+                            DialogsTests.findControl(Of CheckBox)(f, "CheckBox2").Checked = True
                             ' A paste ends with a key released in the text box.
                             source.GetType().GetMethod("OnKeyUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(source, {New KeyEventArgs(Keys.V Or Keys.Control)})
-                            tmName = findControl(Of TextBox)(f, "TextBox6").Text
+                            tmName = DialogsTests.findControl(Of TextBox)(f, "TextBox6").Text
                             Dim barSeen As Stopwatch = Nothing
                             whileRunning(Sub()
                                              Dim bar As Form = Application.OpenForms.OfType(Of progressBar).FirstOrDefault(Function(b) b.Visible)
@@ -114,7 +116,7 @@ Public Class AlignAiMtTests
                                                  bar.Dispose()
                                              End If
                                          End Sub,
-                                         Sub() findControl(Of Button)(f, "Button1").PerformClick())
+                                         Sub() DialogsTests.findControl(Of Button)(f, "Button1").PerformClick())
                             Return True
                         End Function
             fx.Run(Sub()
@@ -203,16 +205,16 @@ Public Class AlignAiMtTests
                    End Sub)
             fx.Answer = Function(f)
                             If TypeOf f Is busForm AndAlso busFormDialogName = "CATconcordance" Then
-                                findControl(Of ComboBox)(f, "ComboBox1").SelectedIndex = 1
-                                findControl(Of TextBox)(f, "TextBox1").Text = "dog"
-                                findControl(Of Button)(f, "Button1").PerformClick()
+                                DialogsTests.findControl(Of ComboBox)(f, "ComboBox1").SelectedIndex = 1
+                                DialogsTests.findControl(Of TextBox)(f, "TextBox1").Text = "dog"
+                                DialogsTests.findControl(Of Button)(f, "Button1").PerformClick()
                                 Return True
                             End If
                             If TypeOf f Is filterTest AndAlso f.Text = "AI-driven terminology" Then
-                                reply = findControl(Of TextBox)(f, "TextBox1").Text
-                                findControl(Of TextBox)(f, "TextBox3").Text = "chien"
-                                findControl(Of CheckBox)(f, "CheckBox1").Checked = True
-                                findControl(Of Button)(f, "Button2").PerformClick()
+                                reply = DialogsTests.findControl(Of TextBox)(f, "TextBox1").Text
+                                DialogsTests.findControl(Of TextBox)(f, "TextBox3").Text = "chien"
+                                DialogsTests.findControl(Of CheckBox)(f, "CheckBox1").Checked = True
+                                DialogsTests.findControl(Of Button)(f, "Button2").PerformClick()
                                 Return True
                             End If
                             Return False
@@ -239,13 +241,7 @@ Public Class AlignAiMtTests
             Assert.True(written.Contains(vbCrLf & "dog" & vbTab & "chien" & vbTab), written & " / " & reply & " / " & what)
             Assert.Contains("cat" & vbTab & "chat", written)
         Finally
-            stopStandIn(standIn)
-            For i As Integer = 0 To savedDefs.Length - 1
-                mtProperties(i).mtDef = savedDefs(i)
-                mtProperties(i).mtUrl = ""
-            Next
-            flObject(fileChannel).bSourceLang = savedLangs(0)
-            flObject(fileChannel).bTargetLang = savedLangs(1)
+            stopStandIn(standIn, savedDefs, savedLangs)
             tuFields = saved(0) : catGlossaryFile(0) = saved(1) : CatGloContent(0) = saved(2) : CatGloIndex(0) = saved(3) : CatGloIndexCase(0) = saved(4)
             concordanceChoice = saved(5) : theGeneralPrompt = saved(6) : theContext = saved(7) : findConc(fileChannel) = saved(8)
             catMinimalSetup = saved(9) : gloAddToCritical = saved(10) : typeOfFilter(fileChannel) = saved(11)
@@ -268,10 +264,10 @@ Public Class AlignAiMtTests
                         If Not TypeOf f Is filterTest Then Return False
                         shown.Add("left " & If(f.Left >= 0, "on screen", f.Left.ToString))
                         Dim context As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
-                        findControl(Of TextBox)(f, "TextBox3").Text = url
-                        findControl(Of TextBox)(f, "TextBox7").Text = "any-key-the-user-types"
+                        DialogsTests.findControl(Of TextBox)(f, "TextBox3").Text = url
+                        DialogsTests.findControl(Of TextBox)(f, "TextBox7").Text = "any-key-the-user-types"
                         For Each theUrl As String In {url, url, wrongUrl}
-                            findControl(Of TextBox)(f, "TextBox3").Text = theUrl
+                            DialogsTests.findControl(Of TextBox)(f, "TextBox3").Text = theUrl
                             ' As in the AI test: the reply's continuation runs on the thread pool.
                             Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
                             ' A result window that holds the dialog up (modal) is closed and noted.
@@ -282,13 +278,13 @@ Public Class AlignAiMtTests
                                                  c.Close()
                                              Next
                                          End Sub,
-                                         Sub() findControl(Of Button)(f, "Button3").PerformClick())
+                                         Sub() DialogsTests.findControl(Of Button)(f, "Button3").PerformClick())
                             Application.DoEvents()
                             shown.Add(If(modal, "modal result window", If(Application.OpenForms.OfType(Of tmCompanion).Any(Function(w) w.Visible), thisEntry, "no result window")))
-                            shown.Add("enabled " & (f.Enabled And f.Visible And findControl(Of Button)(f, "Button3").Enabled))
+                            shown.Add("enabled " & (f.Enabled And f.Visible And DialogsTests.findControl(Of Button)(f, "Button3").Enabled))
                         Next
                         Threading.SynchronizationContext.SetSynchronizationContext(context)
-                        findControl(Of Button)(f, "Button2").PerformClick()
+                        DialogsTests.findControl(Of Button)(f, "Button2").PerformClick()
                         Return True
                     End Function
         fx.Run(Sub()
@@ -338,13 +334,7 @@ Public Class AlignAiMtTests
                 Assert.True(shown(6) = "enabled True", what)
             Next
         Finally
-            stopStandIn(standIn)
-            For i As Integer = 0 To savedDefs.Length - 1
-                mtProperties(i).mtDef = savedDefs(i)
-                mtProperties(i).mtUrl = ""
-            Next
-            flObject(fileChannel).bSourceLang = savedLangs(0)
-            flObject(fileChannel).bTargetLang = savedLangs(1)
+            stopStandIn(standIn, savedDefs, savedLangs)
             sourceAsSeenInBrowser = savedSource
             fileChannel = savedChannel
             File.Delete(glossary)

@@ -30,7 +30,7 @@ Public Class DialogsTests
 
     ''' <summary>A control of a form as the form's code sees it: its designer field (Friend, read
     ''' by reflection). filterTest runs InitializeComponent at each Load, so older copies linger.</summary>
-    Private Shared Function findControl(Of T As Control)(ByVal f As Form, ByVal theName As String) As T
+    Friend Shared Function findControl(Of T As Control)(ByVal f As Form, ByVal theName As String) As T
         Return DirectCast(f.GetType().GetProperty(theName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance).GetValue(f), T)
     End Function
 
