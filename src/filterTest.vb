@@ -338,9 +338,9 @@ Public Class filterTest
         Dim j As Integer
         Dim ts As String = ""
         For j = 1 To 8
-            ' The lookup is by control name, so TextBox1 to TextBox8 must keep these names in
-            ' Controls.
-            ts = Controls("TextBox" & CStr(j)).Text
+            ' The boxes are read through their fields: Load runs InitializeComponent each time the
+            ' dialog opens, so Controls also holds the boxes of earlier openings under these names.
+            ts = {TextBox1, TextBox2, TextBox3, TextBox4, TextBox5, TextBox6, TextBox7, TextBox8}(j - 1).Text
             ' Fields 4, 5, 6 and 8 (session, header, post, prompt) may hold several lines. LF is
             ' dropped, CR becomes the two characters \n, and square brackets become &#91; / &#93;.
             ' This keeps each value inside one [name=...] field of mtDef, which is read back by
@@ -512,7 +512,11 @@ Public Class filterTest
     ''' </summary>
     Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
         Select Case filterDialog
-            Case "align", "glossary", "connectWFR", "inputbox", "confirm", "AIterminology"
+            Case "AIterminology"
+                ' OK writes the terms to the ticked glossaries as Paste does, and pastes nothing.
+                Button1_Click(sender, e)
+                busformReturn = 2
+            Case "align", "glossary", "connectWFR", "inputbox", "confirm"
                 busformReturn = 2
                 modelessFormRunning = 0
         End Select
@@ -1115,14 +1119,14 @@ Public Class filterTest
         TextBox7.PasswordChar = "*"c
     End Sub
 
-    Private Sub TextBox_KeyUp(sender As Object, e As KeyEventArgs) Handles TextBox3.KeyUp, TextBox4.KeyUp
+    Private Sub TextBox_KeyUp(sender As Object, e As KeyEventArgs) Handles TextBox1.KeyUp, TextBox2.KeyUp, TextBox3.KeyUp, TextBox4.KeyUp
         If filterDialog = "align" Then
-            If TextBox6.Text.IndexOf("ALIGNED_") + 1 = 1 Then                           ' rename aligner output file (unless it was alterd by user)
-                flObject(fileChannel).bSourceLang = TextBox3.Text                       ' use temporarily the codes entered by user
-                flObject(fileChannel).bTargetLang = TextBox4.Text
+            If TextBox6.Text.IndexOf("ALIGN") + 1 = 1 Then                              ' rename aligner output file (unless it was alterd by user: the default is ALIGN_...)
+                flObject(fileChannel).bSourceLang = TextBox1.Text                       ' use temporarily the codes entered by user
+                flObject(fileChannel).bTargetLang = TextBox2.Text
                 makeShortLang()
+                TextBox6.Text = "ALIGNED_" & flObject(fileChannel).b2SrcLng & "_" & flObject(fileChannel).b2TrgLng & Date.Now.ToString("_yyMMdd-hhmm") & ".txt"
             End If
-            TextBox6.Text = "ALIGNED_" & flObject(fileChannel).b2SrcLng & "_" & flObject(fileChannel).b2TrgLng & Date.Now.ToString("_yyMMdd-hhmm") & ".txt"
         End If
     End Sub
 

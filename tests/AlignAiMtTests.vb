@@ -1,0 +1,344 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Windows.Forms
+
+''' <summary>Issue 14: the aligner ends with its TM in a tab, "AI deep search" sends the keywords to
+''' the AI engine and writes the chosen term to the glossary, and the MT setup dialog tests an
+''' engine again and again. The engines are the stand-in of stubs/EngineStandIn, started on a free
+''' loopback port with a glossary file and stopped at the end.</summary>
+<Collection("Program")>
+Public Class AlignAiMtTests
+    Private ReadOnly fx As ProgramFixture
+
+    Public Sub New(fx As ProgramFixture)
+        Me.fx = fx
+        fx.Messages.Clear()
+    End Sub
+
+    ''' <summary>Runs onTick on the form's thread every 50 ms while action runs (for the dialogs that
+    ''' open inside a dialog the guard is answering).</summary>
+    Private Shared Sub whileRunning(ByVal onTick As Action, ByVal action As Action)
+        Dim helper As New Timer With {.Interval = 50}
+        AddHandler helper.Tick, Sub() onTick()
+        helper.Start()
+        Try
+            action()
+        Finally
+            helper.Stop()
+            helper.Dispose()
+        End Try
+    End Sub
+
+    ''' <summary>The glossary the stand-in translates from, written as the program writes files.</summary>
+    Private Function writeGlossary(ByVal ParamArray pairs() As String) As String
+        Dim thePath As String = Path.Combine(fx.AppDir, "standin-" & Guid.NewGuid.ToString("N").Substring(0, 6) & ".txt")
+        writeStringIntoFile(thePath, String.Join(vbCrLf, pairs.Select(Function(p) p.Replace("=", vbTab) & vbTab)) & vbCrLf)
+        Return thePath
+    End Function
+
+    Private Shared Function freePort() As Integer
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port As Integer = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Return port
+    End Function
+
+    ''' <summary>Starts the stand-in engine on a free loopback port and waits until it answers.</summary>
+    Private Shared Function startStandIn(ByVal theFile As String, ByRef port As Integer) As Process
+        port = freePort()
+        Dim exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EngineStandIn.exe")
+        Dim p As Process = Process.Start(New ProcessStartInfo("mono", """" & exe & """ " & port & " """ & theFile & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        p.BeginOutputReadLine()
+        Dim clock As Stopwatch = Stopwatch.StartNew
+        Do
+            Try
+                Using c As New TcpClient()
+                    c.Connect(IPAddress.Loopback, port)
+                End Using
+                Return p
+            Catch ex As SocketException
+                If clock.ElapsedMilliseconds > 20000 Then Throw
+                Threading.Thread.Sleep(100)
+            End Try
+        Loop
+    End Function
+
+    ''' <summary>Stops the stand-in, and puts back the engine setups and the languages of the tab.</summary>
+    Private Shared Sub stopStandIn(ByVal p As Process, ByVal savedDefs() As String, ByVal savedLangs() As String)
+        If Not p.HasExited Then p.Kill()
+        p.WaitForExit(5000)
+        p.Dispose()
+        For i As Integer = 0 To savedDefs.Length - 1
+            mtProperties(i).mtDef = savedDefs(i)
+            mtProperties(i).mtUrl = ""
+        Next
+        flObject(fileChannel).bSourceLang = savedLangs(0)
+        flObject(fileChannel).bTargetLang = savedLangs(1)
+    End Sub
+
+    ' ---------------------------------------------------------------------------------------
+    ' 1. Align
+
+    Private Shared Function parallel(ByVal first As String, ByVal n As Integer) As String
+        Return String.Join(vbCrLf, Enumerable.Range(1, n).Select(Function(i) String.Format(first, i)))
+    End Function
+
+    ''' <summary>Align with the progress bar opened from inside the modal aligner, while the aligner
+    ''' stays the active form (as the window manager may leave it): the bar still goes when its job
+    ''' is done, the dialog closes and the TM opens in its tab. The name's language part comes from
+    ''' the codes typed, not from the pasted texts.</summary>
+    <Fact>
+    Public Sub AlignEndsWithItsTmInATabWhileTheAlignerIsActive()
+        Dim savedChannel As Integer = fileChannel
+        Dim tmName As String = ""
+        Dim barStuck As Boolean
+        Try
+            fx.Answer = Function(f)
+                            If Not TypeOf f Is filterTest Then Return False
+                            DialogsTests.findControl(Of TextBox)(f, "TextBox1").Text = "en"
+                            DialogsTests.findControl(Of TextBox)(f, "TextBox2").Text = "fr"
+                            Dim source As TextBox = DialogsTests.findControl(Of TextBox)(f, "TextBox3")
+                            source.Text = parallel("Line {0} says the cat sleeps on the warm windowsill for the whole afternoon.", 14)
+                            DialogsTests.findControl(Of TextBox)(f, "TextBox4").Text = parallel("La ligne {0} dit que le chat dort sur le rebord chaud tout l'après-midi.", 14)
+                            DialogsTests.findControl(Of CheckBox)(f, "CheckBox2").Checked = True
+                            ' A paste ends with a key released in the text box.
+                            source.GetType().GetMethod("OnKeyUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(source, {New KeyEventArgs(Keys.V Or Keys.Control)})
+                            tmName = DialogsTests.findControl(Of TextBox)(f, "TextBox6").Text
+                            Dim barSeen As Stopwatch = Nothing
+                            whileRunning(Sub()
+                                             Dim bar As Form = Application.OpenForms.OfType(Of progressBar).FirstOrDefault(Function(b) b.Visible)
+                                             If bar Is Nothing Then Exit Sub
+                                             If barSeen Is Nothing Then barSeen = Stopwatch.StartNew
+                                             f.Activate()
+                                             If barSeen.ElapsedMilliseconds > 8000 Then
+                                                 barStuck = True
+                                                 bar.Dispose()
+                                             End If
+                                         End Sub,
+                                         Sub() DialogsTests.findControl(Of Button)(f, "Button1").PerformClick())
+                            Return True
+                        End Function
+            fx.Run(Sub()
+                       timerFunctionNumber = -17
+                       fx.Main.processTimerFunctionNumber()
+                   End Sub)
+            Assert.False(barStuck, "the progress bar stayed open after its job")
+            Assert.StartsWith("ALIGNED_en_fr_", tmName)
+            Assert.Equal(Path.Combine(fx.AppDir, tmName), fileName(fileChannel, 0))
+            Assert.Equal(14, fx.Run(Function() fx.Grid.RowCount))
+            Assert.Equal({"filterTest: +Tools Aligner"}, fx.Messages.Select(Function(m) m.Substring(0, Math.Min(m.Length, 26))))
+        Finally
+            fx.Run(Sub()
+                       MachineTranslation.closeBinaryFile()
+                       DirectCast(GetType(Solnorix).GetProperty("Timer1", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fx.Main), Timer).Stop()
+                   End Sub)
+            If tmName.Length > 0 Then File.Delete(Path.Combine(fx.AppDir, tmName))
+            fileName(fileChannel, 0) = ""
+            fileChannel = savedChannel
+        End Try
+    End Sub
+
+    ''' <summary>With no file open, "click here to align" on the welcome text opens the aligner;
+    ''' after Cancel the welcome text is back, so the aligner can be reached again.</summary>
+    <Fact>
+    Public Sub CancelledAlignerGivesBackTheWelcomeText()
+        Dim welcome As Label = fx.Run(Function() DirectCast(GetType(Solnorix).GetProperty("ToolStripStatusLabel1", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fx.Main), Label))
+        Dim savedName As String = fileName(fileChannel, 0)
+        Try
+            fx.Run(Sub()
+                       fileName(fileChannel, 0) = ""
+                       fx.Main.showFirstHelp(True)
+                       welcome.GetType().GetMethod("OnMouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(welcome, {New MouseEventArgs(MouseButtons.Left, 1, 20, welcome.Height - 2, 0)})
+                   End Sub)
+            ' The main form's timer opens the aligner; the guard cancels it.
+            Dim clock As Stopwatch = Stopwatch.StartNew
+            Do Until fx.Messages.Count > 0 And fx.Run(Function() welcome.Visible) Or clock.ElapsedMilliseconds > 10000
+                Threading.Thread.Sleep(100)
+            Loop
+            Assert.Equal({"filterTest: +Tools Aligner"}, fx.Messages)
+            Assert.True(fx.Run(Function() welcome.Visible), "no welcome text after Cancel")
+            Assert.Contains("or click here to align", fx.Run(Function() welcome.Text))
+        Finally
+            fx.Run(Sub()
+                       fx.Main.showFirstHelp(False)
+                       DirectCast(GetType(Solnorix).GetProperty("Timer1", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fx.Main), Timer).Stop()
+                   End Sub)
+            fileName(fileChannel, 0) = savedName
+        End Try
+    End Sub
+
+    ' ---------------------------------------------------------------------------------------
+    ' 2. AI deep search
+
+    ''' <summary>The CAT concordance dialog with "AI deep search" chosen sends its keywords to the
+    ''' AI engine (A1 pointed at the stand-in); the reply shows in the "AI-driven terminology"
+    ''' dialog, and its OK, with "Add to critical glossary" ticked, writes the term to the glossary
+    ''' file.</summary>
+    <Fact>
+    Public Sub AiDeepSearchSendsTheKeywordsAndOkWritesTheTerm()
+        ' The first tab, where a document is open.
+        Dim savedChannel As Integer = fileChannel
+        fileChannel = 0
+        Dim engineFile As String = writeGlossary("dog=chien", "Text=Texte")
+        Dim clientGlossary As String = writeGlossary("cat=chat")
+        Dim port As Integer
+        Dim standIn As Process = startStandIn(engineFile, port)
+        Dim savedDefs() As String = mtProperties.Select(Function(m) m.mtDef).ToArray
+        Dim savedLangs As String() = {flObject(fileChannel).bSourceLang, flObject(fileChannel).bTargetLang}
+        Dim saved As Object() = {tuFields, catGlossaryFile(0), CatGloContent(0), CatGloIndex(0), CatGloIndexCase(0), concordanceChoice, theGeneralPrompt, theContext, findConc(fileChannel), catMinimalSetup, gloAddToCritical, typeOfFilter(fileChannel), findConcExact(fileChannel), concordanceIndex(fileChannel), thisPrompt}
+        Dim reply As String = Nothing
+        Try
+            fx.Run(Sub()
+                       resetMT("openai")
+                       mtProperties(7).mtDef = mtProperties(7).mtDef.Replace("[active=no]", "[active=yes]").Replace("https://api.openai.com/v1/chat/completions", "http://127.0.0.1:" & port & "/openai/v1/chat/completions").Replace("[key=]", "[key=any-key-the-user-types]")
+                       mtProperties(7).mtUrl = ""
+                       flObject(fileChannel).bSourceLang = "en"
+                       flObject(fileChannel).bTargetLang = "fr"
+                       catMinimalSetup = False
+                       theContext = ""
+                       concordanceChoice = 0
+                       ' The fields of a unit, as a segment of an open document leaves them.
+                       tuFields = Enumerable.Repeat("", 31).ToArray
+                       catGlossaryFile(0) = clientGlossary
+                       readFileIntoString(clientGlossary, CatGloContent(0), "")
+                   End Sub)
+            fx.Answer = Function(f)
+                            If TypeOf f Is busForm AndAlso busFormDialogName = "CATconcordance" Then
+                                DialogsTests.findControl(Of ComboBox)(f, "ComboBox1").SelectedIndex = 1
+                                DialogsTests.findControl(Of TextBox)(f, "TextBox1").Text = "dog"
+                                DialogsTests.findControl(Of Button)(f, "Button1").PerformClick()
+                                Return True
+                            End If
+                            If TypeOf f Is filterTest AndAlso f.Text = "AI-driven terminology" Then
+                                reply = DialogsTests.findControl(Of TextBox)(f, "TextBox1").Text
+                                DialogsTests.findControl(Of TextBox)(f, "TextBox3").Text = "chien"
+                                DialogsTests.findControl(Of CheckBox)(f, "CheckBox1").Checked = True
+                                DialogsTests.findControl(Of Button)(f, "Button2").PerformClick()
+                                Return True
+                            End If
+                            Return False
+                        End Function
+            fx.Run(Sub()
+                       ' Mono's WinForms synchronization context posts through one control made on
+                       ' the first thread that had one, which in a test run may be another test's
+                       ' thread with no message loop: the reply's continuation runs on the thread
+                       ' pool instead, as the program's single UI thread would have it run.
+                       Dim context As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
+                       Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
+                       Try
+                           fx.Main.runCatConcordance()
+                       Finally
+                           Threading.SynchronizationContext.SetSynchronizationContext(context)
+                       End Try
+                   End Sub)
+            Dim what As String = String.Join(" | ", fx.Messages)
+            Assert.True(reply IsNot Nothing, "no AI-driven terminology dialog: " & what)
+            ' The stand-in translated the prompt, whose text is the keyword.
+            Assert.True(reply.Contains("Texte: chien"), reply & " / " & what)
+            Dim written As String = ""
+            readFileIntoString(clientGlossary, written, "")
+            Assert.True(written.Contains(vbCrLf & "dog" & vbTab & "chien" & vbTab), written & " / " & reply & " / " & what)
+            Assert.Contains("cat" & vbTab & "chat", written)
+        Finally
+            stopStandIn(standIn, savedDefs, savedLangs)
+            tuFields = saved(0) : catGlossaryFile(0) = saved(1) : CatGloContent(0) = saved(2) : CatGloIndex(0) = saved(3) : CatGloIndexCase(0) = saved(4)
+            concordanceChoice = saved(5) : theGeneralPrompt = saved(6) : theContext = saved(7) : findConc(fileChannel) = saved(8)
+            catMinimalSetup = saved(9) : gloAddToCritical = saved(10) : typeOfFilter(fileChannel) = saved(11)
+            findConcExact(fileChannel) = saved(12) : concordanceIndex(fileChannel) = saved(13) : thisPrompt = saved(14)
+            fileChannel = savedChannel
+            File.Delete(engineFile)
+            File.Delete(clientGlossary)
+        End Try
+    End Sub
+
+    ' ---------------------------------------------------------------------------------------
+    ' 3 and 4. MT setup Test against the stand-in
+
+    ''' <summary>Opens the MT setup of channel (as Customize... does), points it at url with a key,
+    ''' clicks Test, then Test again, then Test with wrongUrl; gives what the result window showed
+    ''' each time, and whether the dialog was enabled and on screen.</summary>
+    Private Function testInSetup(ByVal channel As Integer, ByVal url As String, ByVal wrongUrl As String) As List(Of String)
+        Dim shown As New List(Of String)
+        fx.Answer = Function(f)
+                        If Not TypeOf f Is filterTest Then Return False
+                        shown.Add("left " & If(f.Left >= 0, "on screen", f.Left.ToString))
+                        Dim context As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
+                        DialogsTests.findControl(Of TextBox)(f, "TextBox3").Text = url
+                        DialogsTests.findControl(Of TextBox)(f, "TextBox7").Text = "any-key-the-user-types"
+                        For Each theUrl As String In {url, url, wrongUrl}
+                            DialogsTests.findControl(Of TextBox)(f, "TextBox3").Text = theUrl
+                            ' As in the AI test: the reply's continuation runs on the thread pool.
+                            Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
+                            ' A result window that holds the dialog up (modal) is closed and noted.
+                            Dim modal As Boolean
+                            whileRunning(Sub()
+                                             For Each c As Form In Application.OpenForms.OfType(Of tmCompanion).Where(Function(w) w.Visible And w.Modal).ToList
+                                                 modal = True
+                                                 c.Close()
+                                             Next
+                                         End Sub,
+                                         Sub() DialogsTests.findControl(Of Button)(f, "Button3").PerformClick())
+                            Application.DoEvents()
+                            shown.Add(If(modal, "modal result window", If(Application.OpenForms.OfType(Of tmCompanion).Any(Function(w) w.Visible), thisEntry, "no result window")))
+                            shown.Add("enabled " & (f.Enabled And f.Visible And DialogsTests.findControl(Of Button)(f, "Button3").Enabled))
+                        Next
+                        Threading.SynchronizationContext.SetSynchronizationContext(context)
+                        DialogsTests.findControl(Of Button)(f, "Button2").PerformClick()
+                        Return True
+                    End Function
+        fx.Run(Sub()
+                   mtChannel = channel
+                   showFilterTest("setupMT")
+                   For Each c As Form In Application.OpenForms.OfType(Of tmCompanion).ToList
+                       MachineTranslation.closeForm(c)
+                   Next
+               End Sub)
+        Return shown
+    End Function
+
+    ''' <summary>The MT setup's Test with the DeepL, ChatGPT and MyMemory templates pointed at the
+    ''' stand-in shows the translation computed from its file, twice in a row, with the dialog
+    ''' usable in between; a port where nothing listens gives "No answer from the engine."</summary>
+    <Fact>
+    Public Sub MtSetupTestsTheEngineAgainAndAgain()
+        ' The first tab, where a document is open.
+        Dim savedChannel As Integer = fileChannel
+        fileChannel = 0
+        Dim glossary As String = writeGlossary("This=Cette", "sentence=phrase", "tests=teste", "the=la", "machine translation=traduction automatique", "engine=moteur")
+        Dim port As Integer
+        Dim standIn As Process = startStandIn(glossary, port)
+        Dim savedDefs() As String = mtProperties.Select(Function(m) m.mtDef).ToArray
+        Dim savedLangs As String() = {flObject(fileChannel).bSourceLang, flObject(fileChannel).bTargetLang}
+        Dim savedSource As String = sourceAsSeenInBrowser
+        Try
+            fx.Run(Sub()
+                       flObject(fileChannel).bSourceLang = "en"
+                       flObject(fileChannel).bTargetLang = "fr"
+                       sourceAsSeenInBrowser = "This sentence tests the machine translation engine."
+                   End Sub)
+            Dim wrongUrl As String = "http://127.0.0.1:" & freePort() & "/v2/translate"
+            For Each engine In {(2, "deepl", "/v2/translate"), (7, "openai", "/v1/chat/completions"), (4, "mymemory", "/api/get?langpair={sl}|{tl}&q={ss}")}
+                Dim theEngine = engine
+                fx.Messages.Clear()
+                fx.Run(Sub() resetMT(theEngine.Item2))
+                Dim shown As List(Of String) = testInSetup(theEngine.Item1, "http://127.0.0.1:" & port & theEngine.Item3, wrongUrl)
+                Dim what As String = theEngine.Item2 & ": " & String.Join(" | ", shown) & " / " & String.Join(" | ", fx.Messages)
+                Assert.True(shown.Count = 7, what)
+                Assert.True(shown(0) = "left on screen", what)
+                For Each i As Integer In {1, 3}
+                    Assert.True(shown(i).Contains("Cette phrase teste la traduction automatique moteur."), what)
+                    Assert.True(shown(i + 1) = "enabled True", what)
+                Next
+                Assert.True(shown(5).Contains("No answer from the engine."), what)
+                Assert.True(shown(6) = "enabled True", what)
+            Next
+        Finally
+            stopStandIn(standIn, savedDefs, savedLangs)
+            sourceAsSeenInBrowser = savedSource
+            fileChannel = savedChannel
+            File.Delete(glossary)
+        End Try
+    End Sub
+
+End Class
