@@ -148,22 +148,18 @@ Public Class MainWindowTests
     <Fact>
     Public Sub MenuOpenAFileOpensTheChosenFile()
         menuEntryOpens("Open a file", "DialogForm: Open")
-        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-main-" & Guid.NewGuid.ToString("N"))).FullName
-        Try
-            fromWelcomePage(Sub()
-                                Dim tmx As String = writeTmx(dir)
-                                fx.Answer = Function(f)
-                                                If SettingsNewTmTests.answerSaveAs(f, tmx, "Open", "Open") Then Return True
-                                                If Not TypeOf f Is busForm OrElse busFormDialogName <> "languagesTMX" Then Return False
-                                                DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()
-                                                Return True
-                                            End Function
-                                clickMenu("Open a file")
-                                Assert.Equal({tmx, "1", "3"}, fx.Run(Function() {fileName(fileChannel, 0), CStr(nbrTabs), CStr(fx.Grid.RowCount)}))
-                            End Sub)
-        Finally
-            Directory.Delete(dir, True)
-        End Try
+        ' The file dialog keeps the folder of the file chosen: one that stays for the whole run.
+        Dim tmx As String = writeTmx(Directory.CreateDirectory(Path.Combine(fx.AppDir, "open")).FullName)
+        fromWelcomePage(Sub()
+                            fx.Answer = Function(f)
+                                            If SettingsNewTmTests.answerSaveAs(f, tmx, "Open", "Open") Then Return True
+                                            If Not TypeOf f Is busForm OrElse busFormDialogName <> "languagesTMX" Then Return False
+                                            DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()
+                                            Return True
+                                        End Function
+                            clickMenu("Open a file")
+                            Assert.Equal({tmx, "1", "3"}, fx.Run(Function() {fileName(fileChannel, 0), CStr(nbrTabs), CStr(fx.Grid.RowCount)}))
+                        End Sub)
     End Sub
 
     <Fact>
