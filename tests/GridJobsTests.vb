@@ -225,12 +225,7 @@ Public Class GridJobsTests
                       Dim clip As String = fx.Run(Function() applicationDir & "Clipboard.tmp")
                       Try
                           openAsUser(tm)
-                          fx.Answer = Function(f)
-                                          If Not TypeOf f Is busForm OrElse busFormDialogName <> "filter" Then Return False
-                                          DirectCast(f.Controls.Find("TextBox1", True)(0), TextBox).Text = "o"
-                                          f.BeginInvoke(New Action(Sub() DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()))
-                                          Return True
-                                      End Function
+                          fx.Answer = answerFilter("o")
                           fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
                           answer(Function(m) If(m.Contains("new tab"), 7, 0))
                           fx.Run(Sub() gridKey(Keys.Control Or Keys.C))
@@ -292,5 +287,15 @@ Public Class GridJobsTests
                       End Try
                   End Sub)
     End Sub
+
+    ''' <summary>Answers the filter dialog (Ctrl+L): theText as the condition, then OK.</summary>
+    Friend Shared Function answerFilter(ByVal theText As String) As Func(Of Form, Boolean)
+        Return Function(f)
+                   If Not TypeOf f Is busForm OrElse busFormDialogName <> "filter" Then Return False
+                   DirectCast(f.Controls.Find("TextBox1", True)(0), TextBox).Text = theText
+                   f.BeginInvoke(New Action(Sub() DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()))
+                   Return True
+               End Function
+    End Function
 
 End Class

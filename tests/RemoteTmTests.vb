@@ -158,12 +158,7 @@ Public Class RemoteTmTests
     <Fact>
     Public Sub ConcordanceFilterShowsTheServersMatchingUnits()
         openRemote("user")
-        fx.Answer = Function(f)
-                        If Not TypeOf f Is busForm OrElse busFormDialogName <> "filter" Then Return False
-                        DirectCast(f.Controls.Find("TextBox1", True)(0), TextBox).Text = "number 29"
-                        f.BeginInvoke(New Action(Sub() DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()))
-                        Return True
-                    End Function
+        fx.Answer = GridJobsTests.answerFilter("number 29")
         pressKey(Keys.Control Or Keys.L)
         Assert.Equal(Enumerable.Range(290, 10).Select(Function(n) source(n)), gridSources())
         Assert.Contains(received(), Function(r) r.EndsWith(" cmd=15&para=number 29"))
