@@ -631,6 +631,8 @@ Partial Public Module AppState
                 If tuFields Is Nothing Then Exit Sub
                 If fnPtr(fileChannel, 1) < 0 Or fnPtr(fileChannel, 1) > tuFields.Length - 1 Then Exit Sub
                 tuFields(fnPtr(fileChannel, 1)) = editedCellText
+                ' The edit box escapes its text; a TXT line keeps markup raw, as createNewEntry writes it.
+                If fnPtr(fileChannel, 5) = 0 Then ListReplace(tuFields(fnPtr(fileChannel, 1)), "&quot;:"",&gt;:>,&lt;:<,&amp;:&", 0)
                 thisEntry = insertFieldIntoTU(fnPtr(fileChannel, 1))
             End If
         End If

@@ -409,7 +409,7 @@ Partial Public Class Solnorix
 						' Events are blocked while selecting so selection handlers do not react.
 						' The previous state is restored afterwards.
 						blockEvents = True
-						ResultsGrid.Rows(fnPtr(fileChannel, 0)).Cells(fnPtr(fileChannel, 1)).Selected = True
+						ResultsGrid.CurrentCell = ResultsGrid.Rows(fnPtr(fileChannel, 0)).Cells(fnPtr(fileChannel, 1))
 						blockEvents = bSaveBlockEvents
 					End If
 				End If

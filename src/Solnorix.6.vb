@@ -217,12 +217,12 @@ Partial Public Class Solnorix
                 j = fileChannel
                 fileChannel = 9
                 openBinaryFile(False)
-                ' strPtr starts at the last character of the output file on channel 9, so appended
+                ' strPtr starts at the end of the output file on channel 9 (offsets leave out the BOM), so appended
                 ' entries go to its end. For XML output the last 1024 characters are searched for
-                ' "</body>" so entries land before it. For example, length 5000 gives strPtr 4999
+                ' "</body>" so entries land before it. For example, UTF-16 length 5000 gives strPtr 4999
                 ' and filterPtr 3975. "</body>" at index 100 gives ptr0 101 and strPtr 4075, plus
                 ' whatever diffUTF16toUTF8 returns for that text.
-                strPtr = flObject(9).bFileLenChars - 1 ' set position for last byte in file
+                strPtr = flObject(9).bFileLenChars - If(flObject(9).bUnicode Mod 2 = 0, flObject(9).bBomSize \ 2, flObject(9).bBomSize) ' set position after the last character in file
                 If (fnPtr(fileChannel, 5) = 1) Then
                     filterPtr = strPtr - 1024
                     If (filterPtr < 1) Then filterPtr = 1
@@ -535,6 +535,8 @@ Partial Public Class Solnorix
                                 fnPtr(fileChannel, 7) += 1 ' this filtered line is confirmed to export
                             End If
                         Case 5
+                            ' Only the selected lines are copied, as job 4 deletes only those.
+                            If isSelectedPtr(thisLinePtr) = 0 Then Exit Select
                             ' The w03 left by the filter's marker is not part of the TU.
                             strBuild1.Append(thisEntry.Replace(w03, "") & w1310) ' each line is a complete TU in any mode
                             needToWrite9 = True

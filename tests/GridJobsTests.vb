@@ -86,10 +86,15 @@ Public Class GridJobsTests
 
     ' A key pressed and released in the grid: DGV_KeyDown, then DGV_KeyUp. The target web editor,
     ' which the designer leaves visible and which takes every key but Ctrl+S, is hidden first.
-    ' (released elsewhere when keyUp is False).
-    Private Sub gridKey(ByVal theKey As Keys, Optional ByVal keyUp As Boolean = True)
+    ' (released elsewhere when keyUp is False). byGrid: the key as Mono's grid gets it, whose
+    ' OnKeyDown raises KeyDown and then moves its current cell for the key itself.
+    Private Sub gridKey(ByVal theKey As Keys, Optional ByVal keyUp As Boolean = True, Optional ByVal byGrid As Boolean = False)
         DirectCast(GetType(Solnorix).GetProperty("WebBrowserTarget", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fx.Main), Control).Visible = False
-        fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(theKey))
+        If byGrid Then
+            GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(fx.Grid, {New KeyEventArgs(theKey)})
+        Else
+            fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(theKey))
+        End If
         If keyUp Then handler("DGV_KeyUp", fx.Grid, New KeyEventArgs(theKey))
     End Sub
 
@@ -284,6 +289,91 @@ Public Class GridJobsTests
                           Assert.Equal({"tree" & T & "arbre", "house" & T & "maison"}, lines.Skip(1).Select(Function(l) String.Join(T, l.Split(ChrW(9)).Take(2))).ToArray)
                       Finally
                           fx.Run(Sub() fileUserInitials = initials)
+                      End Try
+                  End Sub)
+    End Sub
+
+    ' ---- markup of a TXT cell, Page Up at the end, copy of the selected lines, paste into UTF-8 ----
+
+    ''' <summary>A cell of a TXT TM edited with markup and an ampersand keeps them raw in the
+    ''' line, as the TM's own tags are, and the grid shows them so.</summary>
+    <Fact>
+    Public Sub EditedTxtCellKeepsItsMarkupRaw()
+        inTempDir(Sub(dir)
+                      Dim tm As String = openFiveUnitTm(dir)
+                      editCell(1, "Deux <b>chats</b> & co.")
+                      Assert.Equal(tmLine("AB", "Two cats run.", "Deux <b>chats</b> & co."), fileLines(tm).Skip(1).Where(Function(l) l.Trim.Length > 0).ElementAt(1))
+                      Assert.Equal("Deux <b>chats</b> & co.", gridTargets()(1))
+                  End Sub)
+    End Sub
+
+    ''' <summary>Page Up after Ctrl+End on a 20,000-entry TM shows the page before the last.</summary>
+    <Fact>
+    Public Sub PageUpAfterCtrlEndMovesBack()
+        inTempDir(Sub(dir)
+                      Dim tm As String = Path.Combine(dir, "big.txt")
+                      File.WriteAllText(tm, tmText("AB", Enumerable.Range(1, 20000).Select(Function(i) New String() {"Source sentence number " & i & ".", "Phrase cible numero " & i & "."})), Encoding.Unicode)
+                      openAsUser(tm)
+                      Dim firstRows As String() = fx.Run(Function()
+                                                             clickCell(0, tuSourceIdx)
+                                                             gridKey(Keys.Control Or Keys.End, True, True)
+                                                             Dim atEnd As String = CStr(fx.Grid.Rows(0).Cells(tuSourceIdx).Value)
+                                                             gridKey(Keys.PageUp)
+                                                             Return {atEnd, CStr(fx.Grid.Rows(0).Cells(tuSourceIdx).Value)}
+                                                         End Function)
+                      Assert.NotEqual(firstRows(0), firstRows(1))
+                      Assert.Empty(fx.Messages)
+                  End Sub)
+    End Sub
+
+    ''' <summary>Ctrl+C on a filter copies only the selected lines: a line unticked with Space
+    ''' is left out of the +Tools clipboard.</summary>
+    <Fact>
+    Public Sub CopyOfAFilterLeavesOutUntickedLines()
+        inTempDir(Sub(dir)
+                      Dim tm As String = openFiveUnitTm(dir)
+                      Dim clip As String = fx.Run(Function() applicationDir & "Clipboard.tmp")
+                      Try
+                          fx.Answer = answerFilter("o")
+                          fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
+                          fx.Messages.Clear()
+                          fx.Run(Sub()
+                                     clickCell(1, tuSourceIdx)
+                                     gridKey(Keys.Space)
+                                 End Sub)
+                          answer(Function(m) If(m.Contains("new tab"), 7, 0))
+                          fx.Run(Sub() gridKey(Keys.Control Or Keys.C))
+                          Assert.Contains("3 lines were copied to the clipboard.", fx.Messages.Last)
+                          Dim copied As String = File.ReadAllText(clip)
+                          Assert.Equal({True, False, True, True}, {"Two cats run.", "Good night.", "Open the door.", "Thank you."}.Select(Function(s) copied.Contains(s)).ToArray)
+                      Finally
+                          File.Delete(clip)
+                      End Try
+                  End Sub)
+    End Sub
+
+    ''' <summary>Ctrl+V into a UTF-8 TM with a BOM adds the copied lines right after its last
+    ''' line, with no NUL bytes or empty line between.</summary>
+    <Fact>
+    Public Sub PasteIntoUtf8TmAddsAfterTheLastLine()
+        inTempDir(Sub(dir)
+                      Dim tm As String = openFiveUnitTm(dir)
+                      Dim other As String = Path.Combine(dir, "other.txt")
+                      File.WriteAllText(other, tmText("CD", {New String() {"Blue sky.", "Ciel bleu."}}), New UTF8Encoding(True))
+                      Dim clip As String = fx.Run(Function() applicationDir & "Clipboard.tmp")
+                      Try
+                          fx.Answer = answerFilter("cat")
+                          fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
+                          answer(Function(m) If(m.Contains("new tab"), 7, 0))
+                          fx.Run(Sub() gridKey(Keys.Control Or Keys.C))
+                          fx.Run(Sub() gridKey(Keys.F8))
+                          openAsUser(other)
+                          answer(Function(m) 1)
+                          fx.Run(Sub() gridKey(Keys.Control Or Keys.V))
+                          Dim lines() As String = File.ReadAllText(other, Encoding.UTF8).TrimEnd(ChrW(13), ChrW(10)).Split({CrLf}, StringSplitOptions.None)
+                          Assert.Equal({"Blue sky.", "The cat sleeps.", "Two cats run."}, lines.Skip(1).Select(Function(l) l.Split(ChrW(9)).ElementAtOrDefault(4)).ToArray)
+                      Finally
+                          File.Delete(clip)
                       End Try
                   End Sub)
     End Sub
