@@ -354,10 +354,12 @@ Partial Public Module AppState
     End Sub
 
     ''' <summary>Drops the empty fields (tabs) and line breaks at the end of a TU line, so its last
-    ''' separator does not open an empty column.</summary>
+    ''' separator does not open an empty column. The first seven fields stay, an empty target too.</summary>
     Public Sub trimTU(ByRef theTU As String)
         If theTU Is Nothing Then theTU = "" : Exit Sub
+        Dim fields As Integer = Math.Min(7, theTU.Split(ControlChars.Tab).Length)
         theTU = theTU.TrimEnd(ControlChars.Tab, ControlChars.Cr, ControlChars.Lf)
+        theTU = theTU.PadRight(theTU.Length + Math.Max(0, fields - theTU.Split(ControlChars.Tab).Length), ControlChars.Tab)
     End Sub
 
     ''' <summary>Index job (theJob 14): puts in strBuild3 the 9-character record of the current TU, the

@@ -249,6 +249,23 @@ Public Class ReorganizeExportTests
             End Sub)
     End Sub
 
+    ''' <summary>Reorganize with no option keeps the empty target of a unit: the unit is written with
+    ''' its seven fields, and the reopened file shows it.</summary>
+    <Fact>
+    Public Sub ReorganizeKeepsAnEmptyTarget()
+        withFile("tm.txt", {Header, unit("The cat.", "Le chat."), unit("Empty target here.", "")},
+            Sub(tmPath)
+                reorganize(Sub(f)
+                               check(f, "CheckBox1", False)
+                               check(f, "CheckBox2", False)
+                               check(f, "CheckBox3", False)
+                           End Sub)
+                Assert.Equal(unit("Empty target here.", "").TrimEnd(ChrW(9)) & T, unitsOf(tmPath)(1))
+                Assert.Equal(2, fx.Run(Function() fx.Grid.RowCount))
+                Assert.Equal("Empty target here.", cell(1, gridSourceIdx))
+            End Sub)
+    End Sub
+
     ' ---- custom export, job 12 ----
 
     ''' <summary>Custom export of source and target as CSV without tags: one line per unit in the
