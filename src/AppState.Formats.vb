@@ -591,11 +591,12 @@ Partial Public Module AppState
     ''' <summary>
     ''' Reads the header line of the TXT file in dataBlock (as makeTXTheader writes it, or a header of that
     ''' form): languages into flObject(fileChannel) (unless "xx" or empty), the user into
-    ''' fileName(fileChannel, 5), the date into fileDetails(2), the L= and M= counters into
-    ''' fnPtr(fileChannel, 7) and (8).
+    ''' fileName(fileChannel, 5), the date into fileDetails(2) (none for a glossary), the L= and M=
+    ''' counters into fnPtr(fileChannel, 7) and (8).
     ''' </summary>
     Public Sub getTXTheaderDetails()
         Dim theBlock As String = dataBlock
+        fileDetails(2) = ""
         If theBlock Is Nothing Then theBlock = ""
         Dim i As Integer = 0
         ' Skip a BOM or white space before the header.

@@ -527,6 +527,9 @@ Partial Public Class Solnorix
     End Sub
 
     Sub doNotOpenFile()
+        ' The tab given the refused name gets back the file it showed (its folder and name, set by
+        ' makeFileName); one emptied for a cancelled DOCX stays empty.
+        If fileName(fileChannel, 0).Length > 0 Then fileName(fileChannel, 0) = fileName(fileChannel, 2) & fileName(fileChannel, 1)
         nbrTabs = 0
         ' After a full loop nbrTabs is 5, so when all five tabs hold a file, slot 5 is the one
         ' cleared below.
@@ -614,6 +617,7 @@ Partial Public Class Solnorix
         fnPtr(fileChannel, 2) = 1 ' first block should return a token
         fnPtr(fileChannel, 0) = 0
         fnPtr(fileChannel, 1) = 1
+        fnPtr(fileChannel, 7) = 0 ' the lines of the new file are not counted yet
         If theFileName.IndexOf(".docx", 0, StringComparison.OrdinalIgnoreCase) > -1 And pos03 = 0 Then
             busformReturn = 2
             preTranslationRunning = 0 '' do not start MT in a separate thread

@@ -488,7 +488,7 @@ Partial Public Class busForm
 
             Case "document"
                 Me.Text = "Paste or type the text"
-                setCtrl(TextBox1, y, -10, fullWidth, ClientSize.Height - y - reZoom(56), dataBlock)
+                setCtrl(TextBox1, y, -10, fullWidth, ClientSize.Height - y - reZoom(56), "")
                 TextBox1.Multiline = True
                 TextBox1.ScrollBars = ScrollBars.Both
 

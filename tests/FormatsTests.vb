@@ -128,7 +128,8 @@ Public Class FormatsTests
         Assert.Equal({"WFC TM", f(0).Substring(1), "en-US", "fr-FR", "JD"}, {fileDetails(0), fileDetails(2), flObject(Ch).bSourceLang, flObject(Ch).bTargetLang, fileName(Ch, 5)})
         Assert.Equal({12, 3}, {fnPtr(Ch, 7), fnPtr(Ch, 8)})
 
-        ' A glossary header ("!", no date) gives back the languages that guessFileType set to "xx".
+        ' A glossary header ("!", no date) gives back the languages that guessFileType set to "xx",
+        ' and no date (not the one of the file read before).
         openChannel("glo", "de-DE", "it-IT")
         fnPtr(Ch, 7) = 2
         header = makeTXTheader()
@@ -137,10 +138,10 @@ Public Class FormatsTests
         Assert.Equal(0, lineStatusAndSplit(header, True))
 
         flObject(Ch).bSourceLang = "xx" : flObject(Ch).bTargetLang = "xx"
-        fnPtr(Ch, 7) = 0 : fileDetails(2) = "kept"
+        fnPtr(Ch, 7) = 0 : fileDetails(2) = "20240101~120000"
         dataBlock = ChrW(&HFEFF) & header & CrLf & tabs("Hund", "cane", "", "", "", "") & CrLf
         grabDetails()
-        Assert.Equal({"WFC Glo", "de-DE", "it-IT", "kept"}, {fileDetails(0), flObject(Ch).bSourceLang, flObject(Ch).bTargetLang, fileDetails(2)})
+        Assert.Equal({"WFC Glo", "de-DE", "it-IT", ""}, {fileDetails(0), flObject(Ch).bSourceLang, flObject(Ch).bTargetLang, fileDetails(2)})
         Assert.Equal(2, fnPtr(Ch, 7))
     End Sub
 

@@ -20,7 +20,7 @@ Public Class MainWindowTests
         Return DirectCast(DirectCast(member(theName), Reflection.PropertyInfo).GetValue(main), T)
     End Function
 
-    Private Shared Sub handle(ByVal main As Solnorix, ByVal handler As String, ByVal sender As Object, ByVal e As EventArgs)
+    Friend Shared Sub handle(ByVal main As Solnorix, ByVal handler As String, ByVal sender As Object, ByVal e As EventArgs)
         DirectCast(member(handler), Reflection.MethodInfo).Invoke(main, {sender, e})
     End Sub
 
@@ -39,7 +39,7 @@ Public Class MainWindowTests
 
     ''' <summary>Types thePath into the address bar and presses Enter (addressBox_KeyUp); the languages
     ''' of the TMX are confirmed with OK.</summary>
-    Private Shared Sub typeAddress(ByVal f As ProgramFixture, ByVal thePath As String)
+    Friend Shared Sub typeAddress(ByVal f As ProgramFixture, ByVal thePath As String)
         f.Answer = Function(d)
                        If Not TypeOf d Is busForm OrElse busFormDialogName <> "languagesTMX" Then Return False
                        DirectCast(d.Controls.Find("Button1", True)(0), Button).PerformClick()
@@ -54,7 +54,7 @@ Public Class MainWindowTests
 
     ''' <summary>Runs test from the welcome page: every tab is closed before and after, as its x
     ''' closes it (closeTab), and the main timer that a menu click starts is stopped.</summary>
-    Private Sub fromWelcomePage(ByVal test As Action)
+    Friend Shared Sub fromWelcomePage(ByVal fx As ProgramFixture, ByVal test As Action)
         Dim closeTabs As Action = Sub() fx.Run(Sub()
                                                    countReorganizeTabs()
                                                    For i As Integer = 4 To 0 Step -1
@@ -74,7 +74,7 @@ Public Class MainWindowTests
     Private Sub withTmOpen(ByVal test As Action(Of String))
         Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-main-" & Guid.NewGuid.ToString("N"))).FullName
         Try
-            fromWelcomePage(Sub()
+            fromWelcomePage(fx, Sub()
                                 Dim tmx As String = writeTmx(dir)
                                 typeAddress(fx, tmx)
                                 test(tmx)
@@ -101,7 +101,7 @@ Public Class MainWindowTests
 
     ''' <summary>With no file open, a ☰ entry opens its dialog (closed by the guard), and only it.</summary>
     Private Sub menuEntryOpens(ByVal theLabel As String, ByVal dialog As String)
-        fromWelcomePage(Sub()
+        fromWelcomePage(fx, Sub()
                             clickMenu(theLabel)
                             Assert.Equal(dialog, String.Join(" | ", fx.Messages))
                         End Sub)
@@ -150,7 +150,7 @@ Public Class MainWindowTests
         menuEntryOpens("Open a file", "DialogForm: Open")
         ' The file dialog keeps the folder of the file chosen: one that stays for the whole run.
         Dim tmx As String = writeTmx(Directory.CreateDirectory(Path.Combine(fx.AppDir, "open")).FullName)
-        fromWelcomePage(Sub()
+        fromWelcomePage(fx, Sub()
                             fx.Answer = Function(f)
                                             If SettingsNewTmTests.answerSaveAs(f, tmx, "Open", "Open") Then Return True
                                             If Not TypeOf f Is busForm OrElse busFormDialogName <> "languagesTMX" Then Return False
@@ -177,7 +177,7 @@ Public Class MainWindowTests
     <Fact>
     Public Sub NewDocumentFromScratchShowsThePastedText()
         Dim paragraphs As String() = {"The first paragraph of the new document is here. It has two sentences.", "The second paragraph follows, long enough to pass the limit of one hundred characters."}
-        fromWelcomePage(Sub()
+        fromWelcomePage(fx, Sub()
                             clickMenu("New document from scratch")
                             Assert.Equal("busForm: Paste or type the text: document", String.Join(" | ", fx.Messages))
                             Assert.Equal("", fx.Run(Function() fileName(0, 0)))
@@ -193,6 +193,22 @@ Public Class MainWindowTests
                             Assert.Contains(rows, Function(r) r.Contains(paragraphs(0)))
                             Assert.Contains(rows, Function(r) r.Contains(paragraphs(1)))
                         End Sub)
+    End Sub
+
+    ''' <summary>☰ New document from scratch once a file was read (and its tab closed): the text box
+    ''' starts empty.</summary>
+    <Fact>
+    Public Sub NewDocumentFromScratchStartsEmpty()
+        withTmOpen(Sub(tmx)
+                       fx.Run(Sub() fx.Main.closeTab(0, ""))
+                       Dim shown As String = Nothing
+                       fx.Answer = Function(f)
+                                       If TypeOf f Is busForm AndAlso busFormDialogName = "document" Then shown = f.Controls.Find("TextBox1", True)(0).Text
+                                       Return False
+                                   End Function
+                       clickMenu("New document from scratch")
+                       Assert.Equal("", shown)
+                   End Sub)
     End Sub
 
     ''' <summary>Closing the window (as Alt+F4 through the window manager does) keeps the settings and

@@ -162,4 +162,78 @@ Public Class OpenFileTests
             End Sub)
     End Sub
 
+    ' ---- the file in a tab and its properties ----
+
+    Private Const TmHeader As String = "%20240101~120000" & vbTab & "%TT" & vbTab & "%S=0000000000" & vbTab & "%en-US" & vbTab & "%L=0000000003" & vbTab & "%fr-FR" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM"
+
+    ''' <summary>Writes a TXT file (UTF-16) of theLines into dir.</summary>
+    Private Shared Function writeTxt(ByVal dir As String, ByVal fileTitle As String, ParamArray theLines() As String) As String
+        Dim thePath As String = Path.Combine(dir, fileTitle)
+        File.WriteAllText(thePath, String.Join(vbCrLf, theLines) & vbCrLf, Encoding.Unicode)
+        Return thePath
+    End Function
+
+    ''' <summary>A TXT TM line with a fixed date.</summary>
+    Private Shared Function unit(ByVal src As String, ByVal trg As String) As String
+        Return String.Join(vbTab, "20240101~120000", "TT", "0", "en-US", src, "fr-FR", trg, "", "", "", "")
+    End Function
+
+    ''' <summary>In the second tab, the file of the first tab typed into the address bar is refused,
+    ''' and so is a file of another type: the tab keeps its own file.</summary>
+    <Fact>
+    Public Sub RefusedOpenKeepsTheFileOfTheTab()
+        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-open-" & Guid.NewGuid.ToString("N"))).FullName
+        Try
+            Dim a As String = writeTxt(dir, "a.txt", TmHeader, unit("The cat.", "Le chat."))
+            Dim b As String = writeTxt(dir, "b.txt", TmHeader, unit("The dog.", "Le chien."))
+            Dim bad As String = writeTxt(dir, "bad.xyz", TmHeader, unit("The bird.", "L'oiseau."))
+            MainWindowTests.fromWelcomePage(fx, Sub()
+                                                    MainWindowTests.typeAddress(fx, a)
+                                                    fx.Run(Sub() fx.Main.closeTab(1, "+"))
+                                                    MainWindowTests.typeAddress(fx, b)
+                                                    fx.Messages.Clear()
+                                                    MainWindowTests.typeAddress(fx, a)
+                                                    MainWindowTests.typeAddress(fx, bad)
+                                                    Assert.Equal(2, fx.Messages.Count)
+                                                    Assert.Equal("WfDialog: +Tools: " & a & "~~is already used or opened!", fx.Messages(0))
+                                                    Assert.StartsWith("WfDialog: Unsupported file type!", fx.Messages(1))
+                                                    Assert.Equal({a, b, "2", "1", "Le chien."}, fx.Run(Function() {fileName(0, 0), fileName(1, 0), CStr(nbrTabs), CStr(fileChannel), fx.RowText(0)(gridTargetIdx)}))
+                                                End Sub)
+        Finally
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    ''' <summary>The file properties as the ¦¦¦ icon shows them (its table, opened and closed
+    ''' again), one "name=value" a row, and the status bar.</summary>
+    Private Function properties() As String()
+        Return fx.Run(Function()
+                          MainWindowTests.handle(fx.Main, "filePropertiesIcon_Click", Nothing, EventArgs.Empty)
+                          Dim rows As String() = DialogsTests.findControl(Of DataGridView)(fx.Main, "DataGridView2").Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells(1).Value).Trim & "=" & CStr(r.Cells(2).Value)).ToArray
+                          MainWindowTests.handle(fx.Main, "filePropertiesIcon_Click", Nothing, EventArgs.Empty)
+                          Return rows.Concat({DialogsTests.findControl(Of Label)(fx.Main, "ToolStripStatusLabel1").Text}).ToArray
+                      End Function)
+    End Function
+
+    ''' <summary>Each file opened shows its own properties: a TXT glossary opened after a TXT TM has
+    ''' no date, and a TMX opened after it no line count yet (nor in the status bar).</summary>
+    <Fact>
+    Public Sub FilePropertiesAreThoseOfTheFileOpened()
+        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-open-" & Guid.NewGuid.ToString("N"))).FullName
+        Try
+            openAsUser(fx, writeTxt(dir, "tm.txt", TmHeader, unit("The cat.", "Le chat."), unit("The dog.", "Le chien."), unit("Good night.", "Bonne nuit.")))
+            Assert.Contains("Date created=20240101~120000", properties())
+            openAsUser(fx, writeTxt(dir, "glossary.txt", "!Solnorix Glossary" & vbTab & "!TT" & vbTab & "!S=0000000000" & vbTab & "!en-US" & vbTab & "!L=0000000002" & vbTab & "!fr-FR" & vbTab & "!M=0000000000", "cat" & vbTab & "chat", "dog" & vbTab & "chien"))
+            Assert.Contains("Date created=", properties())
+            openAsUser(fx, writeTxt(dir, "tm.tmx", "<?xml version=""1.0"" encoding=""UTF-16""?>", "<tmx version=""1.4"">", "<header creationtool=""test"" segtype=""sentence"" o-tmf=""none"" adminlang=""en-US"" srclang=""en-US"" datatype=""plaintext""/>", "<body>",
+                                    "<tu><tuv xml:lang=""en-US""><seg>The cat.</seg></tuv><tuv xml:lang=""fr-FR""><seg>Le chat.</seg></tuv></tu>", "</body>", "</tmx>"))
+            Dim shown As String() = properties()
+            Assert.Contains("Total lines=(unknown - F5:count)", shown)
+            Assert.EndsWith("F5: count lines", shown.Last)
+        Finally
+            fx.Run(Sub() closeBinaryFile())
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
 End Class
