@@ -654,9 +654,10 @@ Partial Public Module AppState
         Dim newEntry As String
         If docTargetWFC.Trim(allWhite).Length < 1 Then Exit Sub
         If wIntVal(wMid(tmTUs(0), 4, 3)) = 100 Then
-            ' makeTargetSegment splits the TM entry of the match into zh.
+            ' makeTargetSegment splits the TM entry of the match into zh, its target with the tags
+            ' turned to XLIFF, as the unit's target is turned for the comparison.
             Solnorix.makeTargetSegment(tmTUs(0))
-            If zh.Length > 6 AndAlso zh(6) = docTargetWFC Then Exit Sub
+            If zh.Length > 6 AndAlso zh(6) = convertWFCtagsToXLIFF(docTargetWFC) Then Exit Sub
         End If
         fileChannel = mtFnnb
         If flObject(fileChannel).bStatus < 1 Then openBinaryFile(False)
@@ -668,6 +669,10 @@ Partial Public Module AppState
         readBinaryTextRaw(endPtr - 1, 1, lastChar)
         If lastChar <> w10 Then newEntry = fileEOL(fileChannel) & newEntry
         Solnorix.insertLineAtPointer(newEntry, endPtr)
+        ' The TM index gets the signature the lookup makes of this source, with the place of the
+        ' unit's line (after the line end put first), so the next lookup finds the unit.
+        SegmentSignatureTM(docSourceRawNoTags.ToLower(), endPtr + If(lastChar <> w10, fileEOL(fileChannel).Length, 0))
+        thisTMindex(1) &= w02 & strBuild3.ToString()
         RefreshLenOfFile()
         fileChannel = savedChannel
         dataBlock = savedBlock

@@ -326,10 +326,11 @@ Partial Public Module AppState
             analysisTMloaded = False
         End If
 
-        ' Tags are counted, then removed: XML tags (<g id="1">), the WFC tags shown as {1} and the
+        ' Tags are counted, then removed: an inline code (<ph>, <bpt>, <ept>, <it>) whole with the
+        ' markup it holds, other XML tags (<g id="1">), the WFC tags shown as {1} and the
         ' displayed tags lessThan ... moreThan.
-        nbTags = Regex.Matches(theSource, "<[/A-Za-z][^>]*>").Count + Regex.Matches(theSource, "\{[0-9]+\}").Count
-        plain = Regex.Replace(theSource, "<[/A-Za-z][^>]*>", " ")
+        nbTags = Regex.Matches(theSource, "<(ph|bpt|ept|it)\b[^>]*>.*?</\1>|<[/A-Za-z][^>]*>").Count + Regex.Matches(theSource, "\{[0-9]+\}").Count
+        plain = Regex.Replace(theSource, "<(ph|bpt|ept|it)\b[^>]*>.*?</\1>|<[/A-Za-z][^>]*>", " ")
         plain = Regex.Replace(plain, "\{[0-9]+\}", " ")
         If lessThan.Length > 0 AndAlso moreThan.Length > 0 AndAlso plain.IndexOf(lessThan) > -1 Then
             displayedTag = Regex.Escape(lessThan) & "[^" & Regex.Escape(moreThan) & "]*" & Regex.Escape(moreThan)
@@ -362,7 +363,9 @@ Partial Public Module AppState
                 catScore = 0
                 scanTMcache = New String(" "c, 10000)
                 scanTMidx = 2
+                ' Stripped of its numbers as the editor's lookup strips it, as the TM sources are.
                 docSourceRawNoTags = plain
+                stripDownSegmentNoTagsNoNumbers(docSourceRawNoTags, False, 0)
                 getTMmatches(False)
                 score = catTopRatedTU
                 fileChannel = savedChannel

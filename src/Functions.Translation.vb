@@ -415,7 +415,9 @@ Partial Public Module catTool
 
         Solnorix.setToolStrip()
         translationInProgress = False
-        If thisTMindex(1).Length > 2 Then updateTMIndex()
+        ' updateTMIndex merges index 1 (the units committed) into index 0; index 1 starts empty
+        ' again, as after openTMloadIndex, so they are not merged twice.
+        If thisTMindex(1).Length > 2 Then updateTMIndex() : thisTMindex(1) = w01 & w01
         updateXlfCounters(dataBlock)
         timerFunctionNumber = TimerFunctions.ver_QAblocks
         Solnorix.Timer1.Start() : timerIsStarted = True

@@ -239,8 +239,6 @@ Partial Public Class Solnorix
         Dim indexInArray As Integer = -1
         ' Only creation from the New button may offer to make the file the active TM or glossary.
         canBeDefault = fnPtr(fileChannel, 3) = 5  ' drawn from button click else menu choose text file type
-        bptr = fnPtr(fileChannel, 6)
-        fnPtr(fileChannel, 6) = fnPtr(22, 6)
         ' The new file takes the line endings of the current tab.
         fileEOL(22) = fileEOL(fileChannel)
         fileChannel = 22

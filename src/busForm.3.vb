@@ -622,7 +622,7 @@ Partial Public Class busForm
 
             ' Switches this same form to the createTM dialog, with the tabs hidden.
             Case "catTM"
-                fnPtr(fileChannel, 5) = 0
+                fnPtr(22, 5) = 0
                 busFormDialogName = "createTM"
                 subDialog = ""
                 TabControl1.Visible = False
@@ -656,8 +656,8 @@ Partial Public Class busForm
                 End If
 
             Case "catGlo"
-                fnPtr(fileChannel, 5) = 0
-                fnPtr(fileChannel, 6) = 1
+                fnPtr(22, 5) = 0
+                fnPtr(22, 6) = 1
                 ' Switches this same form to the createGLO dialog, with the tabs hidden.
                 busFormDialogName = "createGLO"
                 subDialog = ""

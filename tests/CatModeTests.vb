@@ -368,4 +368,56 @@ Public Class CatModeTests
                End Sub)
     End Sub
 
+    ''' <summary>F4, Glossaries, "New glossary..." saved (No to its questions), then F5: the
+    ''' document keeps its own format flags and the analysis ends.</summary>
+    <Fact>
+    Public Sub AnalyzeEndsAfterANewGlossaryFromTheSettings()
+        openDoc()
+        Dim flags As Integer() = fx.Run(Function() {fnPtr(fileChannel, 5), fnPtr(fileChannel, 6)})
+        Dim glossary As String = Path.Combine(docDir, "new-glo.txt")
+        Dim clicked As Boolean = False
+        fx.Answer = Function(f)
+                        If SettingsNewTmTests.answerSaveAs(f, glossary) Then Return True
+                        If TypeOf f Is WfDialog Then fx.Reply(f, 7) : Return True
+                        If Not TypeOf f Is busForm OrElse clicked Then Return False
+                        clicked = True
+                        DialogsTests.findControl(Of Button)(f, "Button4").PerformClick()
+                        DialogsTests.findControl(Of Button)(f, "Button1").PerformClick()
+                        Return True
+                    End Function
+        fx.Run(Sub()
+                   busFormDialogTab = 4
+                   showBusForm("settings")
+                   If timerFunctionNumber = -27 Then fx.Main.processTimerFunctionNumber()
+               End Sub)
+        Assert.True(File.Exists(glossary), String.Join(" | ", fx.Messages))
+        Assert.Equal(flags, fx.Run(Function() {fnPtr(fileChannel, 5), fnPtr(fileChannel, 6)}))
+        key(Keys.F5)
+        Assert.Contains("<tr><td>Total</td><td align=right>6</td>", fx.Run(Function() thisEntry))
+    End Sub
+
+    ''' <summary>F5 bands the segments as Pretranslate matches them: "Press 5 buttons now.", in
+    ''' the TM as it is, is 100%; the bold run's four inline codes are four tags and no text.</summary>
+    <Fact>
+    Public Sub AnalyzeBandsExactMatchesAndCountsInlineCodesAsTags()
+        openDoc()
+        key(Keys.F5)
+        ' Segments in 100%, 95-99%, 85-94%, 75-84%, 50-74%, no match.
+        Assert.Equal({3, 0, 1, 0, 0, 2}, {5, 1, 2, 3, 4, 0}.Select(Function(r) analysisCounters(r, 6)))
+        ' No match: characters, words and tags of "Read the manual first." and the last sentence.
+        Assert.Equal({56, 11, 4}, {0, 1, 2}.Select(Function(c) analysisCounters(0, c)))
+    End Sub
+
+    ''' <summary>Ctrl+F3 run a second time adds nothing: the units the first run added are found
+    ''' in the TM.</summary>
+    <Fact>
+    Public Sub CommitRunTwiceAddsTheUnitsOnce()
+        openDoc()
+        key(Keys.Control Or Keys.F5, AddressOf pretranslationAt70)
+        key(Keys.Control Or Keys.F3)
+        Dim once As String() = File.ReadAllLines(tmPath, Encoding.Unicode)
+        key(Keys.Control Or Keys.F3)
+        Assert.Equal(once, File.ReadAllLines(tmPath, Encoding.Unicode))
+    End Sub
+
 End Class
