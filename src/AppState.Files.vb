@@ -363,7 +363,10 @@ Partial Public Module AppState
                 catScore = 0
                 scanTMcache = New String(" "c, 10000)
                 scanTMidx = 2
-                ' Stripped of its numbers as the editor's lookup strips it, as the TM sources are.
+                ' The source as the editor's lookup makes it: with its tags (&tA;), which the
+                ' scoring looks for, and without them for the lookup, both stripped of numbers.
+                docSourceRawWithTags = convertXLIFFtagsToWFC(tagXLIFFSegment_To_Display(theSource, 0, 0, False))
+                stripDownSegmentNoTagsNoNumbers(docSourceRawWithTags, True, 0)
                 docSourceRawNoTags = plain
                 stripDownSegmentNoTagsNoNumbers(docSourceRawNoTags, False, 0)
                 getTMmatches(False)

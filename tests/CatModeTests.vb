@@ -396,16 +396,19 @@ Public Class CatModeTests
         Assert.Contains("<tr><td>Total</td><td align=right>6</td>", fx.Run(Function() thisEntry))
     End Sub
 
-    ''' <summary>F5 bands the segments as Pretranslate matches them: "Press 5 buttons now.", in
-    ''' the TM as it is, is 100%; the bold run's four inline codes are four tags and no text.</summary>
+    ''' <summary>F5 bands the segments as Pretranslate matches them: after Ctrl+F5 and Ctrl+F3 the TM
+    ''' holds all six, "Press 5 buttons now." and the bold run's unit (its four inline codes as
+    ''' &amp;tA; to &amp;tD;) among them, so all are 100%; the four codes are four tags and no text.</summary>
     <Fact>
     Public Sub AnalyzeBandsExactMatchesAndCountsInlineCodesAsTags()
         openDoc()
+        key(Keys.Control Or Keys.F5, AddressOf pretranslationAt70)
+        key(Keys.Control Or Keys.F3)
         key(Keys.F5)
         ' Segments in 100%, 95-99%, 85-94%, 75-84%, 50-74%, no match.
-        Assert.Equal({3, 0, 1, 0, 0, 2}, {5, 1, 2, 3, 4, 0}.Select(Function(r) analysisCounters(r, 6)))
-        ' No match: characters, words and tags of "Read the manual first." and the last sentence.
-        Assert.Equal({56, 11, 4}, {0, 1, 2}.Select(Function(c) analysisCounters(0, c)))
+        Assert.Equal({6, 0, 0, 0, 0, 0}, {5, 1, 2, 3, 4, 0}.Select(Function(r) analysisCounters(r, 6)))
+        ' Characters, words and tags of the six sources.
+        Assert.Equal({154, 30, 4}, {0, 1, 2}.Select(Function(c) analysisCounters(5, c)))
     End Sub
 
     ''' <summary>Ctrl+F3 run a second time adds nothing: the units the first run added are found
