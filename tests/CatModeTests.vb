@@ -368,4 +368,59 @@ Public Class CatModeTests
                End Sub)
     End Sub
 
+    ''' <summary>F4, Glossaries, "New glossary..." saved (No to its questions), then F5: the
+    ''' document keeps its own format flags and the analysis ends.</summary>
+    <Fact>
+    Public Sub AnalyzeEndsAfterANewGlossaryFromTheSettings()
+        openDoc()
+        Dim flags As Integer() = fx.Run(Function() {fnPtr(fileChannel, 5), fnPtr(fileChannel, 6)})
+        Dim glossary As String = Path.Combine(docDir, "new-glo.txt")
+        Dim clicked As Boolean = False
+        fx.Answer = Function(f)
+                        If SettingsNewTmTests.answerSaveAs(f, glossary) Then Return True
+                        If TypeOf f Is WfDialog Then fx.Reply(f, 7) : Return True
+                        If Not TypeOf f Is busForm OrElse clicked Then Return False
+                        clicked = True
+                        DialogsTests.findControl(Of Button)(f, "Button4").PerformClick()
+                        DialogsTests.findControl(Of Button)(f, "Button1").PerformClick()
+                        Return True
+                    End Function
+        fx.Run(Sub()
+                   busFormDialogTab = 4
+                   showBusForm("settings")
+                   If timerFunctionNumber = -27 Then fx.Main.processTimerFunctionNumber()
+               End Sub)
+        Assert.True(File.Exists(glossary), String.Join(" | ", fx.Messages))
+        Assert.Equal(flags, fx.Run(Function() {fnPtr(fileChannel, 5), fnPtr(fileChannel, 6)}))
+        key(Keys.F5)
+        Assert.Contains("<tr><td>Total</td><td align=right>6</td>", fx.Run(Function() thisEntry))
+    End Sub
+
+    ''' <summary>F5 bands the segments as Pretranslate matches them: after Ctrl+F5 and Ctrl+F3 the TM
+    ''' holds all six, "Press 5 buttons now." and the bold run's unit (its four inline codes as
+    ''' &amp;tA; to &amp;tD;) among them, so all are 100%; the four codes are four tags and no text.</summary>
+    <Fact>
+    Public Sub AnalyzeBandsExactMatchesAndCountsInlineCodesAsTags()
+        openDoc()
+        key(Keys.Control Or Keys.F5, AddressOf pretranslationAt70)
+        key(Keys.Control Or Keys.F3)
+        key(Keys.F5)
+        ' Segments in 100%, 95-99%, 85-94%, 75-84%, 50-74%, no match.
+        Assert.Equal({6, 0, 0, 0, 0, 0}, {5, 1, 2, 3, 4, 0}.Select(Function(r) analysisCounters(r, 6)))
+        ' Characters, words and tags of the six sources.
+        Assert.Equal({154, 30, 4}, {0, 1, 2}.Select(Function(c) analysisCounters(5, c)))
+    End Sub
+
+    ''' <summary>Ctrl+F3 run a second time adds nothing: the units the first run added are found
+    ''' in the TM.</summary>
+    <Fact>
+    Public Sub CommitRunTwiceAddsTheUnitsOnce()
+        openDoc()
+        key(Keys.Control Or Keys.F5, AddressOf pretranslationAt70)
+        key(Keys.Control Or Keys.F3)
+        Dim once As String() = File.ReadAllLines(tmPath, Encoding.Unicode)
+        key(Keys.Control Or Keys.F3)
+        Assert.Equal(once, File.ReadAllLines(tmPath, Encoding.Unicode))
+    End Sub
+
 End Class
