@@ -431,10 +431,10 @@ Partial Public Class Solnorix
             ' find that place again in the earlier block.
             c0 = M1.wMid(M1.dataBlock, l, 4096)
             If c0.Length > 10 Then c0 = M1.wMid(c0, 1, c0.Length - 10)
-            ' Each retry steps back half a block but at least 16000 characters; e.g. a 50000 block
-            ' steps back 25000.
+            ' Each retry steps back half a block, and at least 16000 characters in a local file
+            ' (a remote block is 10001, so it steps back 5000); e.g. a 50000 block steps back 25000.
             l = M1.fileBlockSize / 2
-            If l < 16000 Then l = 16000
+            If l < 16000 And M1.fileName(M1.fileChannel, 0).IndexOf("://") = -1 Then l = 16000
             M1.flObject(M1.fileChannel).bBlockPointer -= l
             If M1.flObject(M1.fileChannel).bBlockPointer > M1.flObject(M1.fileChannel).bFileLenChars - 100 Then Return False
 

@@ -422,6 +422,10 @@ Partial Public Class Solnorix
         MachineTranslation.ReplaceIfFound(listOfAnonymous, w1310, ",", 0)
         MachineTranslation.ReplaceIfFound(listOfAnonymous, w10, "", 0)
         mfi += w1310 + "AnonymizationNameList=" + listOfAnonymous + w1310
+        mfi += w1310 + "SourceStopWords=" + iniSourceStopWords.Replace(w13, ",").Replace(w10, ",")
+        mfi += w1310 + "TargetStopWords=" + iniTargetStopWords.Replace(w13, ",").Replace(w10, ",")
+        mfi += w1310 + "SourceAbbreviations=" + iniAbbreviations(0).Replace(w13, ",").Replace(w10, ",")
+        mfi += w1310 + "TargetAbbreviations=" + iniAbbreviations(1).Replace(w13, ",").Replace(w10, ",")
         mfi += w1310 + "TestMtSourceSentence=" + catTestMtSourceSentence + w1310
         mfi += w1310 + "TestMtTargetSentence=" + catTestMtTargetSentence + w1310
         mfi += w1310 + "TestConcordance=" + catTestConcordance + w1310

@@ -448,6 +448,10 @@ Partial Public Class Solnorix
             filterTestPos.Y = wIntVal(zh(1))
 
             listOfAnonymous = findIniParam(theText, "AnonymizationNameList=", "")
+            iniSourceStopWords = findIniParam(theText, "SourceStopWords=", "")
+            iniTargetStopWords = findIniParam(theText, "TargetStopWords=", "")
+            iniAbbreviations(0) = findIniParam(theText, "SourceAbbreviations=", "")
+            iniAbbreviations(1) = findIniParam(theText, "TargetAbbreviations=", "")
 
             allCommands = findIniParam(theText, "DictationCommands=", "")
             paramValue = findIniParam(theText, "RegexSampleText=", "")

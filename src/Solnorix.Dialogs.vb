@@ -115,6 +115,10 @@ Partial Public Class Solnorix
         tabBack.BackColor = idleTabBackColor
         tabBack.ForeColor = UItextColor
         tabBack.Visible = True
+        ' The window icons sit in that room, at the right end of the window whatever its width.
+        iconClose.Left = Me.ClientSize.Width - iconClose.Width - reZoom(8)
+        iconMax.Left = iconClose.Left - iconMax.Width - reZoom(2)
+        iconMin.Left = iconMax.Left - iconMin.Width - reZoom(2)
 
         For i As Integer = 0 To 4
             theLabel = CType(Me.Controls("tabLabel" & i), Label)

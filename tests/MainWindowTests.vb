@@ -195,6 +195,32 @@ Public Class MainWindowTests
                         End Sub)
     End Sub
 
+    ''' <summary>At the window's saved width (1024) and at the screen's, set as the window manager
+    ''' resizes it (ResizeEnd), the title icons (✕, □, –) lie inside the window at its right, and a
+    ''' click at the middle of ✕ reaches it.</summary>
+    <Fact>
+    Public Sub TitleIconsStayInsideTheWindowAtItsRight()
+        Dim resize As Action(Of Integer) = Sub(theWidth) fx.Run(Sub()
+                                                                    fx.Main.Width = theWidth
+                                                                    handle(fx.Main, "Solnorix_ResizeEnd", fx.Main, EventArgs.Empty)
+                                                                End Sub)
+        Dim savedWidth As Integer = fx.Run(Function() fx.Main.Width)
+        Try
+            For Each theWidth As Integer In {1024, 1280}
+                resize(theWidth)
+                Dim placed As String = fx.Run(Function()
+                                                  Dim close As Label = control(Of Label)(fx.Main, "iconClose")
+                                                  Dim atMiddle As Control = fx.Main.GetChildAtPoint(New Drawing.Point(close.Left + close.Width \ 2, close.Top + close.Height \ 2))
+                                                  Dim inside = {"iconClose", "iconMax", "iconMin"}.Select(Function(n) control(Of Label)(fx.Main, n).Right).Select(Function(r) r <= fx.Main.ClientSize.Width And r > fx.Main.ClientSize.Width - 200)
+                                                  Return String.Join(" ", inside) & " " & (atMiddle Is close)
+                                              End Function)
+                Assert.Equal(theWidth & ": True True True True", theWidth & ": " & placed)
+            Next
+        Finally
+            resize(savedWidth)
+        End Try
+    End Sub
+
     ''' <summary>Closing the window (as Alt+F4 through the window manager does) keeps the settings and
     ''' tabs; the program then starts a second and a third time with them. Each start runs in an
     ''' application domain of its own, so it begins from the program's first state as a new process

@@ -148,6 +148,24 @@ Public Class RemoteTmTests
         Assert.Equal(source(1), gridSources()(0))
     End Sub
 
+    ''' <summary>Ctrl+End, then Page Up (pressed and released) back to the first unit: each unit is
+    ''' shown, none skipped (the earlier block read going back holds the place of the page).</summary>
+    <Fact>
+    Public Sub PageUpFromTheEndShowsEachUnit()
+        openRemote("user")
+        pressKey(Keys.Control Or Keys.End)
+        Dim seen As New List(Of String)(gridSources())
+        ' The last page shown (it ends with unit 300 when the grid has as many lines as the page).
+        Dim lastShown As Integer = Enumerable.Range(1, 300).First(Function(n) source(n) = seen.Last)
+        For page As Integer = 1 To 40
+            If seen(0) = source(1) Then Exit For
+            pressKey(Keys.PageUp)
+            handler("DGV_KeyUp", Keys.PageUp)
+            seen.InsertRange(0, gridSources().Except(seen).ToList)
+        Next
+        Assert.Equal(Enumerable.Range(1, lastShown).Select(Function(n) source(n)), seen)
+    End Sub
+
     <Fact>
     Public Sub UnknownAccountGivesTheProgramsMessage()
         openRemote("bob")

@@ -78,6 +78,41 @@ Public Class SettingsNewTmTests
         End Try
     End Sub
 
+    ''' <summary>F4, a word added to the source list on the Stop words tab and on the Abbreviations
+    ''' tab, OK: the lists are written into the settings file and read back by the next start
+    ''' (loadConfig), which begins with them empty.</summary>
+    <Fact>
+    Public Sub StopWordsAndAbbreviationsComeBackAtTheNextStart()
+        Dim saved As String() = {iniSourceStopWords, iniTargetStopWords, iniAbbreviations(0), iniAbbreviations(1)}
+        Dim savedType As Integer = fnPtr(fileChannel, 3)
+        Try
+            fx.Answer = Function(f)
+                            If Not TypeOf f Is busForm Then Return False
+                            Dim tabs As TabControl = findControl(Of TabControl)(f, "TabControl1")
+                            tabs.SelectedIndex = 2
+                            findControl(Of TextBox)(f, "TextBox1").Text &= ",zzstop"
+                            tabs.SelectedIndex = 3
+                            findControl(Of TextBox)(f, "TextBox1").Text &= ",Zzabbr."
+                            findControl(Of Button)(f, "Button1").PerformClick()
+                            Return True
+                        End Function
+            fx.Run(Sub()
+                       fnPtr(fileChannel, 3) = 1
+                       fx.Main.openSettingsDialog()
+                       iniSourceStopWords = ""
+                       iniAbbreviations(0) = ""
+                       fx.Main.loadConfig()
+                   End Sub)
+            Assert.EndsWith(",zzstop", iniSourceStopWords)
+            Assert.EndsWith(",Zzabbr.", iniAbbreviations(0))
+        Finally
+            fnPtr(fileChannel, 3) = savedType
+            iniSourceStopWords = saved(0) : iniTargetStopWords = saved(1)
+            iniAbbreviations(0) = saved(2) : iniAbbreviations(1) = saved(3)
+            fx.Run(Sub() fx.Main.saveConfig())
+        End Try
+    End Sub
+
     ''' <summary>A CAT document (the current channel, en-fr) using oldTm as its TM, loaded as when
     ''' the document opens; restoreCat gives the state back.</summary>
     Private Function useCatWithTm(ByVal oldTm As String) As Object()
