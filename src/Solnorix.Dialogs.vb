@@ -115,7 +115,7 @@ Partial Public Class Solnorix
         tabBack.BackColor = idleTabBackColor
         tabBack.ForeColor = UItextColor
         tabBack.Visible = True
-        ' The window icons sit in that room, at the right end of the window whatever its width.
+        ' The window icons sit in the room left right of the tabs, at the window's right end.
         iconClose.Left = Me.ClientSize.Width - iconClose.Width - reZoom(8)
         iconMax.Left = iconClose.Left - iconMax.Width - reZoom(2)
         iconMin.Left = iconMax.Left - iconMin.Width - reZoom(2)
