@@ -505,6 +505,9 @@ itsatape:
             ' Autoresize
             QAform.BackColor = locColor
             locW.AutoResizeRows()
+            ' Mono sizes a row to its text alone and draws no text that does not fit within the
+            ' cell's margins: each row gets 4 px more.
+            For locC = 0 To locW.Rows.Count - 1 : locW.Rows(locC).Height += 4 : Next
             ' The report takes its stored place and size, fitted to its rows (the form was shown
             ' before its title named it a report, so Shown placed it as the post-it).
             QAform.qaFormPosition()

@@ -368,4 +368,24 @@ Public Class CatModeTests
                End Sub)
     End Sub
 
+    ''' <summary>Ctrl+Q: every row of the QA report draws its text (a dark pixel in its text cell):
+    ''' the check, the source and the target of the segment.</summary>
+    <Fact>
+    Public Sub QaReportDrawsTheTextOfItsRows()
+        openDoc()
+        translateToFuzzy()
+        key(Keys.Control Or Keys.Q)
+        fx.Run(Sub()
+                   Dim grid As DataGridView = DialogsTests.findControl(Of DataGridView)(Application.OpenForms.OfType(Of QAform).Single, "dgvGlo")
+                   Using shot As New System.Drawing.Bitmap(grid.Width, grid.Height)
+                       grid.DrawToBitmap(shot, New System.Drawing.Rectangle(0, 0, grid.Width, grid.Height))
+                       For i As Integer = 0 To grid.Rows.Count - 1
+                           Dim cell As System.Drawing.Rectangle = grid.GetCellDisplayRectangle(1, i, False)
+                           Assert.True(Enumerable.Range(cell.Top, cell.Height).Any(Function(y) Enumerable.Range(cell.Left, cell.Width - 2).Any(Function(x) shot.GetPixel(x, y).GetBrightness < 0.3)),
+                                       "no text drawn in row " & i & ": " & grid.Rows(i).Cells(1).Value.ToString)
+                       Next
+                   End Using
+               End Sub)
+    End Sub
+
 End Class
