@@ -430,8 +430,8 @@ Partial Public Module AppState
     End Function
 
     ' The test of the table filter (job 6) on one split entry, by the kind of filter: 1 the
-    ' pattern filter(s), 2 concordance (every word of the search in the source), 3 redundant TUs,
-    ' 7 suspicious TUs.
+    ' pattern filter(s), 2 concordance (every word of the search in the source, the target or
+    ' either, by concordanceIndex), 3 redundant TUs, 7 suspicious TUs.
     Private Function entryPassesTableFilter(ByVal theLine As String, ByVal fields() As String) As Boolean
         Dim keepFields() As String = tuFields
         tuFields = fields
@@ -442,7 +442,9 @@ Partial Public Module AppState
                     passes = passesFilters(theLine)
                 Case 2
                     Dim srcText As String = ""
-                    If tuSourceIdx < fields.Length Then srcText = fields(tuSourceIdx)
+                    ' concordanceIndex: 0 the source, 1 the target, 2 both.
+                    If tuSourceIdx < fields.Length And concordanceIndex(fileChannel) <> 1 Then srcText = fields(tuSourceIdx)
+                    If tuTargetIdx > -1 And tuTargetIdx < fields.Length And concordanceIndex(fileChannel) > 0 Then srcText &= ChrW(9) & fields(tuTargetIdx)
                     Dim words() As String
                     If findConcExact(fileChannel) Or findConc(fileChannel).StartsWith(ChrW(34)) Then
                         words = New String() {findConc(fileChannel).Trim(ChrW(34))}

@@ -388,4 +388,27 @@ Public Class CatModeTests
                End Sub)
     End Sub
 
+    ''' <summary>Ctrl+Alt+C with only "Search the target" ticked: "chat" is in the target of a TM
+    ''' entry (not in any source), and the concordance window shows it.</summary>
+    <Fact>
+    Public Sub ConcordanceSearchesTheTargetOnly()
+        openDoc()
+        Dim saved As (index As Integer, words As String, exact As Boolean) = (concordanceIndex(fileChannel), findConc(fileChannel), findConcExact(fileChannel))
+        Try
+            key(Keys.C Or Keys.Control Or Keys.Alt, Function(f)
+                                                        If Not TypeOf f Is busForm OrElse busFormDialogName <> "CATconcordance" Then Return False
+                                                        DialogsTests.findControl(Of TextBox)(f, "TextBox1").Text = "chat"
+                                                        DialogsTests.findControl(Of CheckBox)(f, "CheckBox1").Checked = False
+                                                        DialogsTests.findControl(Of CheckBox)(f, "CheckBox2").Checked = False
+                                                        DialogsTests.findControl(Of CheckBox)(f, "CheckBox3").Checked = True
+                                                        DialogsTests.findControl(Of Button)(f, "Button1").PerformClick()
+                                                        Return True
+                                                    End Function)
+            Assert.Equal({"busForm: CATconcordance: CATconcordance"}, fx.Messages)
+            Assert.True(fx.Run(Function() Application.OpenForms.OfType(Of Concordance).Any(Function(c) c.Visible)))
+        Finally
+            concordanceIndex(fileChannel) = saved.index : findConc(fileChannel) = saved.words : findConcExact(fileChannel) = saved.exact
+        End Try
+    End Sub
+
 End Class
