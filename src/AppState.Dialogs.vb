@@ -594,7 +594,8 @@ Partial Public Module AppState
     ''' caller) the one it replaces. The caller redisplays the page.
     ''' The automatic passes over a document have no browser: Commit all (autoMode 3) adds the
     ''' unit to the TM, Pretranslation (autoMode 2) fills its empty target from the TM match at
-    ''' mtThreshold, or with the source when catCopySource is ticked.
+    ''' mtThreshold, else from MT when catPretranslateToolWithMT is ticked, or with the source when
+    ''' catCopySource is ticked.
     ''' </summary>
     Public Sub afterEditEntry(ByVal fromEditor As Boolean)
         Dim targetColumn As Integer
@@ -609,8 +610,17 @@ Partial Public Module AppState
                     commitUnitToTM()
                     Exit Sub
                 ElseIf autoMode = 2 Then
+                    ' Below the threshold, the MT asked for the segment (leverageUnit) is awaited:
+                    ' the first engine that answers (firstMTindex) gives the target.
+                    Dim mtCh As Integer = 0
+                    While wIntVal(wMid(tmTUs(0), 4, 3)) < mtThreshold And catPretranslateToolWithMT And mtIsActive And firstMTindex = 50 AndAlso catTool.nextUsableMT(mtCh)
+                        catTool.waitForMTgetResult(mtCh)
+                        mtCh += 1
+                    End While
                     If wIntVal(wMid(tmTUs(0), 4, 3)) >= mtThreshold Then
                         targetSegmentInnerHTML = Solnorix.makeTargetSegment(tmTUs(0))
+                    ElseIf catPretranslateToolWithMT And firstMTindex <> 50 AndAlso mtTUs(firstMTindex).Length > 4 Then
+                        targetSegmentInnerHTML = Solnorix.makeTargetSegment(mtTUs(firstMTindex))
                     ElseIf catCopySource Then
                         targetSegmentInnerHTML = docSourceXLIFF
                     Else

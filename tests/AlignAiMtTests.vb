@@ -341,4 +341,49 @@ Public Class AlignAiMtTests
         End Try
     End Sub
 
+    ' ---------------------------------------------------------------------------------------
+    ' 5. Pretranslate with MT
+
+    ''' <summary>☰ Pretranslate with "Use machine translation where there is no match" ticked and
+    ''' DeepL pointed at the stand-in: the two segments of the document (CatModeTests) without a TM
+    ''' match at 70 get the engine's translation, in the grid and in the work file.</summary>
+    <Fact>
+    Public Sub PretranslateWithMtFillsTheSegmentsWithoutMatch()
+        Dim engineFile As String = writeGlossary("manual=manuel", "first=d'abord", "This sentence has no match at all.=Cette phrase n'a aucune correspondance.")
+        Dim port As Integer
+        Dim standIn As Process = startStandIn(engineFile, port)
+        Dim savedDefs() As String = mtProperties.Select(Function(m) m.mtDef).ToArray
+        Dim savedUse As Boolean = catUsesMT, savedMinimal As Boolean = catMinimalSetup
+        Using cat As New CatModeTests(fx)
+            Dim savedLangs As String() = {flObject(fileChannel).bSourceLang, flObject(fileChannel).bTargetLang}
+            Try
+                fx.Run(Sub()
+                           resetMT("deepl")
+                           mtProperties(2).mtDef = Text.RegularExpressions.Regex.Replace(mtProperties(2).mtDef, "\[key=[^\]]*\]", "[key=any-key-the-user-types][active=yes]").Replace("https://api.deepl.com/v2/translate", "http://127.0.0.1:" & port & "/v2/translate")
+                           mtProperties(2).mtUrl = ""
+                           catUsesMT = True
+                           catMinimalSetup = False
+                       End Sub)
+                cat.openDoc()
+                cat.menu("Pretranslate", Function(f)
+                                             If TypeOf f Is WfDialog Then fx.Reply(f, 1) : Return True
+                                             If Not TypeOf f Is busForm Then Return False
+                                             f.Controls.Find("TextBox1", True)(0).Text = "70"
+                                             DirectCast(f.Controls.Find("CheckBox1", True)(0), CheckBox).Checked = False
+                                             DirectCast(f.Controls.Find("CheckBox2", True)(0), CheckBox).Checked = True
+                                             DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()
+                                             Return True
+                                         End Function)
+                Dim targets As String() = cat.gridTargets()
+                Assert.Equal("Cette phrase n'a aucune correspondance.", targets(5))
+                Assert.Contains("manuel", targets(4))
+                Assert.Equal("Cette phrase n'a aucune correspondance.", cat.workFileTargets()(5))
+            Finally
+                stopStandIn(standIn, savedDefs, savedLangs)
+                catUsesMT = savedUse : catMinimalSetup = savedMinimal
+                File.Delete(engineFile)
+            End Try
+        End Using
+    End Sub
+
 End Class

@@ -103,7 +103,7 @@ Public Class CatModeTests
     End Sub
 
     ''' <summary>Opens the DOCX as userOpensFile does: languages en -> fr, the import notice read.</summary>
-    Private Function openDoc() As String
+    Friend Function openDoc() As String
         Dim docPath As String = Path.Combine(docDir, "six.docx")
         writeDocx(docPath)
         seedTM()
@@ -146,7 +146,7 @@ Public Class CatModeTests
     End Sub
 
     ''' <summary>Chooses a row of the ☰ menu as its click handler does.</summary>
-    Private Sub menu(ByVal theRow As String, Optional ByVal answer As Func(Of Form, Boolean) = Nothing)
+    Friend Sub menu(ByVal theRow As String, Optional ByVal answer As Func(Of Form, Boolean) = Nothing)
         fx.Answer = If(answer, AddressOf answerOK)
         runOrFail(Sub()
                       theDGV2key = theRow
@@ -196,7 +196,7 @@ Public Class CatModeTests
         closeSegment()
     End Sub
 
-    Private Function gridTargets() As String()
+    Friend Function gridTargets() As String()
         Return Enumerable.Range(0, fx.Run(Function() fx.Grid.RowCount)).Select(Function(i) fx.RowText(i)(gridTargetIdx)).ToArray
     End Function
 
@@ -204,7 +204,7 @@ Public Class CatModeTests
         Return Regex.Matches(xliff, "<target>(.*?)</target>").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToArray
     End Function
 
-    Private Function workFileTargets() As String()
+    Friend Function workFileTargets() As String()
         Return targetsIn(File.ReadAllText(Path.Combine(fx.AppDir, "six.docx.ptxlf")))
     End Function
 
