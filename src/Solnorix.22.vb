@@ -375,9 +375,11 @@ Partial Public Class Solnorix
                 fileChannel = currentFileChannel
                 If canBeDefault Then fnPtr(fileChannel, 3) = 5   ' restore it
                 ' The TM channel was closed for the writing: the TM in use is opened again, and a TM
-                ' made active is loaded (indexed) at once, as Browse TM loads it, so it is searched.
+                ' made active is loaded (indexed) at once, as Browse TM loads it, so it is searched;
+                ' a glossary made active is loaded too, so terms are added to its content.
                 If newFileIsConfigured And fnPtr(22, 6) = 0 Then thisTMindex(0) = ""
                 If canBeDefault Then openTMloadIndex()
+                If newFileIsConfigured And fnPtr(22, 6) = 1 Then catTool.openGlossaryLoadIndex(whichGlo)
             End If
             If newFileIsConfigured Then busFormDialogTab = bptr + 100
         End If

@@ -171,6 +171,66 @@ Public Class AlignAiMtTests
     ' ---------------------------------------------------------------------------------------
     ' 2. AI deep search
 
+    ''' <summary>A1 (the OpenAI engine, channel 7) pointed at the stand-in, with a key; the full
+    ''' setup, no context, the concordance dialog on "Translation memory".</summary>
+    Private Shared Sub pointA1At(ByVal port As Integer)
+        resetMT("openai")
+        mtProperties(7).mtDef = mtProperties(7).mtDef.Replace("[active=no]", "[active=yes]").Replace("https://api.openai.com/v1/chat/completions", "http://127.0.0.1:" & port & "/openai/v1/chat/completions").Replace("[key=]", "[key=any-key-the-user-types]")
+        mtProperties(7).mtUrl = ""
+        catMinimalSetup = False
+        theContext = ""
+        concordanceChoice = 0
+    End Sub
+
+    ''' <summary>The state an AI deep search changes, and its restoring.</summary>
+    Private Shared Function aiState() As Object()
+        Return {tuFields, catGlossaryFile(0), CatGloContent(0), CatGloIndex(0), CatGloIndexCase(0), concordanceChoice, theGeneralPrompt, theContext, findConc(fileChannel), catMinimalSetup, gloAddToCritical, typeOfFilter(fileChannel), findConcExact(fileChannel), concordanceIndex(fileChannel), thisPrompt}
+    End Function
+
+    Private Shared Sub restoreAiState(ByVal saved As Object())
+        tuFields = saved(0) : catGlossaryFile(0) = saved(1) : CatGloContent(0) = saved(2) : CatGloIndex(0) = saved(3) : CatGloIndexCase(0) = saved(4)
+        concordanceChoice = saved(5) : theGeneralPrompt = saved(6) : theContext = saved(7) : findConc(fileChannel) = saved(8)
+        catMinimalSetup = saved(9) : gloAddToCritical = saved(10) : typeOfFilter(fileChannel) = saved(11)
+        findConcExact(fileChannel) = saved(12) : concordanceIndex(fileChannel) = saved(13) : thisPrompt = saved(14)
+    End Sub
+
+    ''' <summary>The CAT concordance dialog with "AI deep search" and the keyword, then OK in the
+    ''' "AI-driven terminology" dialog with the term typed and "Add to critical glossary" ticked;
+    ''' gives the reply the dialog showed (Nothing when it did not come).</summary>
+    Private Function aiDeepSearch(ByVal keyword As String, ByVal term As String) As String
+        Dim reply As String = Nothing
+        fx.Answer = Function(f)
+                        If TypeOf f Is busForm AndAlso busFormDialogName = "CATconcordance" Then
+                            DialogsTests.findControl(Of ComboBox)(f, "ComboBox1").SelectedIndex = 1
+                            DialogsTests.findControl(Of TextBox)(f, "TextBox1").Text = keyword
+                            DialogsTests.findControl(Of Button)(f, "Button1").PerformClick()
+                            Return True
+                        End If
+                        If TypeOf f Is filterTest AndAlso f.Text = "AI-driven terminology" Then
+                            reply = DialogsTests.findControl(Of TextBox)(f, "TextBox1").Text
+                            DialogsTests.findControl(Of TextBox)(f, "TextBox3").Text = term
+                            DialogsTests.findControl(Of CheckBox)(f, "CheckBox1").Checked = True
+                            DialogsTests.findControl(Of Button)(f, "Button2").PerformClick()
+                            Return True
+                        End If
+                        Return False
+                    End Function
+        fx.Run(Sub()
+                   ' Mono's WinForms synchronization context posts through one control made on
+                   ' the first thread that had one, which in a test run may be another test's
+                   ' thread with no message loop: the reply's continuation runs on the thread
+                   ' pool instead, as the program's single UI thread would have it run.
+                   Dim context As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
+                   Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
+                   Try
+                       fx.Main.runCatConcordance()
+                   Finally
+                       Threading.SynchronizationContext.SetSynchronizationContext(context)
+                   End Try
+               End Sub)
+        Return reply
+    End Function
+
     ''' <summary>The CAT concordance dialog with "AI deep search" chosen sends its keywords to the
     ''' AI engine (A1 pointed at the stand-in); the reply shows in the "AI-driven terminology"
     ''' dialog, and its OK, with "Add to critical glossary" ticked, writes the term to the glossary
@@ -186,52 +246,19 @@ Public Class AlignAiMtTests
         Dim standIn As Process = startStandIn(engineFile, port)
         Dim savedDefs() As String = mtProperties.Select(Function(m) m.mtDef).ToArray
         Dim savedLangs As String() = {flObject(fileChannel).bSourceLang, flObject(fileChannel).bTargetLang}
-        Dim saved As Object() = {tuFields, catGlossaryFile(0), CatGloContent(0), CatGloIndex(0), CatGloIndexCase(0), concordanceChoice, theGeneralPrompt, theContext, findConc(fileChannel), catMinimalSetup, gloAddToCritical, typeOfFilter(fileChannel), findConcExact(fileChannel), concordanceIndex(fileChannel), thisPrompt}
+        Dim saved As Object() = aiState()
         Dim reply As String = Nothing
         Try
             fx.Run(Sub()
-                       resetMT("openai")
-                       mtProperties(7).mtDef = mtProperties(7).mtDef.Replace("[active=no]", "[active=yes]").Replace("https://api.openai.com/v1/chat/completions", "http://127.0.0.1:" & port & "/openai/v1/chat/completions").Replace("[key=]", "[key=any-key-the-user-types]")
-                       mtProperties(7).mtUrl = ""
+                       pointA1At(port)
                        flObject(fileChannel).bSourceLang = "en"
                        flObject(fileChannel).bTargetLang = "fr"
-                       catMinimalSetup = False
-                       theContext = ""
-                       concordanceChoice = 0
                        ' The fields of a unit, as a segment of an open document leaves them.
                        tuFields = Enumerable.Repeat("", 31).ToArray
                        catGlossaryFile(0) = clientGlossary
                        readFileIntoString(clientGlossary, CatGloContent(0), "")
                    End Sub)
-            fx.Answer = Function(f)
-                            If TypeOf f Is busForm AndAlso busFormDialogName = "CATconcordance" Then
-                                DialogsTests.findControl(Of ComboBox)(f, "ComboBox1").SelectedIndex = 1
-                                DialogsTests.findControl(Of TextBox)(f, "TextBox1").Text = "dog"
-                                DialogsTests.findControl(Of Button)(f, "Button1").PerformClick()
-                                Return True
-                            End If
-                            If TypeOf f Is filterTest AndAlso f.Text = "AI-driven terminology" Then
-                                reply = DialogsTests.findControl(Of TextBox)(f, "TextBox1").Text
-                                DialogsTests.findControl(Of TextBox)(f, "TextBox3").Text = "chien"
-                                DialogsTests.findControl(Of CheckBox)(f, "CheckBox1").Checked = True
-                                DialogsTests.findControl(Of Button)(f, "Button2").PerformClick()
-                                Return True
-                            End If
-                            Return False
-                        End Function
-            fx.Run(Sub()
-                       ' Mono's WinForms synchronization context posts through one control made on
-                       ' the first thread that had one, which in a test run may be another test's
-                       ' thread with no message loop: the reply's continuation runs on the thread
-                       ' pool instead, as the program's single UI thread would have it run.
-                       Dim context As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
-                       Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
-                       Try
-                           fx.Main.runCatConcordance()
-                       Finally
-                           Threading.SynchronizationContext.SetSynchronizationContext(context)
-                       End Try
-                   End Sub)
+            reply = aiDeepSearch("dog", "chien")
             Dim what As String = String.Join(" | ", fx.Messages)
             Assert.True(reply IsNot Nothing, "no AI-driven terminology dialog: " & what)
             ' The stand-in translated the prompt, whose text is the keyword.
@@ -242,10 +269,7 @@ Public Class AlignAiMtTests
             Assert.Contains("cat" & vbTab & "chat", written)
         Finally
             stopStandIn(standIn, savedDefs, savedLangs)
-            tuFields = saved(0) : catGlossaryFile(0) = saved(1) : CatGloContent(0) = saved(2) : CatGloIndex(0) = saved(3) : CatGloIndexCase(0) = saved(4)
-            concordanceChoice = saved(5) : theGeneralPrompt = saved(6) : theContext = saved(7) : findConc(fileChannel) = saved(8)
-            catMinimalSetup = saved(9) : gloAddToCritical = saved(10) : typeOfFilter(fileChannel) = saved(11)
-            findConcExact(fileChannel) = saved(12) : concordanceIndex(fileChannel) = saved(13) : thisPrompt = saved(14)
+            restoreAiState(saved)
             fileChannel = savedChannel
             File.Delete(engineFile)
             File.Delete(clientGlossary)
@@ -382,6 +406,44 @@ Public Class AlignAiMtTests
                 stopStandIn(standIn, savedDefs, savedLangs)
                 catUsesMT = savedUse : catMinimalSetup = savedMinimal
                 File.Delete(engineFile)
+            End Try
+        End Using
+    End Sub
+
+    ' ---------------------------------------------------------------------------------------
+    ' 7. AI terminology into a glossary made by "New glossary..."
+
+    ''' <summary>With a document open (CatModeTests), F4 > Glossaries > "New glossary..." made the
+    ''' active critical glossary, then AI deep search "window" with "fenêtre" added to it: the file
+    ''' keeps its header and its first entry, and gets the new term.</summary>
+    <Fact>
+    Public Sub AiTermGoesIntoTheNewActiveGlossaryWithoutOverwritingIt()
+        Dim engineFile As String = writeGlossary("window=fenêtre")
+        Dim newGlo As String = Path.Combine(fx.AppDir, "glo-" & Guid.NewGuid.ToString("N").Substring(0, 6) & ".txt")
+        Dim port As Integer
+        Dim standIn As Process = startStandIn(engineFile, port)
+        Dim savedDefs() As String = mtProperties.Select(Function(m) m.mtDef).ToArray
+        Dim saved As Object() = aiState()
+        Dim savedUse As (glo1 As Boolean, glo As Integer) = (userUsesGlo1, whichGlo)
+        Using cat As New CatModeTests(fx)
+            Dim savedLangs As String() = {flObject(fileChannel).bSourceLang, flObject(fileChannel).bTargetLang}
+            Try
+                cat.openDoc()
+                fx.Run(Sub() pointA1At(port))
+                Call New SettingsNewTmTests(fx).newFileAsUser(4, newGlo, "the new active critical glossary?")
+                Dim reply As String = aiDeepSearch("window", "fenêtre")
+                Assert.True(reply IsNot Nothing, "no AI-driven terminology dialog: " & String.Join(" | ", fx.Messages))
+                Dim lines As String() = File.ReadAllLines(newGlo).Where(Function(l) l.Length > 0).ToArray
+                Assert.Equal(3, lines.Length)
+                Assert.StartsWith("!", lines(0))
+                Assert.StartsWith("Edit source text (press Enter)" & vbTab, lines(1))
+                Assert.StartsWith("window" & vbTab & "fenêtre" & vbTab, lines(2))
+            Finally
+                stopStandIn(standIn, savedDefs, savedLangs)
+                restoreAiState(saved)
+                userUsesGlo1 = savedUse.glo1 : whichGlo = savedUse.glo
+                File.Delete(engineFile)
+                File.Delete(newGlo)
             End Try
         End Using
     End Sub

@@ -118,7 +118,7 @@ Public Class SettingsNewTmTests
 
     ''' <summary>F4 on a settings tab (3 TM, 4 Glossaries), "New TM..." or "New glossary...", OK,
     ''' the file saved as thePath; Yes to the question ending with yesTo, No to the others.</summary>
-    Private Sub newFileAsUser(ByVal theTab As Integer, ByVal thePath As String, ByVal yesTo As String)
+    Friend Sub newFileAsUser(ByVal theTab As Integer, ByVal thePath As String, ByVal yesTo As String)
         Dim settingsSeen As Integer = 0
         fx.Answer = Function(f)
                         If answerSaveAs(f, thePath) Then Return True
