@@ -215,21 +215,29 @@ Public Class AlignAiMtTests
                         End If
                         Return False
                     End Function
+        runWithRepliesOnThePool(Sub() fx.Main.runCatConcordance())
+        Return reply
+    End Function
+
+    ''' <summary>Runs program code on the form's thread, the engines' replies continuing on the
+    ''' thread pool: Mono's WinForms synchronization context posts through one control made on
+    ''' the first thread that had one, which in a test run may be another test's thread with no
+    ''' message loop, where the program's single UI thread would have them run. The forms the
+    ''' program makes meanwhile (a progress bar) do not install that context again.</summary>
+    Private Sub runWithRepliesOnThePool(ByVal action As Action)
         fx.Run(Sub()
-                   ' Mono's WinForms synchronization context posts through one control made on
-                   ' the first thread that had one, which in a test run may be another test's
-                   ' thread with no message loop: the reply's continuation runs on the thread
-                   ' pool instead, as the program's single UI thread would have it run.
                    Dim context As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
+                   Dim autoInstall As Boolean = WindowsFormsSynchronizationContext.AutoInstall
                    Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
+                   WindowsFormsSynchronizationContext.AutoInstall = False
                    Try
-                       fx.Main.runCatConcordance()
+                       action()
                    Finally
+                       WindowsFormsSynchronizationContext.AutoInstall = autoInstall
                        Threading.SynchronizationContext.SetSynchronizationContext(context)
                    End Try
                End Sub)
-        Return reply
-    End Function
+    End Sub
 
     ''' <summary>The CAT concordance dialog with "AI deep search" chosen sends its keywords to the
     ''' AI engine (A1 pointed at the stand-in); the reply shows in the "AI-driven terminology"
@@ -389,15 +397,20 @@ Public Class AlignAiMtTests
                            catMinimalSetup = False
                        End Sub)
                 cat.openDoc()
-                cat.menu("Pretranslate", Function(f)
-                                             If TypeOf f Is WfDialog Then fx.Reply(f, 1) : Return True
-                                             If Not TypeOf f Is busForm Then Return False
-                                             f.Controls.Find("TextBox1", True)(0).Text = "70"
-                                             DirectCast(f.Controls.Find("CheckBox1", True)(0), CheckBox).Checked = False
-                                             DirectCast(f.Controls.Find("CheckBox2", True)(0), CheckBox).Checked = True
-                                             DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()
-                                             Return True
-                                         End Function)
+                fx.Answer = Function(f)
+                                If TypeOf f Is WfDialog Then fx.Reply(f, 1) : Return True
+                                If Not TypeOf f Is busForm Then Return False
+                                f.Controls.Find("TextBox1", True)(0).Text = "70"
+                                DirectCast(f.Controls.Find("CheckBox1", True)(0), CheckBox).Checked = False
+                                DirectCast(f.Controls.Find("CheckBox2", True)(0), CheckBox).Checked = True
+                                DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()
+                                Return True
+                            End Function
+                ' The ☰ menu row, as CatModeTests.menu chooses it.
+                runWithRepliesOnThePool(Sub()
+                                            theDGV2key = "Pretranslate"
+                                            GetType(Solnorix).GetMethod("processDGVcellMouseUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(fx.Main, Nothing)
+                                        End Sub)
                 Dim targets As String() = cat.gridTargets()
                 Assert.Equal("Cette phrase n'a aucune correspondance.", targets(5))
                 Assert.Contains("manuel", targets(4))

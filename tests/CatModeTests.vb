@@ -146,7 +146,7 @@ Public Class CatModeTests
     End Sub
 
     ''' <summary>Chooses a row of the ☰ menu as its click handler does.</summary>
-    Friend Sub menu(ByVal theRow As String, Optional ByVal answer As Func(Of Form, Boolean) = Nothing)
+    Private Sub menu(ByVal theRow As String, Optional ByVal answer As Func(Of Form, Boolean) = Nothing)
         fx.Answer = If(answer, AddressOf answerOK)
         runOrFail(Sub()
                       theDGV2key = theRow
@@ -393,7 +393,9 @@ Public Class CatModeTests
     <Fact>
     Public Sub ConcordanceSearchesTheTargetOnly()
         openDoc()
-        Dim saved As (index As Integer, words As String, exact As Boolean) = (concordanceIndex(fileChannel), findConc(fileChannel), findConcExact(fileChannel))
+        ' The dialog's choices stay with the document's channel and the TM's (mtFnnb).
+        Dim channels As Integer() = {fileChannel, mtFnnb}
+        Dim saved = channels.Select(Function(c) (concordanceIndex(c), findConc(c), findConcExact(c), typeOfFilter(c))).ToArray
         Try
             key(Keys.C Or Keys.Control Or Keys.Alt, Function(f)
                                                         If Not TypeOf f Is busForm OrElse busFormDialogName <> "CATconcordance" Then Return False
@@ -407,7 +409,9 @@ Public Class CatModeTests
             Assert.Equal({"busForm: CATconcordance: CATconcordance"}, fx.Messages)
             Assert.True(fx.Run(Function() Application.OpenForms.OfType(Of Concordance).Any(Function(c) c.Visible)))
         Finally
-            concordanceIndex(fileChannel) = saved.index : findConc(fileChannel) = saved.words : findConcExact(fileChannel) = saved.exact
+            For i As Integer = 0 To 1
+                concordanceIndex(channels(i)) = saved(i).Item1 : findConc(channels(i)) = saved(i).Item2 : findConcExact(channels(i)) = saved(i).Item3 : typeOfFilter(channels(i)) = saved(i).Item4
+            Next
         End Try
     End Sub
 
