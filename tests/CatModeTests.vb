@@ -103,7 +103,7 @@ Public Class CatModeTests
     End Sub
 
     ''' <summary>Opens the DOCX as userOpensFile does: languages en -> fr, the import notice read.</summary>
-    Private Function openDoc() As String
+    Friend Function openDoc() As String
         Dim docPath As String = Path.Combine(docDir, "six.docx")
         writeDocx(docPath)
         seedTM()
@@ -196,7 +196,7 @@ Public Class CatModeTests
         closeSegment()
     End Sub
 
-    Private Function gridTargets() As String()
+    Friend Function gridTargets() As String()
         Return Enumerable.Range(0, fx.Run(Function() fx.Grid.RowCount)).Select(Function(i) fx.RowText(i)(gridTargetIdx)).ToArray
     End Function
 
@@ -204,7 +204,7 @@ Public Class CatModeTests
         Return Regex.Matches(xliff, "<target>(.*?)</target>").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToArray
     End Function
 
-    Private Function workFileTargets() As String()
+    Friend Function workFileTargets() As String()
         Return targetsIn(File.ReadAllText(Path.Combine(fx.AppDir, "six.docx.ptxlf")))
     End Function
 
@@ -421,6 +421,53 @@ Public Class CatModeTests
         Dim once As String() = File.ReadAllLines(tmPath, Encoding.Unicode)
         key(Keys.Control Or Keys.F3)
         Assert.Equal(once, File.ReadAllLines(tmPath, Encoding.Unicode))
+    End Sub
+
+    ''' <summary>Ctrl+Q: every row of the QA report draws its text (a dark pixel in its text cell):
+    ''' the check, the source and the target of the segment.</summary>
+    <Fact>
+    Public Sub QaReportDrawsTheTextOfItsRows()
+        openDoc()
+        translateToFuzzy()
+        key(Keys.Control Or Keys.Q)
+        fx.Run(Sub()
+                   Dim grid As DataGridView = DialogsTests.findControl(Of DataGridView)(Application.OpenForms.OfType(Of QAform).Single, "dgvGlo")
+                   Using shot As New System.Drawing.Bitmap(grid.Width, grid.Height)
+                       grid.DrawToBitmap(shot, New System.Drawing.Rectangle(0, 0, grid.Width, grid.Height))
+                       For i As Integer = 0 To grid.Rows.Count - 1
+                           Dim cell As System.Drawing.Rectangle = grid.GetCellDisplayRectangle(1, i, False)
+                           Assert.True(Enumerable.Range(cell.Top, cell.Height).Any(Function(y) Enumerable.Range(cell.Left, cell.Width - 2).Any(Function(x) shot.GetPixel(x, y).GetBrightness < 0.3)),
+                                       "no text drawn in row " & i & ": " & grid.Rows(i).Cells(1).Value.ToString)
+                       Next
+                   End Using
+               End Sub)
+    End Sub
+
+    ''' <summary>Ctrl+Alt+C with only "Search the target" ticked: "chat" is in the target of a TM
+    ''' entry (not in any source), and the concordance window shows it.</summary>
+    <Fact>
+    Public Sub ConcordanceSearchesTheTargetOnly()
+        openDoc()
+        ' The dialog's choices stay with the document's channel and the TM's (mtFnnb).
+        Dim channels As Integer() = {fileChannel, mtFnnb}
+        Dim saved = channels.Select(Function(c) (concordanceIndex(c), findConc(c), findConcExact(c), typeOfFilter(c))).ToArray
+        Try
+            key(Keys.C Or Keys.Control Or Keys.Alt, Function(f)
+                                                        If Not TypeOf f Is busForm OrElse busFormDialogName <> "CATconcordance" Then Return False
+                                                        DialogsTests.findControl(Of TextBox)(f, "TextBox1").Text = "chat"
+                                                        DialogsTests.findControl(Of CheckBox)(f, "CheckBox1").Checked = False
+                                                        DialogsTests.findControl(Of CheckBox)(f, "CheckBox2").Checked = False
+                                                        DialogsTests.findControl(Of CheckBox)(f, "CheckBox3").Checked = True
+                                                        DialogsTests.findControl(Of Button)(f, "Button1").PerformClick()
+                                                        Return True
+                                                    End Function)
+            Assert.Equal({"busForm: CATconcordance: CATconcordance"}, fx.Messages)
+            Assert.True(fx.Run(Function() Application.OpenForms.OfType(Of Concordance).Any(Function(c) c.Visible)))
+        Finally
+            For i As Integer = 0 To 1
+                concordanceIndex(channels(i)) = saved(i).Item1 : findConc(channels(i)) = saved(i).Item2 : findConcExact(channels(i)) = saved(i).Item3 : typeOfFilter(channels(i)) = saved(i).Item4
+            Next
+        End Try
     End Sub
 
 End Class
