@@ -397,15 +397,7 @@ Public Class AlignAiMtTests
                            catMinimalSetup = False
                        End Sub)
                 cat.openDoc()
-                fx.Answer = Function(f)
-                                If TypeOf f Is WfDialog Then fx.Reply(f, 1) : Return True
-                                If Not TypeOf f Is busForm Then Return False
-                                f.Controls.Find("TextBox1", True)(0).Text = "70"
-                                DirectCast(f.Controls.Find("CheckBox1", True)(0), CheckBox).Checked = False
-                                DirectCast(f.Controls.Find("CheckBox2", True)(0), CheckBox).Checked = True
-                                DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()
-                                Return True
-                            End Function
+                fx.Answer = Function(f) cat.pretranslationAt70(f, True)
                 ' The ☰ menu row, as CatModeTests.menu chooses it.
                 runWithRepliesOnThePool(Sub()
                                             theDGV2key = "Pretranslate"

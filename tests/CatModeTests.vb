@@ -162,11 +162,17 @@ Public Class CatModeTests
 
     ''' <summary>The pretranslation dialog: threshold 70, the source copied where there is no match.</summary>
     Private Function pretranslationAt70(ByVal f As Form) As Boolean
+        Return pretranslationAt70(f, False)
+    End Function
+
+    ''' <summary>The pretranslation dialog at threshold 70, where there is no match the source copied
+    ''' or, withMT, machine translation used.</summary>
+    Friend Function pretranslationAt70(ByVal f As Form, ByVal withMT As Boolean) As Boolean
         If TypeOf f Is WfDialog Then Return answerOK(f)
         If Not TypeOf f Is busForm Then Return False
         f.Controls.Find("TextBox1", True)(0).Text = "70"
-        DirectCast(f.Controls.Find("CheckBox1", True)(0), CheckBox).Checked = True
-        DirectCast(f.Controls.Find("CheckBox2", True)(0), CheckBox).Checked = False
+        DirectCast(f.Controls.Find("CheckBox1", True)(0), CheckBox).Checked = Not withMT
+        DirectCast(f.Controls.Find("CheckBox2", True)(0), CheckBox).Checked = withMT
         DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()
         Return True
     End Function
