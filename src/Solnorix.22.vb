@@ -92,8 +92,9 @@ Partial Public Class Solnorix
                     .Rows.Clear()
                     .ShowCellToolTips = False
                     Dim cnt As Integer = 0
-                    ' tuFields is shrunk to four slots for the rows here and set back to thirteen
-                    ' after, since other code uses it at that size.
+                    ' tuFields is shrunk to four slots for the rows here and given back its fields
+                    ' after, since other code uses them.
+                    Dim keepFields() As String = tuFields
                     ReDim tuFields(3)
                     For idx = 0 To zh.Length - 1
                         ' nbr is the 1-based position of "=", so 0 means the piece has no "=".
@@ -107,7 +108,7 @@ Partial Public Class Solnorix
                             cnt += 1
                         End If
                     Next idx
-                    ReDim tuFields(12)
+                    tuFields = keepFields
                     nbr = iconFileProperties.Top - 16
                     .Left = ResultsGrid.Left
                     .Visible = True

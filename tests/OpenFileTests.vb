@@ -236,4 +236,27 @@ Public Class OpenFileTests
         End Try
     End Sub
 
+    ''' <summary>With the file properties of a TXT TM shown, a click on the tab of a TMX opens
+    ''' that file in its grid.</summary>
+    <Fact>
+    Public Sub TabOfATmxOpensAfterTheFileProperties()
+        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-open-" & Guid.NewGuid.ToString("N"))).FullName
+        Try
+            Dim tmx As String = writeTxt(dir, "b.tmx", "<?xml version=""1.0"" encoding=""UTF-16""?>", "<tmx version=""1.4"">", "<header creationtool=""test"" segtype=""sentence"" o-tmf=""none"" adminlang=""en-US"" srclang=""en-US"" datatype=""plaintext""/>", "<body>",
+                                         "<tu><tuv xml:lang=""en-US""><seg>The bird.</seg></tuv><tuv xml:lang=""fr-FR""><seg>L'oiseau.</seg></tuv></tu>", "</body>", "</tmx>")
+            MainWindowTests.fromWelcomePage(fx, Sub()
+                                                    MainWindowTests.typeAddress(fx, tmx)
+                                                    fx.Run(Sub() fx.Main.closeTab(1, "+"))
+                                                    MainWindowTests.typeAddress(fx, writeTxt(dir, "a.txt", TmHeader, unit("The cat.", "Le chat.")))
+                                                    fx.Run(Sub()
+                                                               MainWindowTests.handle(fx.Main, "filePropertiesIcon_Click", Nothing, EventArgs.Empty)
+                                                               MainWindowTests.handle(fx.Main, "tabLabel_MouseUp", DialogsTests.findControl(Of Label)(fx.Main, "tabLabel0"), New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+                                                           End Sub)
+                                                    Assert.Equal("L'oiseau.", fx.Run(Function() fx.RowText(0)(gridTargetIdx)))
+                                                End Sub)
+        Finally
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
 End Class
