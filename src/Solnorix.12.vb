@@ -216,7 +216,7 @@ Partial Public Class Solnorix
 			Next
 			readBinaryText(saveLng, True) ' NOTE: SaveLng sets the position in file to return the 1st valuable line
 			endEntryTag = saveQuote
-			kounter = dataBlock.LastIndexOf("</body>", 0, StringComparison.OrdinalIgnoreCase) + 1
+			kounter = dataBlock.LastIndexOf("</body>", StringComparison.OrdinalIgnoreCase) + 1
 			If kounter > 2 Then dataBlock = wMid(dataBlock, 1, kounter - 1)
 			'insert theEntry before </body> because thePtr does not include it
 			thisEntry = dataBlock & newEntry & addFooter()

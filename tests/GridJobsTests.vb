@@ -181,6 +181,23 @@ Public Class GridJobsTests
                   End Sub)
     End Sub
 
+    ''' <summary>Editing a target cell of a TMX with a longer text keeps the unit inside the body:
+    ''' the file stays XML with its four units (the edited one last, before the end of the body).</summary>
+    <Fact>
+    Public Sub EditedTmxUnitStaysInsideTheBody()
+        inTempDir(Sub(dir)
+                      Dim tmx As String = Path.Combine(dir, "tm.tmx")
+                      File.WriteAllText(tmx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & CrLf & "<tmx version=""1.4"">" & CrLf & "<header srclang=""en-US""/>" & CrLf & "<body>" & CrLf &
+                                        String.Concat(pairs.Take(4).Select(Function(u) "<tu><tuv xml:lang=""en-US""><seg>" & u(0) & "</seg></tuv><tuv xml:lang=""fr-FR""><seg>" & u(1) & "</seg></tuv></tu>" & CrLf)) &
+                                        "</body>" & CrLf & "</tmx>" & CrLf, New UTF8Encoding(True))
+                      openAsUser(tmx)
+                      editCell(1, "Deux chats courent vite.")
+                      Dim xd As New Xml.XmlDocument
+                      xd.Load(tmx)
+                      Assert.Equal({"Le chat dort.", "Bonne nuit.", "Ouvrez la porte.", "Deux chats courent vite."}, xd.SelectNodes("/tmx/body/tu/tuv[2]/seg").Cast(Of Xml.XmlNode).Select(Function(n) n.InnerText).ToArray)
+                  End Sub)
+    End Sub
+
     ' ---- browse ----
 
     ''' <summary>Down on the last visible row of a 20,000-entry TM moves the page one line, the
