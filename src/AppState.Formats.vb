@@ -408,7 +408,7 @@ Partial Public Module AppState
                 If theLine.StartsWith("%") Then Return 0
                 Dim parts As Integer = theLine.Split(ChrW(9)).Length
                 fields = splitTabLine(theLine, 12)
-                If parts < 7 OrElse (fields(4).Length = 0 And fields(6).Length = 0) Then status = 2
+                If parts < 6 OrElse (fields(4).Length = 0 And fields(6).Length = 0) Then status = 2
             Case Else ' Tab-delimited table of unknown kind
                 fields = splitTabLine(theLine, 12)
         End Select

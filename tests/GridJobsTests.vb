@@ -369,6 +369,20 @@ Public Class GridJobsTests
                   End Sub)
     End Sub
 
+    ''' <summary>A filter on the source of an entry whose target is empty shows that entry (the
+    ''' filter hands on its line with the empty fields at its end trimmed).</summary>
+    <Fact>
+    Public Sub FilterShowsAnEntryWithAnEmptyTarget()
+        inTempDir(Sub(dir)
+                      Dim tm As String = Path.Combine(dir, "tm.txt")
+                      File.WriteAllText(tm, tmText("AB", pairs.Concat({New String() {"Empty target.", ""}})), Encoding.Unicode)
+                      openAsUser(tm)
+                      fx.Answer = answerFilter("Empty")
+                      fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
+                      Assert.Equal({"Empty target."}, fx.Run(Function() fx.Grid.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells(tuSourceIdx).Value)).ToArray))
+                  End Sub)
+    End Sub
+
     ''' <summary>Ctrl+V into a UTF-8 TM with a BOM adds the copied lines right after its last
     ''' line, with no NUL bytes or empty line between.</summary>
     <Fact>
