@@ -957,7 +957,7 @@ Partial Public Class Solnorix
             For ptr0 = 0 To 5
                 dataBlockCache(ptr0) = ""
             Next ptr0
-            If fnPtr(fileChannel, 3) <> 5 Then dataBlock = ""
+            If fnPtr(fileChannel, 3) <> 5 And theJob <> 5 Then dataBlock = ""
 
             If (theJob = 4) Then
                 fileExt = CStr(processedLineCnt) & " lines were deleted.~~" & CStr(fnPtr(fileChannel, 7)) & " lines remaining."

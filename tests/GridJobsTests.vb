@@ -369,6 +369,31 @@ Public Class GridJobsTests
                   End Sub)
     End Sub
 
+    ''' <summary>Ctrl+R after Ctrl+C on a filter reverses the selection of the same filter: its
+    ''' lines are still shown, with no "no data" message.</summary>
+    <Fact>
+    Public Sub ReverseSelectionAfterCopyKeepsTheFilter()
+        inTempDir(Sub(dir)
+                      Dim tm As String = openFiveUnitTm(dir)
+                      Try
+                          fx.Answer = answerFilter("o")
+                          fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
+                          fx.Run(Sub()
+                                     clickCell(1, tuSourceIdx)
+                                     gridKey(Keys.Space)
+                                 End Sub)
+                          answer(Function(m) If(m.Contains("new tab"), 7, 0))
+                          fx.Run(Sub() gridKey(Keys.Control Or Keys.C))
+                          fx.Messages.Clear()
+                          fx.Run(Sub() gridKey(Keys.Control Or Keys.R))
+                          Assert.Empty(fx.Messages)
+                          Assert.Equal(4, fx.Run(Function() fx.Grid.RowCount))
+                      Finally
+                          File.Delete(fx.Run(Function() applicationDir & "Clipboard.tmp"))
+                      End Try
+                  End Sub)
+    End Sub
+
     ''' <summary>A filter on the source of an entry whose target is empty shows that entry (the
     ''' filter hands on its line with the empty fields at its end trimmed).</summary>
     <Fact>
