@@ -181,10 +181,10 @@ Partial Public Class Solnorix
             '=== CTRL + T ADD A TAB
             If ix = 84 And e.Control And Not e.Alt Then
                 ' At most 5 tabs. The new tab's number becomes the active channel, so this path
-                ' never sets fileChannel above 5.
+                ' never sets fileChannel above 4.
                 If nbrTabs < 5 Then
-                    nbrTabs += 1
                     fileChannel = nbrTabs
+                    nbrTabs += 1
                     drawTabs()
                     redrawEditor()
                 Else

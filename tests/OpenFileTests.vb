@@ -204,6 +204,28 @@ Public Class OpenFileTests
         End Try
     End Sub
 
+    ''' <summary>Ctrl+T with four tabs open makes the fifth tab, and a file typed into the address
+    ''' bar opens in it.</summary>
+    <Fact>
+    Public Sub FileOpensInTheFifthTabMadeByCtrlT()
+        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-open-" & Guid.NewGuid.ToString("N"))).FullName
+        Try
+            MainWindowTests.fromWelcomePage(fx, Sub()
+                                                    For Each n As String In {"a", "b", "c", "d"}
+                                                        If n <> "a" Then fx.Run(Sub() fx.Main.closeTab(nbrTabs, "+"))
+                                                        MainWindowTests.typeAddress(fx, writeTxt(dir, n & ".txt", TmHeader, unit("The " & n & ".", "Le " & n & ".")))
+                                                    Next
+                                                    fx.Run(Sub() fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(Keys.Control Or Keys.T)))
+                                                    fx.Messages.Clear()
+                                                    MainWindowTests.typeAddress(fx, writeTxt(dir, "e.txt", TmHeader, unit("The e.", "Le e.")))
+                                                    Assert.Empty(fx.Messages)
+                                                    Assert.Equal({"5", "4", "Le e."}, fx.Run(Function() {CStr(nbrTabs), CStr(fileChannel), fx.RowText(0)(gridTargetIdx)}))
+                                                End Sub)
+        Finally
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
     ''' <summary>The file properties as the ¦¦¦ icon shows them (its table, opened and closed
     ''' again), one "name=value" a row, and the status bar.</summary>
     Private Function properties() As String()
