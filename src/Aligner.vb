@@ -76,7 +76,7 @@ Public Module Aligner
         If Not MachineTranslation.fileExists(alignedTM, False) Then Exit Sub
         fileName(11, 0) = ""
         If fileName(0, 0).Length < 4 Then nbrTabs = 0
-        If nbrTabs > 4 Then
+        If nbrTabs > 4 And fileName(fileChannel, 0).Length > 0 Then
             WfMessageBox("The aligned TM is saved as~~" & alignedTM & "~~All 5 tabs are used: close one tab to open it.", 0, "+Tools")
             Exit Sub
         End If
