@@ -608,15 +608,11 @@ Partial Public Class Solnorix
         dataBlock = saveBlock
         singleBlock = dataBlock
 
-        ' Row 10 collects the column sums of rows 0-9 and is used as the divisor below. Zero sums
-        ' are replaced by 1.
+        ' Row 10 collects the column sums of rows 0-9 and is used as the divisor below.
         For ccc = 0 To 9
             analysisCounters(10, jj) = 0
             For jj = 0 To 9
                 analysisCounters(10, jj) = analysisCounters(10, jj) + analysisCounters(ccc, jj)
-                If analysisCounters(10, jj) = 0 Then
-                    analysisCounters(10, jj) = 1
-                End If
             Next
         Next
         ' The row markup is shorthand. "§" and "*" become cell breaks, "]" closes a row and "["
@@ -671,8 +667,8 @@ Partial Public Class Solnorix
         Dim pc1 As Single
 
         ' Chars per word is total chars divided by total words, for example 5400 / 1000 = 5.40. It
-        ' is computed only when row 0 has words; otherwise 1 is shown.
-        If analysisCounters(0, 1) > 0 Then
+        ' is computed only when the total has words; otherwise 1 is shown.
+        If analysisCounters(10, 1) > 0 Then
             pc1 = CSng(analysisCounters(10, 0) / analysisCounters(10, 1))
         Else
             pc1 = 1

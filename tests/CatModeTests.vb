@@ -417,6 +417,19 @@ Public Class CatModeTests
         Assert.Equal({154, 30, 4}, {0, 1, 2}.Select(Function(c) analysisCounters(5, c)))
     End Sub
 
+    ''' <summary>F5 with every segment a 100% match (the no-match row all 0): the Total row is the sum
+    ''' of the rows, and Chars/Word is its characters by its words.</summary>
+    <Fact>
+    Public Sub AnalyzeTotalIsTheSumOfTheRows()
+        openDoc()
+        key(Keys.Control Or Keys.F5, AddressOf pretranslationAt70)
+        key(Keys.Control Or Keys.F3)
+        key(Keys.F5)
+        Dim report As String = fx.Run(Function() thisEntry)
+        Assert.Contains("<tr><td>Total</td><td align=right>6</td><td align=right>30</td><td align=right>154</td><td align=right>100</td><td align=right>4</td>", report)
+        Assert.Contains("<tr><td>Chars/Word</td><td align=right>5.13</td>", report)
+    End Sub
+
     ''' <summary>Ctrl+F3 run a second time adds nothing: the units the first run added are found
     ''' in the TM.</summary>
     <Fact>
