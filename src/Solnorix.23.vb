@@ -585,11 +585,11 @@ USEAI:
 
                 If zh(k) Is Nothing Then GoTo nexta
 
-                ' Text from the first w03 mark onward is cut, and so is the character before the
-                ' mark. A mark at index 10 keeps characters 0 to 8. Marks at index 2 or lower are
-                ' ignored.
+                ' Text from the first w03 mark onward is cut: the table filter has already trimmed
+                ' the line's trailing tabs, so a mark at index 10 keeps characters 0 to 9. Marks at
+                ' index 2 or lower are ignored.
                 kk = zh(k).IndexOf(CChar(w03)) 'to remove terms when a match has already been obtained and "deleted"
-                If kk > 2 Then zh(k) = zh(k).Substring(0, kk - 1)
+                If kk > 2 Then zh(k) = zh(k).Substring(0, kk)
 
                 'lines can start WITH the find string if the filter was run
                 If zh(k).Length < 8 Then GoTo nexta

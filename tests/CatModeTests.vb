@@ -467,6 +467,22 @@ Public Class CatModeTests
     <Fact>
     Public Sub ConcordanceSearchesTheTargetOnly()
         openDoc()
+        concordanceOnChat()
+        Assert.Equal({"busForm: CATconcordance: CATconcordance"}, fx.Messages)
+        Assert.True(fx.Run(Function() Application.OpenForms.OfType(Of Concordance).Any(Function(c) c.Visible)))
+    End Sub
+
+    ''' <summary>Ctrl+Alt+C: the hit shows its whole target, its last character too.</summary>
+    <Fact>
+    Public Sub ConcordanceShowsTheWholeTarget()
+        openDoc()
+        concordanceOnChat()
+        Assert.Contains("sur le tapis.</div>", fx.Run(Function() thisEntry))
+    End Sub
+
+    ''' <summary>Ctrl+Alt+C on "chat" with only "Search the target" ticked; the dialog's choices are
+    ''' put back afterwards.</summary>
+    Private Sub concordanceOnChat()
         ' The dialog's choices stay with the document's channel and the TM's (mtFnnb).
         Dim channels As Integer() = {fileChannel, mtFnnb}
         Dim saved = channels.Select(Function(c) (concordanceIndex(c), findConc(c), findConcExact(c), typeOfFilter(c))).ToArray
@@ -480,8 +496,6 @@ Public Class CatModeTests
                                                         DialogsTests.findControl(Of Button)(f, "Button1").PerformClick()
                                                         Return True
                                                     End Function)
-            Assert.Equal({"busForm: CATconcordance: CATconcordance"}, fx.Messages)
-            Assert.True(fx.Run(Function() Application.OpenForms.OfType(Of Concordance).Any(Function(c) c.Visible)))
         Finally
             For i As Integer = 0 To 1
                 concordanceIndex(channels(i)) = saved(i).Item1 : findConc(channels(i)) = saved(i).Item2 : findConcExact(channels(i)) = saved(i).Item3 : typeOfFilter(channels(i)) = saved(i).Item4
