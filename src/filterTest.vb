@@ -688,6 +688,7 @@ Public Class filterTest
                         "without much added or subtracted content?", -1)
                 CheckBox2.AutoSize = True
                 CheckBox2.Checked = alignIsParallel
+                TextBox5.Text = fileUserInitials ' not shown: Align keeps the user's initials from it
 
                 If isDebugger And applicationDir.IndexOf("\jdoe\", 0, StringComparison.OrdinalIgnoreCase) > -1 Then
                     readFileIntoString("c:\work\DIRECTIVE 2010_EN.txt", zs1, "")

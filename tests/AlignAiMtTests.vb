@@ -139,6 +139,44 @@ Public Class AlignAiMtTests
         End Try
     End Sub
 
+    ''' <summary>Align keeps the user's initials (Settings > General), and the aligned TM carries them
+    ''' in its header and its entries.</summary>
+    <Fact>
+    Public Sub AlignKeepsTheInitialsAndWritesThemIntoTheTm()
+        Dim savedChannel As Integer = fileChannel
+        Dim savedInitials As String = fileUserInitials
+        Dim tmPath As String = ""
+        Try
+            fileUserInitials = "VC"
+            fx.Answer = Function(f)
+                            If Not TypeOf f Is filterTest Then Return False
+                            DialogsTests.findControl(Of TextBox)(f, "TextBox1").Text = "en"
+                            DialogsTests.findControl(Of TextBox)(f, "TextBox2").Text = "fr"
+                            DialogsTests.findControl(Of TextBox)(f, "TextBox3").Text = parallel("Line {0} says the cat sleeps on the warm windowsill for the whole afternoon.", 14)
+                            DialogsTests.findControl(Of TextBox)(f, "TextBox4").Text = parallel("La ligne {0} dit que le chat dort sur le rebord chaud tout l'après-midi.", 14)
+                            tmPath = Path.Combine(fx.AppDir, DialogsTests.findControl(Of TextBox)(f, "TextBox6").Text)
+                            DialogsTests.findControl(Of Button)(f, "Button1").PerformClick()
+                            Return True
+                        End Function
+            fx.Run(Sub()
+                       timerFunctionNumber = -17
+                       fx.Main.processTimerFunctionNumber()
+                   End Sub)
+            Assert.Equal("VC", fileUserInitials)
+            Dim lines As String() = File.ReadAllLines(tmPath)
+            Assert.Equal({"%VC", "VC"}, {lines(0).Split(ChrW(9))(1), lines(1).Split(ChrW(9))(1)})
+        Finally
+            fx.Run(Sub()
+                       MachineTranslation.closeBinaryFile()
+                       DirectCast(GetType(Solnorix).GetProperty("Timer1", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fx.Main), Timer).Stop()
+                   End Sub)
+            If tmPath.Length > 0 Then File.Delete(tmPath)
+            fileName(fileChannel, 0) = ""
+            fileChannel = savedChannel
+            fileUserInitials = savedInitials
+        End Try
+    End Sub
+
     ''' <summary>With no file open, "click here to align" on the welcome text opens the aligner;
     ''' after Cancel the welcome text is back, so the aligner can be reached again.</summary>
     <Fact>
