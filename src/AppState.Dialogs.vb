@@ -226,6 +226,11 @@ Partial Public Module AppState
         If TypeOf theControl Is TextBox Or TypeOf theControl Is ComboBox Or TypeOf theControl Is ListView Or TypeOf theControl Is ListBox Then
             theControl.BackColor = dialogInputBackColor
             theControl.ForeColor = dialogInputForeColor
+            If TypeOf theControl Is TextBox Then
+                ' Only the "password" layout masks its text box; the other layouts show their text.
+                DirectCast(theControl, TextBox).UseSystemPasswordChar = False
+                DirectCast(theControl, TextBox).PasswordChar = Nothing
+            End If
         ElseIf TypeOf theControl Is Button Then
             theControl.BackColor = buttonBackColor
             theControl.ForeColor = UItextColor

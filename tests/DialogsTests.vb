@@ -164,6 +164,29 @@ Public Class DialogsTests
         End Try
     End Sub
 
+    ''' <summary>Only the "Remote file" form's password box hides its text (Administrator ticked and
+    ''' unticked there): the next dialog laid out on the same text box, the pretranslation
+    ''' threshold, shows it.</summary>
+    <Fact>
+    Public Sub PasswordDotsStayInThePasswordDialog()
+        Dim hidden As New List(Of Boolean)
+        fx.Answer = Function(f)
+                        If Not TypeOf f Is busForm Then Return False
+                        If busFormDialogName = "password" Then
+                            findControl(Of CheckBox)(f, "CheckBox1").Checked = True
+                            findControl(Of CheckBox)(f, "CheckBox1").Checked = False
+                        End If
+                        Dim box As TextBox = findControl(Of TextBox)(f, "TextBox1")
+                        hidden.Add(box.UseSystemPasswordChar Or box.PasswordChar <> Nothing)
+                        Return False
+                    End Function
+        fx.Run(Sub()
+                   showBusForm("password")
+                   showBusForm("getFuzzyThreshold")
+               End Sub)
+        Assert.Equal({True, False}, hidden)
+    End Sub
+
     ''' <summary>filterTest opens laid out for its dialogs (about with the program's image, confirm
     ''' with the found and replaced texts, glossary, new entry, AI terminology, align, an MT
     ''' engine's setup),
