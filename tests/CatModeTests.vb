@@ -417,6 +417,19 @@ Public Class CatModeTests
         Assert.Equal({154, 30, 4}, {0, 1, 2}.Select(Function(c) analysisCounters(5, c)))
     End Sub
 
+    ''' <summary>F5 with every segment a 100% match (the no-match row all 0): the Total row is the sum
+    ''' of the rows, and Chars/Word is its characters by its words.</summary>
+    <Fact>
+    Public Sub AnalyzeTotalIsTheSumOfTheRows()
+        openDoc()
+        key(Keys.Control Or Keys.F5, AddressOf pretranslationAt70)
+        key(Keys.Control Or Keys.F3)
+        key(Keys.F5)
+        Dim report As String = fx.Run(Function() thisEntry)
+        Assert.Contains("<tr><td>Total</td><td align=right>6</td><td align=right>30</td><td align=right>154</td><td align=right>100</td><td align=right>4</td>", report)
+        Assert.Contains("<tr><td>Chars/Word</td><td align=right>5.13</td>", report)
+    End Sub
+
     ''' <summary>Ctrl+F3 run a second time adds nothing: the units the first run added are found
     ''' in the TM.</summary>
     <Fact>
@@ -454,6 +467,22 @@ Public Class CatModeTests
     <Fact>
     Public Sub ConcordanceSearchesTheTargetOnly()
         openDoc()
+        concordanceOnChat()
+        Assert.Equal({"busForm: CATconcordance: CATconcordance"}, fx.Messages)
+        Assert.True(fx.Run(Function() Application.OpenForms.OfType(Of Concordance).Any(Function(c) c.Visible)))
+    End Sub
+
+    ''' <summary>Ctrl+Alt+C: the hit shows its whole target, its last character too.</summary>
+    <Fact>
+    Public Sub ConcordanceShowsTheWholeTarget()
+        openDoc()
+        concordanceOnChat()
+        Assert.Contains("sur le tapis.</div>", fx.Run(Function() thisEntry))
+    End Sub
+
+    ''' <summary>Ctrl+Alt+C on "chat" with only "Search the target" ticked; the dialog's choices are
+    ''' put back afterwards.</summary>
+    Private Sub concordanceOnChat()
         ' The dialog's choices stay with the document's channel and the TM's (mtFnnb).
         Dim channels As Integer() = {fileChannel, mtFnnb}
         Dim saved = channels.Select(Function(c) (concordanceIndex(c), findConc(c), findConcExact(c), typeOfFilter(c))).ToArray
@@ -467,8 +496,6 @@ Public Class CatModeTests
                                                         DialogsTests.findControl(Of Button)(f, "Button1").PerformClick()
                                                         Return True
                                                     End Function)
-            Assert.Equal({"busForm: CATconcordance: CATconcordance"}, fx.Messages)
-            Assert.True(fx.Run(Function() Application.OpenForms.OfType(Of Concordance).Any(Function(c) c.Visible)))
         Finally
             For i As Integer = 0 To 1
                 concordanceIndex(channels(i)) = saved(i).Item1 : findConc(channels(i)) = saved(i).Item2 : findConcExact(channels(i)) = saved(i).Item3 : typeOfFilter(channels(i)) = saved(i).Item4
