@@ -75,6 +75,10 @@ Public Class Concordance
     Private Sub Concordance_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
         If doNotCloseForm = True Then
             e.Cancel = True
+        Else
+            ' The keys go back to the main window, which Mono otherwise may leave without a focus.
+            currentFormFocus = ""
+            Solnorix.setActiveControl()
         End If
     End Sub
 End Class

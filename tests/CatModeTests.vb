@@ -330,6 +330,16 @@ Public Class CatModeTests
         Assert.True(fx.Run(Function() Application.OpenForms.OfType(Of Concordance).Any(Function(c) c.Visible)))
     End Sub
 
+    ''' <summary>F5, then the Analysis window closed (its ✕): the document grid takes the keys
+    ''' again.</summary>
+    <Fact>
+    Public Sub KeysGoBackToTheGridWhenTheAnalysisIsClosed()
+        openDoc()
+        key(Keys.F5)
+        fx.Run(Sub() Application.OpenForms.OfType(Of Concordance).Single.Close())
+        Assert.True(fx.Run(Function() fx.Grid.Focused))
+    End Sub
+
     ''' <summary>☰ Save translated file after F9: NAME_fr.docx beside the document, its
     ''' word/document.xml holding the targets.</summary>
     <Fact>
