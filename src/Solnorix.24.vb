@@ -557,6 +557,8 @@ Partial Public Class Solnorix
                 If busFormDialogTab > 100 Then
                     busFormDialogTab -= 100
                     AppState.showBusForm("settings")
+                    ' A new file asked for there is made at once: this may be the tick's last round.
+                    If timerFunctionNumber = -27 Then processTimerFunctionNumber()
                 End If
 
             Case -121

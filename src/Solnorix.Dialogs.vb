@@ -293,6 +293,9 @@ Partial Public Class Solnorix
         HideModeless()
         busFormDialogTab = 0
         showBusForm("settings")
+        ' OK in "New TM..." or "New glossary..." leaves the new file to the timer (-27), which a
+        ' click on a cell of a document stops.
+        If timerFunctionNumber = -27 Then Timer1.Start() : timerIsStarted = True
         If busformReturn = 2 And Not reLoadUI Then Exit Sub
         saveConfig()
         If reLoadUI Then

@@ -234,6 +234,51 @@ Public Class SettingsNewTmTests
         End Try
     End Sub
 
+    ''' <summary>Issue 25: "New TM..." in the settings, Yes to "the active TM?", then "New glossary..."
+    ''' in the settings that open again: both files are made, from F4 with the timer stopped (a
+    ''' click on a cell of the document), and when the TM is made by the tick's last round.</summary>
+    <Fact>
+    Public Sub NewTmThenNewGlossaryInTheReopenedSettingsAreMade()
+        Dim tag As String = Guid.NewGuid.ToString("N").Substring(0, 6)
+        Dim oldTm As String = Path.Combine(fx.AppDir, "old-" & tag & ".txt")
+        Dim newTm As String = Path.Combine(fx.AppDir, "tm-" & tag & ".txt")
+        Dim newGlo As String = Path.Combine(fx.AppDir, "glo-" & tag & ".txt")
+        Dim saved As Object() = useCatWithTm(oldTm)
+        Dim answer As Func(Of Form, Boolean) = Function(f)
+                                                   If answerSaveAs(f, If(fnPtr(22, 6) = 1, newGlo, newTm)) Then Return True
+                                                   If TypeOf f Is WfDialog Then
+                                                       fx.Reply(f, If(msgBoxText.EndsWith("the active TM?"), 6, 7))
+                                                       Return True
+                                                   End If
+                                                   If Not TypeOf f Is busForm OrElse busFormDialogName <> "settings" Then Return False
+                                                   findControl(Of TabControl)(f, "TabControl1").SelectedIndex = If(File.Exists(newTm), 4, 3)
+                                                   findControl(Of Button)(f, "Button4").PerformClick()
+                                                   findControl(Of Button)(f, "Button1").PerformClick()
+                                                   Return True
+                                               End Function
+        Try
+            fx.Answer = answer
+            fx.Run(Sub()
+                       fx.Main.openSettingsDialog()
+                       Dim waitUntil As Date = Date.Now.AddSeconds(20)
+                       Do Until File.Exists(newGlo) Or Date.Now > waitUntil : Application.DoEvents() : Loop
+                   End Sub)
+            Assert.True(File.Exists(newTm) And File.Exists(newGlo), "F4: " & String.Join(" | ", fx.Messages))
+            File.Delete(newTm) : File.Delete(newGlo)
+            stopMainTimer()
+            fx.Answer = answer
+            fx.Run(Sub()
+                       busFormDialogTab = 3
+                       showBusForm("settings")
+                       fx.Main.processTimerFunctionNumber()
+                   End Sub)
+            Assert.True(File.Exists(newTm) And File.Exists(newGlo), "Last round: " & String.Join(" | ", fx.Messages))
+        Finally
+            stopMainTimer()
+            restoreCat(saved, {oldTm, newTm, newGlo})
+        End Try
+    End Sub
+
     ''' <summary>Found when running the program's own handlers: Cancel in the "New TM..." dialog
     ''' went back to channel -1 and failed (IndexOutOfRange); it goes back to the TM tab.</summary>
     <Fact>
