@@ -185,14 +185,23 @@ Partial Public Class Solnorix
             e.Effect = DragDropEffects.Copy ' show it's ok to drag here
         End If
     End Sub
+    Private Sub Control_DragDrop(ByVal sender As System.Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles gridLabelTestSize.DragDrop, ToolStripStatusLabel1.DragDrop, ToolStripStatusLabel2.DragDrop, ResultsGrid.DragDrop, Me.DragDrop
+        ' The dropped files are opened by the timer (-121), once the drop has returned.
+        If e.Data.GetDataPresent(DataFormats.FileDrop) Then
+            zh = CType(e.Data.GetData(DataFormats.FileDrop), String())
+            timerFunctionNumber = -121
+            Timer1.Start()
+            timerIsStarted = True
+        End If
+    End Sub
     Public Sub processDragDrop()
         If Not WebBrowserTarget.Visible Then
             ' Only the first dropped file is opened (see Exit For).
             For Each s As String In zh
                 Timer1.Stop()
                 timerIsStarted = False
-                ' At most five tabs. The check comes before any file is closed.
-                If nbrTabs > 4 Then
+                ' At most five tabs; an empty current tab is reused. The check comes before any file is closed.
+                If nbrTabs > 4 And fileName(fileChannel, 0).Length > 0 Then
                     WfMessageBox("All 5 tabs are used.~~Please close one tab to make space for the new file.", 0, "+Tools")
                     Exit Sub
                 End If
