@@ -390,9 +390,9 @@ Partial Public Module AppState
 
     ''' <summary>
     ''' Number of concordance terms (conc, built from findConc) found in thisEntry, 0 to 9. The
-    ''' table filter of type 2 writes 9 - concOccurs in front of each hit, so the lines holding the
-    ''' most terms sort first. Terms are searched as in dataBlockPassesFilter: without their last
-    ''' three characters above 7 characters, without the last one from 4 to 7.
+    ''' CAT concordance's table filter writes 9 - concOccurs in front of each hit, so the lines
+    ''' holding the most terms sort first. Terms are searched as in dataBlockPassesFilter: without
+    ''' their last three characters above 7 characters, without the last one from 4 to 7.
     ''' </summary>
     Public Function concOccurs() As Integer
         Dim n As Integer = 0

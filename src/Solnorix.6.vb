@@ -544,9 +544,10 @@ Partial Public Class Solnorix
                         Case 6
                             If (lineStatus <> 3) Then Exit Select 'not a table filter
                             thisEntry = thisEntry.Trim(allWhite) ' remove trailing /leading spaces for table filter
-                            ' A table filter of type 2 puts the digit 9 - concOccurs in front. For
-                            ' example, 2 occurrences give "7".
-                            If (typeOfFilter(fileChannel) = 2) Then thisEntry = CStr(9 - concOccurs) & thisEntry
+                            ' The CAT concordance (a filter of type 2 on the TM's channel) puts the
+                            ' digit 9 - concOccurs in front, to sort its hits; it drops the digit when
+                            ' it shows them. For example, 2 occurrences give "7".
+                            If (typeOfFilter(fileChannel) = 2) And (fileChannel = mtFnnb) Then thisEntry = CStr(9 - concOccurs) & thisEntry
                             ' The line pointer is packed into two characters, both offset by 33 so
                             ' neither is a control character. For example, thisLinePtr 100000
                             ' gives 100000 \ 65501 + 33 = 34 and 100000 Mod 65501 + 33 = 34532.

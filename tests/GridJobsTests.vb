@@ -434,6 +434,35 @@ Public Class GridJobsTests
                   End Sub)
     End Sub
 
+    ''' <summary>Ctrl+Alt+C (concordance) on a TM shows each hit's own line, its stamp without the
+    ''' relevance digit that sorts the CAT concordance, and Ctrl+C copies the lines so.</summary>
+    <Fact>
+    Public Sub ConcordanceShowsAndCopiesTheHitsOwnLines()
+        inTempDir(Sub(dir)
+                      openFiveUnitTm(dir)
+                      Dim clip As String = fx.Run(Function() applicationDir & "Clipboard.tmp")
+                      Dim saved = fx.Run(Function() (findConc(0), concordanceIndex(0), findConcExact(0)))
+                      Try
+                          fx.Answer = Function(f)
+                                          If Not TypeOf f Is busForm OrElse busFormDialogName <> "concordance" Then Return False
+                                          DirectCast(f.Controls.Find("TextBox1", True)(0), TextBox).Text = "cat"
+                                          f.BeginInvoke(New Action(Sub() DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()))
+                                          Return True
+                                      End Function
+                          fx.Run(Sub() gridKey(Keys.Control Or Keys.Alt Or Keys.C))
+                          Assert.Equal({"20240105~101500", "20240105~101500"}, fx.Run(Function() fx.Grid.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells(0).Value)).ToArray))
+                          answer(Function(m) If(m.Contains("new tab"), 7, 0))
+                          fx.Run(Sub() gridKey(Keys.Control Or Keys.C))
+                          Assert.Contains(CrLf & String.Join(T, "20240105~101500", "AB", "0", "en-US", "The cat sleeps."), File.ReadAllText(clip))
+                      Finally
+                          fx.Run(Sub()
+                                     findConc(0) = saved.Item1 : concordanceIndex(0) = saved.Item2 : findConcExact(0) = saved.Item3
+                                 End Sub)
+                          File.Delete(clip)
+                      End Try
+                  End Sub)
+    End Sub
+
     ''' <summary>Answers the filter dialog (Ctrl+L): theText as the condition, then OK.</summary>
     Friend Shared Function answerFilter(ByVal theText As String) As Func(Of Form, Boolean)
         Return Function(f)
