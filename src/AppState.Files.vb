@@ -925,7 +925,8 @@ Partial Public Module AppState
     ''' After thisEntry of the current row was changed (it was thisEntryBeforeEdit): replaces it in
     ''' dataBlock and in the row's Tag, then writes it to the file. The CAT document is rewritten
     ''' whole; in a TM or glossary the line is overwritten in place when its length is unchanged,
-    ''' otherwise the old line is blanked and the new one inserted at its position.
+    ''' otherwise the old line is blanked and the new one inserted at its position (at the end of
+    ''' the file for a line of a TXT filter).
     ''' </summary>
     Public Sub updateLineInBlockAndDisk()
         Dim pos As Integer
@@ -950,6 +951,38 @@ Partial Public Module AppState
             saveBlockIfneeded(False)
         ElseIf fileName(fileChannel, 0).IndexOf("://") > -1 Then
             updateInWFS(thisEntryBeforeEdit, thisEntry, True)
+        ElseIf FilterIsApplied(fileChannel) = 1 And fnPtr(fileChannel, 5) = 0 And thisEntryBeforeEdit.IndexOf(w03) > 2 Then
+            ' A line of a TXT filter, whose block is in memory: the two characters after w03 and
+            ' the selection mark hold the line's place in the file. That line, with the tabs at its
+            ' end that the filter trimmed, is blanked and the edited line added at the end of the
+            ' file, so the places of the other lines stay right; the block, the pointer lists and
+            ' the row get the new place.
+            pos = thisEntryBeforeEdit.IndexOf(w03)
+            filePos = AscW(thisEntryBeforeEdit.Chars(pos + 2)) - 33
+            If filePos < 32700 Then filePos *= 65501&
+            filePos += AscW(thisEntryBeforeEdit.Chars(pos + 3)) - 33
+            Dim filterLen As Long = flObject(fileChannel).bFileLenChars
+            Dim diskLine As String = ""
+            Dim lastChar As String = ""
+            RefreshLenOfFile()
+            readBinaryTextRaw(filePos, CInt(Math.Min(flObject(fileChannel).bFileLenChars - filePos, pos * 4 + 1000)), diskLine)
+            diskLine = diskLine.Split(ChrW(13), ChrW(10))(0)
+            Dim newLine As String = thisEntry.Substring(0, thisEntry.IndexOf(w03)) & diskLine.Substring(Math.Min(pos, diskLine.Length))
+            writeBinaryText(filePos, New String(" "c, diskLine.Length + diffUTF16toUTF8(diskLine)), False)
+            filePos = flObject(fileChannel).bFileLenChars - If(flObject(fileChannel).bUnicode Mod 2 = 0, flObject(fileChannel).bBomSize \ 2, flObject(fileChannel).bBomSize)
+            readBinaryTextRaw(filePos - 1, 1, lastChar)
+            If lastChar <> w10 Then newLine = fileEOL(fileChannel) & newLine
+            My.Forms.Solnorix.insertLineAtPointer(newLine & fileEOL(fileChannel), filePos)
+            If lastChar <> w10 Then filePos += fileEOL(fileChannel).Length
+            flObject(fileChannel).bFileLenChars = filterLen
+            Dim oldPlace As String = thisEntryBeforeEdit.Substring(pos + 2, 2)
+            Dim newPlace As String = ChrW(CInt(filePos \ 65501 + 33)) & ChrW(CInt(filePos Mod 65501 + 33))
+            thisEntry = thisEntry.Replace(w03 & thisEntryBeforeEdit.Chars(pos + 1) & oldPlace, w03 & thisEntryBeforeEdit.Chars(pos + 1) & newPlace)
+            singleBlock = singleBlock.Replace(thisEntryBeforeEdit.Substring(0, pos + 4), thisEntry.Substring(0, thisEntry.IndexOf(w03) + 4)).Replace(w04 & oldPlace, w04 & newPlace)
+            dataBlock = singleBlock
+            singleBlockPtr = singleBlockPtr.Replace(w04 & oldPlace, w04 & newPlace)
+            strBuildFilter.Replace(w04 & oldPlace, w04 & newPlace)
+            If row > -1 And row < grid.Rows.Count Then grid.Rows(row).Tag = thisEntry
         ElseIf row > -1 And row <= linePtr.GetUpperBound(0) Then
             filePos = linePtr(row, 0)
             oldLen = thisEntryBeforeEdit.Length + diffUTF16toUTF8(thisEntryBeforeEdit)

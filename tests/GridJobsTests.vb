@@ -434,6 +434,23 @@ Public Class GridJobsTests
                   End Sub)
     End Sub
 
+    ''' <summary>A target edited twice in a filter (Ctrl+L): the grid shows the new text, the line
+    ''' in the file is blanked and the edited one, with all its fields, added at the end, and the
+    ''' other lines are left as they were.</summary>
+    <Fact>
+    Public Sub CellEditedInAFilterReplacesItsLine()
+        inTempDir(Sub(dir)
+                      Dim tm As String = openFiveUnitTm(dir)
+                      fx.Answer = answerFilter("o")
+                      fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
+                      editCell(0, "Deux chats courent vite.")
+                      editCell(0, "Deux chats courent.")
+                      Assert.Equal({"Deux chats courent.", "Bonne nuit.", "Ouvrez la porte.", "Merci."}, gridTargets())
+                      Assert.Equal({tmLine("AB", "The cat sleeps.", "Le chat dort."), tmLine("AB", "Good night.", "Bonne nuit."), tmLine("AB", "Open the door.", "Ouvrez la porte."),
+                                    tmLine("AB", "Thank you.", "Merci."), tmLine("AB", "Two cats run.", "Deux chats courent.")}, fileLines(tm).Skip(1).Where(Function(l) l.Trim.Length > 0).ToArray)
+                  End Sub)
+    End Sub
+
     ''' <summary>Ctrl+Alt+C (concordance) on a TM shows each hit's own line, its stamp without the
     ''' relevance digit that sorts the CAT concordance, and Ctrl+C copies the lines so.</summary>
     <Fact>
@@ -472,5 +489,6 @@ Public Class GridJobsTests
                    Return True
                End Function
     End Function
+
 
 End Class
