@@ -926,7 +926,7 @@ Partial Public Module AppState
     ''' dataBlock and in the row's Tag, then writes it to the file. The CAT document is rewritten
     ''' whole; in a TM or glossary the line is overwritten in place when its length is unchanged,
     ''' otherwise the old line is blanked and the new one inserted at its position (at the end of
-    ''' the file for a line of a TXT filter).
+    ''' the file for a line of a filter).
     ''' </summary>
     Public Sub updateLineInBlockAndDisk()
         Dim pos As Integer
@@ -951,33 +951,47 @@ Partial Public Module AppState
             saveBlockIfneeded(False)
         ElseIf fileName(fileChannel, 0).IndexOf("://") > -1 Then
             updateInWFS(thisEntryBeforeEdit, thisEntry, True)
-        ElseIf FilterIsApplied(fileChannel) = 1 And fnPtr(fileChannel, 5) = 0 And thisEntryBeforeEdit.IndexOf(w03) > 2 Then
-            ' A line of a TXT filter, whose block is in memory: the two characters after w03 and
-            ' the selection mark hold the line's place in the file. That line, with the tabs at its
-            ' end that the filter trimmed, is blanked and the edited line added at the end of the
-            ' file, so the places of the other lines stay right; the block, the pointer lists and
-            ' the row get the new place.
+        ElseIf FilterIsApplied(fileChannel) = 1 And thisEntryBeforeEdit.IndexOf(w03) > 2 Then
+            ' A line of a filter, whose block is in memory: the two characters after w03 and the
+            ' selection mark hold the line's place in the file. That line (with the tabs at its end
+            ' that the filter trimmed from a TXT line), or that XML unit, is blanked in the file and
+            ' the edited one added at the end, so the places of the other lines stay right; the
+            ' block, the pointer lists and the row get the new place.
             pos = thisEntryBeforeEdit.IndexOf(w03)
             filePos = AscW(thisEntryBeforeEdit.Chars(pos + 2)) - 33
             If filePos < 32700 Then filePos *= 65501&
             filePos += AscW(thisEntryBeforeEdit.Chars(pos + 3)) - 33
             Dim filterLen As Long = flObject(fileChannel).bFileLenChars
+            Dim edited As String = thisEntry
             Dim diskLine As String = ""
             Dim lastChar As String = ""
+            Dim newLine As String = thisEntry.Substring(0, thisEntry.IndexOf(w03))
+            FilterIsApplied(fileChannel) = 0 ' the file itself is read and written
             RefreshLenOfFile()
             readBinaryTextRaw(filePos, CInt(Math.Min(flObject(fileChannel).bFileLenChars - filePos, pos * 4 + 1000)), diskLine)
-            diskLine = diskLine.Split(ChrW(13), ChrW(10))(0)
-            Dim newLine As String = thisEntry.Substring(0, thisEntry.IndexOf(w03)) & diskLine.Substring(Math.Min(pos, diskLine.Length))
+            If fnPtr(fileChannel, 5) = 0 Then
+                diskLine = diskLine.Split(ChrW(13), ChrW(10))(0)
+                newLine &= diskLine.Substring(Math.Min(pos, diskLine.Length))
+            Else
+                diskLine = diskLine.Substring(0, diskLine.IndexOf(endEntryTag, StringComparison.Ordinal) + endEntryTag.Length)
+            End If
             writeBinaryText(filePos, New String(" "c, diskLine.Length + diffUTF16toUTF8(diskLine)), False)
             filePos = flObject(fileChannel).bFileLenChars - If(flObject(fileChannel).bUnicode Mod 2 = 0, flObject(fileChannel).bBomSize \ 2, flObject(fileChannel).bBomSize)
             readBinaryTextRaw(filePos - 1, 1, lastChar)
-            If lastChar <> w10 Then newLine = fileEOL(fileChannel) & newLine
-            My.Forms.Solnorix.insertLineAtPointer(newLine & fileEOL(fileChannel), filePos)
-            If lastChar <> w10 Then filePos += fileEOL(fileChannel).Length
+            If lastChar <> w10 And fnPtr(fileChannel, 5) = 0 Then newLine = fileEOL(fileChannel) & newLine
+            newLine &= fileEOL(fileChannel)
+            My.Forms.Solnorix.insertLineAtPointer(newLine, filePos)
+            ' The new place: after the line end put first, or, in an XML file, before the footer.
+            If lastChar <> w10 And fnPtr(fileChannel, 5) = 0 Then filePos += fileEOL(fileChannel).Length
+            If fnPtr(fileChannel, 5) <> 0 Then
+                RefreshLenOfFile()
+                filePos = flObject(fileChannel).bFileLenChars - If(flObject(fileChannel).bUnicode Mod 2 = 0, flObject(fileChannel).bBomSize \ 2, flObject(fileChannel).bBomSize) - (addFooter() & newLine).Length - diffUTF16toUTF8(addFooter() & newLine)
+            End If
+            FilterIsApplied(fileChannel) = 1
             flObject(fileChannel).bFileLenChars = filterLen
             Dim oldPlace As String = thisEntryBeforeEdit.Substring(pos + 2, 2)
             Dim newPlace As String = ChrW(CInt(filePos \ 65501 + 33)) & ChrW(CInt(filePos Mod 65501 + 33))
-            thisEntry = thisEntry.Replace(w03 & thisEntryBeforeEdit.Chars(pos + 1) & oldPlace, w03 & thisEntryBeforeEdit.Chars(pos + 1) & newPlace)
+            thisEntry = edited.Replace(w03 & thisEntryBeforeEdit.Chars(pos + 1) & oldPlace, w03 & thisEntryBeforeEdit.Chars(pos + 1) & newPlace)
             singleBlock = singleBlock.Replace(thisEntryBeforeEdit.Substring(0, pos + 4), thisEntry.Substring(0, thisEntry.IndexOf(w03) + 4)).Replace(w04 & oldPlace, w04 & newPlace)
             dataBlock = singleBlock
             singleBlockPtr = singleBlockPtr.Replace(w04 & oldPlace, w04 & newPlace)

@@ -451,6 +451,26 @@ Public Class GridJobsTests
                   End Sub)
     End Sub
 
+    ''' <summary>A target of a TMX edited twice in a filter: the file stays XML with its four
+    ''' units, the edited one last, before the end of the body.</summary>
+    <Fact>
+    Public Sub CellEditedInATmxFilterKeepsTheFile()
+        inTempDir(Sub(dir)
+                      Dim tmx As String = Path.Combine(dir, "tm.tmx")
+                      File.WriteAllText(tmx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & CrLf & "<tmx version=""1.4"">" & CrLf & "<header srclang=""en-US""/>" & CrLf & "<body>" & CrLf &
+                                        String.Concat(pairs.Take(4).Select(Function(u) "<tu><tuv xml:lang=""en-US""><seg>" & u(0) & "</seg></tuv><tuv xml:lang=""fr-FR""><seg>" & u(1) & "</seg></tuv></tu>" & CrLf)) &
+                                        "</body>" & CrLf & "</tmx>" & CrLf, New UTF8Encoding(True))
+                      openAsUser(tmx)
+                      fx.Answer = answerFilter("o")
+                      fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
+                      editCell(0, "Deux chats courent vite.")
+                      editCell(0, "Deux chats courent.")
+                      Dim xd As New Xml.XmlDocument
+                      xd.Load(tmx)
+                      Assert.Equal({"Le chat dort.", "Bonne nuit.", "Ouvrez la porte.", "Deux chats courent."}, xd.SelectNodes("/tmx/body/tu/tuv[2]/seg").Cast(Of Xml.XmlNode).Select(Function(n) n.InnerText).ToArray)
+                  End Sub)
+    End Sub
+
     ''' <summary>Ctrl+Alt+C (concordance) on a TM shows each hit's own line, its stamp without the
     ''' relevance digit that sorts the CAT concordance, and Ctrl+C copies the lines so.</summary>
     <Fact>
@@ -489,6 +509,7 @@ Public Class GridJobsTests
                    Return True
                End Function
     End Function
+
 
 
 End Class
