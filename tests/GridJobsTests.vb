@@ -79,6 +79,23 @@ Public Class GridJobsTests
         Return tm
     End Function
 
+    ' A UTF-8 TMX of the first four units, opened.
+    Private Function openFourUnitTmx(ByVal dir As String) As String
+        Dim tmx As String = Path.Combine(dir, "tm.tmx")
+        File.WriteAllText(tmx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & CrLf & "<tmx version=""1.4"">" & CrLf & "<header srclang=""en-US""/>" & CrLf & "<body>" & CrLf &
+                          String.Concat(pairs.Take(4).Select(Function(u) "<tu><tuv xml:lang=""en-US""><seg>" & u(0) & "</seg></tuv><tuv xml:lang=""fr-FR""><seg>" & u(1) & "</seg></tuv></tu>" & CrLf)) &
+                          "</body>" & CrLf & "</tmx>" & CrLf, New UTF8Encoding(True))
+        openAsUser(tmx)
+        Return tmx
+    End Function
+
+    ' The targets of a TMX file, read as XML (which fails if the file is no longer XML).
+    Private Shared Function tmxTargets(ByVal tmx As String) As String()
+        Dim xd As New Xml.XmlDocument
+        xd.Load(tmx)
+        Return xd.SelectNodes("/tmx/body/tu/tuv[2]/seg").Cast(Of Xml.XmlNode).Select(Function(n) n.InnerText).ToArray
+    End Function
+
     ' A private handler of the main form, called as its event calls it.
     Private Sub handler(ByVal theName As String, ByVal sender As Object, ByVal e As EventArgs)
         GetType(Solnorix).GetMethod(theName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(fx.Main, {sender, e})
@@ -186,15 +203,9 @@ Public Class GridJobsTests
     <Fact>
     Public Sub EditedTmxUnitStaysInsideTheBody()
         inTempDir(Sub(dir)
-                      Dim tmx As String = Path.Combine(dir, "tm.tmx")
-                      File.WriteAllText(tmx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & CrLf & "<tmx version=""1.4"">" & CrLf & "<header srclang=""en-US""/>" & CrLf & "<body>" & CrLf &
-                                        String.Concat(pairs.Take(4).Select(Function(u) "<tu><tuv xml:lang=""en-US""><seg>" & u(0) & "</seg></tuv><tuv xml:lang=""fr-FR""><seg>" & u(1) & "</seg></tuv></tu>" & CrLf)) &
-                                        "</body>" & CrLf & "</tmx>" & CrLf, New UTF8Encoding(True))
-                      openAsUser(tmx)
+                      Dim tmx As String = openFourUnitTmx(dir)
                       editCell(1, "Deux chats courent vite.")
-                      Dim xd As New Xml.XmlDocument
-                      xd.Load(tmx)
-                      Assert.Equal({"Le chat dort.", "Bonne nuit.", "Ouvrez la porte.", "Deux chats courent vite."}, xd.SelectNodes("/tmx/body/tu/tuv[2]/seg").Cast(Of Xml.XmlNode).Select(Function(n) n.InnerText).ToArray)
+                      Assert.Equal({"Le chat dort.", "Bonne nuit.", "Ouvrez la porte.", "Deux chats courent vite."}, tmxTargets(tmx))
                   End Sub)
     End Sub
 
@@ -456,18 +467,12 @@ Public Class GridJobsTests
     <Fact>
     Public Sub CellEditedInATmxFilterKeepsTheFile()
         inTempDir(Sub(dir)
-                      Dim tmx As String = Path.Combine(dir, "tm.tmx")
-                      File.WriteAllText(tmx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & CrLf & "<tmx version=""1.4"">" & CrLf & "<header srclang=""en-US""/>" & CrLf & "<body>" & CrLf &
-                                        String.Concat(pairs.Take(4).Select(Function(u) "<tu><tuv xml:lang=""en-US""><seg>" & u(0) & "</seg></tuv><tuv xml:lang=""fr-FR""><seg>" & u(1) & "</seg></tuv></tu>" & CrLf)) &
-                                        "</body>" & CrLf & "</tmx>" & CrLf, New UTF8Encoding(True))
-                      openAsUser(tmx)
+                      Dim tmx As String = openFourUnitTmx(dir)
                       fx.Answer = answerFilter("o")
                       fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
                       editCell(0, "Deux chats courent vite.")
                       editCell(0, "Deux chats courent.")
-                      Dim xd As New Xml.XmlDocument
-                      xd.Load(tmx)
-                      Assert.Equal({"Le chat dort.", "Bonne nuit.", "Ouvrez la porte.", "Deux chats courent."}, xd.SelectNodes("/tmx/body/tu/tuv[2]/seg").Cast(Of Xml.XmlNode).Select(Function(n) n.InnerText).ToArray)
+                      Assert.Equal({"Le chat dort.", "Bonne nuit.", "Ouvrez la porte.", "Deux chats courent."}, tmxTargets(tmx))
                   End Sub)
     End Sub
 

@@ -204,6 +204,17 @@ Public Class OpenFileTests
         End Try
     End Sub
 
+    ''' <summary>Opens a.txt to d.txt in four tabs (the + tab making each new one), then presses
+    ''' Ctrl+T.</summary>
+    Private Sub fourFilesThenCtrlT(ByVal dir As String)
+        For Each n As String In {"a", "b", "c", "d"}
+            If n <> "a" Then fx.Run(Sub() fx.Main.closeTab(nbrTabs, "+"))
+            MainWindowTests.typeAddress(fx, writeTxt(dir, n & ".txt", TmHeader, unit("The " & n & ".", "Le " & n & ".")))
+        Next
+        fx.Run(Sub() fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(Keys.Control Or Keys.T)))
+        fx.Messages.Clear()
+    End Sub
+
     ''' <summary>Ctrl+T with four tabs open makes the fifth tab, and a file typed into the address
     ''' bar opens in it.</summary>
     <Fact>
@@ -211,12 +222,7 @@ Public Class OpenFileTests
         Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-open-" & Guid.NewGuid.ToString("N"))).FullName
         Try
             MainWindowTests.fromWelcomePage(fx, Sub()
-                                                    For Each n As String In {"a", "b", "c", "d"}
-                                                        If n <> "a" Then fx.Run(Sub() fx.Main.closeTab(nbrTabs, "+"))
-                                                        MainWindowTests.typeAddress(fx, writeTxt(dir, n & ".txt", TmHeader, unit("The " & n & ".", "Le " & n & ".")))
-                                                    Next
-                                                    fx.Run(Sub() fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(Keys.Control Or Keys.T)))
-                                                    fx.Messages.Clear()
+                                                    fourFilesThenCtrlT(dir)
                                                     MainWindowTests.typeAddress(fx, writeTxt(dir, "e.txt", TmHeader, unit("The e.", "Le e.")))
                                                     Assert.Empty(fx.Messages)
                                                     Assert.Equal({"5", "4", "Le e."}, fx.Run(Function() {CStr(nbrTabs), CStr(fileChannel), fx.RowText(0)(gridTargetIdx)}))
@@ -233,12 +239,7 @@ Public Class OpenFileTests
         Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-open-" & Guid.NewGuid.ToString("N"))).FullName
         Try
             MainWindowTests.fromWelcomePage(fx, Sub()
-                                                    For Each n As String In {"a", "b", "c", "d"}
-                                                        If n <> "a" Then fx.Run(Sub() fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(Keys.Control Or Keys.T)))
-                                                        MainWindowTests.typeAddress(fx, writeTxt(dir, n & ".txt", TmHeader, unit("The " & n & ".", "Le " & n & ".")))
-                                                    Next
-                                                    fx.Run(Sub() fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(Keys.Control Or Keys.T)))
-                                                    fx.Messages.Clear()
+                                                    fourFilesThenCtrlT(dir)
                                                     Dim e As String = writeTxt(dir, "e.txt", TmHeader, unit("The e.", "Le e."))
                                                     fx.Run(Sub()
                                                                MainWindowTests.handle(fx.Main, "Control_DragDrop", fx.Main, New DragEventArgs(New DataObject(DataFormats.FileDrop, {e}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy))
