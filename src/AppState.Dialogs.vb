@@ -679,8 +679,7 @@ Partial Public Module AppState
         fileChannel = mtFnnb
         If flObject(fileChannel).bStatus < 1 Then openBinaryFile(False)
         RefreshLenOfFile()
-        ' File offsets leave out the BOM (counted in characters in a UTF-16 file).
-        endPtr = flObject(fileChannel).bFileLenChars - If(flObject(fileChannel).bUnicode Mod 2 = 0, flObject(fileChannel).bBomSize \ 2, flObject(fileChannel).bBomSize)
+        endPtr = endOfFilePtr()
         newEntry = Solnorix.createNewEntry(fileUserInitials, docSourceWFCTags, docTargetWFC)
         ' A TM whose last line has no line end (a new TM is its header alone) gets one first.
         readBinaryTextRaw(endPtr - 1, 1, lastChar)

@@ -976,7 +976,7 @@ Partial Public Module AppState
                 diskLine = diskLine.Substring(0, diskLine.IndexOf(endEntryTag, StringComparison.Ordinal) + endEntryTag.Length)
             End If
             writeBinaryText(filePos, New String(" "c, diskLine.Length + diffUTF16toUTF8(diskLine)), False)
-            filePos = flObject(fileChannel).bFileLenChars - If(flObject(fileChannel).bUnicode Mod 2 = 0, flObject(fileChannel).bBomSize \ 2, flObject(fileChannel).bBomSize)
+            filePos = endOfFilePtr()
             readBinaryTextRaw(filePos - 1, 1, lastChar)
             If lastChar <> w10 And fnPtr(fileChannel, 5) = 0 Then newLine = fileEOL(fileChannel) & newLine
             newLine &= fileEOL(fileChannel)
@@ -985,7 +985,8 @@ Partial Public Module AppState
             If lastChar <> w10 And fnPtr(fileChannel, 5) = 0 Then filePos += fileEOL(fileChannel).Length
             If fnPtr(fileChannel, 5) <> 0 Then
                 RefreshLenOfFile()
-                filePos = flObject(fileChannel).bFileLenChars - If(flObject(fileChannel).bUnicode Mod 2 = 0, flObject(fileChannel).bBomSize \ 2, flObject(fileChannel).bBomSize) - (addFooter() & newLine).Length - diffUTF16toUTF8(addFooter() & newLine)
+                Dim unitAndFooter As String = newLine & addFooter()
+                filePos = endOfFilePtr() - unitAndFooter.Length - diffUTF16toUTF8(unitAndFooter)
             End If
             FilterIsApplied(fileChannel) = 1
             flObject(fileChannel).bFileLenChars = filterLen
