@@ -84,6 +84,18 @@ Public Class AlignAiMtTests
         Return String.Join(vbCrLf, Enumerable.Range(1, n).Select(Function(i) String.Format(first, i)))
     End Function
 
+    ''' <summary>Closes the aligned TM a test opened (and deletes it), stops the main timer and
+    ''' gives back the channel.</summary>
+    Private Sub closeAlignedTm(ByVal tmPath As String, ByVal savedChannel As Integer)
+        fx.Run(Sub()
+                   MachineTranslation.closeBinaryFile()
+                   DirectCast(GetType(Solnorix).GetProperty("Timer1", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fx.Main), Timer).Stop()
+               End Sub)
+        If tmPath.Length > 0 Then File.Delete(tmPath)
+        fileName(fileChannel, 0) = ""
+        fileChannel = savedChannel
+    End Sub
+
     ''' <summary>Align with the progress bar opened from inside the modal aligner, while the aligner
     ''' stays the active form (as the window manager may leave it): the bar still goes when its job
     ''' is done, the dialog closes and the TM opens in its tab. The name's language part comes from
@@ -129,13 +141,7 @@ Public Class AlignAiMtTests
             Assert.Equal(14, fx.Run(Function() fx.Grid.RowCount))
             Assert.Equal({"filterTest: +Tools Aligner"}, fx.Messages.Select(Function(m) m.Substring(0, Math.Min(m.Length, 26))))
         Finally
-            fx.Run(Sub()
-                       MachineTranslation.closeBinaryFile()
-                       DirectCast(GetType(Solnorix).GetProperty("Timer1", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fx.Main), Timer).Stop()
-                   End Sub)
-            If tmName.Length > 0 Then File.Delete(Path.Combine(fx.AppDir, tmName))
-            fileName(fileChannel, 0) = ""
-            fileChannel = savedChannel
+            closeAlignedTm(If(tmName.Length > 0, Path.Combine(fx.AppDir, tmName), ""), savedChannel)
         End Try
     End Sub
 
@@ -166,13 +172,7 @@ Public Class AlignAiMtTests
             Dim lines As String() = File.ReadAllLines(tmPath)
             Assert.Equal({"%VC", "VC"}, {lines(0).Split(ChrW(9))(1), lines(1).Split(ChrW(9))(1)})
         Finally
-            fx.Run(Sub()
-                       MachineTranslation.closeBinaryFile()
-                       DirectCast(GetType(Solnorix).GetProperty("Timer1", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fx.Main), Timer).Stop()
-                   End Sub)
-            If tmPath.Length > 0 Then File.Delete(tmPath)
-            fileName(fileChannel, 0) = ""
-            fileChannel = savedChannel
+            closeAlignedTm(tmPath, savedChannel)
             fileUserInitials = savedInitials
         End Try
     End Sub

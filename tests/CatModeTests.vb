@@ -414,7 +414,9 @@ Public Class CatModeTests
 
     ''' <summary>F5 bands the segments as Pretranslate matches them: after Ctrl+F5 and Ctrl+F3 the TM
     ''' holds all six, "Press 5 buttons now." and the bold run's unit (its four inline codes as
-    ''' &amp;tA; to &amp;tD;) among them, so all are 100%; the four codes are four tags and no text.</summary>
+    ''' &amp;tA; to &amp;tD;) among them, so all are 100%; the four codes are four tags and no text.
+    ''' The Total row is the sum of the rows (the no-match row all 0), and Chars/Word is its
+    ''' characters by its words.</summary>
     <Fact>
     Public Sub AnalyzeBandsExactMatchesAndCountsInlineCodesAsTags()
         openDoc()
@@ -425,16 +427,6 @@ Public Class CatModeTests
         Assert.Equal({6, 0, 0, 0, 0, 0}, {5, 1, 2, 3, 4, 0}.Select(Function(r) analysisCounters(r, 6)))
         ' Characters, words and tags of the six sources.
         Assert.Equal({154, 30, 4}, {0, 1, 2}.Select(Function(c) analysisCounters(5, c)))
-    End Sub
-
-    ''' <summary>F5 with every segment a 100% match (the no-match row all 0): the Total row is the sum
-    ''' of the rows, and Chars/Word is its characters by its words.</summary>
-    <Fact>
-    Public Sub AnalyzeTotalIsTheSumOfTheRows()
-        openDoc()
-        key(Keys.Control Or Keys.F5, AddressOf pretranslationAt70)
-        key(Keys.Control Or Keys.F3)
-        key(Keys.F5)
         Dim report As String = fx.Run(Function() thisEntry)
         Assert.Contains("<tr><td>Total</td><td align=right>6</td><td align=right>30</td><td align=right>154</td><td align=right>100</td><td align=right>4</td>", report)
         Assert.Contains("<tr><td>Chars/Word</td><td align=right>5.13</td>", report)

@@ -137,6 +137,14 @@ Public Class GridJobsTests
                End Sub)
     End Sub
 
+    ' Filter "o" (Ctrl+L), then the target of its first hit ("Two cats run.") edited twice.
+    Private Sub editFirstHitOfFilterTwice()
+        fx.Answer = answerFilter("o")
+        fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
+        editCell(0, "Deux chats courent vite.")
+        editCell(0, "Deux chats courent.")
+    End Sub
+
     Private Function gridTargets() As String()
         Return fx.Run(Function() fx.Grid.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells(tuTargetIdx).Value)).ToArray)
     End Function
@@ -452,10 +460,7 @@ Public Class GridJobsTests
     Public Sub CellEditedInAFilterReplacesItsLine()
         inTempDir(Sub(dir)
                       Dim tm As String = openFiveUnitTm(dir)
-                      fx.Answer = answerFilter("o")
-                      fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
-                      editCell(0, "Deux chats courent vite.")
-                      editCell(0, "Deux chats courent.")
+                      editFirstHitOfFilterTwice()
                       Assert.Equal({"Deux chats courent.", "Bonne nuit.", "Ouvrez la porte.", "Merci."}, gridTargets())
                       Assert.Equal({tmLine("AB", "The cat sleeps.", "Le chat dort."), tmLine("AB", "Good night.", "Bonne nuit."), tmLine("AB", "Open the door.", "Ouvrez la porte."),
                                     tmLine("AB", "Thank you.", "Merci."), tmLine("AB", "Two cats run.", "Deux chats courent.")}, fileLines(tm).Skip(1).Where(Function(l) l.Trim.Length > 0).ToArray)
@@ -468,10 +473,7 @@ Public Class GridJobsTests
     Public Sub CellEditedInATmxFilterKeepsTheFile()
         inTempDir(Sub(dir)
                       Dim tmx As String = openFourUnitTmx(dir)
-                      fx.Answer = answerFilter("o")
-                      fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
-                      editCell(0, "Deux chats courent vite.")
-                      editCell(0, "Deux chats courent.")
+                      editFirstHitOfFilterTwice()
                       Assert.Equal({"Le chat dort.", "Bonne nuit.", "Ouvrez la porte.", "Deux chats courent."}, tmxTargets(tmx))
                   End Sub)
     End Sub

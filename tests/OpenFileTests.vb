@@ -204,53 +204,49 @@ Public Class OpenFileTests
         End Try
     End Sub
 
-    ''' <summary>Opens a.txt to d.txt in four tabs (the + tab making each new one), then presses
-    ''' Ctrl+T.</summary>
-    Private Sub fourFilesThenCtrlT(ByVal dir As String)
-        For Each n As String In {"a", "b", "c", "d"}
-            If n <> "a" Then fx.Run(Sub() fx.Main.closeTab(nbrTabs, "+"))
-            MainWindowTests.typeAddress(fx, writeTxt(dir, n & ".txt", TmHeader, unit("The " & n & ".", "Le " & n & ".")))
-        Next
-        fx.Run(Sub() fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(Keys.Control Or Keys.T)))
-        fx.Messages.Clear()
+    ''' <summary>Runs test(dir) from the welcome page after a.txt to d.txt are opened in four tabs
+    ''' (the + tab making each new one) and Ctrl+T is pressed; dir is a temp folder, deleted after.</summary>
+    Private Sub inFifthTabMadeByCtrlT(ByVal test As Action(Of String))
+        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-open-" & Guid.NewGuid.ToString("N"))).FullName
+        Try
+            MainWindowTests.fromWelcomePage(fx, Sub()
+                                                    For Each n As String In {"a", "b", "c", "d"}
+                                                        If n <> "a" Then fx.Run(Sub() fx.Main.closeTab(nbrTabs, "+"))
+                                                        MainWindowTests.typeAddress(fx, writeTxt(dir, n & ".txt", TmHeader, unit("The " & n & ".", "Le " & n & ".")))
+                                                    Next
+                                                    fx.Run(Sub() fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(Keys.Control Or Keys.T)))
+                                                    fx.Messages.Clear()
+                                                    test(dir)
+                                                End Sub)
+        Finally
+            Directory.Delete(dir, True)
+        End Try
     End Sub
 
     ''' <summary>Ctrl+T with four tabs open makes the fifth tab, and a file typed into the address
     ''' bar opens in it.</summary>
     <Fact>
     Public Sub FileOpensInTheFifthTabMadeByCtrlT()
-        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-open-" & Guid.NewGuid.ToString("N"))).FullName
-        Try
-            MainWindowTests.fromWelcomePage(fx, Sub()
-                                                    fourFilesThenCtrlT(dir)
-                                                    MainWindowTests.typeAddress(fx, writeTxt(dir, "e.txt", TmHeader, unit("The e.", "Le e.")))
-                                                    Assert.Empty(fx.Messages)
-                                                    Assert.Equal({"5", "4", "Le e."}, fx.Run(Function() {CStr(nbrTabs), CStr(fileChannel), fx.RowText(0)(gridTargetIdx)}))
-                                                End Sub)
-        Finally
-            Directory.Delete(dir, True)
-        End Try
+        inFifthTabMadeByCtrlT(Sub(dir)
+                                  MainWindowTests.typeAddress(fx, writeTxt(dir, "e.txt", TmHeader, unit("The e.", "Le e.")))
+                                  Assert.Empty(fx.Messages)
+                                  Assert.Equal({"5", "4", "Le e."}, fx.Run(Function() {CStr(nbrTabs), CStr(fileChannel), fx.RowText(0)(gridTargetIdx)}))
+                              End Sub)
     End Sub
 
     ''' <summary>A file dropped on the window opens (through the timer) in the fifth tab that Ctrl+T
     ''' made with four files open.</summary>
     <Fact>
     Public Sub DroppedFileOpensInTheEmptyFifthTab()
-        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-open-" & Guid.NewGuid.ToString("N"))).FullName
-        Try
-            MainWindowTests.fromWelcomePage(fx, Sub()
-                                                    fourFilesThenCtrlT(dir)
-                                                    Dim e As String = writeTxt(dir, "e.txt", TmHeader, unit("The e.", "Le e."))
-                                                    fx.Run(Sub()
-                                                               MainWindowTests.handle(fx.Main, "Control_DragDrop", fx.Main, New DragEventArgs(New DataObject(DataFormats.FileDrop, {e}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy))
-                                                               fx.Main.Timer1_Tick(Nothing, EventArgs.Empty)
-                                                           End Sub)
-                                                    Assert.Empty(fx.Messages)
-                                                    Assert.Equal({e, "5", "4", "Le e."}, fx.Run(Function() {fileName(4, 0), CStr(nbrTabs), CStr(fileChannel), fx.RowText(0)(gridTargetIdx)}))
-                                                End Sub)
-        Finally
-            Directory.Delete(dir, True)
-        End Try
+        inFifthTabMadeByCtrlT(Sub(dir)
+                                  Dim e As String = writeTxt(dir, "e.txt", TmHeader, unit("The e.", "Le e."))
+                                  fx.Run(Sub()
+                                             MainWindowTests.handle(fx.Main, "Control_DragDrop", fx.Main, New DragEventArgs(New DataObject(DataFormats.FileDrop, {e}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy))
+                                             fx.Main.Timer1_Tick(Nothing, EventArgs.Empty)
+                                         End Sub)
+                                  Assert.Empty(fx.Messages)
+                                  Assert.Equal({e, "5", "4", "Le e."}, fx.Run(Function() {fileName(4, 0), CStr(nbrTabs), CStr(fileChannel), fx.RowText(0)(gridTargetIdx)}))
+                              End Sub)
     End Sub
 
     ''' <summary>The file properties as the ¦¦¦ icon shows them (its table, opened and closed

@@ -234,7 +234,7 @@ Public Class SettingsNewTmTests
         End Try
     End Sub
 
-    ''' <summary>Issue 25: "New TM..." in the settings, Yes to "the active TM?", then "New glossary..."
+    ''' <summary>"New TM..." in the settings, Yes to "the active TM?", then "New glossary..."
     ''' in the settings that open again: both files are made, from F4 with the timer stopped (a
     ''' click on a cell of the document), and when the TM is made by the tick's last round.</summary>
     <Fact>
