@@ -15,12 +15,6 @@ Partial Public Module AppState
     ''' counts it. A web file ("://") keeps the length its server reported; a closed stream keeps the
     ''' previous length.
     ''' </summary>
-    ''' <summary>The file position after the last character of the current file. File positions
-    ''' leave out the BOM (counted in characters in a UTF-16 file).</summary>
-    Public Function endOfFilePtr() As Long
-        Return flObject(fileChannel).bFileLenChars - If(flObject(fileChannel).bUnicode Mod 2 = 0, flObject(fileChannel).bBomSize \ 2, flObject(fileChannel).bBomSize)
-    End Function
-
     Public Sub RefreshLenOfFile()
         If fileName(fileChannel, 0).IndexOf("://") > -1 Then Exit Sub
         If flObject(fileChannel).bStream Is Nothing Then Exit Sub
@@ -33,6 +27,12 @@ Partial Public Module AppState
             flObject(fileChannel).bFileLenChars = CLng(flObject(fileChannel).bFileLenChars / 2)
         End If
     End Sub
+
+    ''' <summary>The file position after the last character of the current file. File positions
+    ''' leave out the BOM (counted in characters in a UTF-16 file).</summary>
+    Public Function endOfFilePtr() As Long
+        Return flObject(fileChannel).bFileLenChars - If(flObject(fileChannel).bUnicode Mod 2 = 0, flObject(fileChannel).bBomSize \ 2, flObject(fileChannel).bBomSize)
+    End Function
 
     ''' <summary>
     ''' What the file theFile holds, from its first characters: 2 a translation memory (a TXT TM whose

@@ -745,14 +745,14 @@ Partial Public Module AppState
     ''' Makes a TMX &lt;tu&gt; from a TXT TM line (date, user, count, source language, source,
     ''' target language, target, attributes 7..10). tuFields gets the line's fields. fromFile is
     ''' True when the line comes from a file being converted or added. okCount is set to 1 when a
-    ''' unit was made, 0 (and "" returned) when the line has no source or target.
+    ''' unit was made, 0 (and "" returned) when the line has no source; an empty target is kept.
     ''' </summary>
     Public Function makeTMXtuFromWFC(ByVal theEntry As String, ByVal fromFile As Boolean, ByRef okCount As Integer) As String
         Dim theLine As String = entryWithoutTail(theEntry)
         Dim f() As String = splitTabLine(theLine, 12)
         tuFields = f
         okCount = 0
-        If f(4).Trim.Length = 0 Or f(6).Trim.Length = 0 Or theLine.StartsWith("%") Then
+        If f(4).Trim.Length = 0 Or theLine.StartsWith("%") Then
             If fromFile And Not theLine.StartsWith("%") Then tuMalFormed += 1
             Return ""
         End If

@@ -142,14 +142,15 @@ Public Class ConvertJobsTests
     ' ---- conversion, job 9 ----
 
     ''' <summary>TXT TM to TMX from the menu: the TMX beside the source holds one unit per line with
-    ''' the file's languages, the user is offered the new tab, and the new tab shows the units.</summary>
+    ''' the file's languages (an empty target kept as an empty seg), the user is offered the new tab,
+    ''' and the new tab shows the units.</summary>
     <Fact>
     Public Sub TxtTmConvertsToTmxAndOpensInANewTab()
         inTempDir(Sub(dir)
                       Dim src As String = Path.Combine(dir, "tm.txt")
-                      writeUtf8(src, TxtTmHeader & CrLf & tmLine("The cat sleeps.", "Le chat dort.") & tmLine("Salt & pepper", "Sel & poivre") & tmLine("Good night.", "Bonne nuit."))
+                      writeUtf8(src, TxtTmHeader & CrLf & tmLine("The cat sleeps.", "Le chat dort.") & tmLine("Salt & pepper", "Sel & poivre") & tmLine("Open the door.", "") & tmLine("Good night.", "Bonne nuit."))
                       openAsUser(src)
-                      Assert.Equal(3, fx.Run(Function() fx.Grid.RowCount))
+                      Assert.Equal(4, fx.Run(Function() fx.Grid.RowCount))
                       convertFromMenu(Function(m) If(m.Contains("new tab"), 6, 0))
 
                       Dim tmx As String = Path.Combine(dir, "tm.TMX")
@@ -159,19 +160,19 @@ Public Class ConvertJobsTests
                       Dim hd As XmlElement = CType(xd.SelectSingleNode("/tmx/header"), XmlElement)
                       Assert.Equal("en-US", hd.GetAttribute("srclang"))
                       Dim units As XmlNodeList = xd.SelectNodes("/tmx/body/tu")
-                      Assert.Equal(3, units.Count)
+                      Assert.Equal(4, units.Count)
                       Dim segs = units.Cast(Of XmlNode).Select(Function(u) String.Join("|", u.SelectNodes("tuv").Cast(Of XmlElement).Select(Function(v) v.GetAttribute("xml:lang") & "=" & v.SelectSingleNode("seg").InnerText))).ToArray
-                      Assert.Equal({"en-US=The cat sleeps.|fr-FR=Le chat dort.", "en-US=Salt & pepper|fr-FR=Sel & poivre", "en-US=Good night.|fr-FR=Bonne nuit."}, segs)
+                      Assert.Equal({"en-US=The cat sleeps.|fr-FR=Le chat dort.", "en-US=Salt & pepper|fr-FR=Sel & poivre", "en-US=Open the door.|fr-FR=", "en-US=Good night.|fr-FR=Bonne nuit."}, segs)
 
                       Assert.Equal(1, fx.Messages.Count)
-                      Assert.Contains("Converting to TMX: done: 3 lines were converted from~~tm.txt~~to:~~tm.TMX.", fx.Messages(0))
+                      Assert.Contains("Converting to TMX: done: 4 lines were converted from~~tm.txt~~to:~~tm.TMX.", fx.Messages(0))
                       Assert.Contains("Do you want to open it in a new tab?", fx.Messages(0))
                       Assert.Equal(tmx, fx.Run(Function() fileName(fileChannel, 0)))
                       Assert.Equal(3, fx.Run(Function() fnPtr(fileChannel, 3)))
                       Dim grid = rows()
-                      Assert.Equal(3, grid.Length)
+                      Assert.Equal(4, grid.Length)
                       Assert.Equal({"The cat sleeps.", "Le chat dort."}, {grid(0)(gridSourceIdx), grid(0)(gridTargetIdx)})
-                      Assert.Equal({"Good night.", "Bonne nuit."}, {grid(2)(gridSourceIdx), grid(2)(gridTargetIdx)})
+                      Assert.Equal({"Open the door.", ""}, {grid(2)(gridSourceIdx), grid(2)(gridTargetIdx)})
                   End Sub)
     End Sub
 
