@@ -862,6 +862,23 @@ Partial Public Module AppState
     End Function
 
     ''' <summary>
+    ''' The file's own line (TXT, without its line end) or unit (XML, up to its end tag) of
+    ''' theEntry, a line of a filter: the two characters after w03 and the selection mark give its
+    ''' place in the file, returned in filePos. bFileLenChars is left at the file's length.
+    ''' </summary>
+    Public Function lineAtFilterMarker(ByVal theEntry As String, ByRef filePos As Long) As String
+        Dim pos As Integer = theEntry.IndexOf(w03)
+        Dim diskLine As String = ""
+        filePos = AscW(theEntry.Chars(pos + 2)) - 33
+        If filePos < 32700 Then filePos *= 65501&
+        filePos += AscW(theEntry.Chars(pos + 3)) - 33
+        RefreshLenOfFile()
+        readBinaryTextRaw(filePos, CInt(Math.Min(flObject(fileChannel).bFileLenChars - filePos, pos * 4 + 1000)), diskLine)
+        If fnPtr(fileChannel, 5) = 0 Then Return diskLine.Split(ChrW(13), ChrW(10))(0)
+        Return diskLine.Substring(0, diskLine.IndexOf(endEntryTag, StringComparison.Ordinal) + endEntryTag.Length)
+    End Function
+
+    ''' <summary>
     ''' Writes the CAT document (fnPtr(fileChannel, 3) = 5, held whole in dataBlock) to its file when
     ''' catBlockIsDirty is set, then clears the flag. With updateCounters, the progress counters of
     ''' the document header (&lt;!--WFN...) are brought up to date first (on save, close and quit; the
@@ -958,23 +975,13 @@ Partial Public Module AppState
             ' the edited one added at the end, so the places of the other lines stay right; the
             ' block, the pointer lists and the row get the new place.
             pos = thisEntryBeforeEdit.IndexOf(w03)
-            filePos = AscW(thisEntryBeforeEdit.Chars(pos + 2)) - 33
-            If filePos < 32700 Then filePos *= 65501&
-            filePos += AscW(thisEntryBeforeEdit.Chars(pos + 3)) - 33
             Dim filterLen As Long = flObject(fileChannel).bFileLenChars
             Dim edited As String = thisEntry
-            Dim diskLine As String = ""
             Dim lastChar As String = ""
             Dim newLine As String = thisEntry.Substring(0, thisEntry.IndexOf(w03))
             FilterIsApplied(fileChannel) = 0 ' the file itself is read and written
-            RefreshLenOfFile()
-            readBinaryTextRaw(filePos, CInt(Math.Min(flObject(fileChannel).bFileLenChars - filePos, pos * 4 + 1000)), diskLine)
-            If fnPtr(fileChannel, 5) = 0 Then
-                diskLine = diskLine.Split(ChrW(13), ChrW(10))(0)
-                newLine &= diskLine.Substring(Math.Min(pos, diskLine.Length))
-            Else
-                diskLine = diskLine.Substring(0, diskLine.IndexOf(endEntryTag, StringComparison.Ordinal) + endEntryTag.Length)
-            End If
+            Dim diskLine As String = lineAtFilterMarker(thisEntryBeforeEdit, filePos)
+            If fnPtr(fileChannel, 5) = 0 Then newLine &= diskLine.Substring(Math.Min(pos, diskLine.Length))
             writeBinaryText(filePos, New String(" "c, diskLine.Length + diffUTF16toUTF8(diskLine)), False)
             filePos = endOfFilePtr()
             readBinaryTextRaw(filePos - 1, 1, lastChar)

@@ -311,7 +311,7 @@ Partial Public Class Solnorix
         lineLen = thisEntry.Length + diffUTF16toUTF8(thisEntry)
 
         If FilterIsApplied(fileChannel) > 0 Then
-            ReplaceIfFound(dataBlock, fromSource, thisEntry, 0)
+            ReplaceIfFound(dataBlock, thisEntry, "", 0)
             singleBlock = dataBlock
             writeStringIntoFile(makeFltFileName(fileName(fileChannel, 0)), dataBlock)
         End If
@@ -320,8 +320,11 @@ Partial Public Class Solnorix
             ' The entry is overwritten in place with a run of spaces rather than cut out. lineLen
             ' is the trimmed length plus diffUTF16toUTF8, so trailing w1310 characters removed
             ' below are not blanked.
-            thisEntry = " ".PadRight(lineLen, " "c)
             lPos = linePtr(fnPtr(fileChannel, 0), 0)
+            ' A row of a filter holds the filter's copy of the line: the file's own line, at the
+            ' place the filter's marker gives, is blanked.
+            If FilterIsApplied(fileChannel) = 1 And thisEntry.IndexOf(w03) > 2 Then thisEntry = lineAtFilterMarker(thisEntry, lPos) : lineLen = thisEntry.Length + diffUTF16toUTF8(thisEntry)
+            thisEntry = " ".PadRight(lineLen, " "c)
             writeBinaryText(lPos, thisEntry, False)
         End If
         Call popFileVariables(5, False)
@@ -331,6 +334,8 @@ Partial Public Class Solnorix
         ' With a filter active, dataBlock was just rewritten and must be kept.
         If FilterIsApplied(fileChannel) < 1 Then
             dataBlock = ""
+        Else
+            flObject(fileChannel).bFileLenChars = dataBlock.Length ' the filter's length, not the file's
         End If
         vbBusy = False
         blockEvents = False

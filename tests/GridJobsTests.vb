@@ -478,6 +478,46 @@ Public Class GridJobsTests
                   End Sub)
     End Sub
 
+    ''' <summary>Del on a line of a filter (Ctrl+L, Yes) in a TM of 7-field lines blanks that line
+    ''' alone: the next line is whole, the row leaves the filter, and F8 shows the other lines.</summary>
+    <Fact>
+    Public Sub DeleteInAFilterBlanksOnlyItsLine()
+        inTempDir(Sub(dir)
+                      Dim tm As String = Path.Combine(dir, "tm.txt")
+                      Dim lines = pairs.Select(Function(u) String.Join(T, "20240105~101500", "AB", "0", "en-US", u(0), "fr-FR", u(1))).ToArray
+                      File.WriteAllText(tm, TmHeader & CrLf & String.Join(CrLf, lines) & CrLf, Encoding.Unicode)
+                      openAsUser(tm)
+                      deleteFirstHitOfFilter()
+                      Assert.Equal({"Bonne nuit.", "Ouvrez la porte.", "Merci."}, gridTargets())
+                      Assert.Equal(lines.Where(Function(l, i) i <> 1), fileLines(tm).Skip(1).Where(Function(l) l.Trim.Length > 0))
+                      fx.Run(Sub() gridKey(Keys.F8))
+                      Assert.Equal({"Le chat dort.", "Bonne nuit.", "Ouvrez la porte.", "Merci."}, gridTargets())
+                  End Sub)
+    End Sub
+
+    ''' <summary>Del on a unit of a TMX filter blanks that unit alone: the file stays XML with the
+    ''' other three units, and the filter shows its two other rows once.</summary>
+    <Fact>
+    Public Sub DeleteInATmxFilterKeepsTheFile()
+        inTempDir(Sub(dir)
+                      Dim tmx As String = openFourUnitTmx(dir)
+                      deleteFirstHitOfFilter()
+                      Assert.Equal({"Bonne nuit.", "Ouvrez la porte."}, gridTargets())
+                      Assert.Equal({"Le chat dort.", "Bonne nuit.", "Ouvrez la porte."}, tmxTargets(tmx))
+                  End Sub)
+    End Sub
+
+    ' Filter "o" (Ctrl+L), then its first hit ("Two cats run.") clicked, Del and Yes.
+    Private Sub deleteFirstHitOfFilter()
+        fx.Answer = answerFilter("o")
+        fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
+        answer(Function(m) If(m.StartsWith("Delete the current line?"), 6, 0))
+        fx.Run(Sub()
+                   clickCell(0, tuSourceIdx)
+                   gridKey(Keys.Delete)
+               End Sub)
+    End Sub
+
     ''' <summary>Ctrl+Alt+C (concordance) on a TM shows each hit's own line, its stamp without the
     ''' relevance digit that sorts the CAT concordance, and Ctrl+C copies the lines so.</summary>
     <Fact>
