@@ -317,6 +317,10 @@ Partial Public Class busForm
         End If
     End Sub
 
+    Private Sub busForm_MouseUp(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
+        isFormMouseDown = False
+    End Sub
+
     Private Sub CheckBox_CheckedChanged(sender As Object, e As EventArgs) Handles CheckBox1.CheckedChanged, CheckBox2.CheckedChanged, CheckBox3.CheckedChanged, CheckBox4.CheckedChanged, CheckBox5.CheckedChanged, CheckBox6.CheckedChanged
         Dim thisControl As CheckBox = sender
         If blockEvents Then

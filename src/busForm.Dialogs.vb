@@ -27,10 +27,12 @@ Partial Public Class busForm
         If applicationIsClosing Then Exit Sub
         blockEvents = True
         resetControls(Me, True)
-        ' A layout may disable a control (the second filter row, a text box behind a checkbox):
-        ' the next layout starts with every control enabled again.
+        ' A layout may disable a control (the second filter row, a text box behind a checkbox),
+        ' make a text box multi-line or colour a checkbox: the next layout starts without them.
         For Each theControl As Control In Controls
             theControl.Enabled = True
+            If TypeOf theControl Is TextBox Then DirectCast(theControl, TextBox).Multiline = False : DirectCast(theControl, TextBox).ScrollBars = ScrollBars.None
+            If TypeOf theControl Is CheckBox Then theControl.BackColor = Me.BackColor
         Next
         Me.BackColor = dialogFormBackColor(0)
         Me.ClientSize = New Size(reZoom(560), reZoom(400))
@@ -574,8 +576,7 @@ Partial Public Class busForm
                 setCtrl(CheckBox1, y, -10, fullWidth, -23, "Administrator")
                 setCtrl(Label2, y + reZoom(33), -10, -100, -19, "Password:")
                 setCtrl(TextBox1, y + reZoom(30), reZoom(120), -200, -23, adminPassword)
-                TextBox1.UseSystemPasswordChar = True
-                TextBox1.Enabled = CheckBox1.Checked
+                TextBox1.PasswordChar = ChrW(8226)
                 setCtrl(RadioButton1, y + reZoom(64), -10, fullWidth, -23, "Translation memory server")
                 setCtrl(RadioButton2, y + reZoom(90), -10, fullWidth, -23, "Other server")
                 RadioButton2.Checked = fnPtr(fileChannel, 3) = 7

@@ -187,6 +187,86 @@ Public Class DialogsTests
         Assert.Equal({True, False}, hidden)
     End Sub
 
+    ''' <summary>A press and release in a dialog's top strip, then the pointer moved over the strip
+    ''' with no button held: the dialog stays where it is.</summary>
+    <Fact>
+    Public Sub DialogStaysPutAfterAClickInItsTopStrip()
+        Dim moved As Drawing.Point
+        fx.Answer = Function(f)
+                        If Not TypeOf f Is busForm Then Return False
+                        Dim raise = Sub(theName As String, theButton As MouseButtons) GetType(Control).GetMethod(theName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {New MouseEventArgs(theButton, 1, 5, 5, 0)})
+                        Dim before As Drawing.Point = f.Location
+                        raise("OnMouseDown", MouseButtons.Left)
+                        raise("OnMouseUp", MouseButtons.Left)
+                        Cursor.Position = New Drawing.Point(Cursor.Position.X + 60, Cursor.Position.Y + 40)
+                        raise("OnMouseMove", MouseButtons.None)
+                        moved = New Drawing.Point(f.Left - before.X, f.Top - before.Y)
+                        Return False
+                    End Function
+        fx.Run(Sub() showBusForm("getFuzzyThreshold"))
+        Assert.Equal(Drawing.Point.Empty, moved)
+    End Sub
+
+    ''' <summary>The "Remote file" form: the password box takes the password typed, masked, shows
+    ''' it while Administrator is ticked, and OK stores it.</summary>
+    <Fact>
+    Public Sub RemoteFileFormTakesThePassword()
+        Dim seen As New List(Of String)
+        Dim savedType As Integer = fnPtr(fileChannel, 3)
+        fx.Answer = Function(f)
+                        If Not TypeOf f Is busForm Then Return False
+                        Dim box As TextBox = findControl(Of TextBox)(f, "TextBox1")
+                        Dim admin As CheckBox = findControl(Of CheckBox)(f, "CheckBox1")
+                        box.Text = "s3cret"
+                        For Each ticked As Boolean In {False, True, False}
+                            admin.Checked = ticked
+                            seen.Add(box.Enabled & " " & (box.UseSystemPasswordChar Or box.PasswordChar <> Nothing))
+                        Next
+                        findControl(Of Button)(f, "Button1").PerformClick()
+                        Return True
+                    End Function
+        Try
+            fx.Run(Sub() showBusForm("password"))
+            Assert.Equal({"True True", "True False", "True True"}, seen)
+            Assert.Equal("s3cret", adminPassword)
+        Finally
+            adminPassword = ""
+            fnPtr(fileChannel, 3) = savedType
+        End Try
+    End Sub
+
+    ''' <summary>A dialog's boxes are as its own layout sets them: the Find box after "Paste or type
+    ''' the text" is one line, and "Exact phrase" after the Glossaries tab has the form's colour.</summary>
+    <Fact>
+    Public Sub EachDialogLaysOutItsOwnBoxes()
+        Dim seen As New List(Of String)
+        Dim savedType As Integer = fnPtr(fileChannel, 3)
+        Dim savedColour As String = webSourceTerminology1
+        Dim savedGlo As Boolean = userUsesGlo1
+        fx.Answer = Function(f)
+                        If Not TypeOf f Is busForm Then Return False
+                        seen.Add(busFormDialogName & " " & findControl(Of TextBox)(f, "TextBox1").Multiline & " " & (findControl(Of CheckBox)(f, "CheckBox1").BackColor = f.BackColor))
+                        Return False
+                    End Function
+        Try
+            fx.Run(Sub()
+                       showBusForm("document")
+                       showBusForm("find")
+                       fnPtr(fileChannel, 3) = 5
+                       webSourceTerminology1 = "#40E0D0"
+                       userUsesGlo1 = True
+                       busFormDialogTab = 4
+                       showBusForm("settings")
+                       showBusForm("CATconcordance")
+                   End Sub)
+            Assert.Equal({"document True True", "find False True", "settings False False", "CATconcordance False True"}, seen)
+        Finally
+            fnPtr(fileChannel, 3) = savedType
+            webSourceTerminology1 = savedColour
+            userUsesGlo1 = savedGlo
+        End Try
+    End Sub
+
     ''' <summary>filterTest opens laid out for its dialogs (about with the program's image, confirm
     ''' with the found and replaced texts, glossary, new entry, AI terminology, align, an MT
     ''' engine's setup),
