@@ -272,11 +272,11 @@ Partial Public Class Solnorix
         fnPtr(fileChannel, 4) = 1
         ResultsGrid.RowTemplate.Height = uiFont.Size * 2.7
         ResultsGrid.RowsDefaultCellStyle.WrapMode = DataGridViewTriState.True
+        dgvCellEditing = 0
         displayEditorPage(True, False)          ' call to remove the - prefix.
         statusPrefix = ""
         WebBrowserTarget.Visible = False
         WebBrowserSource.Visible = False
-        dgvCellEditing = 0
         catShowHideUI()
         catSourceChars = 0
         '

@@ -160,6 +160,14 @@ Public Class CatModeTests
         Return True
     End Function
 
+    ''' <summary>The threshold asked by ☰ Translate to fuzzy: 70.</summary>
+    Private Function thresholdAt70(ByVal f As Form) As Boolean
+        If Not TypeOf f Is WfDialog Then Return False
+        If msgBoxText = "Fuzzy threshold" Then f.Controls.Find("TextBox1", True)(0).Text = "70"
+        fx.Reply(f, 1)
+        Return True
+    End Function
+
     ''' <summary>The pretranslation dialog: threshold 70, the source copied where there is no match.</summary>
     Private Function pretranslationAt70(ByVal f As Form) As Boolean
         Return pretranslationAt70(f, False)
@@ -255,17 +263,26 @@ Public Class CatModeTests
         seedTM()
         fx.Answer = AddressOf answerOK
         openAsUser(xlf, 4)
-        menu("Translate to fuzzy", Function(f)
-                                       If Not TypeOf f Is WfDialog Then Return False
-                                       If msgBoxText = "Fuzzy threshold" Then f.Controls.Find("TextBox1", True)(0).Text = "70"
-                                       fx.Reply(f, 1)
-                                       Return True
-                                   End Function)
+        menu("Translate to fuzzy", AddressOf thresholdAt70)
         closeSegment()
         Dim filled As String() = {"Le chat dort sur le tapis.", "Ouvrez la porte lentement.", "Appuyez sur 6 boutons maintenant.", ""}
         Assert.Equal(70, autoFuzzyThreshold)
         Assert.Equal(filled, gridTargets())
         Assert.Equal(filled, targetsIn(File.ReadAllText(xlf)))
+    End Sub
+
+    ''' <summary>Row 3 clicked, ☰ Translate to fuzzy at 70: segments 3 and 4 filled, the run stops at
+    ''' segment 5 and opens it (the open segment is the grid's current row).</summary>
+    <Fact>
+    Public Sub TranslateToFuzzyOpensTheSegmentWhereItStops()
+        openDoc()
+        fx.Run(Sub()
+                   fx.Grid.CurrentCell = fx.Grid.Rows(2).Cells(gridSourceIdx)
+                   MainWindowTests.handle(fx.Main, "DGV_Click", fx.Grid, EventArgs.Empty)
+               End Sub)
+        menu("Translate to fuzzy", AddressOf thresholdAt70)
+        Assert.Equal({"", "", "Fermez les fenetres rouges avec soin.", "Appuyez sur 6 boutons maintenant.", "", ""}, gridTargets())
+        Assert.Equal({4, 4, 2}, fx.Run(Function() {fx.Grid.CurrentCell.RowIndex, fnPtr(fileChannel, 0), dgvCellEditing}))
     End Sub
 
     ''' <summary>☰ Pretranslate: targets from the TM at the threshold of the dialog (numbers taken
