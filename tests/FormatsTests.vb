@@ -199,10 +199,10 @@ Public Class FormatsTests
         Dim prop As XElement = x.Element("prop")
         Assert.Equal("x1", CStr(prop))
 
-        ' The header and a line without target make no unit; only the bad line counts.
+        ' The header and a line without source make no unit; only the bad line counts.
         Assert.Equal("", makeTMXtuFromWFC(makeTXTheader(), True, ok))
         Assert.Equal(0, tuMalFormed)
-        Assert.Equal("", makeTMXtuFromWFC(tabs("20230105~093000", "JD", "0", "en-US", "Alone", "fr-FR", ""), True, ok))
+        Assert.Equal("", makeTMXtuFromWFC(tabs("20230105~093000", "JD", "0", "en-US", "", "fr-FR", "Seul"), True, ok))
         Assert.Equal(0, ok)
         Assert.Equal(1, tuMalFormed)
 
