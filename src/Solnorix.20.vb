@@ -618,6 +618,7 @@ Partial Public Class Solnorix
         fnPtr(fileChannel, 0) = 0
         fnPtr(fileChannel, 1) = 1
         fnPtr(fileChannel, 7) = 0 ' the lines of the new file are not counted yet
+        fnPtr(fileChannel, 4) = 0 ' all the columns, not the two a document left in the tab
         If theFileName.IndexOf(".docx", 0, StringComparison.OrdinalIgnoreCase) > -1 And pos03 = 0 Then
             busformReturn = 2
             preTranslationRunning = 0 '' do not start MT in a separate thread

@@ -304,4 +304,26 @@ Public Class OpenFileTests
         End Try
     End Sub
 
+    ''' <summary>A TM of more rows than a page typed into the address bar of the tab that held a
+    ''' document (CatModeTests) shows all its columns, and Ctrl+End goes to its last unit.</summary>
+    <Fact>
+    Public Sub TmOpenedInTheTabOfADocumentBrowsesAsInAFreshTab()
+        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-open-" & Guid.NewGuid.ToString("N"))).FullName
+        Using cat As New CatModeTests(fx)
+            Try
+                MainWindowTests.fromWelcomePage(fx, Sub()
+                                                        cat.openDoc()
+                                                        MainWindowTests.typeAddress(fx, writeTxt(dir, "tm.txt", {TmHeader}.Concat(Enumerable.Range(1, 200).Select(Function(n) unit("The " & n & ".", "Le " & n & "."))).ToArray))
+                                                        Assert.Equal({"11", "The 200."}, fx.Run(Function()
+                                                                                                     Dim shown As String = CStr(fx.Grid.Columns.Cast(Of DataGridViewColumn).Count(Function(c) c.Visible))
+                                                                                                     fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(Keys.Control Or Keys.End))
+                                                                                                     Return {shown, CStr(fx.Grid.Rows(fx.Grid.RowCount - 1).Cells(gridSourceIdx).Value)}
+                                                                                                 End Function))
+                                                    End Sub)
+            Finally
+                Directory.Delete(dir, True)
+            End Try
+        End Using
+    End Sub
+
 End Class
