@@ -51,7 +51,7 @@ Partial Public Class Solnorix
             filterField(fileChannel) = wIntVal(stored(0))
             filterOperator(fileChannel) = wIntVal(stored(1))
             filterOperande(fileChannel) = stored(2)
-            If stored(3) = "OR" Then findFilter(fileChannel, 1) = "OR" Else findFilter(fileChannel, 1) = "AND"
+            findFilter(fileChannel, 1) = stored(3) ' "AND", "OR" or "" (one condition)
             filterField(second) = wIntVal(stored(4))
             filterOperator(second) = wIntVal(stored(5))
             filterOperande(second) = stored(6)

@@ -13,7 +13,8 @@ Partial Public Class busForm
 
     ''' <summary>
     ''' Lays out the form for busFormDialogName: tabs for "settings" and "filter", then the
-    ''' controls of the dialog or tab, filled with the current values, and the buttons. It is run
+    ''' controls of the dialog or tab, filled with the current values, the buttons, and the focus
+    ''' on the first box (busSetFocusToControl). It is run
     ''' when the form is shown, when a tab is selected and when an option changes the layout.
     ''' </summary>
     Public Sub reDrawBusForm()
@@ -662,6 +663,7 @@ Partial Public Class busForm
         Button2.BringToFront()
         AcceptButton = Nothing
         Label1.Text = ""
+        busSetFocusToControl()
         blockEvents = savedBlockEvents
     End Sub
 

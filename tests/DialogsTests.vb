@@ -267,6 +267,19 @@ Public Class DialogsTests
         End Try
     End Sub
 
+    ''' <summary>The Find dialog (Ctrl+H) opens with the keys in its Find box, as each busForm dialog
+    ''' gets the focus on its first box.</summary>
+    <Fact>
+    Public Sub FindDialogTakesTheKeysInItsFindBox()
+        Dim focused As String = ""
+        fx.Answer = Function(f)
+                        If TypeOf f Is busForm AndAlso f.ActiveControl IsNot Nothing Then focused = f.ActiveControl.Name
+                        Return False
+                    End Function
+        fx.Run(Sub() showBusForm("find"))
+        Assert.Equal("TextBox1", focused)
+    End Sub
+
     ''' <summary>filterTest opens laid out for its dialogs (about with the program's image, confirm
     ''' with the found and replaced texts, glossary, new entry, AI terminology, align, an MT
     ''' engine's setup),

@@ -156,6 +156,21 @@ Public Class FilterJobsTests
             End Sub)
     End Sub
 
+    ''' <summary>A filter of one condition, read back from its stored form (as at the next start),
+    ''' is one condition again: the Filter tab does not tick AND with an empty second row.</summary>
+    <Fact>
+    Public Sub StoredFilterOfOneConditionComesBackAsOne()
+        withTm("tm.txt", txtTm(),
+            Sub(tmPath)
+                applyFilter(0, 0, "cat")
+                fx.Run(Sub()
+                           filterOperande(fileChannel) = ""
+                           fx.Main.explainFilter()
+                       End Sub)
+                Assert.Equal({"", "the source contains 'cat'"}, {findFilter(fileChannel, 1), findFilter(fileChannel, 2)})
+            End Sub)
+    End Sub
+
     ''' <summary>The same filter on a TMX file, on the target: "Target ends with chien".</summary>
     <Fact>
     Public Sub FilterOnTmxTarget()
