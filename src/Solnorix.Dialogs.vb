@@ -198,7 +198,7 @@ Partial Public Class Solnorix
     ''' set one screen of lines before its end. Unless onlyPointers (used while a page is being
     ''' displayed), the page is shown with its last line selected.
     ''' </summary>
-    Public Sub scrollToEnd(ByVal onlyPointers As Boolean)
+    Public Sub scrollToEnd(ByVal onlyPointers As Boolean, Optional ByVal rowsThatFit As Integer = 0)
         Dim pageLines As Integer
         Dim lastStart As Long
         Dim pageStart As Integer
@@ -206,6 +206,7 @@ Partial Public Class Solnorix
         pageLines = 20
         If dgvRowHeight > 0 Then pageLines = CInt(gridMaxHeight / dgvRowHeight)
         If pageLines < 3 Then pageLines = 3
+        If rowsThatFit > 0 Then pageLines = rowsThatFit
 
         If FilterIsApplied(fileChannel) > 0 And singleBlock.Length > 10 Then
             ' A filter's lines are all in singleBlock.
@@ -227,6 +228,9 @@ Partial Public Class Solnorix
         If onlyPointers Then Exit Sub
 
         displayEditorPage(False, True)
+        ' Wrapped rows (two-column view) are taller than dgvRowHeight: a page that ran out of room
+        ' before the file's end starts again as many units back as it could show.
+        If LineAfterEndText.Length > 0 And dgvRowCount > 0 And (rowsThatFit = 0 Or dgvRowCount < rowsThatFit) Then scrollToEnd(False, dgvRowCount) : Exit Sub
         If dgvRowCount > 0 Then
             fnPtr(fileChannel, 0) = dgvRowCount - 1
             selectCell(False)

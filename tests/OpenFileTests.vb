@@ -326,4 +326,23 @@ Public Class OpenFileTests
         End Using
     End Sub
 
+    ''' <summary>In the two-column view (F2) of a TM of more rows than a page, opened in a fresh
+    ''' tab, Ctrl+End selects its last unit too, though its rows are taller than dgvRowHeight.</summary>
+    <Fact>
+    Public Sub CtrlEndReachesTheLastUnitInTheTwoColumnView()
+        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-open-" & Guid.NewGuid.ToString("N"))).FullName
+        Try
+            MainWindowTests.fromWelcomePage(fx, Sub()
+                                                    MainWindowTests.typeAddress(fx, writeTxt(dir, "tm.txt", {TmHeader}.Concat(Enumerable.Range(1, 200).Select(Function(n) unit("The " & n & ".", "Le " & n & "."))).ToArray))
+                                                    Assert.Equal({"1", "The 200."}, fx.Run(Function()
+                                                                                                fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(Keys.F2))
+                                                                                                fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(Keys.Control Or Keys.End))
+                                                                                                Return {CStr(fnPtr(fileChannel, 4)), CStr(fx.Grid.Rows(fnPtr(fileChannel, 0)).Cells(gridSourceIdx).Value)}
+                                                                                            End Function))
+                                                End Sub)
+        Finally
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
 End Class
