@@ -448,7 +448,7 @@ Partial Public Class Solnorix
             setActiveControl(False)
             e.SuppressKeyPress = True
         End If
-        If e.KeyCode = Keys.Enter Then
+        If e.KeyCode = Keys.Enter And Not isDoingEvents Then
             closeBinaryFile()
             fileName(fileChannel, 0) = addressBox.Text.Trim
             countReorganizeTabs()
@@ -619,6 +619,11 @@ Partial Public Class Solnorix
         fnPtr(fileChannel, 1) = 1
         fnPtr(fileChannel, 7) = 0 ' the lines of the new file are not counted yet
         fnPtr(fileChannel, 4) = 0 ' all the columns, not the two a document left in the tab
+        ' Another file than the tab showed starts without that file's filter or concordance.
+        If theFileName <> fileName(fileChannel, 2) & fileName(fileChannel, 1) Then
+            resetFiltersAndConcordance()
+            FilterIsApplied(fileChannel) = 0 : typeOfFilter(fileChannel) = 0 : findConc(fileChannel) = ""
+        End If
         If theFileName.IndexOf(".docx", 0, StringComparison.OrdinalIgnoreCase) > -1 And pos03 = 0 Then
             busformReturn = 2
             preTranslationRunning = 0 '' do not start MT in a separate thread

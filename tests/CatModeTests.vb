@@ -73,7 +73,7 @@ Public Class CatModeTests
         Directory.Delete(docDir, True)
     End Sub
 
-    Private Shared Sub writeDocx(ByVal docPath As String)
+    Friend Shared Sub writeDocx(ByVal docPath As String)
         Using zip As ZipArchive = ZipFile.Open(docPath, ZipArchiveMode.Create)
             Dim parts As New Dictionary(Of String, String) From {
                 {"[Content_Types].xml", "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?><Types xmlns=""http://schemas.openxmlformats.org/package/2006/content-types""><Default Extension=""rels"" ContentType=""application/vnd.openxmlformats-package.relationships+xml""/><Default Extension=""xml"" ContentType=""application/xml""/><Override PartName=""/word/document.xml"" ContentType=""application/vnd.openxmlformats-officedocument.wordprocessingml.document.main+xml""/></Types>"},

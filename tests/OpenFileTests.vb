@@ -326,4 +326,66 @@ Public Class OpenFileTests
         End Using
     End Sub
 
+    ''' <summary>A document typed into the address bar of a TM's tab that shows a concordance
+    ''' (Ctrl+Alt+C "777") opens without it: no filter, no concordance status, none kept for the ini.</summary>
+    <Fact>
+    Public Sub DocumentOpenedInTheTabOfAConcordanceHasNoFilter()
+        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-open-" & Guid.NewGuid.ToString("N"))).FullName
+        Using cat As New CatModeTests(fx)
+            Try
+                MainWindowTests.fromWelcomePage(fx, Sub()
+                                                        MainWindowTests.typeAddress(fx, writeTxt(dir, "tm.txt", TmHeader, unit("Item 777.", "Article 777."), unit("The cat.", "Le chat.")))
+                                                        fx.Answer = Function(f)
+                                                                        If TypeOf f Is WfDialog Then fx.Reply(f, 1) : Return True
+                                                                        If Not TypeOf f Is busForm OrElse busFormDialogName <> "concordance" Then Return False
+                                                                        DirectCast(f.Controls.Find("TextBox1", True)(0), TextBox).Text = "777"
+                                                                        f.BeginInvoke(New Action(Sub() DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()))
+                                                                        Return True
+                                                                    End Function
+                                                        fx.Run(Sub() fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(Keys.Control Or Keys.Alt Or Keys.C)))
+                                                        Assert.Equal({"1", "Item 777."}, fx.Run(Function() {CStr(fx.Grid.RowCount), fx.RowText(0)(gridSourceIdx)}))
+                                                        cat.openDoc()
+                                                        Assert.Equal({"0", "0", "", "Start translating"}, fx.Run(Function() {CStr(FilterIsApplied(fileChannel)), CStr(typeOfFilter(fileChannel)), findConc(fileChannel), DialogsTests.findControl(Of Label)(fx.Main, "ToolStripStatusLabel1").Text.Split(":"c)(0)}))
+                                                    End Sub)
+            Finally
+                Directory.Delete(dir, True)
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>The key-up of the Return that closed "Importing a document" reaches the address bar
+    ''' while the document is still being imported: the document is imported once and opens.</summary>
+    <Fact>
+    Public Sub ReturnThatClosedADialogOfTheOpenDoesNotOpenAgain()
+        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-open-" & Guid.NewGuid.ToString("N"))).FullName
+        Using cat As New CatModeTests(fx)
+            MainWindowTests.fromWelcomePage(fx, Sub()
+                                                    Dim docx As String = Path.Combine(dir, "doc.docx")
+                                                    CatModeTests.writeDocx(docx)
+                                                    Dim box As TextBox = DialogsTests.findControl(Of TextBox)(fx.Main, "addressBox")
+                                                    Dim keyUpSent As Boolean = False
+                                                    fx.Answer = Function(f)
+                                                                    If TypeOf f Is WfDialog Then
+                                                                        ' The key-up reaches the main window once the dialog that its key-down closed is gone.
+                                                                        If msgBoxTitle.StartsWith("Importing") And Not keyUpSent Then keyUpSent = True : AddHandler f.Disposed, Sub() fx.Main.BeginInvoke(New Action(Sub() MainWindowTests.handle(fx.Main, "addressBox_KeyUp", box, New KeyEventArgs(Keys.Enter))))
+                                                                        fx.Reply(f, 1)
+                                                                        Return True
+                                                                    End If
+                                                                    If Not TypeOf f Is busForm OrElse busFormDialogName <> "preTranslate" Then Return False
+                                                                    DirectCast(f.Controls.Find("ComboBox1", True)(0), ComboBox).Text = "en"
+                                                                    DirectCast(f.Controls.Find("ComboBox2", True)(0), ComboBox).Text = "fr"
+                                                                    DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()
+                                                                    Return True
+                                                                End Function
+                                                    fx.Run(Sub()
+                                                               box.Text = docx
+                                                               MainWindowTests.handle(fx.Main, "addressBox_KeyUp", box, New KeyEventArgs(Keys.Enter))
+                                                           End Sub)
+                                                    Assert.Equal(1, fx.Messages.Where(Function(m) m.EndsWith("preTranslate")).Count)
+                                                    Assert.Equal({applicationDir & "doc.docx.ptxlf", "6"}, fx.Run(Function() {fileName(fileChannel, 0), CStr(fx.Grid.RowCount)}))
+                                                End Sub)
+        End Using
+        Directory.Delete(dir, True)
+    End Sub
+
 End Class
