@@ -158,6 +158,12 @@ Partial Public Class Solnorix
                 theX.Visible = False
             End If
         Next
+        ' The address bar's row (browse icon, address and search boxes, find icons, ☰) lies in the
+        ' room redrawEditor leaves between the tabs and the grid, the address box in its middle.
+        Dim barShift As Integer = tabLabel0.Top + tabLabel0.Height + (reZoom(39) - addressBox.Height) \ 2 - addressBox.Top
+        For Each barControl As Control In {iconBrowse, addressBox, searchBox, findNextIcon, findPrevIcon, findCaseIcon, findWholeIcon, searchReplaceIcon, iconHamburger}
+            barControl.Top += barShift
+        Next
         blockEvents = savedBlockEvents
     End Sub
 

@@ -113,6 +113,17 @@ Public Class MainWindowTests
         withTmOpen(Sub(tmx) Assert.Equal({tmx, "1", "3", "Deux chiens courent."}, fx.Run(Function() {fileName(fileChannel, 0), CStr(nbrTabs), CStr(fx.Grid.RowCount), fx.RowText(1)(gridTargetIdx)})))
     End Sub
 
+    ''' <summary>A file opened from the address bar shows its first row (a TM's column headers): the
+    ''' address box lies between the tabs and the grid, not over the grid.</summary>
+    <Fact>
+    Public Sub AddressBarLiesBetweenTheTabsAndTheGrid()
+        withTmOpen(Sub(tmx) fx.Run(Sub()
+                                       Dim box As TextBox = control(Of TextBox)(fx.Main, "addressBox")
+                                       Assert.True(box.Visible And fx.Grid.Visible)
+                                       Assert.InRange(box.Top, control(Of Label)(fx.Main, "tabLabel0").Bottom, fx.Grid.Top - box.Height)
+                                   End Sub))
+    End Sub
+
     ''' <summary>Once a TM is open the ☰ icon lies over the grid, where a click reaches it, and its
     ''' menu entries run: Custom export writes the units, Reorganize and Append open their dialogs.</summary>
     <Fact>
