@@ -124,7 +124,7 @@ Public Class MainWindowTests
                                    End Sub))
     End Sub
 
-    ''' <summary>Once a TM is open the ☰ icon lies over the grid, where a click reaches it, and its
+    ''' <summary>Once a TM is open the ☰ icon is on top, where a click reaches it, and its
     ''' menu entries run: Custom export writes the units, Reorganize and Append open their dialogs.</summary>
     <Fact>
     Public Sub MenuIsOverTheGridAndItsEntriesRun()
