@@ -500,6 +500,9 @@ NextLine:   Next
               'wordwrap !
               ResultsGrid.RowsDefaultCellStyle.WrapMode = DataGridViewTriState.True
               ResultsGrid.AutoSizeRowsMode = DataGridViewAutoSizeRowsMode.AllCells
+              ' Mono sizes the row already there to its own measure (20 px, no padding, no wrap),
+              ' too low to draw the text; the rows added later keep the template height.
+              ResultsGrid.Rows(0).Height = ResultsGrid.RowTemplate.Height
             Else
               ResultsGrid.RowsDefaultCellStyle.WrapMode = DataGridViewTriState.False
               ResultsGrid.AutoSizeRowsMode = DataGridViewAutoSizeRowsMode.None

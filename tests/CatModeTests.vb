@@ -522,4 +522,20 @@ Public Class CatModeTests
         End Try
     End Sub
 
+    ''' <summary>The opened document's first segment is as high as the others, so its text is drawn
+    ''' (a dark pixel in its source cell).</summary>
+    <Fact>
+    Public Sub FirstSegmentIsAsHighAsTheOthersAndDrawsItsText()
+        openDoc()
+        fx.Run(Sub()
+                   Dim grid As DataGridView = fx.Grid
+                                      Assert.Equal(grid.Rows(1).Height, grid.Rows(0).Height)
+                   Using shot As New System.Drawing.Bitmap(grid.Width, grid.Height)
+                       grid.DrawToBitmap(shot, New System.Drawing.Rectangle(0, 0, grid.Width, grid.Height))
+                       Dim cell As System.Drawing.Rectangle = grid.GetCellDisplayRectangle(gridSourceIdx, 0, False)
+                       Assert.True(Enumerable.Range(cell.Top, cell.Height).Any(Function(y) Enumerable.Range(cell.Left, cell.Width - 2).Any(Function(x) shot.GetPixel(x, y).GetBrightness < 0.3)))
+                   End Using
+               End Sub)
+    End Sub
+
 End Class
