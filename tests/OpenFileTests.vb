@@ -178,49 +178,54 @@ Public Class OpenFileTests
         Return String.Join(vbTab, "20240101~120000", "TT", "0", "en-US", src, "fr-FR", trg, "", "", "", "")
     End Function
 
-    ''' <summary>In the second tab, the file of the first tab typed into the address bar is refused,
-    ''' and so is a file of another type: the tab keeps its own file.</summary>
-    <Fact>
-    Public Sub RefusedOpenKeepsTheFileOfTheTab()
+    ''' <summary>Runs test(dir) from the welcome page; dir is a temp folder, deleted after.</summary>
+    Private Sub fromWelcomePageIn(ByVal test As Action(Of String))
         Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-open-" & Guid.NewGuid.ToString("N"))).FullName
         Try
-            Dim a As String = writeTxt(dir, "a.txt", TmHeader, unit("The cat.", "Le chat."))
-            Dim b As String = writeTxt(dir, "b.txt", TmHeader, unit("The dog.", "Le chien."))
-            Dim bad As String = writeTxt(dir, "bad.xyz", TmHeader, unit("The bird.", "L'oiseau."))
-            MainWindowTests.fromWelcomePage(fx, Sub()
-                                                    MainWindowTests.typeAddress(fx, a)
-                                                    fx.Run(Sub() fx.Main.closeTab(1, "+"))
-                                                    MainWindowTests.typeAddress(fx, b)
-                                                    fx.Messages.Clear()
-                                                    MainWindowTests.typeAddress(fx, a)
-                                                    MainWindowTests.typeAddress(fx, bad)
-                                                    Assert.Equal(2, fx.Messages.Count)
-                                                    Assert.Equal("WfDialog: +Tools: " & a & "~~is already used or opened!", fx.Messages(0))
-                                                    Assert.StartsWith("WfDialog: Unsupported file type!", fx.Messages(1))
-                                                    Assert.Equal({a, b, "2", "1", "Le chien."}, fx.Run(Function() {fileName(0, 0), fileName(1, 0), CStr(nbrTabs), CStr(fileChannel), fx.RowText(0)(gridTargetIdx)}))
-                                                End Sub)
+            MainWindowTests.fromWelcomePage(fx, Sub() test(dir))
         Finally
             Directory.Delete(dir, True)
         End Try
     End Sub
 
+    ''' <summary>A TXT TM of 200 units ("The 1." to "The 200."), more than a page.</summary>
+    Private Shared Function twoHundredUnitTm(ByVal dir As String) As String
+        Return writeTxt(dir, "tm.txt", {TmHeader}.Concat(Enumerable.Range(1, 200).Select(Function(n) unit("The " & n & ".", "Le " & n & "."))).ToArray)
+    End Function
+
+    ''' <summary>In the second tab, the file of the first tab typed into the address bar is refused,
+    ''' and so is a file of another type: the tab keeps its own file.</summary>
+    <Fact>
+    Public Sub RefusedOpenKeepsTheFileOfTheTab()
+        fromWelcomePageIn(Sub(dir)
+                              Dim a As String = writeTxt(dir, "a.txt", TmHeader, unit("The cat.", "Le chat."))
+                              Dim b As String = writeTxt(dir, "b.txt", TmHeader, unit("The dog.", "Le chien."))
+                              Dim bad As String = writeTxt(dir, "bad.xyz", TmHeader, unit("The bird.", "L'oiseau."))
+                              MainWindowTests.typeAddress(fx, a)
+                              fx.Run(Sub() fx.Main.closeTab(1, "+"))
+                              MainWindowTests.typeAddress(fx, b)
+                              fx.Messages.Clear()
+                              MainWindowTests.typeAddress(fx, a)
+                              MainWindowTests.typeAddress(fx, bad)
+                              Assert.Equal(2, fx.Messages.Count)
+                              Assert.Equal("WfDialog: +Tools: " & a & "~~is already used or opened!", fx.Messages(0))
+                              Assert.StartsWith("WfDialog: Unsupported file type!", fx.Messages(1))
+                              Assert.Equal({a, b, "2", "1", "Le chien."}, fx.Run(Function() {fileName(0, 0), fileName(1, 0), CStr(nbrTabs), CStr(fileChannel), fx.RowText(0)(gridTargetIdx)}))
+                          End Sub)
+    End Sub
+
     ''' <summary>Runs test(dir) from the welcome page after a.txt to d.txt are opened in four tabs
     ''' (the + tab making each new one) and Ctrl+T is pressed; dir is a temp folder, deleted after.</summary>
     Private Sub inFifthTabMadeByCtrlT(ByVal test As Action(Of String))
-        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-open-" & Guid.NewGuid.ToString("N"))).FullName
-        Try
-            MainWindowTests.fromWelcomePage(fx, Sub()
-                                                    For Each n As String In {"a", "b", "c", "d"}
-                                                        If n <> "a" Then fx.Run(Sub() fx.Main.closeTab(nbrTabs, "+"))
-                                                        MainWindowTests.typeAddress(fx, writeTxt(dir, n & ".txt", TmHeader, unit("The " & n & ".", "Le " & n & ".")))
-                                                    Next
-                                                    fx.Run(Sub() fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(Keys.Control Or Keys.T)))
-                                                    fx.Messages.Clear()
-                                                    test(dir)
-                                                End Sub)
-        Finally
-            Directory.Delete(dir, True)
-        End Try
+        fromWelcomePageIn(Sub(dir)
+                              For Each n As String In {"a", "b", "c", "d"}
+                                  If n <> "a" Then fx.Run(Sub() fx.Main.closeTab(nbrTabs, "+"))
+                                  MainWindowTests.typeAddress(fx, writeTxt(dir, n & ".txt", TmHeader, unit("The " & n & ".", "Le " & n & ".")))
+                              Next
+                              fx.Run(Sub() fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(Keys.Control Or Keys.T)))
+                              fx.Messages.Clear()
+                              test(dir)
+                          End Sub)
     End Sub
 
     ''' <summary>Ctrl+T with four tabs open makes the fifth tab, and a file typed into the address
@@ -285,44 +290,34 @@ Public Class OpenFileTests
     ''' that file in its grid.</summary>
     <Fact>
     Public Sub TabOfATmxOpensAfterTheFileProperties()
-        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-open-" & Guid.NewGuid.ToString("N"))).FullName
-        Try
-            Dim tmx As String = writeTxt(dir, "b.tmx", "<?xml version=""1.0"" encoding=""UTF-16""?>", "<tmx version=""1.4"">", "<header creationtool=""test"" segtype=""sentence"" o-tmf=""none"" adminlang=""en-US"" srclang=""en-US"" datatype=""plaintext""/>", "<body>",
-                                         "<tu><tuv xml:lang=""en-US""><seg>The bird.</seg></tuv><tuv xml:lang=""fr-FR""><seg>L'oiseau.</seg></tuv></tu>", "</body>", "</tmx>")
-            MainWindowTests.fromWelcomePage(fx, Sub()
-                                                    MainWindowTests.typeAddress(fx, tmx)
-                                                    fx.Run(Sub() fx.Main.closeTab(1, "+"))
-                                                    MainWindowTests.typeAddress(fx, writeTxt(dir, "a.txt", TmHeader, unit("The cat.", "Le chat.")))
-                                                    fx.Run(Sub()
-                                                               MainWindowTests.handle(fx.Main, "filePropertiesIcon_Click", Nothing, EventArgs.Empty)
-                                                               MainWindowTests.handle(fx.Main, "tabLabel_MouseUp", DialogsTests.findControl(Of Label)(fx.Main, "tabLabel0"), New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
-                                                           End Sub)
-                                                    Assert.Equal("L'oiseau.", fx.Run(Function() fx.RowText(0)(gridTargetIdx)))
-                                                End Sub)
-        Finally
-            Directory.Delete(dir, True)
-        End Try
+        fromWelcomePageIn(Sub(dir)
+                              Dim tmx As String = writeTxt(dir, "b.tmx", "<?xml version=""1.0"" encoding=""UTF-16""?>", "<tmx version=""1.4"">", "<header creationtool=""test"" segtype=""sentence"" o-tmf=""none"" adminlang=""en-US"" srclang=""en-US"" datatype=""plaintext""/>", "<body>",
+                                                           "<tu><tuv xml:lang=""en-US""><seg>The bird.</seg></tuv><tuv xml:lang=""fr-FR""><seg>L'oiseau.</seg></tuv></tu>", "</body>", "</tmx>")
+                              MainWindowTests.typeAddress(fx, tmx)
+                              fx.Run(Sub() fx.Main.closeTab(1, "+"))
+                              MainWindowTests.typeAddress(fx, writeTxt(dir, "a.txt", TmHeader, unit("The cat.", "Le chat.")))
+                              fx.Run(Sub()
+                                         MainWindowTests.handle(fx.Main, "filePropertiesIcon_Click", Nothing, EventArgs.Empty)
+                                         MainWindowTests.handle(fx.Main, "tabLabel_MouseUp", DialogsTests.findControl(Of Label)(fx.Main, "tabLabel0"), New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+                                     End Sub)
+                              Assert.Equal("L'oiseau.", fx.Run(Function() fx.RowText(0)(gridTargetIdx)))
+                          End Sub)
     End Sub
 
     ''' <summary>A TM of more rows than a page typed into the address bar of the tab that held a
     ''' document (CatModeTests) shows all its columns, and Ctrl+End goes to its last unit.</summary>
     <Fact>
     Public Sub TmOpenedInTheTabOfADocumentBrowsesAsInAFreshTab()
-        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-open-" & Guid.NewGuid.ToString("N"))).FullName
         Using cat As New CatModeTests(fx)
-            Try
-                MainWindowTests.fromWelcomePage(fx, Sub()
-                                                        cat.openDoc()
-                                                        MainWindowTests.typeAddress(fx, writeTxt(dir, "tm.txt", {TmHeader}.Concat(Enumerable.Range(1, 200).Select(Function(n) unit("The " & n & ".", "Le " & n & "."))).ToArray))
-                                                        Assert.Equal({"11", "The 200."}, fx.Run(Function()
-                                                                                                     Dim shown As String = CStr(fx.Grid.Columns.Cast(Of DataGridViewColumn).Count(Function(c) c.Visible))
-                                                                                                     fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(Keys.Control Or Keys.End))
-                                                                                                     Return {shown, CStr(fx.Grid.Rows(fx.Grid.RowCount - 1).Cells(gridSourceIdx).Value)}
-                                                                                                 End Function))
-                                                    End Sub)
-            Finally
-                Directory.Delete(dir, True)
-            End Try
+            fromWelcomePageIn(Sub(dir)
+                                  cat.openDoc()
+                                  MainWindowTests.typeAddress(fx, twoHundredUnitTm(dir))
+                                  Assert.Equal({"11", "The 200."}, fx.Run(Function()
+                                                                               Dim shown As String = CStr(fx.Grid.Columns.Cast(Of DataGridViewColumn).Count(Function(c) c.Visible))
+                                                                               fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(Keys.Control Or Keys.End))
+                                                                               Return {shown, CStr(fx.Grid.Rows(fx.Grid.RowCount - 1).Cells(gridSourceIdx).Value)}
+                                                                           End Function))
+                              End Sub)
         End Using
     End Sub
 
@@ -330,45 +325,35 @@ Public Class OpenFileTests
     ''' tab, Ctrl+End selects its last unit too, though its rows are taller than dgvRowHeight.</summary>
     <Fact>
     Public Sub CtrlEndReachesTheLastUnitInTheTwoColumnView()
-        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-open-" & Guid.NewGuid.ToString("N"))).FullName
-        Try
-            MainWindowTests.fromWelcomePage(fx, Sub()
-                                                    MainWindowTests.typeAddress(fx, writeTxt(dir, "tm.txt", {TmHeader}.Concat(Enumerable.Range(1, 200).Select(Function(n) unit("The " & n & ".", "Le " & n & "."))).ToArray))
-                                                    Assert.Equal({"1", "The 200."}, fx.Run(Function()
-                                                                                                fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(Keys.F2))
-                                                                                                fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(Keys.Control Or Keys.End))
-                                                                                                Return {CStr(fnPtr(fileChannel, 4)), CStr(fx.Grid.Rows(fnPtr(fileChannel, 0)).Cells(gridSourceIdx).Value)}
-                                                                                            End Function))
-                                                End Sub)
-        Finally
-            Directory.Delete(dir, True)
-        End Try
+        fromWelcomePageIn(Sub(dir)
+                              MainWindowTests.typeAddress(fx, twoHundredUnitTm(dir))
+                              Assert.Equal({"1", "The 200."}, fx.Run(Function()
+                                                                          fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(Keys.F2))
+                                                                          fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(Keys.Control Or Keys.End))
+                                                                          Return {CStr(fnPtr(fileChannel, 4)), CStr(fx.Grid.Rows(fnPtr(fileChannel, 0)).Cells(gridSourceIdx).Value)}
+                                                                      End Function))
+                          End Sub)
     End Sub
 
     ''' <summary>A document typed into the address bar of a TM's tab that shows a concordance
     ''' (Ctrl+Alt+C "777") opens without it: no filter, no concordance status, none kept for the ini.</summary>
     <Fact>
     Public Sub DocumentOpenedInTheTabOfAConcordanceHasNoFilter()
-        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-open-" & Guid.NewGuid.ToString("N"))).FullName
         Using cat As New CatModeTests(fx)
-            Try
-                MainWindowTests.fromWelcomePage(fx, Sub()
-                                                        MainWindowTests.typeAddress(fx, writeTxt(dir, "tm.txt", TmHeader, unit("Item 777.", "Article 777."), unit("The cat.", "Le chat.")))
-                                                        fx.Answer = Function(f)
-                                                                        If TypeOf f Is WfDialog Then fx.Reply(f, 1) : Return True
-                                                                        If Not TypeOf f Is busForm OrElse busFormDialogName <> "concordance" Then Return False
-                                                                        DirectCast(f.Controls.Find("TextBox1", True)(0), TextBox).Text = "777"
-                                                                        f.BeginInvoke(New Action(Sub() DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()))
-                                                                        Return True
-                                                                    End Function
-                                                        fx.Run(Sub() fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(Keys.Control Or Keys.Alt Or Keys.C)))
-                                                        Assert.Equal({"1", "Item 777."}, fx.Run(Function() {CStr(fx.Grid.RowCount), fx.RowText(0)(gridSourceIdx)}))
-                                                        cat.openDoc()
-                                                        Assert.Equal({"0", "0", "", "Start translating"}, fx.Run(Function() {CStr(FilterIsApplied(fileChannel)), CStr(typeOfFilter(fileChannel)), findConc(fileChannel), DialogsTests.findControl(Of Label)(fx.Main, "ToolStripStatusLabel1").Text.Split(":"c)(0)}))
-                                                    End Sub)
-            Finally
-                Directory.Delete(dir, True)
-            End Try
+            fromWelcomePageIn(Sub(dir)
+                                  MainWindowTests.typeAddress(fx, writeTxt(dir, "tm.txt", TmHeader, unit("Item 777.", "Article 777."), unit("The cat.", "Le chat.")))
+                                  fx.Answer = Function(f)
+                                                  If TypeOf f Is WfDialog Then fx.Reply(f, 1) : Return True
+                                                  If Not TypeOf f Is busForm OrElse busFormDialogName <> "concordance" Then Return False
+                                                  DirectCast(f.Controls.Find("TextBox1", True)(0), TextBox).Text = "777"
+                                                  f.BeginInvoke(New Action(Sub() DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()))
+                                                  Return True
+                                              End Function
+                                  fx.Run(Sub() fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(Keys.Control Or Keys.Alt Or Keys.C)))
+                                  Assert.Equal({"1", "Item 777."}, fx.Run(Function() {CStr(fx.Grid.RowCount), fx.RowText(0)(gridSourceIdx)}))
+                                  cat.openDoc()
+                                  Assert.Equal({"0", "0", "", "Start translating"}, fx.Run(Function() {CStr(FilterIsApplied(fileChannel)), CStr(typeOfFilter(fileChannel)), findConc(fileChannel), DialogsTests.findControl(Of Label)(fx.Main, "ToolStripStatusLabel1").Text.Split(":"c)(0)}))
+                              End Sub)
         End Using
     End Sub
 
@@ -376,35 +361,33 @@ Public Class OpenFileTests
     ''' while the document is still being imported: the document is imported once and opens.</summary>
     <Fact>
     Public Sub ReturnThatClosedADialogOfTheOpenDoesNotOpenAgain()
-        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "PlusTools-open-" & Guid.NewGuid.ToString("N"))).FullName
         Using cat As New CatModeTests(fx)
-            MainWindowTests.fromWelcomePage(fx, Sub()
-                                                    Dim docx As String = Path.Combine(dir, "doc.docx")
-                                                    CatModeTests.writeDocx(docx)
-                                                    Dim box As TextBox = DialogsTests.findControl(Of TextBox)(fx.Main, "addressBox")
-                                                    Dim keyUpSent As Boolean = False
-                                                    fx.Answer = Function(f)
-                                                                    If TypeOf f Is WfDialog Then
-                                                                        ' The key-up reaches the main window once the dialog that its key-down closed is gone.
-                                                                        If msgBoxTitle.StartsWith("Importing") And Not keyUpSent Then keyUpSent = True : AddHandler f.Disposed, Sub() fx.Main.BeginInvoke(New Action(Sub() MainWindowTests.handle(fx.Main, "addressBox_KeyUp", box, New KeyEventArgs(Keys.Enter))))
-                                                                        fx.Reply(f, 1)
-                                                                        Return True
-                                                                    End If
-                                                                    If Not TypeOf f Is busForm OrElse busFormDialogName <> "preTranslate" Then Return False
-                                                                    DirectCast(f.Controls.Find("ComboBox1", True)(0), ComboBox).Text = "en"
-                                                                    DirectCast(f.Controls.Find("ComboBox2", True)(0), ComboBox).Text = "fr"
-                                                                    DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()
-                                                                    Return True
-                                                                End Function
-                                                    fx.Run(Sub()
-                                                               box.Text = docx
-                                                               MainWindowTests.handle(fx.Main, "addressBox_KeyUp", box, New KeyEventArgs(Keys.Enter))
-                                                           End Sub)
-                                                    Assert.Equal(1, fx.Messages.Where(Function(m) m.EndsWith("preTranslate")).Count)
-                                                    Assert.Equal({applicationDir & "doc.docx.ptxlf", "6"}, fx.Run(Function() {fileName(fileChannel, 0), CStr(fx.Grid.RowCount)}))
-                                                End Sub)
+            fromWelcomePageIn(Sub(dir)
+                                  Dim docx As String = Path.Combine(dir, "doc.docx")
+                                  CatModeTests.writeDocx(docx)
+                                  Dim box As TextBox = DialogsTests.findControl(Of TextBox)(fx.Main, "addressBox")
+                                  Dim keyUpSent As Boolean = False
+                                  fx.Answer = Function(f)
+                                                  If TypeOf f Is WfDialog Then
+                                                      ' The key-up reaches the main window once the dialog that its key-down closed is gone.
+                                                      If msgBoxTitle.StartsWith("Importing") And Not keyUpSent Then keyUpSent = True : AddHandler f.Disposed, Sub() fx.Main.BeginInvoke(New Action(Sub() MainWindowTests.handle(fx.Main, "addressBox_KeyUp", box, New KeyEventArgs(Keys.Enter))))
+                                                      fx.Reply(f, 1)
+                                                      Return True
+                                                  End If
+                                                  If Not TypeOf f Is busForm OrElse busFormDialogName <> "preTranslate" Then Return False
+                                                  DirectCast(f.Controls.Find("ComboBox1", True)(0), ComboBox).Text = "en"
+                                                  DirectCast(f.Controls.Find("ComboBox2", True)(0), ComboBox).Text = "fr"
+                                                  DirectCast(f.Controls.Find("Button1", True)(0), Button).PerformClick()
+                                                  Return True
+                                              End Function
+                                  fx.Run(Sub()
+                                             box.Text = docx
+                                             MainWindowTests.handle(fx.Main, "addressBox_KeyUp", box, New KeyEventArgs(Keys.Enter))
+                                         End Sub)
+                                  Assert.Equal(1, fx.Messages.Where(Function(m) m.EndsWith("preTranslate")).Count)
+                                  Assert.Equal({applicationDir & "doc.docx.ptxlf", "6"}, fx.Run(Function() {fileName(fileChannel, 0), CStr(fx.Grid.RowCount)}))
+                              End Sub)
         End Using
-        Directory.Delete(dir, True)
     End Sub
 
 End Class
