@@ -362,6 +362,19 @@ Public Class GridJobsTests
                   End Sub)
     End Sub
 
+    ' Filter "o" (Ctrl+L), its second hit unticked (click, Space), Ctrl+C, No to the new tab.
+    Private Sub copyFilterWithItsSecondLineUnticked()
+        fx.Answer = answerFilter("o")
+        fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
+        fx.Messages.Clear()
+        fx.Run(Sub()
+                   clickCell(1, tuSourceIdx)
+                   gridKey(Keys.Space)
+               End Sub)
+        answer(Function(m) If(m.Contains("new tab"), 7, 0))
+        fx.Run(Sub() gridKey(Keys.Control Or Keys.C))
+    End Sub
+
     ''' <summary>Ctrl+C on a filter copies only the selected lines: a line unticked with Space
     ''' is left out of the +Tools clipboard.</summary>
     <Fact>
@@ -370,15 +383,7 @@ Public Class GridJobsTests
                       Dim tm As String = openFiveUnitTm(dir)
                       Dim clip As String = fx.Run(Function() applicationDir & "Clipboard.tmp")
                       Try
-                          fx.Answer = answerFilter("o")
-                          fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
-                          fx.Messages.Clear()
-                          fx.Run(Sub()
-                                     clickCell(1, tuSourceIdx)
-                                     gridKey(Keys.Space)
-                                 End Sub)
-                          answer(Function(m) If(m.Contains("new tab"), 7, 0))
-                          fx.Run(Sub() gridKey(Keys.Control Or Keys.C))
+                          copyFilterWithItsSecondLineUnticked()
                           Assert.Contains("3 lines were copied to the clipboard.", fx.Messages.Last)
                           Dim copied As String = File.ReadAllText(clip)
                           Assert.Equal({True, False, True, True}, {"Two cats run.", "Good night.", "Open the door.", "Thank you."}.Select(Function(s) copied.Contains(s)).ToArray)
@@ -395,14 +400,7 @@ Public Class GridJobsTests
         inTempDir(Sub(dir)
                       Dim tm As String = openFiveUnitTm(dir)
                       Try
-                          fx.Answer = answerFilter("o")
-                          fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
-                          fx.Run(Sub()
-                                     clickCell(1, tuSourceIdx)
-                                     gridKey(Keys.Space)
-                                 End Sub)
-                          answer(Function(m) If(m.Contains("new tab"), 7, 0))
-                          fx.Run(Sub() gridKey(Keys.Control Or Keys.C))
+                          copyFilterWithItsSecondLineUnticked()
                           fx.Messages.Clear()
                           fx.Run(Sub() gridKey(Keys.Control Or Keys.R))
                           Assert.Empty(fx.Messages)
