@@ -222,9 +222,11 @@ Partial Public Module AppState
     ''' <summary>
     ''' Builds myRegex from the find text of the replace (FR_FindText), case-sensitive when the
     ''' find is set to match case. An invalid expression is reported, myRegex is Nothing and vbBusy
-    ''' is cleared, which stops the caller.
+    ''' is cleared, which stops the caller; the replace's output that the caller armed (channel 9)
+    ''' is then closed and deleted, so the next job does not take it for its own.
     ''' </summary>
     Public Sub setupRegex()
+        Dim srcChannel As Integer = fileChannel
         myRegex = Nothing
         Try
             If findCase(fileChannel) = StringComparison.Ordinal Then
@@ -236,6 +238,11 @@ Partial Public Module AppState
             myRegex = Nothing
             vbBusy = False
             WfMessageBox("There is an error in the Regex find expression:~~" & FR_FindText(fileChannel) & "~~It cannot be executed.", 0, "+Tools")
+            If writeBuilder(9) Then
+                readBuilder = False : writeBuilder(9) = False
+                fileChannel = 9 : closeBinaryFile() : fileChannel = srcChannel
+                fileExists(fileName(9, 0), True)
+            End If
         End Try
     End Sub
 

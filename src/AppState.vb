@@ -64,7 +64,7 @@ Partial Public Module AppState
     Public anonymousEmails As Boolean
     Public anonymousInList As Boolean
     ' Per-tab (fileChannel 0..22) settings.
-    Public doReplaceIdx(22) As Integer                  ' field searched by Replace (99 = whole unit)
+    Public doReplaceIdx() As Integer = Enumerable.Repeat(99, 23).ToArray()    ' field searched by Replace (99 = whole unit)
     Public concordanceIndex(22) As Integer              ' 0 source, 1 target, 2 both
     Public dgvColumnCount(22) As Integer
     Public descSelected() As String = Enumerable.Repeat("", 23).ToArray()

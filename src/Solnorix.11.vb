@@ -93,6 +93,8 @@ Partial Public Class Solnorix
 
         If Not MachineTranslation.fileExists(theFltName, False) Then
             resetsingleBlock()
+            ' The pointer list of another tab's filter does not select lines of this file.
+            singleBlockPtr = ""
             Return 0
         End If
 

@@ -287,6 +287,8 @@ Partial Public Class Solnorix
                 typeOfFilter(tabNo) = wIntVal(wMid(zh(3), 1, 3))
                 findConcExact(tabNo) = Convert.ToBoolean(zh(4).IndexOf("1") > -1)
                 doReplaceIdx(tabNo) = wIntVal(wMid(zh(5), 1, 3))
+                ' A tab without a stored field (no FindSetup) searches the whole unit.
+                If zh(5).Length = 0 Then doReplaceIdx(tabNo) = 99
                 concordanceIndex(tabNo) = wIntVal(wMid(zh(6), 1, 3))
 
                 findFilter(tabNo, 0) = findIniParam(theText, param & "FindFilter=", "")

@@ -535,8 +535,9 @@ Partial Public Class Solnorix
                                 fnPtr(fileChannel, 7) += 1 ' this filtered line is confirmed to export
                             End If
                         Case 5
-                            ' Only the selected lines are copied, as job 4 deletes only those.
-                            If isSelectedPtr(thisLinePtr) = 0 Then Exit Select
+                            ' Only the selected (blue) lines are copied: the filter's marker after
+                            ' each line tells it, as it tells the grid.
+                            If Not thisLineIsSelected Then Exit Select
                             ' The w03 left by the filter's marker is not part of the TU.
                             strBuild1.Append(thisEntry.Replace(w03, "") & w1310) ' each line is a complete TU in any mode
                             needToWrite9 = True

@@ -393,6 +393,32 @@ Public Class GridJobsTests
                   End Sub)
     End Sub
 
+    ''' <summary>Ctrl+C on a filter that comes back after a restart (it was shown from its file,
+    ''' F8 twice, when the program closed) copies every row shown as selected.</summary>
+    <Fact>
+    Public Sub CopyOfAFilterAfterARestartTakesAllItsSelectedRows()
+        inTempDir(Sub(dir)
+                      Dim tm As String = openFiveUnitTm(dir)
+                      Dim clip As String = fx.Run(Function() applicationDir & "Clipboard.tmp")
+                      Try
+                          fx.Answer = answerFilter("o")
+                          fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
+                          fx.Run(Sub() gridKey(Keys.F8))
+                          fx.Run(Sub() gridKey(Keys.F8))
+                          fx.Run(Sub()
+                                     fx.Main.closeAll()
+                                     applicationIsClosing = False : isQuit = False : isEscape = False
+                                 End Sub)
+                          openAsUser(tm)
+                          answer(Function(m) If(m.Contains("new tab"), 7, 0))
+                          fx.Run(Sub() gridKey(Keys.Control Or Keys.C))
+                          Assert.Contains("4 lines were copied to the clipboard.", fx.Messages.Last)
+                      Finally
+                          File.Delete(clip)
+                      End Try
+                  End Sub)
+    End Sub
+
     ''' <summary>Ctrl+R after Ctrl+C on a filter reverses the selection of the same filter: its
     ''' lines are still shown, with no "no data" message.</summary>
     <Fact>
@@ -408,6 +434,26 @@ Public Class GridJobsTests
                       Finally
                           File.Delete(fx.Run(Function() applicationDir & "Clipboard.tmp"))
                       End Try
+                  End Sub)
+    End Sub
+
+    ''' <summary>A TM opened in a new tab beside a filtered tab, its first entry at the same place
+    ''' in its file as the filter's first hit, shows all its entries.</summary>
+    <Fact>
+    Public Sub TmOpenedBesideAFilteredTabShowsAllItsEntries()
+        inTempDir(Sub(dir)
+                      MainWindowTests.fromWelcomePage(fx, Sub()
+                                                              Dim rivers As String = Path.Combine(dir, "rivers.txt")
+                                                              File.WriteAllText(rivers, tmText("AB", {New String() {"The river is wide.", "a"}, New String() {"Good night.", "b"}, New String() {"Riverbanks flood.", "c"}}), Encoding.Unicode)
+                                                              MainWindowTests.typeAddress(fx, rivers)
+                                                              fx.Answer = answerFilter("river")
+                                                              fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
+                                                              fx.Run(Sub() fx.Main.closeTab(nbrTabs, "+"))
+                                                              Dim other As String = Path.Combine(dir, "other.txt")
+                                                              File.WriteAllText(other, tmText("AB", {New String() {"The river is wide.", "a"}, New String() {"Blue sky.", "b"}, New String() {"Red sun.", "c"}}), Encoding.Unicode)
+                                                              MainWindowTests.typeAddress(fx, other)
+                                                              Assert.Equal(3, fx.Run(Function() fx.Grid.RowCount))
+                                                          End Sub)
                   End Sub)
     End Sub
 

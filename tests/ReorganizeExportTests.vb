@@ -353,7 +353,9 @@ Public Class ReorganizeExportTests
             End Sub)
     End Sub
 
-    ''' <summary>A regular expression in error: the job stops with the message, the file is left.</summary>
+    ''' <summary>A regular expression in error: the job stops with the message, the file is left,
+    ''' no output of the replace is left beside it, and the next job (F5, the count) counts the
+    ''' file and leaves it as it was.</summary>
     <Fact>
     Public Sub ReplaceWithABadRegexStops()
         Dim original() As String = {Header, unit("The cat.", "Le chat.")}
@@ -361,6 +363,11 @@ Public Class ReorganizeExportTests
             Sub(tmPath)
                 replace("(cat", "dog", 0, False, False, True)
                 Assert.Contains("WfDialog: +Tools: There is an error in the Regex find expression:~~(cat~~It cannot be executed.", fx.Messages)
+                Assert.Equal(original.Skip(1).ToArray, unitsOf(tmPath))
+                Assert.False(File.Exists(tmPath & ".tmp"))
+                fx.Messages.Clear()
+                fx.Run(Sub() fx.Main.DGV_KeyDown(fx.Grid, New KeyEventArgs(Keys.F5)))
+                Assert.StartsWith("WfDialog: +Tools: Approximately 1 lines found.", fx.Messages.Last)
                 Assert.Equal(original.Skip(1).ToArray, unitsOf(tmPath))
             End Sub)
     End Sub

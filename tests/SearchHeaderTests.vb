@@ -247,16 +247,28 @@ Public Class SearchHeaderTests
                End Sub)
     End Sub
 
-    ''' <summary>Ctrl+H, "chat" by "chien" in the target, "replace all": the units change, the
-    ''' header line stays as it was.</summary>
+    ''' <summary>Ctrl+H in a tab that never ran it (the settings hold no find setup for it, as
+    ''' after a restart) offers "Whole unit"; "chat" by "chien", "replace all": the units change,
+    ''' the header line stays as it was.</summary>
     <Fact>
     Public Sub ReplaceAllKeepsTheHeader()
         withTm(Sub(tmPath)
+                   Dim offered As String = ""
+                   fx.Run(Sub()
+                              Dim keepTabs As Integer = nbrTabs
+                              nbrTabs = Math.Max(nbrTabs, fileChannel + 1)
+                              fx.Main.saveConfig()
+                              nbrTabs = keepTabs
+                              File.WriteAllText(iniPathFile, Text.RegularExpressions.Regex.Replace(File.ReadAllText(iniPathFile), "File#" & (fileChannel + 1) & "FindSetup=[^\r\n]*", ""), Encoding.Unicode)
+                              fx.Main.loadConfig()
+                              closeBinaryFile()
+                              fx.Main.userOpensFile(tmPath)
+                          End Sub)
                    fx.Answer = Function(f)
                                    If TypeOf f Is busForm AndAlso busFormDialogName = "find" Then
+                                       offered = DirectCast(ReorganizeExportTests.control(f, "ComboBox1"), ComboBox).Text
                                        DirectCast(ReorganizeExportTests.control(f, "TextBox1"), TextBox).Text = "chat"
                                        DirectCast(ReorganizeExportTests.control(f, "TextBox2"), TextBox).Text = "chien"
-                                       DirectCast(ReorganizeExportTests.control(f, "ComboBox1"), ComboBox).SelectedIndex = 7
                                        DirectCast(ReorganizeExportTests.control(f, "Button1"), Button).PerformClick()
                                        Return True
                                    End If
@@ -269,6 +281,7 @@ Public Class SearchHeaderTests
                                    Return False
                                End Function
                    pressKey(Keys.Control Or Keys.H)
+                   Assert.Equal("Whole unit", offered)
                    Assert.Contains("WfDialog: Find-replace: done: 5 lines were examined.~~Replacements occurred in 2 lines.", fx.Messages)
                    Dim lines() As String = linesOf(tmPath)
                    Assert.Equal(Header, lines(0))
