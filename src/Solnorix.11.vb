@@ -117,6 +117,10 @@ Partial Public Class Solnorix
         Else
             singleBlockPtr = ""
         End If
+        ' A local filter's list is read again from its lines' markers (w03, then w04 selected or
+        ' w05 not, and the two pointer characters), as its rows show them: the filter file written
+        ' back from its lines alone (header update, deleted line) has lost it or an older selection.
+        If fileName(fileChannel, 0).IndexOf("://") = -1 Then singleBlockPtr = w02 & w02 & w02 & w02 & String.Concat(RegularExpressions.Regex.Matches(singleBlock, w03 & "([" & w04 & w05 & "]..)").Cast(Of RegularExpressions.Match).Select(Function(m) m.Groups(1).Value))
         strBuildFilter = New StringBuilder(singleBlockPtr)
 
         MachineTranslation.openBinaryFile(False)

@@ -419,6 +419,27 @@ Public Class GridJobsTests
                   End Sub)
     End Sub
 
+    ''' <summary>Ctrl+Del on a filter that comes back after a restart deletes the rows shown as
+    ''' selected: the row unticked with Space before the program closed stays in the file.</summary>
+    <Fact>
+    Public Sub DeleteSelectedOfAFilterAfterARestartKeepsItsUntickedRow()
+        inTempDir(Sub(dir)
+                      Dim tm As String = openFiveUnitTm(dir)
+                      fx.Answer = answerFilter("o")
+                      fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
+                      fx.Run(Sub()
+                                 clickCell(1, tuSourceIdx)
+                                 gridKey(Keys.Space)
+                                 fx.Main.closeAll()
+                                 applicationIsClosing = False : isQuit = False : isEscape = False
+                             End Sub)
+                      openAsUser(tm)
+                      answer(Function(m) If(m.Contains("Delete all selected"), 1, 0))
+                      fx.Run(Sub() gridKey(Keys.Control Or Keys.Delete))
+                      Assert.Equal({"The cat sleeps.", "Good night."}, fileLines(tm).Skip(1).Where(Function(l) l.Trim.Length > 0).Select(Function(l) l.Split(ChrW(9))(4)))
+                  End Sub)
+    End Sub
+
     ''' <summary>Ctrl+R after Ctrl+C on a filter reverses the selection of the same filter: its
     ''' lines are still shown, with no "no data" message.</summary>
     <Fact>
