@@ -319,10 +319,11 @@ Partial Public Module AppState
         Return n
     End Function
 
-    ' XLIFF trans-unit: 0 id, 1 source, 2 target (inner XML of <source> and <target>).
+    ' XLIFF trans-unit: 0 id, 1 source, 2 target (inner XML of <source> and <target>); the other
+    ' fields of the 31 that tuFields holds stay empty.
     Private Function splitXLFfields(ByVal theEntry As String, ByRef fields() As String) As Integer
-        ReDim fields(3)
-        For k As Integer = 0 To 3 : fields(k) = "" : Next
+        ReDim fields(30)
+        For k As Integer = 0 To 30 : fields(k) = "" : Next
         resetFieldPositions()
         Dim openTag As String = "", inS As Integer, inL As Integer, aft As Integer, vs As Integer
         Dim tuPos As Integer = fmtFindElement(theEntry, "trans-unit", 0, openTag, inS, inL, aft)

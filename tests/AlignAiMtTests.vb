@@ -491,4 +491,40 @@ Public Class AlignAiMtTests
         End Using
     End Sub
 
+    ''' <summary>After ☰ Pretranslate of the document (CatModeTests), whose pass splits its units, AI
+    ''' deep search "ferry" with "Fähre" added to the critical glossary: the term line is in the
+    ''' glossary file and in its index.</summary>
+    <Fact>
+    Public Sub AiTermGoesIntoTheCriticalGlossaryAfterPretranslate()
+        Dim engineFile As String = writeGlossary("ferry=Fähre")
+        Dim clientGlossary As String = writeGlossary("cat=chat")
+        Dim port As Integer
+        Dim standIn As Process = startStandIn(engineFile, port)
+        Dim savedDefs() As String = mtProperties.Select(Function(m) m.mtDef).ToArray
+        Dim saved As Object() = aiState()
+        Using cat As New CatModeTests(fx)
+            Dim savedLangs As String() = {flObject(fileChannel).bSourceLang, flObject(fileChannel).bTargetLang}
+            Try
+                cat.openDoc()
+                cat.menu("Pretranslate", Function(f) cat.pretranslationAt70(f, False))
+                fx.Run(Sub()
+                           pointA1At(port)
+                           catGlossaryFile(0) = clientGlossary
+                           readFileIntoString(clientGlossary, CatGloContent(0), "")
+                       End Sub)
+                Dim reply As String = aiDeepSearch("ferry", "Fähre")
+                Assert.True(reply IsNot Nothing, "no AI-driven terminology dialog: " & String.Join(" | ", fx.Messages))
+                Dim written As String = ""
+                readFileIntoString(clientGlossary, written, "")
+                Assert.Contains(vbCrLf & "ferry" & vbTab & "Fähre" & vbTab, written)
+                Assert.Contains("ferry" & vbTab & "fähre" & vbTab, CatGloIndex(0))
+            Finally
+                stopStandIn(standIn, savedDefs, savedLangs)
+                restoreAiState(saved)
+                File.Delete(engineFile)
+                File.Delete(clientGlossary)
+            End Try
+        End Using
+    End Sub
+
 End Class

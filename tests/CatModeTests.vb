@@ -146,7 +146,7 @@ Public Class CatModeTests
     End Sub
 
     ''' <summary>Chooses a row of the ☰ menu as its click handler does.</summary>
-    Private Sub menu(ByVal theRow As String, Optional ByVal answer As Func(Of Form, Boolean) = Nothing)
+    Friend Sub menu(ByVal theRow As String, Optional ByVal answer As Func(Of Form, Boolean) = Nothing)
         fx.Answer = If(answer, AddressOf answerOK)
         runOrFail(Sub()
                       theDGV2key = theRow
