@@ -558,11 +558,19 @@ Partial Public Class Solnorix
                 doNotOpenFile()
                 Exit Sub
             Else
-                ' As a local file below, the remote file is shown from its start.
+                ' As a local file below, the remote file is shown from its start, with all its
+                ' columns, its own line count and, when the tab showed another file, without that
+                ' file's filter or concordance.
                 flObject(fileChannel).bBlockPointer = 0
                 fnPtr(fileChannel, 9) = 1
                 fnPtr(fileChannel, 2) = 1
                 fnPtr(fileChannel, 0) = 0
+                fnPtr(fileChannel, 7) = 0
+                fnPtr(fileChannel, 4) = 0
+                If theFileName <> fileName(fileChannel, 2) & fileName(fileChannel, 1) Then
+                    resetFiltersAndConcordance()
+                    FilterIsApplied(fileChannel) = 0 : typeOfFilter(fileChannel) = 0 : findConc(fileChannel) = ""
+                End If
                 showBusForm("password")
                 ResultsGrid.Visible = True
                 setActiveControl(False)

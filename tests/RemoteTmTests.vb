@@ -166,6 +166,20 @@ Public Class RemoteTmTests
         Assert.Equal(Enumerable.Range(1, lastShown).Select(Function(n) source(n)), seen)
     End Sub
 
+    ''' <summary>The remote TM typed into the tab that held a document (CatModeTests) browses as in a
+    ''' fresh tab: all its columns, not the document's two (the view the ini keeps for the tab), and
+    ''' not the document's line count in the status.</summary>
+    <Fact>
+    Public Sub RemoteTmOpenedInTheTabOfADocumentShowsAllItsColumns()
+        Using cat As New CatModeTests(fx)
+            cat.openDoc()
+            openRemote("user")
+            Dim shown As String() = fx.Run(Function() {CStr(fx.Grid.Columns.Cast(Of DataGridViewColumn).Count(Function(c) c.Visible)), CStr(fnPtr(fileChannel, 4)), DialogsTests.findControl(Of Label)(fx.Main, "ToolStripStatusLabel1").Text})
+            Assert.Equal({"11", "0"}, shown.Take(2))
+            Assert.DoesNotMatch("\d lines", shown(2))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub UnknownAccountGivesTheProgramsMessage()
         openRemote("bob")
