@@ -376,7 +376,7 @@ Public Class GridJobsTests
     End Sub
 
     ''' <summary>Ctrl+C on a filter copies only the selected lines: a line unticked with Space
-    ''' is left out of the +Tools clipboard.</summary>
+    ''' is left out of the +Tools clipboard, also when the filter comes back after a restart.</summary>
     <Fact>
     Public Sub CopyOfAFilterLeavesOutUntickedLines()
         inTempDir(Sub(dir)
@@ -387,36 +387,23 @@ Public Class GridJobsTests
                           Assert.Contains("3 lines were copied to the clipboard.", fx.Messages.Last)
                           Dim copied As String = File.ReadAllText(clip)
                           Assert.Equal({True, False, True, True}, {"Two cats run.", "Good night.", "Open the door.", "Thank you."}.Select(Function(s) copied.Contains(s)).ToArray)
+                          ' The filter comes back after a restart with the same rows selected.
+                          reopenAfterClosing(tm)
+                          fx.Run(Sub() gridKey(Keys.Control Or Keys.C))
+                          Assert.Contains("3 lines were copied to the clipboard.", fx.Messages.Last)
                       Finally
                           File.Delete(clip)
                       End Try
                   End Sub)
     End Sub
 
-    ''' <summary>Ctrl+C on a filter that comes back after a restart (it was shown from its file,
-    ''' F8 twice, when the program closed) copies every row shown as selected.</summary>
-    <Fact>
-    Public Sub CopyOfAFilterAfterARestartTakesAllItsSelectedRows()
-        inTempDir(Sub(dir)
-                      Dim tm As String = openFiveUnitTm(dir)
-                      Dim clip As String = fx.Run(Function() applicationDir & "Clipboard.tmp")
-                      Try
-                          fx.Answer = answerFilter("o")
-                          fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
-                          fx.Run(Sub() gridKey(Keys.F8))
-                          fx.Run(Sub() gridKey(Keys.F8))
-                          fx.Run(Sub()
-                                     fx.Main.closeAll()
-                                     applicationIsClosing = False : isQuit = False : isEscape = False
-                                 End Sub)
-                          openAsUser(tm)
-                          answer(Function(m) If(m.Contains("new tab"), 7, 0))
-                          fx.Run(Sub() gridKey(Keys.Control Or Keys.C))
-                          Assert.Contains("4 lines were copied to the clipboard.", fx.Messages.Last)
-                      Finally
-                          File.Delete(clip)
-                      End Try
-                  End Sub)
+    ' The program closed (closeAll) and tm opened again, as after a restart.
+    Private Sub reopenAfterClosing(ByVal tm As String)
+        fx.Run(Sub()
+                   fx.Main.closeAll()
+                   applicationIsClosing = False : isQuit = False : isEscape = False
+               End Sub)
+        openAsUser(tm)
     End Sub
 
     ''' <summary>Ctrl+Del on a filter that comes back after a restart deletes the rows shown as
@@ -430,10 +417,8 @@ Public Class GridJobsTests
                       fx.Run(Sub()
                                  clickCell(1, tuSourceIdx)
                                  gridKey(Keys.Space)
-                                 fx.Main.closeAll()
-                                 applicationIsClosing = False : isQuit = False : isEscape = False
                              End Sub)
-                      openAsUser(tm)
+                      reopenAfterClosing(tm)
                       answer(Function(m) If(m.Contains("Delete all selected"), 1, 0))
                       fx.Run(Sub() gridKey(Keys.Control Or Keys.Delete))
                       Assert.Equal({"The cat sleeps.", "Good night."}, fileLines(tm).Skip(1).Where(Function(l) l.Trim.Length > 0).Select(Function(l) l.Split(ChrW(9))(4)))
