@@ -97,9 +97,13 @@ Partial Public Class Solnorix
         ' its type comes from its first block and its details from its header, so that its tab
         ' gets its icon and redrawEditor finds it ready to display.
         If flObject(fileChannel).bStatus = 0 And fileName(fileChannel, 0).Length > 1 Then
+            ' A remote first block sets the block pointer to its own start (0); the tab's place
+            ' (the ini's after a restart) is kept for redrawEditor, as a local read keeps it.
+            Dim savedBlockPointer As Long = flObject(fileChannel).bBlockPointer
             openBinaryFile(False)
             guessFileType()
             grabFileDetails()
+            flObject(fileChannel).bBlockPointer = savedBlockPointer
         End If
 
         blockEvents = True

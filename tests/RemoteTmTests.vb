@@ -180,6 +180,28 @@ Public Class RemoteTmTests
         End Using
     End Sub
 
+    ''' <summary>Ctrl+End, then the program closed (closeAll saves the ini) and started again
+    ''' (loadConfig, then the tab's file opened as the start opens it): the last page comes back,
+    ''' not a page read from the TM's start.</summary>
+    <Fact>
+    Public Sub RemoteTmReopensAtItsPlaceAfterARestart()
+        openRemote("user")
+        pressKey(Keys.Control Or Keys.End)
+        Dim lastPage As List(Of String) = gridSources()
+        fx.Run(Sub()
+                   ' The tab is counted as the address bar counts it, so the ini keeps it.
+                   countReorganizeTabs()
+                   Try
+                       fx.Main.closeAll()
+                   Finally
+                       applicationIsClosing = False : isQuit = False : isEscape = False
+                   End Try
+                   fx.Main.loadConfig()
+                   fx.Main.OpenAnyFile()
+               End Sub)
+        Assert.Equal(lastPage, gridSources())
+    End Sub
+
     <Fact>
     Public Sub UnknownAccountGivesTheProgramsMessage()
         openRemote("bob")
