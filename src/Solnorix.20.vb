@@ -542,6 +542,17 @@ Partial Public Class Solnorix
         drawTabs()
         redrawEditor()
     End Sub
+    ' A file typed into the tab starts with its lines not counted yet, all the columns (not the two
+    ' a document left in the tab) and, when the tab showed another file, without that file's filter
+    ' or concordance.
+    Sub resetTabForFile(theFileName As String)
+        fnPtr(fileChannel, 7) = 0
+        fnPtr(fileChannel, 4) = 0
+        If theFileName <> fileName(fileChannel, 2) & fileName(fileChannel, 1) Then
+            resetFiltersAndConcordance()
+            FilterIsApplied(fileChannel) = 0 : typeOfFilter(fileChannel) = 0 : findConc(fileChannel) = ""
+        End If
+    End Sub
     Sub userOpensFile(theFileName As String)
 
         ' If the file to be loaded is a DOCX, needing a pre-translation step, the busy form is opened here.
@@ -558,19 +569,12 @@ Partial Public Class Solnorix
                 doNotOpenFile()
                 Exit Sub
             Else
-                ' As a local file below, the remote file is shown from its start, with all its
-                ' columns, its own line count and, when the tab showed another file, without that
-                ' file's filter or concordance.
+                ' As a local file below, the remote file is shown from its start.
                 flObject(fileChannel).bBlockPointer = 0
                 fnPtr(fileChannel, 9) = 1
                 fnPtr(fileChannel, 2) = 1
                 fnPtr(fileChannel, 0) = 0
-                fnPtr(fileChannel, 7) = 0
-                fnPtr(fileChannel, 4) = 0
-                If theFileName <> fileName(fileChannel, 2) & fileName(fileChannel, 1) Then
-                    resetFiltersAndConcordance()
-                    FilterIsApplied(fileChannel) = 0 : typeOfFilter(fileChannel) = 0 : findConc(fileChannel) = ""
-                End If
+                resetTabForFile(theFileName)
                 showBusForm("password")
                 ResultsGrid.Visible = True
                 setActiveControl(False)
@@ -625,13 +629,7 @@ Partial Public Class Solnorix
         fnPtr(fileChannel, 2) = 1 ' first block should return a token
         fnPtr(fileChannel, 0) = 0
         fnPtr(fileChannel, 1) = 1
-        fnPtr(fileChannel, 7) = 0 ' the lines of the new file are not counted yet
-        fnPtr(fileChannel, 4) = 0 ' all the columns, not the two a document left in the tab
-        ' Another file than the tab showed starts without that file's filter or concordance.
-        If theFileName <> fileName(fileChannel, 2) & fileName(fileChannel, 1) Then
-            resetFiltersAndConcordance()
-            FilterIsApplied(fileChannel) = 0 : typeOfFilter(fileChannel) = 0 : findConc(fileChannel) = ""
-        End If
+        resetTabForFile(theFileName)
         If theFileName.IndexOf(".docx", 0, StringComparison.OrdinalIgnoreCase) > -1 And pos03 = 0 Then
             busformReturn = 2
             preTranslationRunning = 0 '' do not start MT in a separate thread
