@@ -183,6 +183,8 @@ Partial Public Module AppState
         fileName(9, 5) = fileName(srcChannel, 5)
         fileEOL(9) = fileEOL(srcChannel)
         isOnlyLF(9) = isOnlyLF(srcChannel)
+        ' A rewrite of the source (.tmp) takes its format, so a TMX or TBX gets its footer.
+        If newExt.ToLower() = ".tmp" Then fnPtr(9, 5) = fnPtr(srcChannel, 5) : fnPtr(9, 6) = fnPtr(srcChannel, 6)
 
         ' The output keeps the encoding of the source: its BOM is written first. UTF-16 is written
         ' little-endian (writeBinaryText writes no other), the other encodings as UTF-8.

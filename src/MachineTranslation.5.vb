@@ -295,7 +295,8 @@ wfs111:
                         flObject(fileChannel).bNextBlockPointer = startingAt + y
                     End If
                     If y > 1 And y < dataBlock.Length - 1 Then
-                        dataBlock = dataBlock.Substring(0, y - 1)
+                        ' A TXT block keeps the line end it is cut after, up to the next block.
+                        dataBlock = dataBlock.Substring(0, If(fnPtr(fileChannel, 5) = 0, y, y - 1))
                         If readBuilder Then strBuild0.Length = y
                     End If
                 End If

@@ -169,7 +169,7 @@ Partial Public Class Solnorix
 			If endPosInBlock > 0 AndAlso endPosInBlock <= fnPtr(fileChannel, 9) Then endPosInBlock = fnPtr(fileChannel, 9) + 2
 			If fnPtr(fileChannel, 5) <> 0 And theEntry.Length > 12 Then
 				If ">".IndexOf(theEntry.Substring(theEntry.Length - 1, 1)) > -1 Then
-					theEntry &= w09 & w1310
+					theEntry &= w1310
 					endPosInBlock += 2
 				End If
 			End If

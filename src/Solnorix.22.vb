@@ -363,6 +363,7 @@ Partial Public Class Solnorix
             fileName(fileChannel, 0) = fileSaved
             If fnPtr(fileChannel, 5) = 1 Then
                 flObject(fileChannel).bUnicode = 3
+                flObject(fileChannel).bBomSize = 0 ' not the BOM of a file made before
             Else
                 flObject(fileChannel).bUnicode = -2
             End If

@@ -257,12 +257,13 @@ Partial Public Class Solnorix
                 flObject(fileChannel).bTargetLang.Length < 1 Then
                 invalidHeader = True
             End If
-            ' A markup header needs both language codes plus <tmx, <header and <body. Jobs 5 and
-            ' 13 skip the prompt, and Cancel is the only path that returns False.
+            ' A markup header needs both language codes plus <tmx and <header (a TBX: <text and its
+            ' tbxHeader or martifHeader) and <body. Jobs 5 and 13 skip the prompt, and Cancel is
+            ' the only path that returns False.
             If invalidHeader Or header.IndexOf("<body", 0, _
                 StringComparison.OrdinalIgnoreCase) + 1 = 0 Or _
-                header.IndexOf("<tmx", 0, StringComparison.OrdinalIgnoreCase) + 1 = 0 Or _
-                header.IndexOf("<header", 0, StringComparison.OrdinalIgnoreCase) + 1 = 0 Then
+                header.IndexOf(If(fnPtr(fileChannel, 6) <> 0, "<text", "<tmx"), 0, StringComparison.OrdinalIgnoreCase) + 1 = 0 Or _
+                header.IndexOf(If(fnPtr(fileChannel, 6) <> 0, "Header", "<header"), 0, StringComparison.OrdinalIgnoreCase) + 1 = 0 Then
                 invalidHeader = True
                 If theJob <> 5 And _
                     theJob <> 13 Then
@@ -399,7 +400,7 @@ Partial Public Class Solnorix
         ' one is lnPtr \ 65501 + 33, so both are at least 33 and the low one is at most 65533. For
         ' lnPtr 70000 they are ChrW(4532) and ChrW(34).
         Dim ri As Integer = lnPtr Mod 65501 + 33
-        Dim nth As Integer = singleBlockPtr.IndexOf(Convert.ToChar(ri).ToString)
+        Dim nth As Integer = singleBlockPtr.IndexOf(Convert.ToChar(ri))
         ' A hit counts only if it lies after index 2, the character before it in strBuildFilter is
         ' the high part, and the one before that is w04. Otherwise the search resumes after the
         ' hit, and 0 is returned when none qualifies.
@@ -411,7 +412,7 @@ Partial Public Class Solnorix
                 Exit Function
             Else
                 ri = lnPtr Mod 65501 + 33
-                nth = singleBlockPtr.IndexOf(Convert.ToChar(ri).ToString, nth + 1)
+                nth = singleBlockPtr.IndexOf(Convert.ToChar(ri), nth + 1)
             End If
         Loop
         isSelectedPtr = 0

@@ -425,6 +425,30 @@ Public Class GridJobsTests
                   End Sub)
     End Sub
 
+    ''' <summary>Ctrl+Del in a filter of a 20,000-entry TM, its two first rows alone selected
+    ''' (Ctrl+B, Space): those two are deleted and counted, every other entry stays, also those
+    ''' that lie across two read blocks.</summary>
+    <Fact>
+    Public Sub DeleteSelectedInALargeTmDeletesOnlyTheSelectedRows()
+        inTempDir(Sub(dir)
+                      Dim tm As String = Path.Combine(dir, "depot.txt")
+                      Dim sources() As String = Enumerable.Range(0, 20000).Select(Function(n) "Record " & n.ToString("00000") & " of the depot.").ToArray
+                      File.WriteAllText(tm, tmText("AB", sources.Select(Function(s) New String() {s, "x"})), Encoding.Unicode)
+                      openAsUser(tm)
+                      fx.Answer = answerFilter("777")
+                      fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
+                      fx.Run(Sub()
+                                 gridKey(Keys.Control Or Keys.B)
+                                 clickCell(0, tuSourceIdx) : gridKey(Keys.Space)
+                                 clickCell(1, tuSourceIdx) : gridKey(Keys.Space)
+                             End Sub)
+                      answer(Function(m) If(m.Contains("Delete all selected"), 1, 0))
+                      fx.Run(Sub() gridKey(Keys.Control Or Keys.Delete))
+                      Assert.Contains("2 lines were deleted.", String.Join(" | ", fx.Messages))
+                      Assert.Equal(sources.Where(Function(s) s.IndexOf(" 00777 ") + s.IndexOf(" 01777 ") = -2), fileLines(tm).Skip(1).Where(Function(l) l.Trim.Length > 0).Select(Function(l) l.Split(ChrW(9))(4)))
+                  End Sub)
+    End Sub
+
     ''' <summary>Ctrl+R after Ctrl+C on a filter reverses the selection of the same filter: its
     ''' lines are still shown, with no "no data" message.</summary>
     <Fact>

@@ -372,4 +372,23 @@ Public Class ReorganizeExportTests
             End Sub)
     End Sub
 
+    ''' <summary>Replace in a TMX and in a TBX (martif): each file keeps its header, its units and
+    ''' its end tags after the last one, only the replaced text changed.</summary>
+    <Fact>
+    Public Sub ReplaceInATmxOrTbxKeepsItWhole()
+        withFile("tm.tmx", tmx(tu("The cat.", "Die Katze."), tu("A dog.", "Ein Hund.")),
+            Sub(tmPath)
+                replace("cat", "bird", 0, False, False, False)
+                Assert.Equal(tmx(tu("The bird.", "Die Katze."), tu("A dog.", "Ein Hund.")), linesOf(tmPath))
+            End Sub)
+        Dim entry As Func(Of String, String) = Function(term) "<termEntry><langSet xml:lang=""en""><tig><term>" & term & "</term></tig></langSet><langSet xml:lang=""de""><tig><term>Katze</term></tig></langSet></termEntry>"
+        Dim tbx As Func(Of String, String()) = Function(term) {"<?xml version=""1.0"" encoding=""UTF-8""?>", "<martif type=""TBX"" xml:lang=""en"">", "<martifHeader><fileDesc><sourceDesc><p>t</p></sourceDesc></fileDesc></martifHeader>",
+                                                               "<text>", "<body>", entry(term), entry("dog"), "</body>", "</text>", "</martif>"}
+        withFile("gl.tbx", tbx("cat"),
+            Sub(gloPath)
+                replace("cat", "bird", 0, False, False, False)
+                Assert.Equal(tbx("bird"), linesOf(gloPath))
+            End Sub)
+    End Sub
+
 End Class

@@ -151,9 +151,9 @@ Public Class SettingsNewTmTests
         Next
     End Sub
 
-    ''' <summary>F4 on a settings tab (3 TM, 4 Glossaries), "New TM..." or "New glossary...", OK,
-    ''' the file saved as thePath; Yes to the question ending with yesTo, No to the others.</summary>
-    Friend Sub newFileAsUser(ByVal theTab As Integer, ByVal thePath As String, ByVal yesTo As String)
+    ''' <summary>F4 on a settings tab (3 TM, 4 Glossaries), "New TM..." or "New glossary...", TXT
+    ''' or XML, OK, the file saved as thePath; Yes to the question ending with yesTo, No to the others.</summary>
+    Friend Sub newFileAsUser(ByVal theTab As Integer, ByVal thePath As String, ByVal yesTo As String, Optional ByVal asXml As Boolean = False)
         Dim settingsSeen As Integer = 0
         fx.Answer = Function(f)
                         If answerSaveAs(f, thePath) Then Return True
@@ -165,6 +165,7 @@ Public Class SettingsNewTmTests
                         settingsSeen += 1
                         If settingsSeen > 1 Then Return False
                         findControl(Of Button)(f, "Button4").PerformClick()
+                        findControl(Of RadioButton)(f, If(asXml, "RadioButton2", "RadioButton1")).Checked = True
                         findControl(Of Button)(f, "Button1").PerformClick()
                         Return True
                     End Function
@@ -231,6 +232,24 @@ Public Class SettingsNewTmTests
             Assert.True(concordanceFinds("dog"), String.Join(" | ", fx.Messages))
         Finally
             restoreCat(saved, {oldTm, newTm, newGlo})
+        End Try
+    End Sub
+
+    ''' <summary>A new TXT TM, then a new XML glossary: the TBX starts with its XML declaration,
+    ''' not with the TXT file's BOM room.</summary>
+    <Fact>
+    Public Sub XmlGlossaryMadeAfterATxtTmStartsWithItsDeclaration()
+        Dim tag As String = Guid.NewGuid.ToString("N").Substring(0, 6)
+        Dim oldTm As String = Path.Combine(fx.AppDir, "old-" & tag & ".txt")
+        Dim newTm As String = Path.Combine(fx.AppDir, "tm-" & tag & ".txt")
+        Dim newTbx As String = Path.Combine(fx.AppDir, "glo-" & tag & ".tbx")
+        Dim saved As Object() = useCatWithTm(oldTm)
+        Try
+            newFileAsUser(3, newTm, "no question is answered yes")
+            newFileAsUser(4, newTbx, "no question is answered yes", True)
+            Assert.Equal("<?xml", Text.Encoding.ASCII.GetString(File.ReadAllBytes(newTbx), 0, 5))
+        Finally
+            restoreCat(saved, {oldTm, newTm, newTbx})
         End Try
     End Sub
 
