@@ -425,8 +425,9 @@ Partial Public Class busForm
                 agChannel = ListView1.SelectedItems(0).Index
                 ' Same reselect pattern as catMT, using agChannel.
                 thisListLine = agChannel
-
-                showFilterTest("setupAgents")
+                ' The agent is its engine line (the row's Tag), set up as Customize... in catMT does.
+                mtChannel = CInt(ListView1.SelectedItems(0).Tag)
+                showFilterTest("setupMT")
                 filterDialog = ""
                 blockEvents = False
                 reDrawBusForm()

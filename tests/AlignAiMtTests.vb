@@ -527,4 +527,75 @@ Public Class AlignAiMtTests
         End Using
     End Sub
 
+    ' ---------------------------------------------------------------------------------------
+    ' 8. Settings > Agents > Set up...
+
+    ''' <summary>With a document open (CatModeTests), F4 > Agents, A1 selected, Set up... opens the
+    ''' setup of its engine line: Cancel leaves the line, OK with the stand-in's URL, a key and
+    ''' Active changes it, A1 stays selected after both, and the settings OK writes it into the
+    ''' settings file; read back as at a start, AI deep search sends to the stand-in.</summary>
+    <Fact>
+    Public Sub AgentSetUpSavesItsEngineLineForAiDeepSearch()
+        Dim engineFile As String = writeGlossary("dog=chien", "Text=Texte")
+        Dim clientGlossary As String = writeGlossary("cat=chat")
+        Dim port As Integer
+        Dim standIn As Process = startStandIn(engineFile, port)
+        Dim savedDefs() As String = mtProperties.Select(Function(m) m.mtDef).ToArray
+        Dim saved As Object() = aiState()
+        Dim url As String = "http://127.0.0.1:" & port & "/openai/v1/chat/completions"
+        Dim shown As New List(Of String)
+        Using cat As New CatModeTests(fx)
+            Dim savedLangs As String() = {flObject(fileChannel).bSourceLang, flObject(fileChannel).bTargetLang}
+            Try
+                cat.openDoc()
+                fx.Run(Sub()
+                           resetMT("openai")
+                           catMinimalSetup = False : theContext = "" : concordanceChoice = 0
+                           catGlossaryFile(0) = clientGlossary
+                       End Sub)
+                Dim before As String = mtProperties(7).mtDef
+                fx.Answer = Function(f)
+                                If Not TypeOf f Is busForm Then Return False
+                                DialogsTests.findControl(Of TabControl)(f, "TabControl1").SelectedIndex = 7
+                                Dim agents As ListView = DialogsTests.findControl(Of ListView)(f, "ListView1")
+                                For Each theButton As String In {"Button2", "Button1"}
+                                    agents.Items.Cast(Of ListViewItem).First(Function(i) i.Text = "A1:ChatGPT").Selected = True
+                                    ' The setup: the URL, a key and Active, then Cancel, then OK. Any
+                                    ' other layout (the splash, whose first close is refused) is noted and closed.
+                                    whileRunning(Sub()
+                                                     Dim setup As filterTest = Application.OpenForms.OfType(Of filterTest).FirstOrDefault(Function(d) d.Visible)
+                                                     If setup Is Nothing Then Exit Sub
+                                                     shown.Add(filterDialog & " " & DialogsTests.findControl(Of TextBox)(setup, "TextBox1").Text)
+                                                     If filterDialog <> "setupMT" Then setup.Close() : setup.Close() : Exit Sub
+                                                     DialogsTests.findControl(Of TextBox)(setup, "TextBox3").Text = url
+                                                     DialogsTests.findControl(Of TextBox)(setup, "TextBox7").Text = "any-key-the-user-types"
+                                                     DialogsTests.findControl(Of CheckBox)(setup, "CheckBox1").Checked = True
+                                                     DialogsTests.findControl(Of Button)(setup, theButton).PerformClick()
+                                                 End Sub,
+                                                 Sub() DialogsTests.findControl(Of Button)(f, "Button3").PerformClick())
+                                    shown.Add((mtProperties(7).mtDef = before) & " " & String.Join(",", agents.SelectedItems.Cast(Of ListViewItem).Select(Function(i) i.Text)))
+                                Next
+                                DialogsTests.findControl(Of Button)(f, "Button1").PerformClick()
+                                Return True
+                            End Function
+                fx.Run(Sub() fx.Main.openSettingsDialog())
+                Assert.Equal({"setupMT A1:ChatGPT", "True A1:ChatGPT", "setupMT A1:ChatGPT", "False A1:ChatGPT"}, shown)
+                fx.Run(Sub()
+                           mtProperties(7).mtDef = before
+                           mtProperties(7).mtUrl = ""
+                           fx.Main.loadConfig()
+                       End Sub)
+                Assert.Contains("[url=" & url & "]", mtProperties(7).mtDef)
+                Dim reply As String = aiDeepSearch("dog", "chien")
+                Assert.True(reply IsNot Nothing AndAlso reply.Contains("Texte: chien"), reply & " / " & String.Join(" | ", fx.Messages))
+            Finally
+                stopStandIn(standIn, savedDefs, savedLangs)
+                restoreAiState(saved)
+                fx.Run(Sub() fx.Main.saveConfig())
+                File.Delete(engineFile)
+                File.Delete(clientGlossary)
+            End Try
+        End Using
+    End Sub
+
 End Class
