@@ -111,24 +111,26 @@ Partial Public Class Solnorix
         linePtr = linePtrFromDecimal(M1.linePtr(rowN, 0)) & M1.w13
         ' pos is 1-based, so 0 means not found. The marker before the encoded pointer toggles
         ' between w04 and w05, and the row colour follows it.
-        pos = M1.dataBlock.IndexOf(M1.w04 & linePtr) + 1
+        pos = M1.dataBlock.IndexOf(M1.w04 & linePtr, StringComparison.Ordinal) + 1
         If pos > 0 Then
             ' Replace changes every occurrence of this marker and pointer in the block, not only
             ' the first.
             M1.dataBlock = M1.dataBlock.Replace(M1.w04 & linePtr, M1.w05 & linePtr)
             ResultsGrid.Rows(rowN).DefaultCellStyle.BackColor = M1.gridBackColor
             ' singleBlockPtr is searched with only the two pointer characters, without w13.
-            pos = M1.singleBlockPtr.IndexOf(M1.w04 & M1.wMid(linePtr, 1, 2)) + 1
+            pos = M1.singleBlockPtr.IndexOf(M1.w04 & M1.wMid(linePtr, 1, 2), StringComparison.Ordinal) + 1
             If pos > 0 Then M1.writeToString(M1.singleBlockPtr, pos, 1, M1.w05)
         Else
-            pos = M1.dataBlock.IndexOf(M1.w05 & linePtr) + 1
+            pos = M1.dataBlock.IndexOf(M1.w05 & linePtr, StringComparison.Ordinal) + 1
             If pos > 0 Then
                 M1.dataBlock = M1.dataBlock.Replace(M1.w05 & linePtr, M1.w04 & linePtr)
                 ResultsGrid.Rows(rowN).DefaultCellStyle.BackColor = M1.gridSelectedBackground
-                pos = M1.singleBlockPtr.IndexOf(M1.w05 & M1.wMid(linePtr, 1, 2)) + 1
+                pos = M1.singleBlockPtr.IndexOf(M1.w05 & M1.wMid(linePtr, 1, 2), StringComparison.Ordinal) + 1
                 If pos > 0 Then M1.writeToString(M1.singleBlockPtr, pos, 1, M1.w04)
             End If
         End If
+        ' The row is drawn again in its new colour (Mono does not redraw it for a changed row style).
+        ResultsGrid.InvalidateRow(rowN)
         ' singleBlock and the filter builder are rebuilt from the updated block so all three stay
         ' in step.
         M1.singleBlock = M1.dataBlock

@@ -449,6 +449,58 @@ Public Class GridJobsTests
                   End Sub)
     End Sub
 
+    ''' <summary>Space on one row of a filter unticks that row alone, also where another row's
+    ''' place in the file is written with a character that a culture-sensitive search takes for
+    ''' its own (places 1244 and 7542: U+04FD and U+1D97); Ctrl+Del then keeps it.</summary>
+    <Fact>
+    Public Sub SpaceUnticksOnlyItsOwnRow()
+        inTempDir(Sub(dir)
+                      Dim text As New Text.StringBuilder(TmHeader & CrLf)
+                      Dim filler As String = tmLine("AB", "Filler ", "x") & CrLf
+                      For Each place As Integer In {1244, 7542}
+                          Do While place - text.Length > 2 * filler.Length : text.Append(filler) : Loop
+                          text.Append(tmLine("AB", "Filler ".PadRight(7 + place - text.Length - filler.Length, "."c), "x") & CrLf)
+                          text.Append(tmLine("AB", "The river " & place, "x") & CrLf)
+                      Next
+                      Dim tm As String = Path.Combine(dir, "rivers.txt")
+                      File.WriteAllText(tm, text.ToString, Encoding.Unicode)
+                      openAsUser(tm)
+                      fx.Answer = answerFilter("river")
+                      fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
+                      Assert.Equal({1244L, 7542L}, fx.Run(Function() {linePtr(0, 0), linePtr(1, 0)}))
+                      fx.Run(Sub()
+                                 clickCell(1, tuSourceIdx)
+                                 gridKey(Keys.Space)
+                             End Sub)
+                      answer(Function(m) If(m.Contains("Delete all selected"), 1, 0))
+                      fx.Run(Sub() gridKey(Keys.Control Or Keys.Delete))
+                      Dim sources = fileLines(tm).Skip(1).Select(Function(l) l.Split(ChrW(9))(4)).Where(Function(s) s.StartsWith("The river"))
+                      Assert.Equal({"The river 7542"}, sources)
+                  End Sub)
+    End Sub
+
+    ''' <summary>Space in a filter draws the current row again at once, in its new colour: the
+    ''' user sees the tick without moving to another row.</summary>
+    <Fact>
+    Public Sub SpaceInAFilterRedrawsItsRowAtOnce()
+        inTempDir(Sub(dir)
+                      openFiveUnitTm(dir)
+                      fx.Answer = answerFilter("o")
+                      fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
+                      Dim painted As New List(Of Integer)
+                      Dim onPaint As DataGridViewRowPrePaintEventHandler = Sub(s, e) painted.Add(e.RowIndex)
+                      fx.Run(Sub()
+                                 clickCell(1, tuSourceIdx)
+                                 Application.DoEvents()
+                                 AddHandler fx.Grid.RowPrePaint, onPaint
+                                 gridKey(Keys.Space)
+                                 Application.DoEvents()
+                                 RemoveHandler fx.Grid.RowPrePaint, onPaint
+                             End Sub)
+                      Assert.Contains(1, painted)
+                  End Sub)
+    End Sub
+
     ''' <summary>Ctrl+R after Ctrl+C on a filter reverses the selection of the same filter: its
     ''' lines are still shown, with no "no data" message.</summary>
     <Fact>
