@@ -209,7 +209,8 @@ Public Class SettingsNewTmTests
     End Sub
 
     ''' <summary>A new TM and then a new glossary (neither made active): each header carries the
-    ''' file's own counters (its size in bytes, one entry, none marked), and the TM
+    ''' file's own counters (its size in bytes, one entry, none marked); a new XML glossary made
+    ''' after them starts with its XML declaration, not with the TXT files' BOM room; and the TM
     ''' in use is still searched by Ctrl+Alt+C afterwards.</summary>
     <Fact>
     Public Sub NewTmAndGlossaryHeadersAreTheirOwnAndTheTmInUseStaysSearched()
@@ -217,10 +218,13 @@ Public Class SettingsNewTmTests
         Dim oldTm As String = Path.Combine(fx.AppDir, "old-" & tag & ".txt")
         Dim newTm As String = Path.Combine(fx.AppDir, "tm-" & tag & ".txt")
         Dim newGlo As String = Path.Combine(fx.AppDir, "glo-" & tag & ".txt")
+        Dim newTbx As String = Path.ChangeExtension(newGlo, ".tbx")
         Dim saved As Object() = useCatWithTm(oldTm)
         Try
             newFileAsUser(3, newTm, "no question is answered yes")
             newFileAsUser(4, newGlo, "no question is answered yes")
+            newFileAsUser(4, newTbx, "no question is answered yes", True)
+            Assert.Equal("<?xml", Text.Encoding.ASCII.GetString(File.ReadAllBytes(newTbx), 0, 5))
             For Each made In {(newTm, "%"), (newGlo, "!")}
                 Dim header As String = File.ReadAllLines(made.Item1)(0)
                 Dim size As String = New FileInfo(made.Item1).Length.ToString.PadLeft(10, "0"c)
@@ -231,25 +235,7 @@ Public Class SettingsNewTmTests
             Assert.Equal(oldTm, catTMfile)
             Assert.True(concordanceFinds("dog"), String.Join(" | ", fx.Messages))
         Finally
-            restoreCat(saved, {oldTm, newTm, newGlo})
-        End Try
-    End Sub
-
-    ''' <summary>A new TXT TM, then a new XML glossary: the TBX starts with its XML declaration,
-    ''' not with the TXT file's BOM room.</summary>
-    <Fact>
-    Public Sub XmlGlossaryMadeAfterATxtTmStartsWithItsDeclaration()
-        Dim tag As String = Guid.NewGuid.ToString("N").Substring(0, 6)
-        Dim oldTm As String = Path.Combine(fx.AppDir, "old-" & tag & ".txt")
-        Dim newTm As String = Path.Combine(fx.AppDir, "tm-" & tag & ".txt")
-        Dim newTbx As String = Path.Combine(fx.AppDir, "glo-" & tag & ".tbx")
-        Dim saved As Object() = useCatWithTm(oldTm)
-        Try
-            newFileAsUser(3, newTm, "no question is answered yes")
-            newFileAsUser(4, newTbx, "no question is answered yes", True)
-            Assert.Equal("<?xml", Text.Encoding.ASCII.GetString(File.ReadAllBytes(newTbx), 0, 5))
-        Finally
-            restoreCat(saved, {oldTm, newTm, newTbx})
+            restoreCat(saved, {oldTm, newTm, newGlo, newTbx})
         End Try
     End Sub
 
