@@ -156,6 +156,8 @@ Partial Public Module AppState
         Select Case newExt.ToLower()
             Case ".tmp"
                 thePath = fileName(srcChannel, 2) & fileName(srcChannel, 3) & theExt & ".tmp"
+                ' A rewrite of the source takes its format, so a TMX or TBX gets its footer.
+                fnPtr(9, 5) = fnPtr(srcChannel, 5) : fnPtr(9, 6) = fnPtr(srcChannel, 6)
             Case ".clip"
                 ' The copied lines (job 5) are the file that Paste (appendTM) reads.
                 thePath = applicationDir & "Clipboard.tmp"
@@ -183,8 +185,6 @@ Partial Public Module AppState
         fileName(9, 5) = fileName(srcChannel, 5)
         fileEOL(9) = fileEOL(srcChannel)
         isOnlyLF(9) = isOnlyLF(srcChannel)
-        ' A rewrite of the source (.tmp) takes its format, so a TMX or TBX gets its footer.
-        If newExt.ToLower() = ".tmp" Then fnPtr(9, 5) = fnPtr(srcChannel, 5) : fnPtr(9, 6) = fnPtr(srcChannel, 6)
 
         ' The output keeps the encoding of the source: its BOM is written first. UTF-16 is written
         ' little-endian (writeBinaryText writes no other), the other encodings as UTF-8.
