@@ -362,15 +362,26 @@ Public Class GridJobsTests
                   End Sub)
     End Sub
 
-    ' Filter "o" (Ctrl+L), its second hit unticked (click, Space), Ctrl+C, No to the new tab.
-    Private Sub copyFilterWithItsSecondLineUnticked()
-        fx.Answer = answerFilter("o")
+    ' Filter theText (Ctrl+L), then its second hit unticked (click, Space).
+    Private Sub filterWithItsSecondLineUnticked(ByVal theText As String)
+        fx.Answer = answerFilter(theText)
         fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
-        fx.Messages.Clear()
         fx.Run(Sub()
                    clickCell(1, tuSourceIdx)
                    gridKey(Keys.Space)
                End Sub)
+    End Sub
+
+    ' Ctrl+Del, OK to "Delete all selected".
+    Private Sub deleteSelected()
+        answer(Function(m) If(m.Contains("Delete all selected"), 1, 0))
+        fx.Run(Sub() gridKey(Keys.Control Or Keys.Delete))
+    End Sub
+
+    ' Filter "o" (Ctrl+L), its second hit unticked (click, Space), Ctrl+C, No to the new tab.
+    Private Sub copyFilterWithItsSecondLineUnticked()
+        filterWithItsSecondLineUnticked("o")
+        fx.Messages.Clear()
         answer(Function(m) If(m.Contains("new tab"), 7, 0))
         fx.Run(Sub() gridKey(Keys.Control Or Keys.C))
     End Sub
@@ -412,15 +423,9 @@ Public Class GridJobsTests
     Public Sub DeleteSelectedOfAFilterAfterARestartKeepsItsUntickedRow()
         inTempDir(Sub(dir)
                       Dim tm As String = openFiveUnitTm(dir)
-                      fx.Answer = answerFilter("o")
-                      fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
-                      fx.Run(Sub()
-                                 clickCell(1, tuSourceIdx)
-                                 gridKey(Keys.Space)
-                             End Sub)
+                      filterWithItsSecondLineUnticked("o")
                       reopenAfterClosing(tm)
-                      answer(Function(m) If(m.Contains("Delete all selected"), 1, 0))
-                      fx.Run(Sub() gridKey(Keys.Control Or Keys.Delete))
+                      deleteSelected()
                       Assert.Equal({"The cat sleeps.", "Good night."}, fileLines(tm).Skip(1).Where(Function(l) l.Trim.Length > 0).Select(Function(l) l.Split(ChrW(9))(4)))
                   End Sub)
     End Sub
@@ -442,8 +447,7 @@ Public Class GridJobsTests
                                  clickCell(0, tuSourceIdx) : gridKey(Keys.Space)
                                  clickCell(1, tuSourceIdx) : gridKey(Keys.Space)
                              End Sub)
-                      answer(Function(m) If(m.Contains("Delete all selected"), 1, 0))
-                      fx.Run(Sub() gridKey(Keys.Control Or Keys.Delete))
+                      deleteSelected()
                       Assert.Contains("2 lines were deleted.", String.Join(" | ", fx.Messages))
                       Assert.Equal(sources.Where(Function(s) s.IndexOf(" 00777 ") + s.IndexOf(" 01777 ") = -2), fileLines(tm).Skip(1).Where(Function(l) l.Trim.Length > 0).Select(Function(l) l.Split(ChrW(9))(4)))
                   End Sub)
@@ -465,15 +469,9 @@ Public Class GridJobsTests
                       Dim tm As String = Path.Combine(dir, "rivers.txt")
                       File.WriteAllText(tm, text.ToString, Encoding.Unicode)
                       openAsUser(tm)
-                      fx.Answer = answerFilter("river")
-                      fx.Run(Sub() gridKey(Keys.Control Or Keys.L))
+                      filterWithItsSecondLineUnticked("river")
                       Assert.Equal({1244L, 7542L}, fx.Run(Function() {linePtr(0, 0), linePtr(1, 0)}))
-                      fx.Run(Sub()
-                                 clickCell(1, tuSourceIdx)
-                                 gridKey(Keys.Space)
-                             End Sub)
-                      answer(Function(m) If(m.Contains("Delete all selected"), 1, 0))
-                      fx.Run(Sub() gridKey(Keys.Control Or Keys.Delete))
+                      deleteSelected()
                       Dim sources = fileLines(tm).Skip(1).Select(Function(l) l.Split(ChrW(9))(4)).Where(Function(s) s.StartsWith("The river"))
                       Assert.Equal({"The river 7542"}, sources)
                   End Sub)
