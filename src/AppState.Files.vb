@@ -162,7 +162,8 @@ Partial Public Module AppState
                 ' The copied lines (job 5) are the file that Paste (appendTM) reads.
                 thePath = applicationDir & "Clipboard.tmp"
                 If theJob = 12 Then
-                    ' The export has no source extension: it is a table, comma- or tab-separated.
+                    ' The export has no source extension: it is a table, comma- or tab-separated, with no footer.
+                    fnPtr(9, 5) = 0
                     If theExt.Length < 2 Then
                         If exportCSV Then theExt = ".csv" Else theExt = ".txt"
                     End If

@@ -725,6 +725,8 @@ nothingDone:
             If alternateFnP < dgvRowCount And tuSourceIdx < ResultsGrid.Columns.Count Then
                 backFromFilterText = ResultsGrid.Rows(alternateFnP).Cells(gridSourceIdx).Value.ToString
             End If
+            ' The filter file keeps the rows ticked or unticked (Space, Ctrl+A, Ctrl+B, Ctrl+R), as when the program closes.
+            If fnPtr(fileChannel, 3) < 5 And dataBlock.Length > 10 Then writeStringIntoFile(makeFltFileName(fileName(fileChannel, 0)), dataBlock)
 
             resetsingleBlock()
             typeOfFilter(fileChannel) = 0 'include all lines, go to include

@@ -278,6 +278,8 @@ Partial Public Class busForm
                 buildFilterSetup()
                 showTestFilter()
                 reDrawBusForm()
+                ' The list just picked keeps the focus, so its row can be finished from the keyboard.
+                DirectCast(sender, Control).Focus()
 
             Case "view"
                 ' A theme or font-size change closes the dialog with reLoadUI set so the interface

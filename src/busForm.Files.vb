@@ -20,7 +20,7 @@ Partial Public Class busForm
         filterField(fileChannel) = Math.Max(ComboBox1.SelectedIndex, 0)
         filterOperator(fileChannel) = Math.Max(ComboBox2.SelectedIndex, 0)
         filterOperande(fileChannel) = TextBox1.Text
-        If ComboBox4.Visible And ComboBox4.Enabled And TextBox2.Text.Trim.Length > 0 Then
+        If ComboBox4.Visible And ComboBox4.Enabled Then
             filterField(second) = Math.Max(ComboBox3.SelectedIndex, 0)
             filterOperator(second) = Math.Max(ComboBox4.SelectedIndex, 0)
             filterOperande(second) = TextBox2.Text

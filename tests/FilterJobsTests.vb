@@ -108,6 +108,9 @@ Public Class FilterJobsTests
                End Sub)
     End Sub
 
+    ' The operator list of condition 2 had the focus after it was picked (applyFilter).
+    Private secondRowKeptTheFocus As Boolean
+
     ''' <summary>Ctrl+L with the filter tab filled in: field, operator, operand of condition 1 and,
     ''' when operand2 is given, condition 2 joined by AND or OR; then Apply (Button1).</summary>
     Friend Sub applyFilter(ByVal field1 As Integer, ByVal op1 As Integer, ByVal operand1 As String,
@@ -122,6 +125,7 @@ Public Class FilterJobsTests
                             If useOr Then ctl(Of CheckBox)(f, "CheckBox5").Checked = True Else ctl(Of CheckBox)(f, "CheckBox4").Checked = True
                             ctl(Of ComboBox)(f, "ComboBox3").SelectedIndex = field2
                             ctl(Of ComboBox)(f, "ComboBox4").SelectedIndex = op2
+                            secondRowKeptTheFocus = f.ActiveControl Is ctl(Of ComboBox)(f, "ComboBox4")
                             ctl(Of TextBox)(f, "TextBox2").Text = operand2
                         End If
                         click(f, "Button1")
@@ -168,6 +172,19 @@ Public Class FilterJobsTests
                            fx.Main.explainFilter()
                        End Sub)
                 Assert.Equal({"", "the source contains 'cat'"}, {findFilter(fileChannel, 1), findFilter(fileChannel, 2)})
+            End Sub)
+    End Sub
+
+    ''' <summary>Two conditions joined by AND, the second on the target, its field picked before its
+    ''' operand is typed: "Source contains cat AND Target begins with Un"; the list picked keeps
+    ''' the focus.</summary>
+    <Fact>
+    Public Sub SecondConditionKeepsItsField()
+        withTm("tm.txt", txtTm(),
+            Sub(tmPath)
+                applyFilter(0, 0, "cat", False, 1, 2, "Un")
+                Assert.Equal(New String() {"A cat and a dog."}, gridSources())
+                Assert.True(secondRowKeptTheFocus)
             End Sub)
     End Sub
 

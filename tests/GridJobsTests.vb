@@ -430,6 +430,20 @@ Public Class GridJobsTests
                   End Sub)
     End Sub
 
+    ''' <summary>F8 twice (Show unfiltered, Show filtered) keeps a row unticked with Space: it
+    ''' comes back white, and Ctrl+Del keeps it.</summary>
+    <Fact>
+    Public Sub UntickedRowStaysUntickedAfterF8Twice()
+        inTempDir(Sub(dir)
+                      Dim tm As String = openFiveUnitTm(dir)
+                      filterWithItsSecondLineUnticked("o")
+                      fx.Run(Sub() gridKey(Keys.F8))
+                      fx.Run(Sub() gridKey(Keys.F8))
+                      deleteSelected()
+                      Assert.Equal({"The cat sleeps.", "Good night."}, fileLines(tm).Skip(1).Where(Function(l) l.Trim.Length > 0).Select(Function(l) l.Split(ChrW(9))(4)))
+                  End Sub)
+    End Sub
+
     ''' <summary>Ctrl+Del in a filter of a 20,000-entry TM, its two first rows alone selected
     ''' (Ctrl+B, Space): those two are deleted and counted, every other entry stays, also those
     ''' that lie across two read blocks.</summary>

@@ -308,6 +308,30 @@ Public Class ReorganizeExportTests
             End Sub)
     End Sub
 
+    ''' <summary>Custom export after a Replace in a TMX, of the TMX itself and then of a TXT TM:
+    ''' each export holds its entries alone, with no footer of the TMX job before it.</summary>
+    <Fact>
+    Public Sub ExportAfterATmxReplaceEndsWithItsLastEntry()
+        Dim outPath As String = Path.Combine(fx.AppDir, "clipboard.tmp.txt")
+        Dim sourceAndTarget As Action(Of Form) = Sub(f)
+                                                     check(f, "CheckBox1", True)
+                                                     check(f, "CheckBox2", True)
+                                                     check(f, "RadioButton1", True)
+                                                 End Sub
+        withFile("tm.tmx", tmx(tu("The cat.", "Die Katze."), tu("A dog.", "Ein Hund.")),
+            Sub(tmPath)
+                replace("cat", "bird", 0, False, False, False)
+                export(sourceAndTarget)
+                Assert.Equal({"The bird." & T & "Die Katze.", "A dog." & T & "Ein Hund."}, linesOf(outPath))
+            End Sub)
+        withFile("tm.txt", {Header, unit("Two dogs.", "Deux chiens.")},
+            Sub(tmPath)
+                export(sourceAndTarget)
+                Assert.Equal({"Two dogs." & T & "Deux chiens."}, linesOf(outPath))
+            End Sub)
+        File.Delete(outPath)
+    End Sub
+
     ' ---- find-replace over the file, job 13 ----
 
     ''' <summary>Ctrl+H, replace "chat" by "chien" in the target, "replace all" at the first
