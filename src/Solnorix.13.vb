@@ -371,7 +371,15 @@ NextLine:   Next
     ptr2EndOfEntry = flObject(fileChannel).bBlockPointer
     While True
       If Not keepDataBlock Or dataBlock.Length < 10 Then
+        Dim readFrom& = flObject(fileChannel).bBlockPointer
         readBinaryText(flObject(fileChannel).bBlockPointer, True)
+        ' A remote read near the file's end starts earlier: the page keeps its place in the block
+        ' (UTF-8 offsets are bytes, the block's are characters).
+        If flObject(fileChannel).bBlockPointer < readFrom Then
+          Dim ahead% = CInt(readFrom - flObject(fileChannel).bBlockPointer)
+          If flObject(fileChannel).bUnicode = 3 Then ahead = Encoding.UTF8.GetCharCount(Encoding.UTF8.GetBytes(dataBlock), 0, Math.Min(ahead, Encoding.UTF8.GetByteCount(dataBlock)))
+          fnPtr(fileChannel, 2) += ahead
+        End If
         If allowGoToLastLine = True And thisIsTheLastBlock() Then
           'show last page
           fnPtr(fileChannel, 9) = dataBlock.Length

@@ -231,6 +231,21 @@ Public Class RemoteTmTests
         Assert.Equal(source(250), fx.RowText(fx.Run(Function() fnPtr(fileChannel, 0)))(gridSourceIdx))
     End Sub
 
+    ''' <summary>A search hit near the end of the TM (the block read from there is moved back to
+    ''' hold the end), in the last page and in the last unit: the page starts with the found
+    ''' unit, selected, then the units after it, each once.</summary>
+    <Theory>
+    <InlineData(333, False)>
+    <InlineData(340, True)>
+    Public Sub SearchShowsAHitNearTheEnd(ByVal n As Integer, ByVal utf8 As Boolean)
+        File.WriteAllText(tmPath, txtTm(340), If(utf8, New UTF8Encoding(True), CType(New UnicodeEncoding(False, True), Text.Encoding)))
+        openRemote("user")
+        fx.Run(Sub() control(Of TextBox)("searchBox").Text = "number " & n)
+        handler("searchBox_KeyUp", Keys.Return)
+        Assert.Equal(Enumerable.Range(n, 341 - n).Select(Function(i) source(i)), gridSources())
+        Assert.Equal(source(n), fx.RowText(fx.Run(Function() fnPtr(fileChannel, 0)))(gridSourceIdx))
+    End Sub
+
     ''' <summary>A target cell saved (afterEditEntry, as the grid's edit box saves it): the old
     ''' entry is deleted on the server (command 11) and the new one added (command 10), in the
     ''' server's file.</summary>
