@@ -190,8 +190,9 @@ Partial Public Class Solnorix
             Exit Sub
         End If
 
-        ' Files opened through an address ("://") skip all format setup.
-        If fileName(fileChannel, 0).IndexOf("://") > -1 Then GoTo readXtras
+        ' Files opened through an address ("://") skip all format setup; their TXT header (in the
+        ' first block, read by guessFileType) gives their languages, as a local TM's does.
+        If fileName(fileChannel, 0).IndexOf("://") > -1 Then getTXTheaderDetails() : GoTo readXtras
 
         ' This guarantees that tuFields(0) and tuFields(1) exist for the code below.
         If tuFields.Length < 4 Then ReDim tuFields(10)

@@ -87,8 +87,8 @@ Public Class RemoteTmTests
         End SyncLock
     End Function
 
-    ' Opens wf://ACCOUNT@127.0.0.1:PORT as a typed address is opened (userOpensFile), the "Remote
-    ' file" form answered with OK (translation memory server).
+    ' Opens wf://ACCOUNT@127.0.0.1:PORT as a typed address is opened (userOpensFile, the tab's
+    ' languages cleared), the "Remote file" form answered with OK (translation memory server).
     Private Sub openRemote(ByVal theAccount As String)
         Dim url As String = "wf://" & theAccount & "@127.0.0.1:" & port
         fx.Answer = Function(f)
@@ -99,6 +99,7 @@ Public Class RemoteTmTests
         fx.Run(Sub()
                    closeBinaryFile()
                    fileName(fileChannel, 0) = url
+                   flObject(fileChannel).bSourceLang = "" : flObject(fileChannel).bTargetLang = ""
                    fx.Main.userOpensFile(url)
                End Sub)
     End Sub
@@ -267,6 +268,21 @@ Public Class RemoteTmTests
         Assert.Equal(301, onDisk.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries).Length)
         Assert.Contains(received(), Function(r) r.Contains(" cmd=11&para=20240105~101500" & vbTab & "TT"))
         Assert.Empty(fx.Messages.Skip(1))
+    End Sub
+
+    ''' <summary>Insert, a source typed, OK: the entry added on the server (command 10) carries the
+    ''' TM's languages, as a local Insert writes them.</summary>
+    <Fact>
+    Public Sub InsertedEntryCarriesTheTmsLanguages()
+        openRemote("user")
+        fx.Answer = Function(f)
+                        If Not TypeOf f Is WfDialog Then Return False
+                        DialogsTests.findControl(Of TextBox)(f, "TextBox1").Text = "A new cat."
+                        DialogsTests.findControl(Of Button)(f, "ButtonOK").PerformClick()
+                        Return True
+                    End Function
+        pressKey(Keys.Insert)
+        Assert.Contains(vbTab & "en-US" & vbTab & "A new cat." & vbTab & "fr-FR" & vbTab, File.ReadAllText(tmPath))
     End Sub
 
     <Fact>
