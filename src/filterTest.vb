@@ -314,6 +314,9 @@ Public Class filterTest
                 thisEntry = TextBox3.Text.Trim
             Case "setupMT"
                 buildMT()
+                ' The engine's new line is read again, with a fresh connection, at its next call.
+                mtProperties(mtChannel).mtUrl = ""
+                httpClientDispose(mtChannel)
             Case "inputbox"
                 thisEntry = wReplace(TextBox1.Text, w13, w1310, 0, 0, 0)
                 thisEntry = wReplace(thisEntry, w10, "", 0, 0, 0)

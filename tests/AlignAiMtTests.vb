@@ -414,6 +414,25 @@ Public Class AlignAiMtTests
     ' ---------------------------------------------------------------------------------------
     ' 5. Pretranslate with MT
 
+    ''' <summary>DeepL (channel 2) active at url with a key, MT used where there is no match.</summary>
+    Private Shared Sub pointDeepLAt(ByVal url As String)
+        resetMT("deepl")
+        mtProperties(2).mtDef = Text.RegularExpressions.Regex.Replace(mtProperties(2).mtDef, "\[key=[^\]]*\]", "[key=any-key-the-user-types][active=yes]").Replace("https://api.deepl.com/v2/translate", url)
+        mtProperties(2).mtUrl = ""
+        catUsesMT = True
+        catMinimalSetup = False
+    End Sub
+
+    ''' <summary>☰ Pretranslate at 70 with "Use machine translation where there is no match" ticked
+    ''' (the menu row, as CatModeTests.menu chooses it).</summary>
+    Private Sub pretranslateWithMt(ByVal cat As CatModeTests)
+        fx.Answer = Function(f) cat.pretranslationAt70(f, True)
+        runWithRepliesOnThePool(Sub()
+                                    theDGV2key = "Pretranslate"
+                                    GetType(Solnorix).GetMethod("processDGVcellMouseUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(fx.Main, Nothing)
+                                End Sub)
+    End Sub
+
     ''' <summary>☰ Pretranslate with "Use machine translation where there is no match" ticked and
     ''' DeepL pointed at the stand-in: the two segments of the document (CatModeTests) without a TM
     ''' match at 70 get the engine's translation, in the grid and in the work file.</summary>
@@ -427,24 +446,49 @@ Public Class AlignAiMtTests
         Using cat As New CatModeTests(fx)
             Dim savedLangs As String() = {flObject(fileChannel).bSourceLang, flObject(fileChannel).bTargetLang}
             Try
-                fx.Run(Sub()
-                           resetMT("deepl")
-                           mtProperties(2).mtDef = Text.RegularExpressions.Regex.Replace(mtProperties(2).mtDef, "\[key=[^\]]*\]", "[key=any-key-the-user-types][active=yes]").Replace("https://api.deepl.com/v2/translate", "http://127.0.0.1:" & port & "/v2/translate")
-                           mtProperties(2).mtUrl = ""
-                           catUsesMT = True
-                           catMinimalSetup = False
-                       End Sub)
+                fx.Run(Sub() pointDeepLAt("http://127.0.0.1:" & port & "/v2/translate"))
                 cat.openDoc()
-                fx.Answer = Function(f) cat.pretranslationAt70(f, True)
-                ' The ☰ menu row, as CatModeTests.menu chooses it.
-                runWithRepliesOnThePool(Sub()
-                                            theDGV2key = "Pretranslate"
-                                            GetType(Solnorix).GetMethod("processDGVcellMouseUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(fx.Main, Nothing)
-                                        End Sub)
+                pretranslateWithMt(cat)
                 Dim targets As String() = cat.gridTargets()
                 Assert.Equal("Cette phrase n'a aucune correspondance.", targets(5))
                 Assert.Contains("manuel", targets(4))
                 Assert.Equal("Cette phrase n'a aucune correspondance.", cat.workFileTargets()(5))
+            Finally
+                stopStandIn(standIn, savedDefs, savedLangs)
+                catUsesMT = savedUse : catMinimalSetup = savedMinimal
+                File.Delete(engineFile)
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>DeepL called before at another address (its line read then, as a call reads it),
+    ''' then its setup (F4 > MT > Customize...) OK with the stand-in's URL: Pretranslate with MT
+    ''' calls the new address.</summary>
+    <Fact>
+    Public Sub ChangedEngineUrlIsUsedByTheNextMtCall()
+        Dim engineFile As String = writeGlossary("This sentence has no match at all.=Cette phrase n'a aucune correspondance.")
+        Dim port As Integer
+        Dim standIn As Process = startStandIn(engineFile, port)
+        Dim savedDefs() As String = mtProperties.Select(Function(m) m.mtDef).ToArray
+        Dim savedUse As Boolean = catUsesMT, savedMinimal As Boolean = catMinimalSetup
+        Using cat As New CatModeTests(fx)
+            Dim savedLangs As String() = {flObject(fileChannel).bSourceLang, flObject(fileChannel).bTargetLang}
+            Try
+                fx.Run(Sub() pointDeepLAt("http://127.0.0.1:" & freePort() & "/v2/translate"))
+                cat.openDoc()
+                fx.Answer = Function(f)
+                                If Not TypeOf f Is filterTest Then Return False
+                                DialogsTests.findControl(Of TextBox)(f, "TextBox3").Text = "http://127.0.0.1:" & port & "/v2/translate"
+                                DialogsTests.findControl(Of Button)(f, "Button1").PerformClick()
+                                Return True
+                            End Function
+                fx.Run(Sub()
+                           mtChannel = 2
+                           getMTparameters()
+                           showFilterTest("setupMT")
+                       End Sub)
+                pretranslateWithMt(cat)
+                Assert.Equal("Cette phrase n'a aucune correspondance.", cat.gridTargets()(5))
             Finally
                 stopStandIn(standIn, savedDefs, savedLangs)
                 catUsesMT = savedUse : catMinimalSetup = savedMinimal
