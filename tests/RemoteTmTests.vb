@@ -87,8 +87,8 @@ Public Class RemoteTmTests
         End SyncLock
     End Function
 
-    ' Opens wf://ACCOUNT@127.0.0.1:PORT as a typed address is opened (userOpensFile), the "Remote
-    ' file" form answered with OK (translation memory server).
+    ' Opens wf://ACCOUNT@127.0.0.1:PORT as a typed address is opened (userOpensFile, the tab's
+    ' languages cleared), the "Remote file" form answered with OK (translation memory server).
     Private Sub openRemote(ByVal theAccount As String)
         Dim url As String = "wf://" & theAccount & "@127.0.0.1:" & port
         fx.Answer = Function(f)
@@ -99,6 +99,7 @@ Public Class RemoteTmTests
         fx.Run(Sub()
                    closeBinaryFile()
                    fileName(fileChannel, 0) = url
+                   flObject(fileChannel).bSourceLang = "" : flObject(fileChannel).bTargetLang = ""
                    fx.Main.userOpensFile(url)
                End Sub)
     End Sub
@@ -231,6 +232,21 @@ Public Class RemoteTmTests
         Assert.Equal(source(250), fx.RowText(fx.Run(Function() fnPtr(fileChannel, 0)))(gridSourceIdx))
     End Sub
 
+    ''' <summary>A search hit near the end of the TM (the block read from there is moved back to
+    ''' hold the end), in the last page and in the last unit: the page starts with the found
+    ''' unit, selected, then the units after it, each once.</summary>
+    <Theory>
+    <InlineData(333, False)>
+    <InlineData(340, True)>
+    Public Sub SearchShowsAHitNearTheEnd(ByVal n As Integer, ByVal utf8 As Boolean)
+        File.WriteAllText(tmPath, txtTm(340), If(utf8, New UTF8Encoding(True), CType(New UnicodeEncoding(False, True), Text.Encoding)))
+        openRemote("user")
+        fx.Run(Sub() control(Of TextBox)("searchBox").Text = "number " & n)
+        handler("searchBox_KeyUp", Keys.Return)
+        Assert.Equal(Enumerable.Range(n, 341 - n).Select(Function(i) source(i)), gridSources())
+        Assert.Equal(source(n), fx.RowText(fx.Run(Function() fnPtr(fileChannel, 0)))(gridSourceIdx))
+    End Sub
+
     ''' <summary>A target cell saved (afterEditEntry, as the grid's edit box saves it): the old
     ''' entry is deleted on the server (command 11) and the new one added (command 10), in the
     ''' server's file.</summary>
@@ -252,6 +268,21 @@ Public Class RemoteTmTests
         Assert.Equal(301, onDisk.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries).Length)
         Assert.Contains(received(), Function(r) r.Contains(" cmd=11&para=20240105~101500" & vbTab & "TT"))
         Assert.Empty(fx.Messages.Skip(1))
+    End Sub
+
+    ''' <summary>Insert, a source typed, OK: the entry added on the server (command 10) carries the
+    ''' TM's languages, as a local Insert writes them.</summary>
+    <Fact>
+    Public Sub InsertedEntryCarriesTheTmsLanguages()
+        openRemote("user")
+        fx.Answer = Function(f)
+                        If Not TypeOf f Is WfDialog Then Return False
+                        DialogsTests.findControl(Of TextBox)(f, "TextBox1").Text = "A new cat."
+                        DialogsTests.findControl(Of Button)(f, "ButtonOK").PerformClick()
+                        Return True
+                    End Function
+        pressKey(Keys.Insert)
+        Assert.Contains(vbTab & "en-US" & vbTab & "A new cat." & vbTab & "fr-FR" & vbTab, File.ReadAllText(tmPath))
     End Sub
 
     <Fact>
