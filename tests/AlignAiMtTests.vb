@@ -433,12 +433,10 @@ Public Class AlignAiMtTests
                                 End Sub)
     End Sub
 
-    ''' <summary>☰ Pretranslate with "Use machine translation where there is no match" ticked and
-    ''' DeepL pointed at the stand-in: the two segments of the document (CatModeTests) without a TM
-    ''' match at 70 get the engine's translation, in the grid and in the work file.</summary>
-    <Fact>
-    Public Sub PretranslateWithMtFillsTheSegmentsWithoutMatch()
-        Dim engineFile As String = writeGlossary("manual=manuel", "first=d'abord", "This sentence has no match at all.=Cette phrase n'a aucune correspondance.")
+    ''' <summary>The engine stand-in serving pairs and the document of CatModeTests: test gets them
+    ''' and the stand-in's port; the MT settings, the languages and the stand-in are restored after.</summary>
+    Private Sub withEngineAndDocument(ByVal pairs() As String, ByVal test As Action(Of CatModeTests, Integer))
+        Dim engineFile As String = writeGlossary(pairs)
         Dim port As Integer
         Dim standIn As Process = startStandIn(engineFile, port)
         Dim savedDefs() As String = mtProperties.Select(Function(m) m.mtDef).ToArray
@@ -446,13 +444,7 @@ Public Class AlignAiMtTests
         Using cat As New CatModeTests(fx)
             Dim savedLangs As String() = {flObject(fileChannel).bSourceLang, flObject(fileChannel).bTargetLang}
             Try
-                fx.Run(Sub() pointDeepLAt("http://127.0.0.1:" & port & "/v2/translate"))
-                cat.openDoc()
-                pretranslateWithMt(cat)
-                Dim targets As String() = cat.gridTargets()
-                Assert.Equal("Cette phrase n'a aucune correspondance.", targets(5))
-                Assert.Contains("manuel", targets(4))
-                Assert.Equal("Cette phrase n'a aucune correspondance.", cat.workFileTargets()(5))
+                test(cat, port)
             Finally
                 stopStandIn(standIn, savedDefs, savedLangs)
                 catUsesMT = savedUse : catMinimalSetup = savedMinimal
@@ -461,19 +453,30 @@ Public Class AlignAiMtTests
         End Using
     End Sub
 
+    ''' <summary>☰ Pretranslate with "Use machine translation where there is no match" ticked and
+    ''' DeepL pointed at the stand-in: the two segments of the document (CatModeTests) without a TM
+    ''' match at 70 get the engine's translation, in the grid and in the work file.</summary>
+    <Fact>
+    Public Sub PretranslateWithMtFillsTheSegmentsWithoutMatch()
+        withEngineAndDocument({"manual=manuel", "first=d'abord", "This sentence has no match at all.=Cette phrase n'a aucune correspondance."},
+            Sub(cat, port)
+                fx.Run(Sub() pointDeepLAt("http://127.0.0.1:" & port & "/v2/translate"))
+                cat.openDoc()
+                pretranslateWithMt(cat)
+                Dim targets As String() = cat.gridTargets()
+                Assert.Equal("Cette phrase n'a aucune correspondance.", targets(5))
+                Assert.Contains("manuel", targets(4))
+                Assert.Equal("Cette phrase n'a aucune correspondance.", cat.workFileTargets()(5))
+            End Sub)
+    End Sub
+
     ''' <summary>DeepL called before at another address (its line read then, as a call reads it),
     ''' then its setup (F4 > MT > Customize...) OK with the stand-in's URL: Pretranslate with MT
     ''' calls the new address.</summary>
     <Fact>
     Public Sub ChangedEngineUrlIsUsedByTheNextMtCall()
-        Dim engineFile As String = writeGlossary("This sentence has no match at all.=Cette phrase n'a aucune correspondance.")
-        Dim port As Integer
-        Dim standIn As Process = startStandIn(engineFile, port)
-        Dim savedDefs() As String = mtProperties.Select(Function(m) m.mtDef).ToArray
-        Dim savedUse As Boolean = catUsesMT, savedMinimal As Boolean = catMinimalSetup
-        Using cat As New CatModeTests(fx)
-            Dim savedLangs As String() = {flObject(fileChannel).bSourceLang, flObject(fileChannel).bTargetLang}
-            Try
+        withEngineAndDocument({"This sentence has no match at all.=Cette phrase n'a aucune correspondance."},
+            Sub(cat, port)
                 fx.Run(Sub() pointDeepLAt("http://127.0.0.1:" & freePort() & "/v2/translate"))
                 cat.openDoc()
                 fx.Answer = Function(f)
@@ -489,12 +492,7 @@ Public Class AlignAiMtTests
                        End Sub)
                 pretranslateWithMt(cat)
                 Assert.Equal("Cette phrase n'a aucune correspondance.", cat.gridTargets()(5))
-            Finally
-                stopStandIn(standIn, savedDefs, savedLangs)
-                catUsesMT = savedUse : catMinimalSetup = savedMinimal
-                File.Delete(engineFile)
-            End Try
-        End Using
+            End Sub)
     End Sub
 
     ' ---------------------------------------------------------------------------------------
