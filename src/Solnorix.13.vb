@@ -377,7 +377,10 @@ NextLine:   Next
         ' (UTF-8 offsets are bytes, the block's are characters).
         If flObject(fileChannel).bBlockPointer < readFrom Then
           Dim ahead% = CInt(readFrom - flObject(fileChannel).bBlockPointer)
-          If flObject(fileChannel).bUnicode = 3 Then ahead = Encoding.UTF8.GetCharCount(Encoding.UTF8.GetBytes(dataBlock), 0, Math.Min(ahead, Encoding.UTF8.GetByteCount(dataBlock)))
+          If flObject(fileChannel).bUnicode = 3 Then
+            Dim blockBytes() As Byte = Encoding.UTF8.GetBytes(dataBlock)
+            ahead = Encoding.UTF8.GetCharCount(blockBytes, 0, Math.Min(ahead, blockBytes.Length))
+          End If
           fnPtr(fileChannel, 2) += ahead
         End If
         If allowGoToLastLine = True And thisIsTheLastBlock() Then
