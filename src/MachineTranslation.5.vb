@@ -17,7 +17,8 @@ Partial Public Module MachineTranslation
         Dim y As Int32 = 1, z As Int32 = 0, k As Int32 = 0, i As Int64 = 0, cS As String = ""
         Dim xs As String = "", sx As String = ""
         Dim iStartingAt As Long = 0
-        readBinaryText(iStartingAt)
+        ' Read past the cache: its blocks are keyed by the page's block pointer, not by offset 0.
+        readBinaryText(iStartingAt, True)
         xs = dataBlock : trimWhiteSpaces(xs) : truncateStr(xs, w10) : truncateStr(xs, w13)
         ' k is the 1-based position of the last character of the first line. The new header is
         ' written in place over the start of the file, so it must fit in these k characters.

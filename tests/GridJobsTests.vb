@@ -343,13 +343,20 @@ Public Class GridJobsTests
                   End Sub)
     End Sub
 
+    ' A 20,000-entry TM, "Crate 00001 holds café crème." the first source: UTF-8 writes 4 bytes
+    ' more than its characters in each line.
+    Private Function openBigTm(ByVal dir As String, ByVal theEncoding As Encoding) As String
+        Dim tm As String = Path.Combine(dir, "big.txt")
+        File.WriteAllText(tm, tmText("AB", Enumerable.Range(1, 20000).Select(Function(i) New String() {"Crate " & i.ToString("00000") & " holds café crème.", "La caja " & i & " lleva café."})), theEncoding)
+        openAsUser(tm)
+        Return tm
+    End Function
+
     ''' <summary>Page Up after Ctrl+End on a 20,000-entry TM shows the page before the last.</summary>
     <Fact>
     Public Sub PageUpAfterCtrlEndMovesBack()
         inTempDir(Sub(dir)
-                      Dim tm As String = Path.Combine(dir, "big.txt")
-                      File.WriteAllText(tm, tmText("AB", Enumerable.Range(1, 20000).Select(Function(i) New String() {"Source sentence number " & i & ".", "Phrase cible numero " & i & "."})), Encoding.Unicode)
-                      openAsUser(tm)
+                      openBigTm(dir, Encoding.Unicode)
                       Dim firstRows As String() = fx.Run(Function()
                                                              clickCell(0, tuSourceIdx)
                                                              gridKey(Keys.Control Or Keys.End, True, True)
@@ -359,6 +366,43 @@ Public Class GridJobsTests
                                                          End Function)
                       Assert.NotEqual(firstRows(0), firstRows(1))
                       Assert.Empty(fx.Messages)
+                  End Sub)
+    End Sub
+
+    ''' <summary>The program closed on the last page of a large TM (Ctrl+End) rewrites the TM's
+    ''' header from its own first line: the stamp, user and languages stay in their fields.</summary>
+    <Fact>
+    Public Sub ClosingOnTheLastPageKeepsTheHeader()
+        inTempDir(Sub(dir)
+                      Dim tm As String = openBigTm(dir, Encoding.Unicode)
+                      fx.Run(Sub()
+                                 clickCell(0, tuSourceIdx)
+                                 gridKey(Keys.Control Or Keys.End, True, True)
+                             End Sub)
+                      reopenAfterClosing(tm)
+                      Dim header As String() = fileLines(tm)(0).Split(ChrW(9))
+                      Assert.Equal({"%20240105~101500", "%AB", "%en-US", "%fr-FR"}, {header(0), header(1), header(3), header(5)})
+                  End Sub)
+    End Sub
+
+    ''' <summary>Page Down after a search hit near the end of the first block read of a UTF-8 TM
+    ''' (its page runs into the next block) shows the entries after the page.</summary>
+    <Fact>
+    Public Sub PageDownAfterASearchGoesOnInAUtf8Tm()
+        inTempDir(Sub(dir)
+                      openBigTm(dir, New UTF8Encoding(True))
+                      Dim numbers As Integer() = fx.Run(Function()
+                                                            Dim box As TextBox = DirectCast(GetType(Solnorix).GetProperty("searchBox", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fx.Main), TextBox)
+                                                            ' Entry 1867 is the one cut by the end of the first block.
+                                                            box.Text = "Crate 01862"
+                                                            handler("searchBox_KeyUp", box, New KeyEventArgs(Keys.Return))
+                                                            Dim lastShown As Integer = CInt(CStr(fx.Grid.Rows(fx.Grid.RowCount - 1).Cells(tuSourceIdx).Value).Substring(6, 5))
+                                                            clickCell(0, tuSourceIdx)
+                                                            gridKey(Keys.PageDown)
+                                                            Return {lastShown, CInt(CStr(fx.Grid.Rows(0).Cells(tuSourceIdx).Value).Substring(6, 5))}
+                                                        End Function)
+                      Assert.True(numbers(0) > 1867, String.Join(" ", numbers))
+                      Assert.InRange(numbers(1), numbers(0), numbers(0) + 1)
                   End Sub)
     End Sub
 
