@@ -369,9 +369,8 @@ NextLine:   Next
       keepDataBlock = False
     End If
     ptr2EndOfEntry = flObject(fileChannel).bBlockPointer
-    ' The file offset of the page start is counted in the block shown; in a UTF-8 file it is bytes.
-    Dim pageBytes& = fnPtr(fileChannel, 2) - 2
-    If flObject(fileChannel).bUnicode = 3 And pageBytes > 0 And pageBytes <= dataBlock.Length Then pageBytes = Encoding.UTF8.GetByteCount(dataBlock.Substring(0, CInt(pageBytes)))
+    ' The block shown and the page start in it, for a page past the block read below.
+    Dim shownBlock$ = dataBlock, pageAt% = fnPtr(fileChannel, 2) - 2
     While True
       If Not keepDataBlock Or dataBlock.Length < 10 Then
         Dim readFrom& = flObject(fileChannel).bBlockPointer
@@ -397,7 +396,8 @@ NextLine:   Next
       ' A page starting past the block read (its block was extended by addOneBlock) is read from
       ' the line break before it (the first, part line of a block is not shown).
       If fnPtr(fileChannel, 2) > dataBlock.Length - 100 And Not isLastBlock And flObject(fileChannel).bBlockPointer + fnPtr(fileChannel, 2) < flObject(fileChannel).bFileLenChars Then
-        Dim pageStart& = ptr2EndOfEntry + pageBytes
+        ' Its file offset counts the bytes of the text before it in a UTF-8 file.
+        Dim pageStart& = ptr2EndOfEntry + pageAt + diffUTF16toUTF8(wLeft(shownBlock, pageAt))
         flObject(fileChannel).bBlockPointer = pageStart
         readBinaryText(flObject(fileChannel).bBlockPointer, True)
         ' The block read may start earlier (a remote read near the file's end is moved back).
