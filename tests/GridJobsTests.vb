@@ -101,12 +101,17 @@ Public Class GridJobsTests
         GetType(Solnorix).GetMethod(theName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(fx.Main, {sender, e})
     End Sub
 
+    ' A control of the main form (its designer field is Friend: read by reflection).
+    Private Function control(Of TControl As Control)(ByVal theName As String) As TControl
+        Return DirectCast(GetType(Solnorix).GetProperty(theName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fx.Main), TControl)
+    End Function
+
     ' A key pressed and released in the grid: DGV_KeyDown, then DGV_KeyUp. The target web editor,
     ' which the designer leaves visible and which takes every key but Ctrl+S, is hidden first.
     ' (released elsewhere when keyUp is False). byGrid: the key as Mono's grid gets it, whose
     ' OnKeyDown raises KeyDown and then moves its current cell for the key itself.
     Private Sub gridKey(ByVal theKey As Keys, Optional ByVal keyUp As Boolean = True, Optional ByVal byGrid As Boolean = False)
-        DirectCast(GetType(Solnorix).GetProperty("WebBrowserTarget", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fx.Main), Control).Visible = False
+        control(Of Control)("WebBrowserTarget").Visible = False
         If byGrid Then
             GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(fx.Grid, {New KeyEventArgs(theKey)})
         Else
@@ -126,7 +131,7 @@ Public Class GridJobsTests
         fx.Run(Sub()
                    clickCell(row, tuTargetIdx)
                    gridKey(Keys.Enter, False)
-                   Dim box As TextBox = DirectCast(GetType(Solnorix).GetProperty("gridEditBox", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fx.Main), TextBox)
+                   Dim box As TextBox = control(Of TextBox)("gridEditBox")
                    Assert.True(box.Visible)
                    ' The key-up of the Enter that opened the box reaches the box first.
                    handler("gridEditBox_KeyUp", box, New KeyEventArgs(Keys.Enter))
@@ -392,7 +397,7 @@ Public Class GridJobsTests
         inTempDir(Sub(dir)
                       openBigTm(dir, New UTF8Encoding(True))
                       Dim numbers As Integer() = fx.Run(Function()
-                                                            Dim box As TextBox = DirectCast(GetType(Solnorix).GetProperty("searchBox", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fx.Main), TextBox)
+                                                            Dim box As TextBox = control(Of TextBox)("searchBox")
                                                             ' Entry 1867 is the one cut by the end of the first block.
                                                             box.Text = "Crate 01862"
                                                             handler("searchBox_KeyUp", box, New KeyEventArgs(Keys.Return))
