@@ -188,6 +188,33 @@ Public Class FilterJobsTests
             End Sub)
     End Sub
 
+    ''' <summary>Lists picked from the keyboard and closed with Return, as a user finishes a pick:
+    ''' "Source contains cat AND Target does not contain chien". Return empties the pick of the
+    ''' list under Mono while its text stays; the conditions are the texts shown.</summary>
+    <Fact>
+    Public Sub ListsClosedWithReturnKeepTheirPick()
+        withTm("tm.txt", txtTm(),
+            Sub(tmPath)
+                fx.Answer = Function(f)
+                                If Not TypeOf f Is busForm OrElse busFormDialogName <> "filter" Then Return False
+                                ctl(Of TextBox)(f, "TextBox1").Text = "cat"
+                                ctl(Of CheckBox)(f, "CheckBox4").Checked = True
+                                For Each pick In {"ComboBox3", "ComboBox4"}
+                                    ctl(Of ComboBox)(f, pick).SelectedIndex = 1
+                                    ' Return, as the window system hands it to the list.
+                                    Dim m As Message = Message.Create(ctl(Of ComboBox)(f, pick).Handle, &H102, New IntPtr(13), IntPtr.Zero)
+                                    GetType(ComboBox).GetMethod("WndProc", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(ctl(Of ComboBox)(f, pick), New Object() {m})
+                                Next
+                                ctl(Of TextBox)(f, "TextBox2").Text = "chien"
+                                click(f, "Button1")
+                                Return True
+                            End Function
+                pressKey(Keys.Control Or Keys.L)
+                Assert.Equal(New String() {"The cat sleeps.", "Catalogue 2024"}, gridSources())
+                Assert.Equal("the source contains 'cat' AND the target does not contain 'chien'", findFilter(fileChannel, 2))
+            End Sub)
+    End Sub
+
     ''' <summary>The same filter on a TMX file, on the target: "Target ends with chien".</summary>
     <Fact>
     Public Sub FilterOnTmxTarget()
