@@ -1117,6 +1117,11 @@ Partial Public Module AppState
                 postCommandWFR(10, entriesToAdd)
             End If
             entriesToAdd = ""
+            ' The server's file changed: its length is asked again (in characters for UTF-16, as
+            ' when it was opened), so that the last block is still known as the last.
+            Dim theReply As String = ""
+            getServerCounters(theReply)
+            If flObject(mtChannel).bUnicode = 2 Then flObject(mtChannel).bFileLenChars /= 2
         End If
     End Sub
 

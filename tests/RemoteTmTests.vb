@@ -253,6 +253,18 @@ Public Class RemoteTmTests
     <Fact>
     Public Sub EditedTargetIsReplacedInTheServersFile()
         openRemote("user")
+        editThirdTarget()
+        Dim onDisk As String = File.ReadAllText(tmPath)
+        Assert.Contains(vbTab & source(3) & vbTab & "fr-FR" & vbTab & "Phrase modifiée." & vbCrLf, onDisk)
+        Assert.DoesNotContain("Phrase numéro 003", onDisk)
+        Assert.Equal(301, onDisk.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries).Length)
+        Assert.Contains(received(), Function(r) r.Contains(" cmd=11&para=20240105~101500" & vbTab & "TT"))
+        Assert.Empty(fx.Messages.Skip(1))
+    End Sub
+
+    ' The target of the third row saved as "Phrase modifiée." (afterEditEntry, as the grid's edit
+    ' box saves it).
+    Private Sub editThirdTarget()
         fx.Run(Sub()
                    fnPtr(fileChannel, 0) = 2
                    thisEntry = fx.Grid.Rows(2).Tag.ToString
@@ -262,12 +274,18 @@ Public Class RemoteTmTests
                    editedCellText = "Phrase modifiée."
                    afterEditEntry(True)
                End Sub)
-        Dim onDisk As String = File.ReadAllText(tmPath)
-        Assert.Contains(vbTab & source(3) & vbTab & "fr-FR" & vbTab & "Phrase modifiée." & vbCrLf, onDisk)
-        Assert.DoesNotContain("Phrase numéro 003", onDisk)
-        Assert.Equal(301, onDisk.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries).Length)
-        Assert.Contains(received(), Function(r) r.Contains(" cmd=11&para=20240105~101500" & vbTab & "TT"))
-        Assert.Empty(fx.Messages.Skip(1))
+    End Sub
+
+    ''' <summary>Ctrl+End after an edit of a UTF-8 remote TM, which made the file shorter and moved
+    ''' the entry to its end: the last page ends with the edited entry.</summary>
+    <Fact>
+    Public Sub CtrlEndAfterAnEditOfAUtf8TmReachesTheEnd()
+        File.WriteAllText(tmPath, txtTm(345), New UTF8Encoding(True))
+        openRemote("user")
+        editThirdTarget()
+        pressKey(Keys.Control Or Keys.Home)
+        pressKey(Keys.Control Or Keys.End)
+        Assert.Equal({source(344), source(345), source(3)}, gridSources().Skip(gridSources().Count - 3))
     End Sub
 
     ''' <summary>Insert, a source typed, OK: the entry added on the server (command 10) carries the
