@@ -230,6 +230,9 @@ Partial Public Class Solnorix
             If weHitTheLastLine() Then j = -2  ' flagging Else we go to the end of file
         End If
         If j = -2 Or M1.fnPtr(M1.fileChannel, 2) < 10 And M1.FilterIsApplied(M1.fileChannel) = 0 Then
+            ' The page's rows are counted back from its first row, as in the block above, not from
+            ' the row selected.
+            M1.fnPtr(M1.fileChannel, 9) = M1.linePtr(0, 1)
             moveBackInFileNbrOfLines(M1.dgvRowCount - 1)  ' rewind one page
             displayEditorPage(True, True)
             M1.isGridBusy = False

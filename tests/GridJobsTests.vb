@@ -411,6 +411,28 @@ Public Class GridJobsTests
                   End Sub)
     End Sub
 
+    ''' <summary>Page Up after Page Down took the page past the end of the first block read (a page
+    ''' read from its own start) shows the page before it. The keys go through the grid, whose own
+    ''' Page Down selects the last row under Mono.</summary>
+    <Fact>
+    Public Sub PageUpAfterPagingPastTheFirstBlockMovesBack()
+        inTempDir(Sub(dir)
+                      openBigTm(dir, New UTF8Encoding(True))
+                      Dim firstShown As New List(Of Integer)
+                      fx.Run(Sub()
+                                 Dim box As TextBox = control(Of TextBox)("searchBox")
+                                 box.Text = "Crate 01845"
+                                 handler("searchBox_KeyUp", box, New KeyEventArgs(Keys.Return))
+                                 clickCell(0, tuSourceIdx)
+                                 For Each theKey In {Keys.PageDown, Keys.PageDown, Keys.PageUp}
+                                     gridKey(theKey, True, True)
+                                     firstShown.Add(CInt(CStr(fx.Grid.Rows(0).Cells(tuSourceIdx).Value).Substring(6, 5)))
+                                 Next
+                             End Sub)
+                      Assert.Equal(firstShown(0), firstShown(2))
+                  End Sub)
+    End Sub
+
     ' Filter theText (Ctrl+L), then its second hit unticked (click, Space).
     Private Sub filterWithItsSecondLineUnticked(ByVal theText As String)
         fx.Answer = answerFilter(theText)
