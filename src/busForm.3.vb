@@ -300,6 +300,8 @@ Partial Public Class busForm
                 End If
             Case "CATconcordance"
                 concordanceChoice = ComboBox1.SelectedIndex
+                ' The keywords and options typed so far outlast the new layout, as in the filter.
+                buildConcordanceSetup()
                 reDrawBusForm()
         End Select
     End Sub

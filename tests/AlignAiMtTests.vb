@@ -239,8 +239,9 @@ Public Class AlignAiMtTests
         Dim reply As String = Nothing
         fx.Answer = Function(f)
                         If TypeOf f Is busForm AndAlso busFormDialogName = "CATconcordance" Then
-                            DialogsTests.findControl(Of ComboBox)(f, "ComboBox1").SelectedIndex = 1
+                            ' The keywords first, in the box that has the focus, then the pick.
                             DialogsTests.findControl(Of TextBox)(f, "TextBox1").Text = keyword
+                            DialogsTests.findControl(Of ComboBox)(f, "ComboBox1").SelectedIndex = 1
                             DialogsTests.findControl(Of Button)(f, "Button1").PerformClick()
                             Return True
                         End If
