@@ -112,19 +112,27 @@ Public Class FilterJobsTests
     Private secondRowKeptTheFocus As Boolean
 
     ''' <summary>Ctrl+L with the filter tab filled in: field, operator, operand of condition 1 and,
-    ''' when operand2 is given, condition 2 joined by AND or OR; then Apply (Button1).</summary>
+    ''' when operand2 is given, condition 2 joined by AND or OR; then Apply (Button1). With
+    ''' closeWithReturn each list picked gets a Return, as the window system hands it on.</summary>
     Friend Sub applyFilter(ByVal field1 As Integer, ByVal op1 As Integer, ByVal operand1 As String,
                             Optional ByVal useOr As Boolean = False,
-                            Optional ByVal field2 As Integer = 0, Optional ByVal op2 As Integer = 0, Optional ByVal operand2 As String = "")
+                            Optional ByVal field2 As Integer = 0, Optional ByVal op2 As Integer = 0, Optional ByVal operand2 As String = "",
+                            Optional ByVal closeWithReturn As Boolean = False)
         fx.Answer = Function(f)
                         If Not TypeOf f Is busForm OrElse busFormDialogName <> "filter" Then Return False
-                        ctl(Of ComboBox)(f, "ComboBox1").SelectedIndex = field1
-                        ctl(Of ComboBox)(f, "ComboBox2").SelectedIndex = op1
+                        Dim pick = Sub(theName As String, index As Integer)
+                                       ctl(Of ComboBox)(f, theName).SelectedIndex = index
+                                       If Not closeWithReturn Then Exit Sub
+                                       Dim m As Message = Message.Create(ctl(Of ComboBox)(f, theName).Handle, &H102, New IntPtr(13), IntPtr.Zero)
+                                       GetType(ComboBox).GetMethod("WndProc", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(ctl(Of ComboBox)(f, theName), New Object() {m})
+                                   End Sub
+                        pick("ComboBox1", field1)
+                        pick("ComboBox2", op1)
                         ctl(Of TextBox)(f, "TextBox1").Text = operand1
                         If operand2.Length > 0 Then
                             If useOr Then ctl(Of CheckBox)(f, "CheckBox5").Checked = True Else ctl(Of CheckBox)(f, "CheckBox4").Checked = True
-                            ctl(Of ComboBox)(f, "ComboBox3").SelectedIndex = field2
-                            ctl(Of ComboBox)(f, "ComboBox4").SelectedIndex = op2
+                            pick("ComboBox3", field2)
+                            pick("ComboBox4", op2)
                             secondRowKeptTheFocus = f.ActiveControl Is ctl(Of ComboBox)(f, "ComboBox4")
                             ctl(Of TextBox)(f, "TextBox2").Text = operand2
                         End If
@@ -195,21 +203,7 @@ Public Class FilterJobsTests
     Public Sub ListsClosedWithReturnKeepTheirPick()
         withTm("tm.txt", txtTm(),
             Sub(tmPath)
-                fx.Answer = Function(f)
-                                If Not TypeOf f Is busForm OrElse busFormDialogName <> "filter" Then Return False
-                                ctl(Of TextBox)(f, "TextBox1").Text = "cat"
-                                ctl(Of CheckBox)(f, "CheckBox4").Checked = True
-                                For Each pick In {"ComboBox3", "ComboBox4"}
-                                    ctl(Of ComboBox)(f, pick).SelectedIndex = 1
-                                    ' Return, as the window system hands it to the list.
-                                    Dim m As Message = Message.Create(ctl(Of ComboBox)(f, pick).Handle, &H102, New IntPtr(13), IntPtr.Zero)
-                                    GetType(ComboBox).GetMethod("WndProc", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(ctl(Of ComboBox)(f, pick), New Object() {m})
-                                Next
-                                ctl(Of TextBox)(f, "TextBox2").Text = "chien"
-                                click(f, "Button1")
-                                Return True
-                            End Function
-                pressKey(Keys.Control Or Keys.L)
+                applyFilter(0, 0, "cat", False, 1, 1, "chien", True)
                 Assert.Equal(New String() {"The cat sleeps.", "Catalogue 2024"}, gridSources())
                 Assert.Equal("the source contains 'cat' AND the target does not contain 'chien'", findFilter(fileChannel, 2))
             End Sub)
