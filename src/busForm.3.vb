@@ -238,6 +238,15 @@ Partial Public Class busForm
 
     End Sub
 
+    ''' <summary>
+    ''' Return or Escape, which close a list, are kept from the list's edit box: there Mono empties
+    ''' the list's SelectedIndex and leaves its text, so a pick made from the keyboard was lost.
+    ''' </summary>
+    Private Sub ComboBox_KeyPress(sender As Object, e As KeyPressEventArgs) Handles ComboBox1.KeyPress, ComboBox2.KeyPress,
+                                                                                   ComboBox3.KeyPress, ComboBox4.KeyPress, ComboBox5.KeyPress
+        If e.KeyChar = ChrW(13) Or e.KeyChar = ChrW(27) Then e.Handled = True
+    End Sub
+
     Private Sub ComboBox_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ComboBox1.SelectedIndexChanged, ComboBox2.SelectedIndexChanged,
                                                                                        ComboBox3.SelectedIndexChanged, ComboBox4.SelectedIndexChanged,
                                                                                        ComboBox5.SelectedIndexChanged

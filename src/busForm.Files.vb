@@ -13,17 +13,16 @@ Partial Public Class busForm
     ''' TextBox3 is the sample text of the test. The whole definition goes into
     ''' findFilter(fileChannel, 0), saved with the file settings: field, operator, operand of
     ''' filter 1, then AND/OR, then field, operator, operand of filter 2, separated by tabs.
-    ''' Operators and fields are listed in AppState.Files.vb (passFilter). Each list is read from the
-    ''' text it shows: Return in a list empties its SelectedIndex under Mono and leaves the text.
+    ''' Operators and fields are listed in AppState.Files.vb (passFilter).
     ''' </summary>
     Sub buildFilterSetup()
         Dim second As Integer = fileChannel + 10
-        filterField(fileChannel) = Math.Max(ComboBox1.FindStringExact(ComboBox1.Text), 0)
-        filterOperator(fileChannel) = Math.Max(ComboBox2.FindStringExact(ComboBox2.Text), 0)
+        filterField(fileChannel) = Math.Max(ComboBox1.SelectedIndex, 0)
+        filterOperator(fileChannel) = Math.Max(ComboBox2.SelectedIndex, 0)
         filterOperande(fileChannel) = TextBox1.Text
         If ComboBox4.Visible And ComboBox4.Enabled Then
-            filterField(second) = Math.Max(ComboBox3.FindStringExact(ComboBox3.Text), 0)
-            filterOperator(second) = Math.Max(ComboBox4.FindStringExact(ComboBox4.Text), 0)
+            filterField(second) = Math.Max(ComboBox3.SelectedIndex, 0)
+            filterOperator(second) = Math.Max(ComboBox4.SelectedIndex, 0)
             filterOperande(second) = TextBox2.Text
         Else
             filterField(second) = 0
