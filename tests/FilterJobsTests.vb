@@ -197,8 +197,8 @@ Public Class FilterJobsTests
     End Sub
 
     ''' <summary>Lists picked from the keyboard and closed with Return, as a user finishes a pick:
-    ''' "Source contains cat AND Target does not contain chien". Return empties the pick of the
-    ''' list under Mono while its text stays; the conditions are the texts shown.</summary>
+    ''' "Source contains cat AND Target does not contain chien". Under Mono, Return reaching the
+    ''' list's edit box emptied its pick and left its text.</summary>
     <Fact>
     Public Sub ListsClosedWithReturnKeepTheirPick()
         withTm("tm.txt", txtTm(),
