@@ -357,6 +357,18 @@ Public Class GridJobsTests
         Return tm
     End Function
 
+    ' Searches theText in the big TM (the search box, Return), as a user does after Ctrl+F.
+    Private Sub searchFor(ByVal theText As String)
+        Dim box As TextBox = control(Of TextBox)("searchBox")
+        box.Text = theText
+        handler("searchBox_KeyUp", box, New KeyEventArgs(Keys.Return))
+    End Sub
+
+    ' The number of the big TM's entry shown in a grid row ("Crate 01862 ..." gives 1862).
+    Private Function crateNumber(ByVal row As Integer) As Integer
+        Return CInt(CStr(fx.Grid.Rows(row).Cells(tuSourceIdx).Value).Substring(6, 5))
+    End Function
+
     ''' <summary>Page Up after Ctrl+End on a 20,000-entry TM shows the page before the last.</summary>
     <Fact>
     Public Sub PageUpAfterCtrlEndMovesBack()
@@ -397,14 +409,12 @@ Public Class GridJobsTests
         inTempDir(Sub(dir)
                       openBigTm(dir, New UTF8Encoding(True))
                       Dim numbers As Integer() = fx.Run(Function()
-                                                            Dim box As TextBox = control(Of TextBox)("searchBox")
                                                             ' Entry 1867 is the one cut by the end of the first block.
-                                                            box.Text = "Crate 01862"
-                                                            handler("searchBox_KeyUp", box, New KeyEventArgs(Keys.Return))
-                                                            Dim lastShown As Integer = CInt(CStr(fx.Grid.Rows(fx.Grid.RowCount - 1).Cells(tuSourceIdx).Value).Substring(6, 5))
+                                                            searchFor("Crate 01862")
+                                                            Dim lastShown As Integer = crateNumber(fx.Grid.RowCount - 1)
                                                             clickCell(0, tuSourceIdx)
                                                             gridKey(Keys.PageDown)
-                                                            Return {lastShown, CInt(CStr(fx.Grid.Rows(0).Cells(tuSourceIdx).Value).Substring(6, 5))}
+                                                            Return {lastShown, crateNumber(0)}
                                                         End Function)
                       Assert.True(numbers(0) > 1867, String.Join(" ", numbers))
                       Assert.InRange(numbers(1), numbers(0), numbers(0) + 1)
@@ -420,13 +430,11 @@ Public Class GridJobsTests
                       openBigTm(dir, New UTF8Encoding(True))
                       Dim firstShown As New List(Of Integer)
                       fx.Run(Sub()
-                                 Dim box As TextBox = control(Of TextBox)("searchBox")
-                                 box.Text = "Crate 01845"
-                                 handler("searchBox_KeyUp", box, New KeyEventArgs(Keys.Return))
+                                 searchFor("Crate 01845")
                                  clickCell(0, tuSourceIdx)
                                  For Each theKey In {Keys.PageDown, Keys.PageDown, Keys.PageUp}
                                      gridKey(theKey, True, True)
-                                     firstShown.Add(CInt(CStr(fx.Grid.Rows(0).Cells(tuSourceIdx).Value).Substring(6, 5)))
+                                     firstShown.Add(crateNumber(0))
                                  Next
                              End Sub)
                       Assert.Equal(firstShown(0), firstShown(2))
