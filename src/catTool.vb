@@ -543,6 +543,8 @@ Partial Public Module catTool
     ' #####################################################################################################################################################################################
     Public Sub clearPostIt()
         Dim i As Integer
+        ' The grid is made when the form loads: a form not shown yet holds no notes.
+        If Not QAform.IsHandleCreated Then Exit Sub
         For i = 0 To QAform.dgvGlo.Rows.Count - 1
             ' Rows are cleared until the first row with an empty second cell.
             If QAform.dgvGlo.Rows(i).Cells(1).Value.ToString.Length <= 0 Then Exit For

@@ -300,6 +300,22 @@ Public Class CatModeTests
         Assert.Equal("This sentence has no match at all.", targets(5))
     End Sub
 
+    ''' <summary>☰ Pretranslate with the QA display "Pop-up warnings": the QA window, never shown,
+    ''' has no notes to clear, and the pass ends as with the other displays.</summary>
+    <Fact>
+    Public Sub PretranslateEndsWithPopUpWarnings()
+        Dim keepTape As Boolean = qaFullInTape
+        qaFullInTape = False : qaFullPopupWarnings = True
+        Try
+            openDoc()
+            menu("Pretranslate", AddressOf pretranslationAt70)
+            Assert.Equal("WfDialog: +Tools: ""Pretranslation"" has been completed", fx.Messages.Last)
+            Assert.Equal("Le chat dort sur le tapis.", gridTargets()(0))
+        Finally
+            qaFullInTape = keepTape : qaFullPopupWarnings = False
+        End Try
+    End Sub
+
     ''' <summary>Ctrl+F3 after Ctrl+F5: the translated segments the TM does not hold yet, the last
     ''' one included, are added to the TM file; exact matches already there are not added again.</summary>
     <Fact>
