@@ -214,7 +214,8 @@ Partial Public Class Solnorix
         Dim pageStart As Integer
         If flObject(fileChannel).bStatus = 0 Then Exit Sub
         pageLines = 20
-        If dgvRowHeight > 0 Then pageLines = CInt(gridMaxHeight / dgvRowHeight)
+        ' As many lines as a page shows below the column headers (displayEditorPage counts them in).
+        If dgvRowHeight > 0 Then pageLines = (gridMaxHeight - gridColumnHeaderHeight) \ dgvRowHeight
         If pageLines < 3 Then pageLines = 3
         If rowsThatFit > 0 Then pageLines = rowsThatFit
 

@@ -386,6 +386,25 @@ Public Class GridJobsTests
                   End Sub)
     End Sub
 
+    ''' <summary>Ctrl+End shows as many rows as a page holds below the column headers, so the grid
+    ''' need not scroll its first row away to show its selected last row, and Page Up then shows
+    ''' the page that reaches the end page's first entry.</summary>
+    <Fact>
+    Public Sub EndPageHoldsAsManyRowsAsThePageBeforeIt()
+        inTempDir(Sub(dir)
+                      openBigTm(dir, New UTF8Encoding(True))
+                      Dim seen As Integer() = fx.Run(Function()
+                                                         clickCell(0, tuSourceIdx)
+                                                         gridKey(Keys.Control Or Keys.End, True, True)
+                                                         Dim atEnd As Integer() = {fx.Grid.RowCount, crateNumber(0)}
+                                                         gridKey(Keys.PageUp, True, True)
+                                                         Return {atEnd(0), atEnd(1), fx.Grid.RowCount, crateNumber(fx.Grid.RowCount - 1)}
+                                                     End Function)
+                      Assert.Equal(seen(2), seen(0))
+                      Assert.InRange(seen(3), seen(1) - 1, seen(1))
+                  End Sub)
+    End Sub
+
     ''' <summary>The program closed on the last page of a large TM (Ctrl+End) rewrites the TM's
     ''' header from its own first line: the stamp, user and languages stay in their fields.</summary>
     <Fact>
