@@ -233,7 +233,9 @@ Partial Public Class Solnorix
             ' The page's rows are counted back from its first row, as in the block above, not from
             ' the row selected.
             M1.fnPtr(M1.fileChannel, 9) = M1.linePtr(0, 1)
-            moveBackInFileNbrOfLines(M1.dgvRowCount - 1)  ' rewind one page
+            ' Rewind one page; a remote block read from the file's start before a page's lines were
+            ' found ends at the first page, as a local block does above.
+            If Not moveBackInFileNbrOfLines(M1.dgvRowCount - 1) And M1.flObject(M1.fileChannel).bBlockPointer < 10 Then scrollToStart() : Exit Sub
             displayEditorPage(True, True)
             M1.isGridBusy = False
             M1.blockEvents = False
@@ -451,7 +453,8 @@ Partial Public Class Solnorix
             M1.fnPtr(M1.fileChannel, 2) = M1.dataBlock.LastIndexOf(c0) + 1
             ' If the sample is not found, the search starts from the block end.
             If M1.fnPtr(M1.fileChannel, 2) < 1 Then M1.fnPtr(M1.fileChannel, 2) = M1.dataBlock.Length
-            If M1.fnPtr(M1.fileChannel, 9) < M1.fnPtr(M1.fileChannel, 2) Then M1.fnPtr(M1.fileChannel, 9) = M1.fnPtr(M1.fileChannel, 2)
+            ' The walk goes on from the earlier block's start: the lines walked in it are counted.
+            M1.fnPtr(M1.fileChannel, 9) = M1.fnPtr(M1.fileChannel, 2)
             If M1.fnPtr(M1.fileChannel, 9) > 1 Then
                 l = M1.fnPtr(M1.fileChannel, 9)
                 k = moveLinesBackInBlock(howManyLines, M1.fnPtr(M1.fileChannel, 9))

@@ -167,6 +167,20 @@ Public Class RemoteTmTests
         Assert.Equal(Enumerable.Range(1, lastShown).Select(Function(n) source(n)), seen)
     End Sub
 
+    ''' <summary>Page Up back to the start of a UTF-8 TM whose block going back is read from the
+    ''' middle of unit 3: the walk goes on in the earlier block from where it stopped, and ends on
+    ''' the first page at the file's start.</summary>
+    <Fact>
+    Public Sub PageUpFromTheStartOfABlockReachesTheFirstPage()
+        File.WriteAllText(tmPath, TxtHeader & vbCrLf & String.Concat(Enumerable.Range(1, 345).Select(Function(n) String.Join(vbTab, "20240105~101500", "AB", "0", "en-US", "Pier " & n.ToString("000") & " is open to walkers today.", "fr-FR", "Steg " & n.ToString("000") & " ist heute für Spaziergänger offen.", "", "", "", "", "") & vbCrLf)), New UTF8Encoding(True))
+        openRemote("user")
+        For Each k In Enumerable.Repeat(Keys.PageDown, 6).Concat(Enumerable.Repeat(Keys.PageUp, 6))
+            pressKey(k)
+            handler("DGV_KeyUp", k)
+        Next
+        Assert.StartsWith("Pier 001 ", gridSources()(0))
+    End Sub
+
     ''' <summary>The remote TM typed into the tab that held a document (CatModeTests) browses as in a
     ''' fresh tab: all its columns, not the document's two (the view the ini keeps for the tab), and
     ''' not the document's line count in the status.</summary>
