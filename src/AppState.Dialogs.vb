@@ -604,6 +604,7 @@ Partial Public Module AppState
     ''' </summary>
     Public Sub afterEditEntry(ByVal fromEditor As Boolean)
         Dim targetColumn As Integer
+        msgResult = 0
         If flObject(fileChannel).bStatus = 0 Then Exit Sub
         If thisEntry Is Nothing Then thisEntry = ""
         If fromEditor Then
@@ -633,6 +634,15 @@ Partial Public Module AppState
                     End If
                     If targetSegmentInnerHTML.Length < 1 Then Exit Sub
                 ElseIf Solnorix.WebBrowserTarget.Visible Then
+                    ' Pop-up warnings: the segment's QA runs as it is committed. Yes to going back
+                    ' (busformReturn exitCAT) leaves it open and unsaved.
+                    If qaFullPopupWarnings And autoMode = 0 Then
+                        qaTotalWarnings = "" : qaID = 0
+                        catTool.runAllQA(True)
+                        If qaTotalWarnings.Length > 0 Then msgResult = WfMessageBox(qaTotalWarnings & "~Do you want to go back to the segment?", vbYesNo, "QA")
+                        qaTotalWarnings = ""
+                        If msgResult = vbYes Then Exit Sub
+                    End If
                     targetSegmentInnerHTML = catTool.getBrowserSegmentInnerHTML(Solnorix.WebBrowserTarget)
                 Else
                     Exit Sub

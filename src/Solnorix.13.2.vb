@@ -395,7 +395,8 @@ Partial Public Class Solnorix
         ' below are always cleared.
         Try
             If M1.fnPtr(M1.fileChannel, 0) > -1 And M1.fnPtr(M1.fileChannel, 0) < M1.dgvRowCount Then
-                ResultsGrid.Rows(M1.fnPtr(M1.fileChannel, 0)).Cells(M1.fnPtr(M1.fileChannel, 1)).Selected = True
+                ' The cell becomes the grid's current cell, from which enterCellEdit opens the segment.
+                ResultsGrid.CurrentCell = ResultsGrid.Rows(M1.fnPtr(M1.fileChannel, 0)).Cells(M1.fnPtr(M1.fileChannel, 1))
             End If
             If Not WebBrowserTarget.Visible And M1.autoMode = 0 Then setToolStrip()
         Catch ex As Exception
@@ -533,7 +534,7 @@ Partial Public Class Solnorix
             ' The selection is made only when the target cell is visible.
             If ResultsGrid.Rows(M1.fnPtr(M1.fileChannel, 0)).Cells(M1.fnPtr(M1.fileChannel, 1)).Visible Then
                 Try
-                    ResultsGrid.Rows(M1.fnPtr(M1.fileChannel, 0)).Cells(M1.fnPtr(M1.fileChannel, 1)).Selected = True
+                    ResultsGrid.CurrentCell = ResultsGrid.Rows(M1.fnPtr(M1.fileChannel, 0)).Cells(M1.fnPtr(M1.fileChannel, 1))
                     If Not WebBrowserTarget.Visible Then setToolStrip()
                 Catch ex As Exception
                 End Try

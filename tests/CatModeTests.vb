@@ -316,6 +316,52 @@ Public Class CatModeTests
         End Try
     End Sub
 
+    ''' <summary>Alt+Down in segment 1 with the QA display "Pop-up warnings": its target without
+    ''' the source's full stop brings up the warnings, and Yes keeps the segment open. With
+    ''' "Sticky note" nothing is asked; with the warnings again, No moves on (Alt+Down, Alt+Up).</summary>
+    <Fact>
+    Public Sub AltDownAsksAboutTheWarningsOfTheSegment()
+        Dim keepQA As (Boolean, Boolean, Boolean, Boolean) = (qaFullInTape, qaFullIPostIt, catMinimalSetup, qaVerifyPunctuation)
+        qaFullInTape = False : qaFullPopupWarnings = True
+        Try
+            openDoc()
+            key(Keys.Return)
+            catMinimalSetup = False : qaVerifyPunctuation = True
+            altArrow(Keys.Down, 6)
+            Assert.Equal({"WfDialog: QA: Diff. ending punctuation" & vbCrLf & "~Do you want to go back to the segment?"}, fx.Messages)
+            Assert.Equal({0, 2}, fx.Run(Function() {fnPtr(fileChannel, 0), dgvCellEditing}))
+            qaFullPopupWarnings = False : qaFullIPostIt = True
+            fx.Messages.Clear()
+            altArrow(Keys.Down, 6)
+            Assert.Empty(fx.Messages)
+            Assert.Equal(1, fx.Run(Function() fnPtr(fileChannel, 0)))
+            qaFullPopupWarnings = True : qaFullIPostIt = False
+            altArrow(Keys.Down, 7)
+            Assert.Equal(2, fx.Run(Function() fnPtr(fileChannel, 0)))
+            altArrow(Keys.Up, 7)
+            Assert.Equal({1, 2}, fx.Run(Function() {fnPtr(fileChannel, 0), fx.Messages.Count}))
+        Finally
+            qaFullPopupWarnings = False
+            qaFullInTape = keepQA.Item1 : qaFullIPostIt = keepQA.Item2 : catMinimalSetup = keepQA.Item3 : qaVerifyPunctuation = keepQA.Item4
+        End Try
+    End Sub
+
+    ''' <summary>Alt+Down or Alt+Up from the open segment (its timed key), its target typed without
+    ''' the final full stop; a question gets theAnswer.</summary>
+    Private Sub altArrow(ByVal theKey As Keys, ByVal theAnswer As Integer)
+        fx.Answer = Function(f)
+                        If Not TypeOf f Is WfDialog Then Return False
+                        fx.Reply(f, theAnswer)
+                        Return True
+                    End Function
+        fx.Run(Sub()
+                   targetAsSeenInBrowser = "Texte sans point final"
+                   timedKeyCode = theKey
+                   fx.Main.processTimedKeyCode()
+                   timedKeyCode = 0
+               End Sub)
+    End Sub
+
     ''' <summary>Ctrl+F3 after Ctrl+F5: the translated segments the TM does not hold yet, the last
     ''' one included, are added to the TM file; exact matches already there are not added again.</summary>
     <Fact>
