@@ -29,11 +29,13 @@ Partial Public Class busForm
         blockEvents = True
         resetControls(Me, True)
         ' A layout may disable a control (the second filter row, a text box behind a checkbox),
-        ' make a text box multi-line or colour a checkbox: the next layout starts without them.
+        ' make a text box multi-line, size a label to its text or colour a checkbox: the next
+        ' layout starts without them.
         For Each theControl As Control In Controls
             theControl.Enabled = True
             If TypeOf theControl Is TextBox Then DirectCast(theControl, TextBox).Multiline = False : DirectCast(theControl, TextBox).ScrollBars = ScrollBars.None
             If TypeOf theControl Is CheckBox Then theControl.BackColor = Me.BackColor
+            If TypeOf theControl Is Label Then DirectCast(theControl, Label).AutoSize = False
         Next
         Me.BackColor = dialogFormBackColor(0)
         Me.ClientSize = New Size(reZoom(560), reZoom(400))

@@ -187,6 +187,33 @@ Public Class DialogsTests
         Assert.Equal({True, False}, hidden)
     End Sub
 
+    ''' <summary>Settings › QA after the Document languages dialog (which sizes Label2 to its
+    ''' text): the description of "Pop-up warnings" wraps inside the dialog.</summary>
+    <Fact>
+    Public Sub QaDescriptionWrapsAfterTheLanguagesDialog()
+        Dim seen As (autoSize As Boolean, right As Integer, width As Integer)
+        fx.Answer = Function(f)
+                        If Not TypeOf f Is busForm OrElse busFormDialogName <> "settings" Then Return False
+                        findControl(Of ComboBox)(f, "ComboBox1").SelectedIndex = 3
+                        Dim description As Label = findControl(Of Label)(f, "Label2")
+                        seen = (description.AutoSize, description.Right, f.ClientSize.Width)
+                        Return False
+                    End Function
+        Dim savedType As Integer = fnPtr(fileChannel, 3)
+        Try
+            fx.Run(Sub()
+                       fnPtr(fileChannel, 3) = 5
+                       showBusForm("preTranslate")
+                       busFormDialogTab = 5
+                       showBusForm("settings")
+                   End Sub)
+        Finally
+            fnPtr(fileChannel, 3) = savedType
+        End Try
+        Assert.False(seen.autoSize)
+        Assert.True(seen.right <= seen.width, seen.right & " > " & seen.width)
+    End Sub
+
     ''' <summary>A press and release in a dialog's top strip, then the pointer moved over the strip
     ''' with no button held: the dialog stays where it is.</summary>
     <Fact>
