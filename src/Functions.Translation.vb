@@ -178,13 +178,13 @@ Partial Public Module catTool
         'count ~ of this TU,     -1..-7 attributes,      size of att 0 $24       date, origin, and everything else
         'Date$24UserName$24Count~$24Att3$24Att4$24Att5$24Att6$24Att7~And so on
         Dim tua() As String, i As Integer
-        If theTU.IndexOf(w09) = -1 Then Return ""
         i = theTU.IndexOf("<ph ", 0, StringComparison.OrdinalIgnoreCase) + 1
         If theTU.IndexOf(w09) = -1 And i > 0 And i < 10 Then
             theTU = grabPairedTag(theTU, "<ph", 1, 1, True)
             htmlEntitiesToText(theTU)
             Return theTU
         End If
+        If theTU.IndexOf(w09) = -1 Then Return ""
 
         tua = (theTU & w09x12).Split(cTab)
 
@@ -252,7 +252,7 @@ Partial Public Module catTool
         For i = 0 To zh.Length - 1
             ' Substring(18) assumes every key is exactly 18 characters: four digits of 2000-count
             ' followed by fourteen digits of the date complement.
-            If zh(i).Length > 19 Then tmTUs(j) = zh(i).Substring(18) : j += 1
+            If zh(i) IsNot Nothing AndAlso zh(i).Length > 19 Then tmTUs(j) = zh(i).Substring(18) : j += 1
         Next
     End Sub
     Public Sub showTUsinPopup(onlyMT As Boolean)
@@ -502,6 +502,7 @@ Partial Public Module catTool
             End With
         Catch ex As Exception
             debugReport("Error navigating webBrowser", theBrowser.Name)
+            blockEvents = False
         End Try
     End Sub
 
