@@ -128,7 +128,7 @@ Partial Public Module MachineTranslation
 
 					' clean out the names of the columns
 					For cnt = 0 To 6
-						nCol(mtChannel, 0) = ""
+						nCol(mtChannel, cnt) = ""
 					Next
 
 				End If
@@ -473,7 +473,7 @@ D02:
 						flObject(fileChannel).bBomSize = 2
 					End If
 
-					If tmdata(0) = 254 And tmdata(1) = 254 Then
+					If tmdata(0) = 254 And tmdata(1) = 255 Then
 						flObject(fileChannel).bUnicode = -2
 						flObject(fileChannel).bBomSize = 2
 					End If
