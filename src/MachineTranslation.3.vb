@@ -92,7 +92,7 @@ Partial Public Module MachineTranslation
       End If
       If mtConnection.IndexOf("worldlingo", 0, System.StringComparison.OrdinalIgnoreCase) > -1 Then
         ' Codes outside this list get the "lwa_" prefix, so "fi" becomes "lwa_fi".
-        If ",de,en,es,fr,it,pt,ru,ja,zh,zh-tw,ko,el,nl,ar,sv,".IndexOf("," & shortCode & ",", 0, System.StringComparison.OrdinalIgnoreCase) = -1 Then
+        If ",de,en,es,fr,it,pt,ru,ja,zh,zh-cn,zh-tw,ko,el,nl,ar,sv,".IndexOf("," & shortCode & ",", 0, System.StringComparison.OrdinalIgnoreCase) = -1 Then
           shortCode = "lwa_" & shortCode
         End If
       End If
@@ -261,7 +261,7 @@ Partial Public Module MachineTranslation
     End If
 
     If keepInlineHTMLinHTTPreply = False Then
-      ListReplace(thisRespond, "\r:,\n:,<p>:,</p>:,<br>:,<br/>:", 1)
+      ListReplace(thisRespond, "\r:,\n:" & w10 & ",<p>:,</p>:,<br>:,<br/>:", 1)
       If thisRespond.IndexOf("\u00A0", 0, System.StringComparison.OrdinalIgnoreCase) > -1 Then
         thisRespond = wReplace(thisRespond, "\u00A0", " ", 0, 0, 1)
       End If
@@ -364,18 +364,18 @@ Partial Public Module MachineTranslation
       ListReplace(thisRespond, "&quot;:" & w34 & ",&amp;:&,&lt;:<,&gt;:>", 0)
     End If
     If Not keepInlineHTMLinHTTPreply Then
-      pp = thisRespond.IndexOf("\nNote") + 1 '\nNote that
+      pp = thisRespond.IndexOf(w10 & "Note") + 1 '\nNote that
       ' For anthropic.com definitions only, a "\nNote" that starts past the middle of the reply is
       ' cut off along with everything after it. This must run before "\n" is removed on the next
       ' line.
       If pp > thisRespond.Length / 2 + 2 And mtProperties(mtChannel).mtDef.IndexOf("anthropic.com", 0, System.StringComparison.OrdinalIgnoreCase) > -1 Then thisRespond = wMid(thisRespond, 1, pp - 1)
-      If thisRespond.IndexOf("\n") > -1 Then thisRespond = wReplace(thisRespond, "\n", "", 0, 0, 0)
+      If thisRespond.IndexOf(w10) > -1 Then thisRespond = wReplace(thisRespond, w10, "", 0, 0, 0)
       thisRespond = catTool.restoreTagsAfterMT(thisRespond)
       trimWhiteSpaces(thisRespond, "", 0)
       convertXml2Text(thisRespond, True)
       If thisRespond.IndexOf(">", 0, System.StringComparison.OrdinalIgnoreCase) > -1 Then
-        ' mtTagPlaceHolder must hold at least three characters here, or Substring throws.
-        If thisRespond.IndexOf(mtProperties(mtChannel).mtTagPlaceHolder.Substring(0, 3), 0, System.StringComparison.OrdinalIgnoreCase) > -1 _
+        ' Up to the first three characters of mtTagPlaceHolder are tested, and an empty one is skipped.
+        If (mtProperties(mtChannel).mtTagPlaceHolder.Length > 0 AndAlso thisRespond.IndexOf(wMid(mtProperties(mtChannel).mtTagPlaceHolder, 1, 3), 0, System.StringComparison.OrdinalIgnoreCase) > -1) _
             Or thisRespond.IndexOf("<b", 0, System.StringComparison.OrdinalIgnoreCase) > -1 Then
           thisRespond = convertHTML2Text(thisRespond)
         End If
@@ -439,7 +439,7 @@ Partial Public Module MachineTranslation
       End If
 
       If pp > 0 And pp < theText.Length Then
-        possibleKeys = theText.Substring(pp)
+        possibleKeys = wMid(theText, pp + zh(p6).Length + 4, -1)
         truncateStr(possibleKeys, w34, 0, 0)
         getJsonKey = possibleKeys
         Exit Function
