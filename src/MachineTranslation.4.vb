@@ -207,7 +207,6 @@ Partial Public Module MachineTranslation
         Dim hasPH As Boolean, ze As Integer
 
         If mtProperties(mtChannel).mtUrl.IndexOf("{ss}") > -1 Then hasPH = True
-        mtProperties(mtChannel).mtMaxLength = 2500
 
         If mtProperties(mtChannel).mtMaxLength = 0 Then Exit Sub
 
@@ -241,7 +240,7 @@ Partial Public Module MachineTranslation
                 Exit Do
             End If
 
-            sourceChunkToMT = wMid(originalDocToMT, 1, zb)
+            sourceChunkToMT = wMid(originalDocToMT, 1, zb + wco1 - 1)
 
             Dim wNum As Integer
             ' When the URL carries {ss}, the length is measured after URL encoding. A space
@@ -392,7 +391,7 @@ Partial Public Module MachineTranslation
                         "<html" & wSoon & "<body" & wSoon & srcPreppedForMT & "</body></html>"
                 Else
                     srcPreppedForMT = _
-                        "<?xml version='1.0'><body" & wSoon & srcPreppedForMT & "</body></xml>"
+                        "<?xml version='1.0'?><body" & wSoon & srcPreppedForMT & "</body>"
                 End If
             Else
                 srcPreppedForMT = srcPreppedForMT & "(Z0" & wnNode & "Y)"
@@ -530,7 +529,7 @@ Partial Public Module MachineTranslation
         ' a martif one.
         wbi = grabXMLheader.IndexOf(wbsEndTag) + 1
         If wbi > 10 Then _
-            grabXMLheader = wMid(dataBlock, 1, wbi + wbsEndTag.Length)
+            grabXMLheader = wMid(dataBlock, 1, wbi + wbsEndTag.Length - 1)
 
     End Function
 
