@@ -29,8 +29,8 @@ Partial Public Module MachineTranslation
             y = dataBlock.IndexOf(w10 & "20") + 1
             z = 0 : If y = 0 Then y = dataBlock.IndexOf(w13 & "20") + 1
             If y > 0 Then
-                z = dataBlock.IndexOf(w10 & "19", y - 1) + 1
-                If z = 0 Then z = dataBlock.IndexOf(w13 & "19", y - 1) + 1
+                z = dataBlock.IndexOf(w10 & "19") + 1
+                If z = 0 Then z = dataBlock.IndexOf(w13 & "19") + 1
             End If
             If z > 0 And z < y Then y = z
             If y < 1000 Then k = y - fileEOL(fileChannel).Length
@@ -163,13 +163,13 @@ readFromWFS:
                 If noCache = False Then If checkCache() Then GoTo wh221
                 ' The server gets "blockSize,offset" as command 77 in mode 7 and as command 26
                 ' otherwise.
-                xs = CStr(fileBlockSize) & "," & startingAt : dataBlock = postCommandWFR(ix, xs)
+                xs = CStr(iSize) & "," & startingAt : dataBlock = postCommandWFR(ix, xs)
                 If startingAt > flObject(fileChannel).bFileLenChars - 15000 Then
                     If countLinesIn(dataBlock, 11) < 1 Then dataBlock = "c".PadRight(22, "c")
                 End If
                 ' A reply with any line break, or a read starting within the first 500
                 ' characters, is accepted as it is.
-                If Not (dataBlock.IndexOf(w10) + dataBlock.IndexOf(w13) = -1 And startingAt > 500) Then GoTo wfs111
+                If Not (dataBlock.IndexOf(w10) = -1 And dataBlock.IndexOf(w13) = -1 And startingAt > 500) Then GoTo wfs111
                 If dataBlock.Length < 10 And dataBlock.IndexOf("Not connected", 0, StringComparison.OrdinalIgnoreCase) > -1 Then
                     If WfMessageBox("WFS replied 'not connected'", 1, "debugging") = 1 Then GoTo disk111
                     mtChannel = getFileNumberToDisk()
@@ -197,7 +197,7 @@ wfs111:
                     iSize = iSize * 2 : i = startingAt + 1
                     flObject(fileChannel).bRead.BaseStream.Seek(i * 2, SeekOrigin.Begin)
                 ElseIf flObject(fileChannel).bUnicode <> 3 Then
-                    flObject(fileChannel).bRead.BaseStream.Seek(i, SeekOrigin.Begin)
+                    flObject(fileChannel).bRead.BaseStream.Seek(startingAt, SeekOrigin.Begin)
                 End If
                 If flObject(fileChannel).bUnicode = 3 Then  'utf-8
                     ' UTF-8 offsets are shifted by the byte-order-mark size.
@@ -212,8 +212,8 @@ wfs111:
                         Do Until wAscW(dataBlock(cbp)) < 128 Or cbp >= dataBlock.Length - 1
                             cbp += 1 : i += 1 : startingAt += 1
                         Loop
-                        If cbp > 1024 Then  'utf-like chars after 128 bytes
-                            flObject(fileChannel).bRead.BaseStream.Seek(startingAt, SeekOrigin.Begin)
+                        If cbp >= dataBlock.Length - 1 Then  'utf-like chars after 128 bytes
+                            flObject(fileChannel).bRead.BaseStream.Seek(i, SeekOrigin.Begin)
                             dataBlock = Encoding.Default.GetString(flObject(fileChannel).bRead.ReadBytes(32000))
                             cbp = 0
                             Do Until wAscW(dataBlock(cbp)) < 128 Or cbp >= dataBlock.Length - 1
@@ -355,8 +355,8 @@ wh221:
         ' Line breaks are converted only when at least nine LFs were sampled and fewer than
         ' half had a CR. Smaller blocks are never changed.
         If jx < ji / 2 And ji > 9 Then
+            ReplaceIfFound(theBlock, w1310, w10)
             ReplaceIfFound(theBlock, w10, w1310)
-            ReplaceIfFound(theBlock, w10 & w10, w10)
         End If
     End Sub
 

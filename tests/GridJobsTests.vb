@@ -369,10 +369,17 @@ Public Class GridJobsTests
         Return CInt(CStr(fx.Grid.Rows(row).Cells(tuSourceIdx).Value).Substring(6, 5))
     End Function
 
-    ''' <summary>Page Up after Ctrl+End on a 20,000-entry TM shows the page before the last.</summary>
+    ''' <summary>Page Up after Ctrl+End on a 20,000-entry TM shows the page before the last; in an
+    ''' ANSI TM (no BOM) Ctrl+End reaches the last entry, each block being read from its own offset.</summary>
     <Fact>
     Public Sub PageUpAfterCtrlEndMovesBack()
         inTempDir(Sub(dir)
+                      openBigTm(dir, Encoding.GetEncoding(28591))
+                      Assert.Equal(20000, fx.Run(Function()
+                                                     clickCell(0, tuSourceIdx)
+                                                     gridKey(Keys.Control Or Keys.End, True, True)
+                                                     Return crateNumber(fnPtr(fileChannel, 0))
+                                                 End Function))
                       openBigTm(dir, Encoding.Unicode)
                       Dim firstRows As String() = fx.Run(Function()
                                                              clickCell(0, tuSourceIdx)
@@ -406,7 +413,8 @@ Public Class GridJobsTests
     End Sub
 
     ''' <summary>The program closed on the last page of a large TM (Ctrl+End) rewrites the TM's
-    ''' header from its own first line: the stamp, user and languages stay in their fields.</summary>
+    ''' header from its own first line: the stamp, user and languages stay in their fields. The
+    ''' rewrite stops before the first entry, also when that entry is dated 19xx.</summary>
     <Fact>
     Public Sub ClosingOnTheLastPageKeepsTheHeader()
         inTempDir(Sub(dir)
@@ -418,6 +426,12 @@ Public Class GridJobsTests
                       reopenAfterClosing(tm)
                       Dim header As String() = fileLines(tm)(0).Split(ChrW(9))
                       Assert.Equal({"%20240105~101500", "%AB", "%en-US", "%fr-FR"}, {header(0), header(1), header(3), header(5)})
+                      Dim oldUnit As String = tmLine("AB", "Old cat.", "Vieux chat.").Replace("20240105", "19991231")
+                      Dim old As String = Path.Combine(dir, "old.txt")
+                      File.WriteAllText(old, TmHeader & CrLf & oldUnit & CrLf & tmText("AB", pairs).Substring(TmHeader.Length + 2), Encoding.Unicode)
+                      openAsUser(old)
+                      reopenAfterClosing(old)
+                      Assert.Equal(oldUnit, fileLines(old)(1))
                   End Sub)
     End Sub
 
