@@ -65,6 +65,7 @@ Partial Module MachineTranslation
                 ' In this branch the offset is added to the BOM size directly as a byte position,
                 ' and the bytes written are whatever byteArray1 holds after the conversion call.
                 theLength = theOffset + flObject(fileChannel).bBomSize
+                If theOffset + byteArray1.Length > flObject(fileChannel).bFileLenChars Then flagLengthChanged = True
                 flObject(fileChannel).bWrite.BaseStream.Seek(theLength, IO.SeekOrigin.Begin)
                 flObject(fileChannel).bWrite.Write(byteArray1)
                 If updateOffsetToEnd Then theOffset += byteArray1.Length
@@ -76,7 +77,7 @@ Partial Module MachineTranslation
             flObject(fileChannel).bStatus = 0
         End Try
         ' This runs after the Try, so the stored length is refreshed even when the write failed.
-        ' The end was compared in characters before writing, so only writes that passed the old
+        ' The end was compared in the file's offset unit before writing, so only writes that passed the old
         ' end trigger this.
         If flagLengthChanged Then
             If fnPtr(fileChannel, 3) = 5 Then
@@ -269,9 +270,9 @@ Partial Module MachineTranslation
         listOfCurrencies = "$£¥€"
         listOfNumbers = "0123456789" & Space(50)
         i = 11
-        For j = &H660 To &H668
+        For j = &H660 To &H669
             writeToString(listOfNumbers, i, 2, Convert.ToChar(j).ToString & Convert.ToChar(j + 144).ToString)
-            i += 1
+            i += 2
         Next
         listOfNumbers = wReplace(listOfNumbers.Trim(allWhite), " ", "")
         listOfNumbersPlusPunctuation = listOfNumbers & "-.,:/ " & w160
@@ -292,7 +293,7 @@ Partial Module MachineTranslation
                 End If
             Next
 
-            listOfLetters = listOfLetters.TrimStart() & "-－"
+            listOfLetters = listOfLetters.TrimEnd() & "-－"
         End If
         listOfAlphaNumerics = listOfLetters & listOfNumbers
         listOfWhiteSpaces = " " & w09 & w160 & w1310 & Convert.ToChar(0).ToString() & w11 & w12 & Convert.ToChar(14).ToString()
@@ -356,7 +357,7 @@ Partial Module MachineTranslation
         i1 = paramList.IndexOf("^")
         Do While i1 > -1 And i1 < paramList.Length - 3
             i2 = CInt(paramList.Substring(i1 + 1, 3))
-            If i2 > 0 And i2 < 256 Then
+            If i2 >= 0 And i2 < 256 Then
                 flagHexChars = True
                 writeToString(paramList, i1 + 1, 4, Convert.ToChar(i2).ToString & w06.PadRight(4, CChar(w06)))
             End If
@@ -505,10 +506,10 @@ Partial Module MachineTranslation
         j = 0
         Do While True
             iBeg = theSeg.IndexOf(">", i - 1) + 1
-            ' The scan stops when no > remains or the one found is the first character. A > right
+            ' The scan stops when no > remains. A > right
             ' after - is kept so comment ends stay intact.
-            If iBeg < 2 Then Exit Do
-            If Not wMid(theSeg, iBeg - 1, 1) = "-" Then
+            If iBeg < 1 Then Exit Do
+            If iBeg = 1 OrElse Not wMid(theSeg, iBeg - 1, 1) = "-" Then
                 writeToString(theSeg, iBeg, 1, w05)
                 j = 1
             End If
@@ -561,7 +562,7 @@ Partial Module MachineTranslation
         strT = mtChannel.ToString.PadLeft(2, "0"c) & " " & strT
         ' The URL gets its " - " separator only when the message holds no "http".
         If theURL.Length > 0 AndAlso strT.IndexOf("http", 0, StringComparison.OrdinalIgnoreCase) + 1 = 0 Then theURL = " - " & theURL
-        theTime = startA.ToString.PadRight(6, "0"c) & theURL & " - " & strT & w1310
+        theTime = startA.ToString.PadLeft(6, "0"c) & theURL & " - " & strT & w1310
 
         ' applicationDir is joined without a separator, so it must end with one. Lines are cut to
         ' 1010 characters.

@@ -24,16 +24,16 @@ Public Class StringsTests
     End Sub
 
     ''' <summary>initLinguisticVariables fills its lists by overwriting a padded string in place: the
-    ''' number list takes two characters at each step and the next step overwrites the second one, as
-    ''' the VB Mid statement does. The lists only come out right when writeToString never changes
+    ''' number list takes two characters at each step, an Arabic-Indic digit and its extended form,
+    ''' as the VB Mid statement does. The lists only come out right when writeToString never changes
     ''' the length.</summary>
     <Fact>
     Public Sub InitLinguisticVariablesBuildsTheNumberAndNonLetterLists()
         listOfNumbers = ""
         listOfNonLetters = ""
         initLinguisticVariables()
-        Dim arabic As String = String.Concat(Enumerable.Range(&H660, 9).Select(Function(c) ChrW(c)))
-        Assert.Equal("0123456789" & arabic & ChrW(&H6F8), listOfNumbers)
+        Dim arabic As String = String.Concat(Enumerable.Range(&H660, 10).Select(Function(c) ChrW(c) & ChrW(c + 144)))
+        Assert.Equal("0123456789" & arabic, listOfNumbers)
         Assert.Equal(listOfNumbers & "-.,:/ " & ChrW(160), listOfNumbersPlusPunctuation)
         ' The 112 characters U+2000..U+206F close the non-letter list.
         Assert.EndsWith(String.Concat(Enumerable.Range(&H2000, 112).Select(Function(c) ChrW(c))), listOfNonLetters)
