@@ -364,7 +364,7 @@ Partial Public Module MachineTranslation
         Dim k As Integer, c As Integer, q As Integer, thisStyle As String
 
         thisStyle = grabTagIfHasAttribute(thisContent, "<w:pStyle", " w:val=""", True, 1)
-        thisStyle = thisStyle + grabTagIfHasAttribute(thisContent, "<w:rStyle", " w:val=""", True, 1)
+        If thisStyle.Length = 0 Then thisStyle = grabTagIfHasAttribute(thisContent, "<w:rStyle", " w:val=""", True, 1)
 
 
         If thisStyle.Length > 0 Then
@@ -372,7 +372,7 @@ Partial Public Module MachineTranslation
             p = ""
             ' Compressed entries begin with "<" and the style id, and their html= value is the
             ' style's CSS.
-            k = catDocumentStyles.IndexOf("<" & thisStyle) + 1
+            k = catDocumentStyles.IndexOf("<" & thisStyle & " ") + 1
             If k > 0 Then
                 k = catDocumentStyles.IndexOf(" html=", k - 1) + 1
                 If k > 0 Then
@@ -440,6 +440,9 @@ Partial Public Module MachineTranslation
                     If zg(0).Trim.Length > 2 And zg(1).Trim.Length > 2 Then
 
                         k = allProperties.IndexOf(zg(0).Trim, 0, StringComparison.OrdinalIgnoreCase)
+                        Do While k > 0 AndAlso (Char.IsLetterOrDigit(allProperties(k - 1)) OrElse allProperties(k - 1) = "-"c)
+                            k = allProperties.IndexOf(zg(0).Trim, k + 1, StringComparison.OrdinalIgnoreCase)
+                        Loop
                         If k > -1 Then
 
                             c = allProperties.IndexOf(";", k)
@@ -665,7 +668,7 @@ Partial Public Module MachineTranslation
             ' end with "</w:r>" when it does not already.
             If j > 4 Or j = 0 Then thisPar = "<w:r><w:t>" & thisPar
             j = thisPar.LastIndexOf("</w:r>") + 1
-            If j = 0 Or j < thisPar.Length - 4 Then thisPar = thisPar & "</w:t></w:r>"
+            If j = 0 Or j < thisPar.Length - 5 Then thisPar = thisPar & "</w:t></w:r>"
 
             Dim isLastInRun As Boolean
 
@@ -763,8 +766,9 @@ Partial Public Module MachineTranslation
             ' Only tags starting "<w:" or "</w:" are cut out. The HTML stays.
             If "<w:".IndexOf(thisPreview.Substring(j - 1, 3)) > -1 Or "</w:".IndexOf(Mid(thisPreview, j, 4)) > -1 Then
                 thisPreview = thisPreview.Substring(0, j - 1) & thisPreview.Substring(i)
+            Else
+                j = i
             End If
-            j = i
         Loop
         If thisPreview.IndexOf("  ") > -1 Then StripMultipleSpaces(thisPreview)
 
