@@ -39,7 +39,7 @@ Partial Module MachineTranslation
                 End If
             End If
         Next
-        For i = endOfHTMLtags To 20
+        For i = endOfHTMLtags + 1 To 20
             ' The complex part of the table ends at the first empty or 2-character marker, and
             ' entries past 20 are never read.
             If prevFormats(i, 0) Is Nothing OrElse prevFormats(i, 0).Length <= 2 Then Exit For
@@ -48,10 +48,13 @@ Partial Module MachineTranslation
             ' its tag. The slice passed on runs from the marker through that '>'.
             If j > 0 Then k = thisRun.IndexOf(">", j - 1) + 1
             If j > 0 And k > j Then
-                ' A self-closing marker has no value to parse, so its fixed CSS in column 2 is
-                ' appended and j = 0 skips the parse.
+                ' A self-closing marker has no value to parse, so its tags are added to the
+                ' paragraph's tags once and j = 0 skips the parse.
                 If prevFormats(i, 0).IndexOf("/>") > -1 Then
-                    paragraphStyle &= prevFormats(i, 2)
+                    If paraOpeningTags.IndexOf(prevFormats(i, 1)) + 1 = 0 Then
+                        paraOpeningTags &= prevFormats(i, 1)
+                        paraClosingTags &= prevFormats(i, 2)
+                    End If
                     j = 0
                 End If
                 If j > 0 Then processComplexTagsInRun(wMid(thisRun, j, k - j + 1), i, paragraphStyle)
@@ -94,7 +97,7 @@ Partial Module MachineTranslation
                     txtP = grabTagIfHasAttribute(thisRun, "<w:pStyle", " w:val=""", True, 1)
                 End If
                 If txtP.Length > 0 Then
-                    i = catDocumentStyles.IndexOf("<" & txtP) + 1
+                    i = catDocumentStyles.IndexOf("<" & txtP & " ") + 1
                     If i > 0 Then
                         ' The first " html=" after the style's own entry is taken to belong to
                         ' that style.
@@ -133,7 +136,7 @@ Partial Module MachineTranslation
                     End If
                     ' Complex run properties go into addCSS, not paragraphStyle, so a run never
                     ' changes the paragraph's style.
-                    If safeLenSubstr(thisRun.Length, j - 1, k - j + 1) Then processComplexTagsInRun(thisRun.Substring(j - 1, safeLength), i, addCSS)
+                    If j > 0 AndAlso safeLenSubstr(thisRun.Length, j - 1, k - j + 1) Then processComplexTagsInRun(thisRun.Substring(j - 1, safeLength), i, addCSS)
                 End If
             Next 'i
 
@@ -196,7 +199,7 @@ Partial Module MachineTranslation
                 If i > -1 Then
                     iSemiColon = docCSS.IndexOf(";", i)
                 Else
-                    iSemiColon = 0
+                    iSemiColon = -1
                 End If
                 ' The copied declaration includes its ';'. A font-size with no ';' after it falls
                 ' back to 19.
@@ -525,7 +528,7 @@ Partial Module MachineTranslation
             For mtChannel = 13 To 19
                 mtProperties(mtChannel).mtDef = ""
             Next
-            For mtChannel = 0 To 18
+            For mtChannel = 0 To 19
                 mtProperties(mtChannel).mtName = ""
                 mtProperties(mtChannel).mtUrl = ""
                 mtProperties(mtChannel).mtTimeOut = ""
