@@ -58,6 +58,10 @@ Partial Public Module MachineTranslation
         If iPtrB > 0 Then
             sFolder = wMid(theDocName, 1, iPtrB - 1) & "_" & flObject(fileChannel).b2TrgLng & wMid(theDocName, iPtrB)
             copyFileOnDisk(theDocName, sFolder)
+            If fileExists(sFolder, False) = False Then
+                WfMessageBox("There was an error creating the translated file!~~" & sFolder, 0, "+Tools")
+                Exit Sub
+            End If
             theDocName = sFolder
         Else
             WfMessageBox("There was an error creating the translated file name!", 0, "+Tools")
@@ -104,6 +108,8 @@ Partial Public Module MachineTranslation
                 zip.Dispose()
             End Using
         Catch ex As Exception
+            If fileChannel = 9 Then closeBinaryFile() : fileChannel = iPtrB
+            processFailedOrCancelled = True
             WfMessageBox("There was an error accessing " & theDocName, 0, "+Tools")
         End Try
         If busFormShown = True Then busFormClose()
@@ -301,6 +307,7 @@ Partial Public Module MachineTranslation
                 fileContent = ""
             End If
         Catch ex As Exception
+            fileContent = ""
             debugSub(ex)
         End Try
     End Sub
@@ -345,7 +352,7 @@ Partial Public Module MachineTranslation
             Exit Function
         End If
         If InStr(theFont, " ") > 2 Then
-            cnstFamilyOpenType = "~" & wMid(theFont, 1, 1).ToUpper & wMid(theFont, 2, InStr(theFont, " ")).ToLower & "~"
+            cnstFamilyOpenType = "~" & wMid(theFont, 1, 1).ToUpper & wMid(theFont, 2, InStr(theFont, " ") - 2).ToLower & "~"
         Else
             cnstFamilyOpenType = "~" & wMid(theFont, 1, 1).ToUpper & wMid(theFont, 2).ToLower & "~"
         End If
@@ -472,7 +479,8 @@ Retry:
                     reader.Dispose()
                 End Using
             Catch ex As Exception
-                debugReport("closeBinaryFile", "")
+                debugReport("readFileIntoString could not read", theFileName)
+                theString = ""
             End Try
             If theString.Length >= 3 Then
                 iPtr = theString.IndexOf(w10, 3) + 1
