@@ -93,7 +93,7 @@ Public Class QAform
             .Height = n + (Me.Height - Me.ClientSize.Height) + 2
             .ScrollBars = ScrollBars.Vertical
             Me.BackColor = idleTabBackColor
-            If Me.Text.IndexOf("report") > 0 Then
+            If Me.Text.IndexOf("report") > -1 Then
                 Me.Height = .Height + (Me.Height - Me.ClientSize.Height) + 2
             End If
         End With
@@ -156,6 +156,7 @@ Public Class QAform
             End If
             Me.BringToFront()
         End If
+        blockEvents = False
         recordPos()
         blockEvents = previousBlockEvents
     End Sub
