@@ -109,7 +109,7 @@ Public Class QAform
             .Height = h + (Me.Height - Me.ClientSize.Height) + 2
             .ScrollBars = ScrollBars.Vertical
             Me.BackColor = idleTabBackColor
-            If Me.Text.IndexOf("report") > 0 Then 'qachecks
+            If Me.Text.IndexOf("report") > -1 Then 'qachecks
                 Me.Height = .Height + (Me.Height - Me.ClientSize.Height) + 2
             End If
         End With
@@ -182,6 +182,7 @@ Public Class QAform
             Me.BringToFront()
         End If
 
+        blockEvents = False
         recordPos()
         blockEvents = oldBlockEvents
     End Sub
