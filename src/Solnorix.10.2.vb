@@ -187,7 +187,7 @@ Partial Public Class Solnorix
 
         If fnPtr(fileChannel, 3) = 1 Or fnPtr(fileChannel, 3) = 2 Then
             For g = 0 To 6
-                nCol(fileChannel, 0) = ""
+                nCol(fileChannel, g) = ""
             Next
         End If
 
@@ -212,7 +212,7 @@ Partial Public Class Solnorix
                     nCol(fileChannel, 2 + g) = ""
                 End If
             Next
-            For g = 5 To 20
+            For g = 6 To 20
                 nCol(fileChannel, g) = "z*!"
             Next
             fileBlockSize = 180000
@@ -246,7 +246,7 @@ Partial Public Class Solnorix
 
         ' XLF
         If fnPtr(fileChannel, 3) = 5 Then
-            nCol(fileChannel, 1) = "z*!"
+            nCol(fileChannel, 0) = "z*!"
             nCol(fileChannel, 1) = "<source"
             nCol(fileChannel, 2) = "<target"
             nCol(fileChannel, 21) = ""
@@ -295,6 +295,7 @@ Partial Public Class Solnorix
                 DGV.Columns(0).SortMode = DataGridViewColumnSortMode.NotSortable
                 DGV.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.None
             Else
+                blockEvents = False
                 Exit Sub
             End If
         End If
@@ -405,7 +406,7 @@ Partial Public Class Solnorix
                 Next
             End If
 
-            If gridSourceIdx = 0 And tuTargetIdx = 0 Then
+            If gridSourceIdx = 0 And gridTargetIdx = 0 Then
                 gridSourceIdx = 0
                 gridTargetIdx = 1
             End If
