@@ -31,7 +31,7 @@ Partial Public Class Solnorix
                 writeToString(s, col, 1, Convert.ToChar(12539).ToString) : col += 1 'japanese middle dot @ EOS
                 For i = -1 To -255 Step -1
 
-                    sVar = Convert.ToChar(i).ToString
+                    sVar = ChrW(i).ToString
                     If sVar.ToLower = sVar.ToUpper Then
                         writeToString(s, col, 1, sVar)
                         col += 1
@@ -688,7 +688,7 @@ Partial Public Class Solnorix
                     CheckBox1.Checked = catShowTMcompanion
                     CheckBox1.BackColor = selectedTabBackColor
 
-                    CheckBox1.Left = CheckBox2.Left - reZoom(5) - CheckBox2.Width
+                    CheckBox1.Left = CheckBox2.Left - reZoom(5) - CheckBox1.Width
 
                     setCtrl(CheckBox3, t, f, -30, -27, "  ", "WYSIWYG segment in a floating window. (Tap " & ctrlKey & " for in-segment WYSIWYG display)", -1)
                     ' On osType > 0 a themed image is used; otherwise an eye glyph is shown as
