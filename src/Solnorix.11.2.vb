@@ -30,14 +30,14 @@ Partial Public Class Solnorix
             endEntryTag = savEntryTag
             '   the first entry of the dataBlock may be an incomplete partial entry ending on a </body> tag.
             '   Find and remove the partial...
-            oldPtr = dataBlock.LastIndexOf("</body>", 0, StringComparison.OrdinalIgnoreCase) + 1
+            oldPtr = dataBlock.LastIndexOf("</body>", StringComparison.OrdinalIgnoreCase) + 1
             If oldPtr > 2 Then dataBlock = wMid(dataBlock, 1, oldPtr - 1)
             thisEntry = dataBlock & newEntry & addFooter()
             ReplaceIfFound(thisEntry, fileEOL(fileChannel) & fileEOL(fileChannel), fileEOL(fileChannel), 0)
             writeBinaryText(newPtr, thisEntry, False)
         Else
             '           flush out this new entry file.
-            ReplaceIfFound(thisEntry, fileEOL(fileChannel) & fileEOL(fileChannel), fileEOL(fileChannel), 0)
+            ReplaceIfFound(newEntry, fileEOL(fileChannel) & fileEOL(fileChannel), fileEOL(fileChannel), 0)
             ' Files over 20,000,000 characters, or a pointer under 10, skip the read-and-shift and
             ' append at the end. thePtr is handed back as the append position.
             If flObject(fileChannel).bFileLenChars > 20000000 Or thePtr < 10 Then
@@ -215,7 +215,7 @@ Partial Public Class Solnorix
                             ' previous value, not cleared.
                             Dim sav As Boolean = blockEvents
                             blockEvents = True
-                            DGV.Rows(fnPtr(fileChannel, 0)).Cells(fnPtr(fileChannel, 1)).Selected = True
+                            DGV.CurrentCell = DGV.Rows(fnPtr(fileChannel, 0)).Cells(fnPtr(fileChannel, 1))
                             blockEvents = sav
                         End If
                     End If
@@ -265,7 +265,7 @@ Partial Public Class Solnorix
         newGridHeight = gridHeight + heightOfRowsToScroll
         ' Top rows are dropped until the new row fits under gridMaxHeight - 2. At least one row is
         ' kept, and the loop stops after 50 removals.
-        Do While newGridHeight >= gridMaxHeight - 2 And dgvRowCount > 1 And gridScrolling < 50
+        Do While newGridHeight >= gridMaxHeight - 2 And DGV.Rows.Count > 1 And gridScrolling < 50
             removeOneRowFromDGV(0)
             newGridHeight = gridHeight + heightOfRowsToScroll
             gridScrolling += 1
@@ -472,7 +472,7 @@ Partial Public Class Solnorix
         End If
         suspendDisplay = True
         For thePtr = 0 To DGV.Rows.Count - 1
-            If DGV.Rows(thePtr).Tag.ToString = thisEntry Or linePtr(thePtr, 0) = entryPtr Then
+            If Convert.ToString(DGV.Rows(thePtr).Tag) = thisEntry Or linePtr(thePtr, 0) = entryPtr Then
                 fnPtr(fileChannel, 0) = thePtr
                 selectCell(False)
                 If statusPrefix.IndexOf("Beginning ") > -1 And singleBlock.Length > 10 Then
@@ -600,7 +600,7 @@ Partial Public Class Solnorix
             If tuFields(tuTargetIdx).IndexOf(w160) > -1 Then
                 tuFields(tuTargetIdx) = wReplace(tuFields(tuTargetIdx), w160, "⚬", 0, 0, 0)
             End If
-            If tuFields(tuSourceIdx).IndexOf("&") > -1 Then
+            If tuFields(tuSourceIdx).IndexOf("&") > -1 Or tuFields(tuTargetIdx).IndexOf("&") > -1 Then
                 ListReplace(tuFields(tuSourceIdx), "&nbsp;: ,&lt;:<,&gt;:>,&amp;:&", 0)
                 ListReplace(tuFields(tuTargetIdx), "&nbsp;: ,&lt;:<,&gt;:>,&amp;:&", 0)
             End If
@@ -634,9 +634,10 @@ Partial Public Class Solnorix
         Dim dataLen As Long = flObject(fileChannel).bBlockPointer + dataBlock.Length + utf8Delta
         utf8Delta = 0
         Dim tempString As String = dataBlock
+        Dim savBlockPtr As Long = flObject(fileChannel).bBlockPointer
         If fileName(fileChannel, 0).IndexOf("://") > -1 Then DGV.Refresh()
         readBinaryText(dataLen, True)
-        flObject(fileChannel).bBlockPointer = dataPtr
+        flObject(fileChannel).bBlockPointer = savBlockPtr
         dataBlock = tempString & dataBlock
     End Sub
 
