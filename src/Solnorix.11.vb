@@ -245,7 +245,7 @@ Partial Public Class Solnorix
 
         If fnPtr(fileChannel, 3) = 1 Or fnPtr(fileChannel, 3) = 2 Then
             For fld = 0 To 6
-                nCol(fileChannel, 0) = ""
+                nCol(fileChannel, fld) = ""
             Next fld
         End If
 
@@ -270,7 +270,7 @@ Partial Public Class Solnorix
                 End If
             Next kk
 
-            For fld = 5 To 20
+            For fld = 6 To 20
                 nCol(fileChannel, fld) = "z*!"
             Next fld
 
@@ -302,7 +302,7 @@ Partial Public Class Solnorix
         End If
 
         If fnPtr(fileChannel, 3) = 5 Then
-            nCol(fileChannel, 1) = "z*!"
+            nCol(fileChannel, 0) = "z*!"
             nCol(fileChannel, 1) = "<source"
             nCol(fileChannel, 2) = "<target"
             nCol(fileChannel, 21) = ""
@@ -346,7 +346,10 @@ readXtras:
         ' Grid events are suppressed while the columns are being changed.
         blockEvents = True
         If dgvRowCount < 2 Then
-            If ResultsGrid.Columns.Count <= 0 Then Exit Sub
+            If ResultsGrid.Columns.Count <= 0 Then
+                blockEvents = False
+                Exit Sub
+            End If
             ResultsGrid.Columns(0).AutoSizeMode = Windows.Forms.DataGridViewAutoSizeColumnMode.None
             ResultsGrid.Columns(0).SortMode = Windows.Forms.DataGridViewColumnSortMode.NotSortable
             ResultsGrid.AutoSizeColumnsMode = Windows.Forms.DataGridViewAutoSizeColumnsMode.None
@@ -439,7 +442,7 @@ readXtras:
                     If zg(ctrlIdx).IndexOf("target") > -1 Then gridTargetIdx = ctrlIdx
                 Next ctrlIdx
             End If
-            If gridSourceIdx = 0 And tuTargetIdx = 0 Then
+            If gridSourceIdx = 0 And gridTargetIdx = 0 Then
                 gridSourceIdx = 0
                 gridTargetIdx = 1
             End If
