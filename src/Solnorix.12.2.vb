@@ -39,7 +39,7 @@ Partial Public Class Solnorix
             For iln = 1 To zh.Length - 1
                 itemLen = zh(iln).Length
                 If itemLen > 4 Then strBuildFilter.Append(wMid(zh(iln), itemLen - 2, 3))
-                If i > &H3F2 Then strBuildFilter.Append(w1310)
+                If i > &H3F2 Then strBuildFilter.Append(w1310) : i = 0
                 i += 3
             Next
             strBuildFilter.Append(w1310)
@@ -85,7 +85,7 @@ Partial Public Class Solnorix
                 If findFilter(fileChannel, 2).Length < 1 And typeOfFilter(fileChannel) = 7 Then findFilter(fileChannel, 2) = "Suspicious TUs"
                 filterTxt = "  FileCharacters=" & flObject(fileChannel).bFileLenChars & "; Filter=" & findFilter(fileChannel, 2)
                 ' The suspicious-TU label goes into the header line only and is then cleared.
-                If findFilter(fileChannel, 2).IndexOf("Suspicious TU filter") > -1 Then findFilter(fileChannel, 2) = ""
+                If findFilter(fileChannel, 2).IndexOf("Suspicious TUs") > -1 Then findFilter(fileChannel, 2) = ""
                 filterTxt += "    (" & String.Format("{0:#,##0}", linesInsingleBlock) & " lines);" & w09 & "%S=00" & w1310
                 If singleBlock.Length > 10 Then singleBlock = filterTxt & singleBlock
                 strBuild1 = New System.Text.StringBuilder("")
@@ -396,6 +396,8 @@ Bck:    idx = posStartTag(dataBlock, iPos + 10)
         Dim i As Integer
         If windowIsMaximized Then Exit Sub
         i = Screen.AllScreens.Count ' sanity check main form size vs current screen size
+        screenMaxWidth = 0
+        screenMaxHeight = 0
         For i = 0 To Screen.AllScreens.Count - 1
             screenMaxWidth += Screen.AllScreens(i).WorkingArea.Width
             screenMaxHeight += Screen.AllScreens(i).WorkingArea.Height
