@@ -136,6 +136,8 @@ Partial Public Class Solnorix
         Dim idx As Integer
 
         If windowIsMaximized = False Then
+            screenMaxWidth = 0
+            screenMaxHeight = 0
             For idx = 0 To Screen.AllScreens.Count - 1
                 screenMaxWidth = screenMaxWidth + Screen.AllScreens(idx).WorkingArea.Width
                 screenMaxHeight = screenMaxHeight + Screen.AllScreens(idx).WorkingArea.Height
@@ -382,7 +384,7 @@ Partial Public Class Solnorix
         mfi += w1310 + "SuspiciousLengthRatio,Value="
         theFile = ""
         addBooleanToString(theFile, suspiciousLengthRatio)
-        theFile = theFile + suspiciousLengthRatioValue.ToString + suspiciousLengthRatio.ToString
+        theFile = theFile + suspiciousLengthRatioValue.ToString
         mfi += theFile
 
         mfi += w1310 + "SuspiciousStopWords,Ratio="
