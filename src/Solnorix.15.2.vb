@@ -236,8 +236,8 @@ Partial Public Class Solnorix
                 Call searchReplaceIcon_Click(DGV, EventArgs.Empty)
             End If
             ' Ctrl+Up, Ctrl+Down, Ctrl+P and Ctrl+R are passed on unchanged to the search box
-            ' handler.
-            If " 38 40 80 82 ".IndexOf(" " & t & " ") > -1 And e.Control And Not e.Alt Then
+            ' handler, except Ctrl+R while a filter is applied outside mode 5.
+            If " 38 40 80 82 ".IndexOf(" " & t & " ") > -1 And e.Control And Not e.Alt And Not (t = Keys.R And FilterIsApplied(fileChannel) = 1 And Not fnPtr(fileChannel, 3) = 5) Then
                 e.SuppressKeyPress = True
                 searchBox_KeyUp(DGV, e)
                 GoTo exitKeyDown
@@ -636,7 +636,7 @@ exitKeyDown:
     Public Sub preFillTarget(targetToFill As String, theMtChannel As Integer)
         ' Runs at most once per segment, and only when prefill is on and no manual MT query is
         ' pending.
-        If autoMode = 0 Or catWasPrefilled Or Not catPrefill Or manualMTquery Then Exit Sub
+        If autoMode <> 0 Or catWasPrefilled Or Not catPrefill Or manualMTquery Then Exit Sub
         Dim fuzzy As Integer = wIntVal(wMid(tmTUs(0), 4, 3))
         ' A memory match at or above the threshold is used first. Machine translation is tried
         ' only below it, and never for channel 50.
@@ -681,7 +681,7 @@ exitKeyDown:
             zh(6) = getTargetFromMtedTU(theSeg)
         End If
 
-        If zh.Length < 6 Then Exit Function
+        If zh.Length < 7 Then Exit Function
         If zh(6) Is Nothing Then zh(6) = ""
         ' Targets shorter than two characters give an empty result.
         If zh(6).Length < 2 Then Exit Function
@@ -699,7 +699,7 @@ exitKeyDown:
         ' wins; when " id=" is missing, " id =" is used.
         If rr > 0 And rr < r Or r = 0 Then r = rr
         If r > 0 Then
-            getCATidx = wMid(theEntry, r + 4, -1)
+            getCATidx = wMid(theEntry, r + 4, -1).TrimStart("="c)
             If getCATidx.IndexOf(">") > -1 Then truncateStr(getCATidx, ">", 0, 0)
             truncateStr(getCATidx, " ", 0, 0)
             ListReplace(getCATidx, w34 & ":,':, :,<:,>:,", 0)
