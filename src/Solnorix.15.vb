@@ -198,7 +198,7 @@ Partial Public Class Solnorix
                 param = "File#" & fileNo
                 paramValue = findIniParam(theText, param & "ColumnWidths=", "")
                 If paramValue.Length > 0 Then
-                    zh = w09x12.Split(cTab)
+                    zh = paramValue.Split(","c)
                     For iNo = 0 To (zh.Length - 1)
                         If iNo > 21 Or iNo > (zh.Length - 1) Then
                             Exit For
