@@ -240,7 +240,7 @@ Partial Public Class Solnorix
                 thecapsule &= "~~At any time, take the cursor back to the beginning of the segment to show the suggestion list again."
                 thecapsule &= "~~MT suggestions begin with two letters: GT for Google Translate, MS for Microsoft Translator, etc."
                 thecapsule &= "~~TM suggestions begin with their match score, from 50 to 100."
-                showHelp(31, "TM or MT suggestions are available", thecapsule, 0, "")
+                showHelp(29, "TM or MT suggestions are available", thecapsule, 0, "")
             End If
             userInformed = True
         End If
@@ -378,7 +378,7 @@ Partial Public Class Solnorix
         Loop
         ' Pairs are "from:to", separated by commas, and applied in order. Every break form becomes
         ' <p> and then {pAr}, and doubled breaks and breaks next to the source tags collapse.
-        ListReplace(docSourceRawNoTags, "<!--:,-->:,<br>:<p>,<br/>:<p>,</p>:<p>,<p><p>:<p>,<p>:{pAr},{pAr}{pAr}:{pAr},{pAr}</source>:</source>,<source>{pAr}:</source>", 1)
+        ListReplace(docSourceRawNoTags, "<!--:,-->:,<br>:<p>,<br/>:<p>,</p>:<p>,<p><p>:<p>,<p>:{pAr},{pAr}{pAr}:{pAr},{pAr}</source>:</source>,<source>{pAr}:<source>", 1)
         ' Each source ends with exactly one break before {pAr} is turned into the user's segment
         ' break.
         docSourceRawNoTags = wReplace(docSourceRawNoTags, "</source>", "{pAr}</source>", 0, 0, 0)
