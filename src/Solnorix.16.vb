@@ -503,7 +503,7 @@ TrimDone:
 		If fileName(fileChannel, 0).IndexOf("://") > - 1 Then deleteWFSEntry(thisEntry)
 		j = thisEntry.Length + diffUTF16toUTF8(thisEntry)
 		If FilterIsApplied(fileChannel) > FilterTypes.None Then
-			ReplaceIfFound(dataBlock, c1, thisEntry, 0)
+			ReplaceIfFound(dataBlock, thisEntry, "", 0)
 			singleBlock = dataBlock
 			writeStringIntoFile(makeFltFileName(fileName(fileChannel, 0)), dataBlock)
 		End If
