@@ -101,7 +101,7 @@ Partial Public Class Solnorix
             FilterIsApplied(fileChannel) = 1
             If filterDescr.IndexOf("redundan", 0, StringComparison.OrdinalIgnoreCase) > -1 Then
                 Me.Refresh()
-                If singleBlock.IndexOf(w03 & w04, 99) > -1 And userEducation(6) = 0 Then
+                If singleBlock.Length >= 99 AndAlso singleBlock.IndexOf(w03 & w04, 99) > -1 And userEducation(6) = 0 Then
                     Dim helpText As String = "Redundant TUs are now grouped, and ""selected"" (they have a blue background).~~"
                     helpText &= "In every group, the first TU, which passes the conditions you set, is not selected, to preserve it.~~"
                     helpText &= "You can select or unselect TUs with the spacebar (caution: " & ctrlKey & "+A selects all, " & ctrlKey & "+B unselects all).~~"
@@ -208,7 +208,11 @@ Partial Public Class Solnorix
         ' A repeated search starts one column left of the current cell. A new search scans the
         ' page from its last row.
         If againText.Length > 0 Then
-            If revFoundInPage(fnPtr(fileChannel, 0), fnPtr(fileChannel, 1) - 1) Then Exit Sub
+            If fnPtr(fileChannel, 1) > 0 Then
+                If revFoundInPage(fnPtr(fileChannel, 0), fnPtr(fileChannel, 1) - 1) Then Exit Sub
+            ElseIf fnPtr(fileChannel, 0) > 0 Then
+                If revFoundInPage(fnPtr(fileChannel, 0) - 1) Then Exit Sub
+            End If
         Else
             If revFoundInPage() Then Exit Sub
         End If
@@ -656,7 +660,7 @@ Partial Public Class Solnorix
                         ' A hit on an invalid line jumps to the occurrence at least 5
                         ' characters earlier.
                         iOffset = theText.LastIndexOf(findText(fileChannel), iOffset - 5, findCase(fileChannel)) + 1
-                        iOffset = -iOffset
+                        If iOffset > 0 Then iOffset = -(iOffset + findText(fileChannel).Length)
                     Else
                         iOffset = 0
                     End If
@@ -707,7 +711,7 @@ Partial Public Class Solnorix
             End If
             If iOffset > 0 And fnPtr(fileChannel, 5) > 0 Then
                 If Not lineAtPointerIsValid(theText, iOffset) Then
-                    iOffset = theText.IndexOf(findText(fileChannel), iOffset + 1, StringComparison.OrdinalIgnoreCase) - 1
+                    iOffset = -iOffset
                 End If
             End If
             If iOffset > 0 Then
