@@ -775,7 +775,7 @@ doneKeydown:
             zh(6) = catTool.getTargetFromMtedTU(theSeg)
         End If
 
-        If zh.Length < 6 Then
+        If zh.Length < 7 Then
             x = ""
         Else
 
@@ -793,7 +793,7 @@ doneKeydown:
                 If p > 6 Then
                     x = catTool.convertWFCtagsToXLIFF(wMid(theSeg, 7, p - 6))
                 Else
-                    x = zg(6)
+                    x = zh(6)
                 End If
             End If
         End If
@@ -813,7 +813,7 @@ doneKeydown:
 
         If (ii > 0 AndAlso ii < i) OrElse i = 0 Then i = ii
         If i > 0 Then
-            t = wMid(theEntry, i + 4, -1)
+            t = wMid(theEntry, If(i = ii, i + 5, i + 4), -1)
             If t.IndexOf(">") > -1 Then MachineTranslation.truncateStr(t, ">", 0, 0)
             MachineTranslation.truncateStr(t, " ", 0, 0)
             MachineTranslation.ListReplace(t, w34 & ":,':, :,<:,>:,", 0)
