@@ -596,8 +596,8 @@ Partial Public Class Solnorix
             ' theExt is 1 plus the position of the extension in this list, so 0 means the
             ' extension is not in the list. ptrStartExt is LastIndexOf plus one, so for
             ' "report.xlf" it is 7, which is the dot's 1-based position.
-            theExt = ",.txlf,.xlf,.xliff,.sdlxliff,.ptxlf,.tmp,".IndexOf(wMid(theFileName, ptrStartExt, -1), 0, StringComparison.OrdinalIgnoreCase) + 1
-            If ",.docx,.txt,.tmx,.tbx,.tmp,".IndexOf(wMid(theFileName, ptrStartExt, -1), 0, StringComparison.OrdinalIgnoreCase) = -1 And theExt = 0 Then
+            theExt = ",.txlf,.xlf,.xliff,.sdlxliff,.ptxlf,.tmp,".IndexOf("," & wMid(theFileName, ptrStartExt, -1) & ",", 0, StringComparison.OrdinalIgnoreCase) + 1
+            If ",.docx,.txt,.tmx,.tbx,.tmp,".IndexOf("," & wMid(theFileName, ptrStartExt, -1) & ",", 0, StringComparison.OrdinalIgnoreCase) = -1 And theExt = 0 Then
                 WfMessageBox("Supported file types are:" & "~~DOCX, TXT, TMX, TBX, TXLF, XLF, XLIFF, PTXLF, TMP.",
                     0, "Unsupported file type!")
 
@@ -925,9 +925,6 @@ Partial Public Class Solnorix
             Exit Sub
         End If
         ' The new document takes the next free channel. Nothing runs once nbrTabs is above 5.
-        fileChannel = nbrTabs
-        nbrTabs += 1
-
         Dim gText As String = dataBlock.Trim()
         ' Pasted text of 100 characters or fewer is refused, and busformReturn 2 signals the
         ' refusal to the caller.
@@ -935,6 +932,8 @@ Partial Public Class Solnorix
             WfMessageBox("The text must have more than 100 characters", 0, "+Tools")
             busformReturn = 2
         Else
+            fileChannel = nbrTabs
+            nbrTabs += 1
             catTool.singleParagraphs(gText, False, False)
 
             ' Escaping happens before the paragraph markup is added, so the tags inserted next are
