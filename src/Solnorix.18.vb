@@ -315,7 +315,7 @@ Partial Public Class Solnorix
                 helpMsg = helpMsg & "~~At any time, take the cursor back to the beginning of the segment to show the suggestion list again."
                 helpMsg = helpMsg & "~~MT suggestions begin with two letters: GT for Google Translate, MS for Microsoft Translator, etc."
                 helpMsg = helpMsg & "~~TM suggestions begin with their match score, from 50 to 100."
-                showHelp(31, "TM or MT suggestions are available", helpMsg, 0, "")
+                showHelp(29, "TM or MT suggestions are available", helpMsg, 0, "")
             End If
             userInformed = True
         End If
@@ -465,7 +465,7 @@ Partial Public Class Solnorix
 
 
             'hard split
-            ListReplace(docSourceRawNoTags, "<!--:,-->:,<br>:<p>,<br/>:<p>,</p>:<p>,<p><p>:<p>,<p>:{pAr},{pAr}{pAr}:{pAr},{pAr}</source>:</source>,<source>{pAr}:</source>", 1)
+            ListReplace(docSourceRawNoTags, "<!--:,-->:,<br>:<p>,<br/>:<p>,</p>:<p>,<p><p>:<p>,<p>:{pAr},{pAr}{pAr}:{pAr},{pAr}</source>:</source>,<source>{pAr}:<source>", 1)
 
 
             ' Every source end gets a break mark. Doubles are merged before the marks become
