@@ -101,7 +101,7 @@ Partial Public Class Solnorix
                         Case ctrlKey + "+F3" : s = "Updates all the document's translated segments in the current TM. Only if the current document was processed outside of +Tools."
                         Case ctrlKey + "+S" : s = "Saves the translated document. If you preview it, close it after preview to free the DOCX file for further use."
                         Case "F9" : s = "Starts auto 'translation' at the current segment, using TM matches. Stops at the first TM match under the threshold (" + CStr(1) + ")."
-                        Case ctrlKey + altKey + "+Q" : s = "Checks the entire document and produces a detailed QA report. QA options are set up under Settings > QA."
+                        Case ctrlKey + "+Q" : s = "Checks the entire document and produces a detailed QA report. QA options are set up under Settings > QA."
                         Case ctrlKey + "+" + altKey + "+Q" : s = "Runs a QA check on the entire file, using options set under ""Settings > QA"". Produces a detailed report."
                         Case Else : s = ""
                     End Select
@@ -116,7 +116,7 @@ Partial Public Class Solnorix
                         Case ctrlKey + "+E" : s = "Directly opens the file in the Operating System's default text editor for TXT/TMX/TBX files."
                         Case ctrlKey + "+L" : s = "Applies a filter to the current file to select lines that pass certain criteria."
                         Case w160 : s = "Custom export to a text-based format for applications like MT or AI training, etc."
-                        Case ctrlKey + "+T" : s = "Exports to the required format."
+                        Case ctrlKey + "+" + altKey + "+T" : If fileName(fileChannel, 0).IndexOf("://") > -1 Then s = "" Else s = "Exports to the required format."
                         Case ctrlKey + "+U" : s = "Selects lines that are considered suspicious, or malformed."
                         Case ctrlKey + "+D" : s = "Appends (adds) another TM or glossary at the end of the current one."
                         Case "F2" : s = "Toggles between <two> columns (source and target), and <all> columns."
@@ -192,6 +192,7 @@ Partial Public Class Solnorix
         If fileName(fileChannel, 0).IndexOf("://") > -1 Then 'TMS or web
             cacheFindtext = findText(fileChannel)
             Dim s2 As String = FR_FindText(fileChannel)
+            findText(fileChannel) = s2
             If findText(fileChannel).Length > 0 Then wfsSearchReplace()
             findText(fileChannel) = cacheFindtext
             FR_FindText(fileChannel) = s2
@@ -275,7 +276,7 @@ Partial Public Class Solnorix
             .AutoSizeRowsMode = DataGridViewAutoSizeRowsMode.None
             HideModeless()
             'the hideModeless() call affects blockEvents. So:
-            If flObject(fileChannel).bStatus = 0 Then Return  'there does not seem to be a file opened.
+            If flObject(fileChannel).bStatus = 0 Then isGridKeyDown = saveThis : Return  'there does not seem to be a file opened.
             If fileName(fileChannel, 0).IndexOf("://") = -1 Then
                 mystring = "Header="
                 mystring += ";    Date created=" + fileDetails(2)
