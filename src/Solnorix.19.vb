@@ -141,7 +141,7 @@ Partial Public Class Solnorix
                 Me.Refresh()
                 ' The help is shown only when a w03 + w04 group marker occurs at or after index 99
                 ' of the filtered block, and only while userEducation(6) is 0.
-                If singleBlock.IndexOf(w03 + w04, 99) > -1 And userEducation(6) = 0 Then
+                If singleBlock.Length >= 99 AndAlso singleBlock.IndexOf(w03 + w04, 99) > -1 And userEducation(6) = 0 Then
                     thisFilterNote = "Redundant TUs are now grouped, and ""selected"" (they have a blue background).~~"
                     thisFilterNote &= "In every group, the first TU, which passes the conditions you set, is not selected, to preserve it.~~"
                     thisFilterNote = thisFilterNote & "You can select or unselect TUs with the spacebar (caution: " & ctrlKey & "+A selects all, " & ctrlKey & "+B unselects all).~~"
@@ -280,8 +280,14 @@ Partial Public Class Solnorix
             ' A repeated search resumes one column left of the current cell. A new search starts
             ' from the last cell of the page.
             If againText.Length > 0 Then
-                If revFoundInPage(fnPtr(fileChannel, 0), fnPtr(fileChannel, 1) - 1) Then
-                    Exit Sub
+                If fnPtr(fileChannel, 1) > 0 Then
+                    If revFoundInPage(fnPtr(fileChannel, 0), fnPtr(fileChannel, 1) - 1) Then
+                        Exit Sub
+                    End If
+                ElseIf fnPtr(fileChannel, 0) > 0 Then
+                    If revFoundInPage(fnPtr(fileChannel, 0) - 1) Then
+                        Exit Sub
+                    End If
                 End If
             Else
                 If revFoundInPage() Then
@@ -881,7 +887,7 @@ showResult:
                         If iOffset > 4 Then
                             ' "4" = allows catching "<" in HTML stuff
                             iOffset = theText.LastIndexOf(findText(fileChannel), iOffset - 5, findCase(fileChannel)) + 1
-                            iOffset = iOffset * -1
+                            If iOffset > 0 Then iOffset = -(iOffset + findText(fileChannel).Length)
                         Else
                             iOffset = 0
                         End If
