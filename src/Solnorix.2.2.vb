@@ -6,9 +6,11 @@ Partial Public Class Solnorix
     Public Sub New()
     End Sub
 
+    Private statusBoldFont As Font
+
     ''' <summary>
-    ''' isCellEditing flips on each showing event, so the KeyPress handler added on one showing is
-    ''' removed on the next.
+    ''' isCellEditing flips on each showing event; the KeyPress handler is removed and added again
+    ''' each time, so exactly one stays attached to the editing control.
     ''' </summary>
     Private Sub dgv_EditingControlShowing(ByVal sender As Object,
                                           ByVal e As DataGridViewEditingControlShowingEventArgs) _
@@ -18,10 +20,12 @@ Partial Public Class Solnorix
         cellKeyPress = e.Control
         ' Add or remove the event handler for the KeyPress event.
         If isCellEditing = False Then
+            RemoveHandler cellKeyPress.KeyPress, AddressOf cellKeyPress_keypress
             AddHandler cellKeyPress.KeyPress, AddressOf cellKeyPress_keypress
             isCellEditing = True
         Else
             RemoveHandler cellKeyPress.KeyPress, AddressOf cellKeyPress_keypress
+            AddHandler cellKeyPress.KeyPress, AddressOf cellKeyPress_keypress
             isCellEditing = False
         End If
 
@@ -34,7 +38,10 @@ Partial Public Class Solnorix
     Public Sub cellKeyPress_keypress(sender As Object, e As KeyPressEventArgs) Handles cellKeyPress.KeyPress
         If e.KeyChar <> w03 Then
             ToolStripStatusLabel1.Text = "This text is read-only. You can only use " & ctrlKey & "+C (Copy)."
-            ToolStripStatusLabel1.Font = New Font(uiFont.Name, uiFont.Size, FontStyle.Bold)
+            If statusBoldFont Is Nothing OrElse statusBoldFont.Name <> uiFont.Name OrElse statusBoldFont.Size <> uiFont.Size Then
+                statusBoldFont = New Font(uiFont.Name, uiFont.Size, FontStyle.Bold)
+            End If
+            ToolStripStatusLabel1.Font = statusBoldFont
 
             ' Theme 1 gets red; every other theme gets yellow.
             If currentTheme = 1 Then
