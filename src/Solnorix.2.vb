@@ -578,7 +578,7 @@ finishPreview:
                     If dgv2Column > dgv2ColIdx Then dgv2Column = 1
                     theCell.X = dgv2Column - 1
                     theCell.Y = theCell.X * 10 + dgv2RowIdx
-                    If theCell.Y > dgv2ItemCount Then
+                    If theCell.Y >= dgv2ItemCount Then
                         dgv2RowIdx = dgv2ItemCount Mod 10 - 1
                         If dgv2RowIdx < 0 Then dgv2RowIdx = 0
                     End If
@@ -670,7 +670,7 @@ finishPreview:
                 If moveCount > 0 Then
                     suspendDisplay = True
                     vbBusy = False
-                    processSpecialKeys(38, True, False, False)
+                    processSpecialKeys(40, True, False, False)
                     suspendDisplay = True
                     ' Refresh runs only on every tenth move.
                     If moveCount Mod 10 = 0 Then
@@ -679,7 +679,7 @@ finishPreview:
                     End If
                     suspendDisplay = False
                 End If
-                processSpecialKeys(38, True, False, False)
+                processSpecialKeys(40, True, False, False)
                 moveCount += 1
             End If
         End While
