@@ -56,8 +56,10 @@ Partial Public Class Solnorix
 
         M1.fnPtr(M1.fileChannel, 6) = returnCode
         fileEnd = fileEnd & M1.fileEOL(M1.fileChannel) & entryString & M1.fileEOL(M1.fileChannel)
-        If M1.fnPtr(M1.fileChannel, 5) = 1 Then
+        If M1.fnPtr(22, 3) = 3 Then
             fileEnd = fileEnd & "</body>" & M1.fileEOL(M1.fileChannel) & "</tmx>" & M1.fileEOL(M1.fileChannel)
+        ElseIf M1.fnPtr(22, 3) = 4 Then
+            fileEnd = fileEnd & "</body>" & M1.fileEOL(M1.fileChannel) & "</text>" & M1.fileEOL(M1.fileChannel) & "</tbx>" & M1.fileEOL(M1.fileChannel)
         End If
         templateName = saveFileAs(templateName, PWtypeTxt)
 
@@ -143,7 +145,7 @@ Partial Public Class Solnorix
                 End If
             Else
                 If M1.WfMessageBox(templateStr & M1.fileName(22, 0) & "~~the current file?", 4, "+Tools") = 6 Then
-                    If M1.nbrTabs < 11 Then M1.nbrTabs = M1.nbrTabs + 1
+                    If M1.nbrTabs < 5 Then M1.nbrTabs = M1.nbrTabs + 1
                     renewCM = M1.nbrTabs - 1
                     If renewCM < 0 Then renewCM = 0
                     M1.fileChannel = renewCM
@@ -153,15 +155,15 @@ Partial Public Class Solnorix
             End If
         End If
         M1.fileName(22, 0) = templateName
-        M1.fnPtr(22, 6) = 1
-        M1.fnPtr(22, 5) = 0
-        M1.fnPtr(22, 3) = 2
 
         If M1.fnPtr(22, 5) = 1 Then
             M1.flObject(22).bUnicode = 3
         Else
             M1.flObject(22).bUnicode = -2
         End If
+        M1.fnPtr(22, 6) = 1
+        M1.fnPtr(22, 5) = 0
+        M1.fnPtr(22, 3) = 2
         M1.flObject(22).bFileLenChars = fileEnd.Length
         ' The busFormDialogTab value is saved here. When a glossary or TM was made active, it is
         ' stored back with 100 added at the end.
@@ -347,7 +349,7 @@ Partial Public Class Solnorix
                     ' The cached width is reused only for the first search word, and only when the
                     ' previously measured text starts with this line. Later search words are
                     ' always measured fresh.
-                    If M1.wasMeasuredText.IndexOf(dgvCellLine) + 1 = 1 Then
+                    If M1.wasMeasuredText = dgvCellLine Then
                         removeTag = M1.wasMeasuredlength
                         M1.wasMeasuredText = dgvCellLine
                     Else
@@ -407,6 +409,7 @@ Partial Public Class Solnorix
                 End If
             Loop
         Next searchWordLoop
+        paintBrush.Dispose()
 
         e.PaintContent(e.CellBounds)
         e.Handled = True
@@ -492,16 +495,16 @@ Partial Public Class Solnorix
         Return True
     End Function
     Public Function checkPreMT() As Boolean
-        ' True is returned only when pretranslation is running and the answer is 7. In that case
-        ' the pretranslation state is cleared too.
+        ' True is returned only when pretranslation is running and the answer is 7. For any other
+        ' answer the pretranslation state is cleared.
         If M1.preTranslationRunning <> 0 Then
             If WfMessageBox("Document pretranslation is in progress, and this action would cancel it.~~" _
                             & "Do you want to cancel document pretranslation?", 4, "+Tools") = 7 Then
-                M1.preTranslationRunning = 0
-                M1.sourceChunkToMT = ""
-                M1.originalDocToMT = ""
                 Return True
             End If
+            M1.preTranslationRunning = 0
+            M1.sourceChunkToMT = ""
+            M1.originalDocToMT = ""
         End If
         Return False
     End Function
@@ -568,9 +571,7 @@ Partial Public Class Solnorix
             If checkPreMT() Then
                 Exit Sub
             End If
-            If M1.nbrTabs < 5 Then
-                M1.nbrTabs = M1.nbrTabs + 1
-            Else
+            If M1.nbrTabs >= 5 Then
                 Exit Sub
             End If
 
@@ -583,6 +584,7 @@ Partial Public Class Solnorix
                 End If
             End If
             If i > -1 Then
+                M1.nbrTabs = M1.nbrTabs + 1
                 closeBinaryFile()
                 M1.fileChannel = i
                 M1.fileName(M1.fileChannel, 0) = "\\\"
@@ -848,6 +850,10 @@ Partial Public Class Solnorix
                 End If
                 M1.catMinimalSetup = True
                 theMT = M1.mtProperties(22).mtMaxLength
+                If theMT < 0 Then
+                    M1.catMinimalSetup = savedMinimal
+                    Exit Sub
+                End If
             End If
 
             M1.mtChannel = theMT
@@ -883,6 +889,7 @@ Partial Public Class Solnorix
                 ' Answer 7 sends the request again with a fresh prompt. Any other answer ends the
                 ' loop.
                 If M1.busformReturn = 7 Then
+                    M1.mtTUs(M1.mtChannel) = saveUrl
                     Continue Do
                 End If
 
