@@ -23,10 +23,10 @@ Partial Public Class Solnorix
         If findText(fileChannel).IndexOf(w09) > -1 Then
             iOffset = theText.IndexOf(findText(fileChannel))
             If iOffset > -1 Then
-                If theText.IndexOf(findText(fileChannel), iOffset - 1, findCase(fileChannel)) + 1 < (iOffset - 1) Then
+                If theText.IndexOf(findText(fileChannel), Math.Max(iOffset - 1, 0), findCase(fileChannel)) + 1 < (iOffset - 1) Then
                     iOffset = 0
                 End If
-                If theText.IndexOf(findText(fileChannel), iOffset - 1, findCase(fileChannel)) = -1 Then iOffset = 0
+                If theText.IndexOf(findText(fileChannel), Math.Max(iOffset - 1, 0), findCase(fileChannel)) = -1 Then iOffset = 0
             End If
             Return iOffset + 1
         Else
@@ -54,7 +54,7 @@ Partial Public Class Solnorix
                 ' rejects is replaced by a search further on.
                 If iOffset > 0 And fnPtr(fileChannel, 5) > 0 Then
                     If Not lineAtPointerIsValid(theText, iOffset) Then
-                        iOffset = theText.IndexOf(findText(fileChannel), iOffset + 2 - 1, StringComparison.OrdinalIgnoreCase) + -1
+                        iOffset = iOffset * -1
                     End If
                 End If
 
@@ -594,8 +594,8 @@ Partial Public Class Solnorix
         If nbrCharFromRight > 0 And nbrCharFromRight < theFileName.Length - 1 Then
             ' pos03 above 0 marks an extension from the XLIFF-family list, .tmp included. It later
             ' keeps the file off the DOCX pre-translation path.
-            pos03 = ",.txlf,.xlf,.xliff,.sdlxliff,.ptxlf,.tmp,".IndexOf(wMid(theFileName, nbrCharFromRight, -1), 0, StringComparison.OrdinalIgnoreCase) + 1
-            If ",.docx,.txt,.tmx,.tbx,.tmp,".IndexOf(wMid(theFileName, nbrCharFromRight, -1), 0, StringComparison.OrdinalIgnoreCase) = -1 And pos03 = 0 Then
+            pos03 = ",.txlf,.xlf,.xliff,.sdlxliff,.ptxlf,.tmp,".IndexOf("," & wMid(theFileName, nbrCharFromRight, -1) & ",", 0, StringComparison.OrdinalIgnoreCase) + 1
+            If ",.docx,.txt,.tmx,.tbx,.tmp,".IndexOf("," & wMid(theFileName, nbrCharFromRight, -1) & ",", 0, StringComparison.OrdinalIgnoreCase) = -1 And pos03 = 0 Then
                 WfMessageBox("Supported file types are:~~" _
                              & "DOCX, TXT, TMX, TBX, TXLF, XLF, XLIFF, PTXLF, TMP.",
                              0, "Unsupported file type!")

@@ -194,22 +194,26 @@ Public Class OpenFileTests
     End Function
 
     ''' <summary>In the second tab, the file of the first tab typed into the address bar is refused,
-    ''' and so is a file of another type: the tab keeps its own file.</summary>
+    ''' and so are files of other types, also one whose extension begins a supported one (.doc):
+    ''' the tab keeps its own file.</summary>
     <Fact>
     Public Sub RefusedOpenKeepsTheFileOfTheTab()
         fromWelcomePageIn(Sub(dir)
                               Dim a As String = writeTxt(dir, "a.txt", TmHeader, unit("The cat.", "Le chat."))
                               Dim b As String = writeTxt(dir, "b.txt", TmHeader, unit("The dog.", "Le chien."))
                               Dim bad As String = writeTxt(dir, "bad.xyz", TmHeader, unit("The bird.", "L'oiseau."))
+                              Dim doc As String = writeTxt(dir, "bad.doc", TmHeader, unit("The fish.", "Le poisson."))
                               MainWindowTests.typeAddress(fx, a)
                               fx.Run(Sub() fx.Main.closeTab(1, "+"))
                               MainWindowTests.typeAddress(fx, b)
                               fx.Messages.Clear()
                               MainWindowTests.typeAddress(fx, a)
                               MainWindowTests.typeAddress(fx, bad)
-                              Assert.Equal(2, fx.Messages.Count)
+                              MainWindowTests.typeAddress(fx, doc)
+                              Assert.Equal(3, fx.Messages.Count)
                               Assert.Equal("WfDialog: +Tools: " & a & "~~is already used or opened!", fx.Messages(0))
                               Assert.StartsWith("WfDialog: Unsupported file type!", fx.Messages(1))
+                              Assert.StartsWith("WfDialog: Unsupported file type!", fx.Messages(2))
                               Assert.Equal({a, b, "2", "1", "Le chien."}, fx.Run(Function() {fileName(0, 0), fileName(1, 0), CStr(nbrTabs), CStr(fileChannel), fx.RowText(0)(gridTargetIdx)}))
                           End Sub)
     End Sub
