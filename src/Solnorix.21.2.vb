@@ -207,6 +207,8 @@ Partial Public Class Solnorix
         Try
             Dim A As Integer, XXX As Integer
 
+            If String.IsNullOrEmpty(theTerm) Then Exit Sub
+
             If findConcExact(fileChannel) Then
                 A = instrWholeWord(1, theSeg, theTerm, StringComparison.Ordinal)
             Else
@@ -229,7 +231,7 @@ Partial Public Class Solnorix
                         A = 0
                     End If
                 End If
-                If XXX = 0 Then XXX = theSeg.Length
+                If XXX = 0 Then XXX = theSeg.Length + 1
 
                 If (A > 0) And (XXX > A) Then
                     theSeg = theSeg.Substring(0, A - 1) & "<span class=hl>" &
@@ -424,10 +426,10 @@ Partial Public Class Solnorix
                         End If
                     End If
                     If A < thisSegment.Length - 3 Then
-                        If listOfLetters.ToUpper.IndexOf(thisSegment(A)) > -1 Then 'not followed by lowercase word
+                        If listOfLetters.ToUpper.IndexOf(thisSegment(A + 2)) > -1 Then 'not followed by lowercase word
                             wrkText = " " & thisSegment.Substring(A + 1, 4)
                             If (docSourceRaw.IndexOf(wrkText) = -1) Then 'not a proper noun
-                                writeToString(thisSegment, A + 3, 1, thisSegment.Substring(A + 1, 1).ToLower) 'make preposition lowercase
+                                writeToString(thisSegment, A + 3, 1, thisSegment.Substring(A + 2, 1).ToLower) 'make preposition lowercase
                             End If
                             hasChanged = True
                         End If
@@ -447,6 +449,7 @@ Partial Public Class Solnorix
                     A = thisSegment.IndexOf(lessThan)
                     wrkV2 = 0
                     While (A > -1) And (wrkV2 < 99)
+                        wrkNewTag = ""
                         wrkV = thisSegment.IndexOf(moreThan, A)
                         ' A closing moreThan within three characters of the opening one is
                         ' wrapped, with its text, in a non-editable button whose id carries the
@@ -497,6 +500,7 @@ Partial Public Class Solnorix
             End If
 
             If thisSegment.IndexOf("<table", 0, StringComparison.OrdinalIgnoreCase) > -1 Then
+                wrkV2 = 0
                 tagPos = 0
                 wrkSegment = grabPairedTag(thisSegment, "<table", tagPos, 1, False)
                 While wrkSegment.Length > 0 And wrkV2 < 16
