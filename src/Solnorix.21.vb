@@ -205,8 +205,6 @@ Partial Public Class Solnorix
         Dim xmlDoc As String
         ' At most six tabs. The new channel takes the index before the tab count is raised.
         If nbrTabs > 5 Then Return
-        fileChannel = nbrTabs
-        nbrTabs = nbrTabs + 1
         xmlDoc = dataBlock.Trim
 
         ' Fewer than 100 chars after trimming cancels with busformReturn = 2.
@@ -215,6 +213,8 @@ Partial Public Class Solnorix
             busformReturn = 2
             Return
         End If
+        fileChannel = nbrTabs
+        nbrTabs = nbrTabs + 1
 
         catTool.singleParagraphs(xmlDoc, False, False)
         ' Escaping must come before the tags are added, or the tags themselves would be escaped.
@@ -340,7 +340,7 @@ Partial Public Class Solnorix
                             myTip = "Saves the translated document. If you preview it, close it after preview to free the DOCX file for further use."
                         Case "F9"
                             myTip = "Starts auto 'translation' at the current segment, using TM matches. Stops at the first TM match under the threshold (" & 1 & ")."
-                        Case ctrlKey & altKey & "+Q"
+                        Case ctrlKey & "+Q"
                             myTip = "Checks the entire document and produces a detailed QA report. QA options are set up under Settings > QA."
                         Case (ctrlKey & "+" & altKey & "+Q")
                             myTip = "Runs a QA check on the entire file, using options set under ""Settings > QA"". Produces a detailed report."
@@ -369,8 +369,12 @@ Partial Public Class Solnorix
                             myTip = "Applies a filter to the current file to select lines that pass certain criteria."
                         Case w160
                             myTip = "Custom export to a text-based format for applications like MT or AI training, etc."
-                        Case (ctrlKey & "+T")
-                            myTip = "Exports to the required format."
+                        Case (ctrlKey & "+" & altKey & "+T")
+                            If fileName(fileChannel, 0).IndexOf("://") > -1 Then
+                                myTip = ""
+                            Else
+                                myTip = "Exports to the required format."
+                            End If
                         Case (ctrlKey & "+U")
                             myTip = "Selects lines that are considered suspicious, or malformed."
                         Case (ctrlKey & "+D")
@@ -461,6 +465,7 @@ Partial Public Class Solnorix
         If fileName(fileChannel, 0).IndexOf("://") > -1 Then
             myFind = findText(fileChannel)
             Dim myReplace As String = FR_FindText(fileChannel)
+            findText(fileChannel) = myReplace
             If findText(fileChannel).Length > 0 Then
                 wfsSearchReplace()
             End If
