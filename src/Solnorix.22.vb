@@ -143,6 +143,8 @@ Partial Public Class Solnorix
                     ResultsGrid.CurrentCell = Nothing
                     .ClearSelection()
                     isGridKeyDown = lastState
+                Else
+                    isGridKeyDown = lastState
                 End If
             End If
         End With
@@ -571,7 +573,7 @@ Partial Public Class Solnorix
                     ' rest starts within the first three characters of the next line. Otherwise it
                     ' is a different hit, not a phrase that wraps.
                     If ptr1 > 0 And nbrWords > 0 Then
-                        If ptr1 < gridCellLines(lnNb, 1).Length - selection.Length + 2 Then
+                        If ptr1 >= gridCellLines(lnNb, 1).Length - selection.Length Then
                             ptr4 = gridCellLines(lnNb + 1, 1).IndexOf(searchExpression.Substring(ptr3), 0, findCase(fileChannel)) + 1
                             ' ptr4 is 1-based: 0 means not found and above 3 means too far into
                             ' the line.
@@ -756,9 +758,9 @@ Partial Public Class Solnorix
                         If ctr > 0 Then
                             strFromLeftLen = TextRenderer.MeasureText(drawingSurface, leftOver, gridFont, e.CellBounds.Size, TextFormatFlags.NoPrefix).Width
                         Else
-                            ' The width is reused when the last measured text starts with this
+                            ' The width is reused when the last measured text is this same
                             ' one, which saves a MeasureText call for the first search word.
-                            If wasMeasuredText.IndexOf(leftOver) + 1 = 1 Then
+                            If wasMeasuredText = leftOver Then
                                 strFromLeftLen = wasMeasuredlength
                                 wasMeasuredText = leftOver
                             Else
@@ -815,6 +817,7 @@ Partial Public Class Solnorix
                         End If
                     Loop
                 Next ctr
+                highlightBrush.Dispose()
                 e.PaintContent(e.CellBounds)
                 e.Handled = True
                 blockEvents = False
