@@ -133,7 +133,6 @@ Partial Public Class Solnorix
             If checkPreMT() Then Exit Sub
 
             If nbrTabs < 5 Then
-                nbrTabs += 1
                 If i > 0 Then
                     ' A new tab is refused while the previous tab has a file name shorter than 2
                     ' characters.
@@ -143,6 +142,7 @@ Partial Public Class Solnorix
                     End If
                 End If
                 If i > -1 Then
+                    nbrTabs += 1
                     closeBinaryFile()
                     fileChannel = i
                     fileName(fileChannel, 0) = "\\\"
@@ -210,7 +210,7 @@ Partial Public Class Solnorix
 
                 openProcess(checkFileName)
             Else
-                openProcess(fileName(fileChannel, 0))
+                If osType > 0 Then openProcess(checkFileName) Else openProcess(fileName(fileChannel, 0))
             End If
             Exit Sub
         End If
@@ -400,6 +400,10 @@ USEAI:
             ' This setting is temporary. The saved value is put back at the end of the sub.
             catMinimalSetup = True 'don't ask for AI provider
             i = mtProperties(22).mtMaxLength
+            If i < 0 Then
+                catMinimalSetup = savepromptForService
+                Exit Sub
+            End If
         End If
 
         mtChannel = i
@@ -447,7 +451,10 @@ USEAI:
             showFilterTest("AIterminology")
             busFormClose()
             ' A return of 7 repeats the whole request from USEAI with the same prompt.
-            If busformReturn = 7 Then GoTo USEAI
+            If busformReturn = 7 Then
+                mtTUs(mtChannel) = holdMyTU
+                GoTo USEAI
+            End If
             whichBrowser = "Target"
             If busformReturn = 1 And thisEntry.Length > 0 Then
                 setActiveControl(True)
@@ -668,6 +675,7 @@ nothingDone:
     Public Sub highlightTerm(ByRef theSeg$, theTerm As String)
         Try
             Dim i%, j%
+            If String.IsNullOrEmpty(theTerm) Then Exit Sub
             If findConcExact(fileChannel) Then
                 i = instrWholeWord(1, theSeg, theTerm, StringComparison.Ordinal)
             Else
@@ -686,7 +694,7 @@ nothingDone:
                     If RightWordBorder.IndexOf(theSeg.Substring(i - 2, 1)) = -1 Then i = 0
                 End If
                 If j = 0 Then
-                    j = theSeg.Length
+                    j = theSeg.Length + 1
                 End If
 
                 If i > 0 And j > i Then
