@@ -98,10 +98,10 @@ Partial Public Class Solnorix
                         AppState.writeToString(thisSegment, iCrawl - 1, 1, AppState.w05)
                     End If
                     If iCrawl < thisSegment.Length - 3 _
-                                        AndAlso AppState.listOfLetters.ToUpper.IndexOf(thisSegment(iCrawl)) > -1 Then ' if sentence commencing with coma
+                                        AndAlso AppState.listOfLetters.ToUpper.IndexOf(thisSegment(iCrawl + 2)) > -1 Then ' if sentence commencing with coma
                         tagName = " " & thisSegment.Substring(iCrawl + 1, 4)
                         If AppState.docSourceRaw.IndexOf(tagName) = -1 Then    ' and it's not an acronym
-                            AppState.writeToString(thisSegment, iCrawl + 3, 1, thisSegment.Substring(iCrawl + 1, 1).ToLower)
+                            AppState.writeToString(thisSegment, iCrawl + 3, 1, thisSegment.Substring(iCrawl + 2, 1).ToLower)
                         End If
                         needToCorrectMarkup = True
                     End If
@@ -124,6 +124,7 @@ Partial Public Class Solnorix
                 ' dInt caps the scan at 99 passes. It also numbers the button ids, so ids are
                 ' unique within one call but can skip values.
                 While tagStart > -1 And dInt < 99
+                    repSeg = ""
                     tagEnd = thisSegment.IndexOf(AppState.moreThan, tagStart)
                     ' Only a moreThan within three characters after the lessThan counts, which
                     ' allows at most two characters between them.
@@ -179,6 +180,7 @@ Partial Public Class Solnorix
 
             If thisSegment.IndexOf("<table", 0, StringComparison.OrdinalIgnoreCase) > -1 Then
                 ' Avoid the creation of problematic sub-tables
+                dInt = 0
                 tagName = AppState.grabPairedTag(thisSegment, "<table", 0, 1, False)
                 ' The first table is fetched again on each pass. A table whose first cell is empty
                 ' therefore stays in place and is retried until dInt reaches 16.
@@ -900,12 +902,12 @@ Partial Public Class Solnorix
         theSeg = theSeg.TrimStart
         Dim i, j, r As Integer
 
-        i = theSeg.IndexOf(lessThan) + 1
-        r = theSeg.Length
         If theSeg.IndexOf("&nbsp;") > -1 Then
             ' to remove unbreakable spaces
             theSeg = AppState.wReplace(theSeg, "&nbsp;", " ", 0, 0, 0)
         End If
+        i = theSeg.IndexOf(lessThan) + 1
+        r = theSeg.Length
 
         ' Spans from lessThan to moreThan are subtracted only when osType is 0.
         While i > 0 And osType = 0
