@@ -120,7 +120,7 @@ Partial Public Class Solnorix
                     If dgv2Column > dgv2ColIdx Then dgv2Column = 1
                     thisHotLink = dgv2Column - 1
                     thisHotTU = thisHotLink * 10 + dgv2RowIdx
-                    If thisHotTU > dgv2ItemCount Then
+                    If thisHotTU >= dgv2ItemCount Then
                         dgv2RowIdx = dgv2ItemCount Mod 10 - 1
                         If dgv2RowIdx < 0 Then dgv2RowIdx = 0
                     End If
@@ -210,12 +210,12 @@ Partial Public Class Solnorix
                 fileLastTU = 0
                 Exit Do
             End If
-            ' After the first segment each pass sends Up twice, and the grid is refreshed only on
+            ' After the first segment each pass sends Down twice, and the grid is refreshed only on
             ' every tenth segment.
             If tuCount > 0 Then
                 suspendDisplay = True
                 vbBusy = False
-                processSpecialKeys(Keys.Up, True, False, False)
+                processSpecialKeys(Keys.Down, True, False, False)
                 suspendDisplay = True
                 If tuCount Mod 10 = 0 Then     ' Refresh DGV 7/5/10
                     Me.Refresh()         ' refresh only every 10
@@ -223,7 +223,7 @@ Partial Public Class Solnorix
                 End If
                 suspendDisplay = False
             End If
-            processSpecialKeys(Keys.Up, True, False, False) ' trigger save-to-TM
+            processSpecialKeys(Keys.Down, True, False, False) ' trigger save-to-TM
             tuCount += 1
         Loop
         statusPrefix = ""
@@ -411,7 +411,7 @@ Partial Public Class Solnorix
                     zh = wMid(tmTUs(0), WM5timer + 1, -1).Split(New Char() {cTab})
                 End If
 
-                If WM5timer > 0 And zh.Length > 5 Then
+                If WM5timer > 0 And zh.Length > 6 Then
                     If zh.Length < 6 Then thisEntry = ""
                     If thisEntry Is Nothing Then thisEntry = ""
                     If thisEntry.Length < 2 Then WM5timer = 0   ' 9/11/09 removed unused code
