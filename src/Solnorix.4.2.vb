@@ -238,7 +238,7 @@ Partial Public Class Solnorix
                         tmTUs(thePosition + 22 + 1) = tmTUs(thePosition)
                         tmTUs(thePosition) = ""
                         MTstatus(thePosition + 22 + 1) = MTstatus(thePosition)
-                        MTstatus(thePosition + 22 + 1) = -1
+                        MTstatus(thePosition) = -1
                     Next
                     DataGridView2.Rows.Clear()
                     leverageUnit()
@@ -525,7 +525,8 @@ Partial Public Class Solnorix
             ' The entry is the six tuFields joined by w09, with two trailing separators.
             s = tuFields(0) & w09 & tuFields(1) & w09 & tuFields(2) & w09 & tuFields(3) & w09 & tuFields(4) & w09 & tuFields(5) & w09 & w09
         End If
-        ' When tuFields(0) contains w13, s stays empty and the steps below still run with it. The
+        If s.Length < 1 Then Exit Sub
+        ' When tuFields(0) contains w13, s stays empty and nothing is added. The
         ' glossary file name must be longer than 4 characters.
         If gloAddToCritical And catGlossaryFile(0).Length > 4 Then
             CatGloContent(0) += w1310 & s & w1310
@@ -564,6 +565,7 @@ Partial Public Class Solnorix
         Dim tempString As String = dataBlock
         Dim i, ptr As Integer
         Dim temp As Single
+        Dim zeroTotal(9) As Boolean
         '
         theJob = 2
         processEntireFile("Analysing")
@@ -572,12 +574,13 @@ Partial Public Class Solnorix
         dataBlock = tempString
         singleBlock = dataBlock
         ' Row 10 holds the column totals of rows 0-9. A zero total becomes 1 so the percentages
-        ' below never divide by zero, which means an empty file shows 1 in the Total row.
+        ' below never divide by zero; zeroTotal keeps which totals were zero for the Total row.
         For ptr = 0 To 9
             analysisCounters(10, ptr) = 0
             For i = 0 To 9
                 analysisCounters(10, ptr) += analysisCounters(i, ptr)
             Next
+            zeroTotal(ptr) = (analysisCounters(10, ptr) = 0)
             If analysisCounters(10, ptr) = 0 Then analysisCounters(10, ptr) = 1
         Next
         ' Report shorthand: § and * become cell breaks, ] closes a row and [ opens one, all
@@ -614,7 +617,7 @@ Partial Public Class Solnorix
         i = (analysisCounters(0, 0) / analysisCounters(10, 0)) * 100
         thisEntry = thisEntry & tempString & "No match&nbsp;§" & analysisCounters(0, 6) & "*" & analysisCounters(0, 1) & "*" & analysisCounters(0, 0) & "*" & i & "*" & analysisCounters(0, 2)
 
-        thisEntry = thisEntry & "][Total§" & analysisCounters(10, 6) & "*" & analysisCounters(10, 1) & "*" & analysisCounters(10, 0) & "*100*" & analysisCounters(10, 2)
+        thisEntry = thisEntry & "][Total§" & If(zeroTotal(6), 0, analysisCounters(10, 6)) & "*" & If(zeroTotal(1), 0, analysisCounters(10, 1)) & "*" & If(zeroTotal(0), 0, analysisCounters(10, 0)) & "*100*" & If(zeroTotal(2), 0, analysisCounters(10, 2))
         '
         If analysisCounters(0, 1) > 0 Then   ' Try to adjust for No Match segments
             ' Total chars divided by total words, for example 5400 / 1000 = 5.4. 1 is used when
