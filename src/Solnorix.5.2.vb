@@ -157,7 +157,7 @@ Partial Public Class Solnorix
                 DataGridView2.Rows.Clear()
             End If
             j = 0
-            zh = New String(8) {}
+            zh = New String(12) {}
             For i = 0 To srcWords.Length - 1
                 If autoCompleteRootWord.Length < 1 Then Exit For
                 If i > srcRawWords.Length - 1 Then Exit For
@@ -166,7 +166,7 @@ Partial Public Class Solnorix
                 If (autoCompleteRootWord = "ù") And isPlaceable(srcWords(i), 0) Then bOK = True
                 If bOK Then
                     tempStr = srcRawWords(i)
-                    L = Math.Min(99, tempStr.Length + 10)
+                    L = Math.Max(12, Math.Min(99, tempStr.Length + 10))
                     bOK = True
 
                     If autoCompleteRootWord = "ù" Then
@@ -184,7 +184,7 @@ Partial Public Class Solnorix
                         ACcache &= " " & tempStr & w09
                         g.trimWhiteSpaces(tempStr, ",;:.!", 1)
                         ' The prefix orders candidates for Array.Sort, longest first. L is the
-                        ' length plus 10, capped at 99. For example, "Windows" (7 chars) becomes
+                        ' length plus 10, kept between 12 and 99. For example, "Windows" (7 chars) becomes
                         ' "94Windows", and any candidate of 89 chars or more gets "12". The text
                         ' is read back from the third character on.
                         zh(j) = CStr(111 - L) & tempStr
@@ -230,9 +230,8 @@ Partial Public Class Solnorix
             Next
 
             If j > 0 Then
-                ' Only the first five entries are sorted. Later candidates keep the order they
-                ' were found in, and empty slots are skipped below.
-                Array.Sort(zh, 0, 5)
+                ' The candidates found are sorted, and empty slots are skipped below.
+                Array.Sort(zh, 0, j)
 
                 DataGridView2.Rows.Clear()
                 For i = 0 To zh.Length - 1
@@ -529,7 +528,10 @@ killac:
         prevState = blockEvents
         blockEvents = True
 
-        If Not dgvVerifySelectedLineColumn(False) Then Exit Sub
+        If Not dgvVerifySelectedLineColumn(False) Then
+            blockEvents = prevState
+            Exit Sub
+        End If
         Try
             If fnPtr(fileChannel, 0) < dgvRowCount And fnPtr(fileChannel, 1) < DGV.ColumnCount Then
                 If DGV.Columns(fnPtr(fileChannel, 1)).Visible Then
