@@ -214,11 +214,11 @@ Partial Public Class Solnorix
                     If isJoint And ACcache.IndexOf(" " & tempString, 0, StringComparison.OrdinalIgnoreCase) = -1 Then
                         ACcache = ACcache & " " & tempString & w09
                         trimWhiteSpaces(tempString, ",;:.!", 1)
-                        ' The score prefix is 111 minus (length + 10, capped at 99), so longer
+                        ' The score prefix is 110 minus (length + 10, capped at 99), so longer
                         ' phrases get smaller prefixes and sort first. For example, "Solnorix" (8
-                        ' chars) is stored as "93Solnorix". The first two characters are removed
+                        ' chars) is stored as "92Solnorix". The first two characters are removed
                         ' again when the rows are added.
-                        zh(ljj) = (111 - myIndex) & tempString 'keep best matches on top
+                        zh(ljj) = (110 - myIndex) & tempString 'keep best matches on top
                         ljj = ljj + 1
 
                         ' Extend the match with up to six following source words. After an opening
@@ -256,7 +256,7 @@ Partial Public Class Solnorix
 
                                 ACcache = ACcache & " " & tempString & w09
                                 trimWhiteSpaces(tempString, ",;:.!", 1)
-                                zh(ljj) = (111 - myIndex) & tempString 'keep best matches on top
+                                zh(ljj) = (110 - myIndex) & tempString 'keep best matches on top
                                 ljj = ljj + 1
 
                             End If
@@ -273,7 +273,7 @@ Partial Public Class Solnorix
 
             If ljj > 0 Then
                 'now fill ACT datagrid
-                Array.Sort(zh, 0, 5)
+                Array.Sort(zh, 0, ljj)
                 DataGridView2.Rows.Clear()
 
                 For zi = 0 To zh.Length - 1
@@ -619,8 +619,8 @@ done:
                     setToolStrip()
                 End If
             End If
-            blockEvents = backupBlockEvents
         End If
+        blockEvents = backupBlockEvents
     End Sub
 
     Public Sub notPossibleYet()
