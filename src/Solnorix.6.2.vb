@@ -290,8 +290,7 @@ Partial Public Class Solnorix
                 headerMissing = True
                 ' Jobs 5 and 13 rebuild the header without asking.
                 If theJob <> 5 And theJob <> 13 Then
-                    tmpS = "Invalid header!.~~The header can be rebuilt if you provide language codes.~~""OK"" to proceed, ""Cancel"" to cancel."
-                    If WfMessageBox(tmpS, MsgBoxStyle.OkCancel, "+Tools") <> DialogResult.OK Then _
+                    If WfMessageBox("Invalid header!.~~The header can be rebuilt if you provide language codes.~~""OK"" to proceed, ""Cancel"" to cancel.", MsgBoxStyle.OkCancel, "+Tools") <> DialogResult.OK Then _
                     Return False
                     getLanguages()
                 End If
@@ -483,6 +482,7 @@ Partial Public Class Solnorix
         ' refused.
         If FlObject(fileChannel).bFileLenChars > 1000000000 Then
             WfMessageBox("Sorry, file too large for this operation.", MsgBoxStyle.OkOnly, "+Tools")
+            popFileVariables(7, False)
             Exit Sub
         End If
 
@@ -502,11 +502,19 @@ Partial Public Class Solnorix
         Next
         If ptSl < 1 Or ptSl >= zg.Length Then
             WfMessageBox("Line not found!", MsgBoxStyle.OkOnly, "+Tools")
+            OpenAnyFile()
+            popFileVariables(7, False)
+            displayEditorPage(True, False)
             Exit Sub
         End If
 
         'now make room in zg for the text and save it out
-        If zg(ptSl).Length < 3 Then Exit Sub
+        If zg(ptSl).Length < 3 Then
+            OpenAnyFile()
+            popFileVariables(7, False)
+            displayEditorPage(True, False)
+            Exit Sub
+        End If
         ' The target line's first two characters are saved in seg3 and replaced by a U+200A U+200F
         ' pair. The cleanup below drops and merges lines, and this pair is how the line is found
         ' again afterwards. The pair must not already occur elsewhere in the file.
@@ -565,6 +573,9 @@ Partial Public Class Solnorix
         Next
         If ptSl < 1 Or ptSl >= zg.Length Then
             WfMessageBox("Line not found!", MsgBoxStyle.OkOnly, "+Tools")
+            OpenAnyFile()
+            popFileVariables(7, False)
+            displayEditorPage(True, False)
             Exit Sub
         End If
 
@@ -588,7 +599,11 @@ Partial Public Class Solnorix
             End If
         Next
         'at the end do something special
-        zg(count) = ""
+        srcWords = zg(count).Split(cTab)
+        If srcWords.Length > posLang Then
+            srcWords(posLang) = ""
+            zg(count) = joinArray(srcWords, w09)
+        End If
         dataBlock = joinArray(zg, w10) & w1310
         writeStringIntoFile(fileName(fileChannel, 0), dataBlock)
         ' The file was rewritten on disk, so cached blocks are cleared and the file is reopened
@@ -780,8 +795,7 @@ Partial Public Class Solnorix
             theText = wMid(theText, 1, loopCnt - 1) & FR_ReplaceText(fileChannel) &
                 wMid(theText, loopCnt + findText(fileChannel).Length, -1)
             loopCnt = loopCnt + FR_ReplaceText(fileChannel).Length
-            ' With an empty replacement, the search skips one extra character.
-            If FR_ReplaceText(fileChannel).Length < 1 Then loopCnt += 1
+            ' With an empty replacement, the search resumes at the same position.
             iCnt += 1
             loopCnt = FoundText(theText, loopCnt, False)
         Loop
