@@ -476,7 +476,7 @@ Partial Public Class Solnorix
                             trimTU(thisEntry)
                             If reorganizeReverseFile And (fnPtr(fileChannel, 5) = 0) Then
                                 ' Indexes 0 to 6 must exist before the swap below.
-                                If (tuFields.Length < 6) Then ReDim Preserve tuFields(6)
+                                If (tuFields.Length < 7) Then ReDim Preserve tuFields(6)
                                 ' Format 2 swaps the first two fields. Other formats swap language
                                 ' codes 3/5 and texts 4/6.
                                 If fnPtr(fileChannel, 3) = 2 Then
@@ -898,6 +898,7 @@ Partial Public Class Solnorix
                         msgResult = WfMessageBox(fileExt, vbYesNo, jobDescription)
                     Else
                         msgResult = WfMessageBox(fileExt, vbOKOnly, jobDescription)
+                        If (j = -2) Then msgResult = 5
                     End If
                 End If
                 ' With five or more tabs open, an OK answer must not open a tab, so msgResult is
