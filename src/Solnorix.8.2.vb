@@ -85,6 +85,8 @@ Partial Public Class Solnorix
         If Not WebBrowserTarget.Visible Then
             ' The panel top is DGV.Top + 1 plus the heights of all rows above the active one.
             pos = DGV.Top + 1
+            If Not (fnPtr(fileChannel, 0) < dgvRowCount - 1) Then fnPtr(fileChannel, 0) = dgvRowCount - 1
+            If fnPtr(fileChannel, 0) < 0 Then fnPtr(fileChannel, 0) = 0
             For idx = 0 To fnPtr(fileChannel, 0) - 1
                 pos = pos + DGV.Rows(idx).Height
             Next
@@ -125,7 +127,7 @@ Partial Public Class Solnorix
                 pos = 0
             End If
             If catShowNumbers Then
-                Panel1.Left = DGV.Left + DGV.Columns(0).Width - 20 - pos + factor
+                Panel1.Left = DGV.Left + DGV.Columns(0).Width - 20 - pos + 1
             Else
                 Panel1.Left = DGV.Left - 19 - pos
             End If
