@@ -93,6 +93,8 @@ Partial Public Class Solnorix
             ' This is the Top of the current row: grid Top + 1 plus the heights of the rows above
             ' it. For a Top of 30 and three 20 px rows, it is 91.
             linesVis = ResultsGrid.Top + 1
+            If fnPtr(fileChannel, 0) >= dgvRowCount - 1 Then fnPtr(fileChannel, 0) = dgvRowCount - 1
+            If fnPtr(fileChannel, 0) < 0 Then fnPtr(fileChannel, 0) = 0
             k = fnPtr(fileChannel, 0) - 1
             j = 0 : Do Until j > k
                 linesVis = linesVis + ResultsGrid.Rows(j).Height
