@@ -20,15 +20,15 @@ Partial Public Class Solnorix
 
         Dim editingControl As DataGridViewTextBoxEditingControl = CType(e.Control, DataGridViewTextBoxEditingControl)
 
-        ' This toggles on each EditingControlShowing. The first showing attaches the KeyPress
-        ' handler, the next removes it, and so on. isCellEditing records whether the handler is
-        ' attached, not whether a cell is being edited.
+        ' The first EditingControlShowing attaches the KeyPress handler. Later showings remove and
+        ' reattach it, so it stays attached exactly once. isCellEditing records whether the handler
+        ' has been attached, not whether a cell is being edited.
         If Not isCellEditing Then
             AddHandler editingControl.KeyPress, AddressOf cellKeyPress_keypress
             isCellEditing = True
         Else
             RemoveHandler editingControl.KeyPress, AddressOf cellKeyPress_keypress
-            isCellEditing = False
+            AddHandler editingControl.KeyPress, AddressOf cellKeyPress_keypress
         End If
 
 
@@ -39,7 +39,7 @@ Partial Public Class Solnorix
         ' never reach the cell.
         If e.KeyChar <> w03 Then 'Block the user from typing inside the cell. User should type inside the grid edit box only.
             ToolStripStatusLabel1.Text = "This text is read-only. You can only use " + ctrlKey + "+C (Copy)."
-            ToolStripStatusLabel1.Font = New Font(uiFont.Name, uiFont.Size, FontStyle.Bold)
+            If Not ToolStripStatusLabel1.Font.Bold OrElse ToolStripStatusLabel1.Font.Name <> uiFont.Name OrElse ToolStripStatusLabel1.Font.Size <> uiFont.Size Then ToolStripStatusLabel1.Font = New Font(uiFont.Name, uiFont.Size, FontStyle.Bold)
             ' Only theme 1 gets red; every other theme value gets yellow.
             If currentTheme = 1 Then
                 ToolStripStatusLabel1.ForeColor = Color.Red
@@ -150,8 +150,8 @@ Partial Public Class Solnorix
     Dim lastTabIdx As Integer
     Private dgvMouseY As Integer
     ''' <summary>
-    ''' Flipped by every EditingControlShowing, so it tracks the toggle state of the KeyPress
-    ''' handler.
+    ''' Set by the first EditingControlShowing, so it records that the KeyPress handler has been
+    ''' attached.
     ''' </summary>
     Private isCellEditing As Boolean
     Private wasKeyProcessed As Boolean
