@@ -267,10 +267,9 @@ Partial Public Class Solnorix
                 invalidHeader = True
                 If theJob <> 5 And _
                     theJob <> 13 Then
-                    header = "Invalid header!." & "~~" & _
+                    If WfMessageBox("Invalid header!." & "~~" & _
                             "The header can be rebuilt if you provide language codes." _
-                            & "~~" & """OK"" to proceed, ""Cancel"" to cancel."
-                    If WfMessageBox(header, 1, "+Tools") <> 1 Then
+                            & "~~" & """OK"" to proceed, ""Cancel"" to cancel.", 1, "+Tools") <> 1 Then
                         Return False
                     End If
                     getLanguages()
@@ -443,6 +442,7 @@ Partial Public Class Solnorix
         ' refused.
         If flObject(fileChannel).bFileLenChars > 1000000000 Then
             WfMessageBox("Sorry, file too large for this operation.", 0, "+Tools")
+            popFileVariables(7, False)
             Exit Sub
         End If
 
@@ -464,6 +464,9 @@ Partial Public Class Solnorix
         Next
         If nth < 1 Or nth >= zg.Length Then
             WfMessageBox("Line not found!", 0, "+Tools")
+            OpenAnyFile()
+            popFileVariables(7, False)
+            displayEditorPage(True, False)
             Exit Sub
         End If
         If zg(nth).Length >= 3 Then
@@ -529,6 +532,9 @@ Partial Public Class Solnorix
             Next
             If nth < 1 Or nth >= zg.Length Then
                 WfMessageBox("Line not found!", 0, "+Tools")
+                OpenAnyFile()
+                popFileVariables(7, False)
+                displayEditorPage(True, False)
                 Exit Sub
             End If
             ' With 1, each row from the marked one down takes the cell of the row below, moving
@@ -548,7 +554,11 @@ Partial Public Class Solnorix
                     zg(k) = joinArray(srcWords, w09)
                 End If
             Next
-            zg(k) = ""
+            srcWords = zg(k).Split(cTab)
+            If srcWords.Length > pos Then
+                srcWords(pos) = ""
+                zg(k) = joinArray(srcWords, w09)
+            End If
             dataBlock = joinArray(zg, w10) & w1310
             writeStringIntoFile(fileName(fileChannel, 0), dataBlock)
 
@@ -558,6 +568,10 @@ Partial Public Class Solnorix
             Next
             dataBlock = ""
 
+            OpenAnyFile()
+            popFileVariables(7, False)
+            displayEditorPage(True, False)
+        Else
             OpenAnyFile()
             popFileVariables(7, False)
             displayEditorPage(True, False)
