@@ -217,7 +217,7 @@ Public Class WfDialog
             isMouseDown = True
 
         End If
-        isMouseDown = True
+        isMouseDown = (e.Button = MouseButtons.Left)
     End Sub
     Private Sub LabelTitle_MouseMove(sender As Object, e As MouseEventArgs) Handles LabelTitle.MouseMove
         ' used to MOVE the form
