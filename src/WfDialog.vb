@@ -200,7 +200,7 @@ Public Class WfDialog
             mouseOffset.Y = Cursor.Position.Y - Me.Location.Y
             isMouseDown = True
         End If
-        isMouseDown = True
+        isMouseDown = (e.Button = System.Windows.Forms.MouseButtons.Left)
     End Sub
 
     Private Sub LabelTitle_MouseMove(sender As Object, e As MouseEventArgs) Handles LabelTitle.MouseMove
