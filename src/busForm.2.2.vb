@@ -9,8 +9,8 @@ Partial Public Class busForm
     Public Sub ShowLanguageCodes(ByVal iTop As Integer, ByVal iWidth As Integer)
         Dim maxWidth As Integer
         Dim i1 As Integer, j As Integer
-        Dim curIndex As Integer = 0
-        Dim curIndex2 As Integer = 0
+        Dim curIndex As Integer = -1
+        Dim curIndex2 As Integer = -1
         Dim languages As String
         Dim myCodes As String
         Dim myCode As String
@@ -71,17 +71,17 @@ Partial Public Class busForm
                 ' An entry matches when it starts with the code, so "en" also matches an "en-US"
                 ' entry. The value 0 also means "not found yet". As a result, a match on the first
                 ' item can still be replaced by a later match.
-                If zh(i1).IndexOf(myCodes) = 0 And curIndex = 0 Then
+                If zh(i1).IndexOf(myCodes) = 0 And curIndex = -1 Then
                     curIndex = ComboBox1.Items.Count - 1
                 End If
                 ComboBox2.Items.Add(zh(i1).Substring(0, tabIdx) & zh(i1).Substring(tabIdx, j - tabIdx - 1))
-                If zh(i1).IndexOf(myCode) = 0 And curIndex2 = 0 Then
+                If zh(i1).IndexOf(myCode) = 0 And curIndex2 = -1 Then
                     curIndex2 = ComboBox2.Items.Count - 1
                 End If
             End If
         Next
-        If curIndex > -1 And curIndex < ComboBox1.Items.Count - 1 Then ComboBox1.SelectedIndex = curIndex
-        If curIndex2 > -1 And curIndex2 < ComboBox2.Items.Count - 1 Then ComboBox2.SelectedIndex = curIndex2
+        If curIndex > -1 And curIndex < ComboBox1.Items.Count Then ComboBox1.SelectedIndex = curIndex
+        If curIndex2 > -1 And curIndex2 < ComboBox2.Items.Count Then ComboBox2.SelectedIndex = curIndex2
     End Sub
 
     Public Sub busSetFocusToControl()
@@ -113,7 +113,7 @@ Partial Public Class busForm
                         Me.ActiveControl = TextBox1
                     ElseIf TextBox2.Visible And TextBox2.Enabled Then
                         selectTextBox(TextBox2, False)
-                        Me.ActiveControl = TextBox1
+                        Me.ActiveControl = TextBox2
                     ElseIf TextBox2.Visible And TextBox2.Enabled Then
                         selectTextBox(TextBox2, False)
                         Me.ActiveControl = TextBox1
@@ -745,6 +745,7 @@ Partial Public Class busForm
 
             b = New SolidBrush(BackColor)
             g.FillRectangle(b, r2)
+            b.Dispose()
             b = New SolidBrush(thisTab.ForeColor)
 
             g.DrawString(s, TabControl1.Font, b, r, sFormat)
@@ -752,10 +753,13 @@ Partial Public Class busForm
         Else ' not selected
             b = New SolidBrush(Color.WhiteSmoke)
             g.FillRectangle(b, r2)
+            b.Dispose()
             b = New SolidBrush(Color.Black)
             g.DrawString(s, TabControl1.Font, b, r, sFormat)
 
         End If
+        b.Dispose()
+        sFormat.Dispose()
 
     End Sub
 
