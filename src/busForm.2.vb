@@ -12,7 +12,7 @@ Partial Public Class busForm
 
     Sub ShowLanguageCodes(iTop As Integer, iWidth As Integer)
         Dim iHeight, qt1, qt2, q1, ct1, ct2 As Integer
-        qt1 = 0 : qt2 = 0
+        qt1 = -1 : qt2 = -1
         Dim codeLbl, b2SrcLng, b2TrgLng As String
         b2SrcLng = userSourceLang
         b2TrgLng = userTargetLang
@@ -53,16 +53,16 @@ Partial Public Class busForm
             If q1 = 0 Then q1 = zh(ct1).Length
             If ct2 > (q1 + 2) Then
                 ComboBox1.Items.Add(zh(ct1).Substring(0, q1) & zh(ct1).Substring(q1, (ct2 - q1 - 1)))
-                ' IndexOf(...) = 0 is a prefix test, so "en" also matches "en-US". Index 0 doubles
-                ' as "not found" here, so a match on the first item can be replaced by a later
-                ' one.
-                If zh(ct1).IndexOf(b2SrcLng) = 0 And qt1 = 0 Then qt1 = ComboBox1.Items.Count - 1
+                ' IndexOf(...) = 0 is a prefix test, so "en" also matches "en-US". -1 means
+                ' "not found" here, so the first matching item is kept and later ones do not
+                ' replace it.
+                If zh(ct1).IndexOf(b2SrcLng) = 0 And qt1 = -1 Then qt1 = ComboBox1.Items.Count - 1
                 ComboBox2.Items.Add(zh(ct1).Substring(0, q1) & zh(ct1).Substring(q1, (ct2 - q1 - 1)))
-                If zh(ct1).IndexOf(b2TrgLng) = 0 And qt2 = 0 Then qt2 = ComboBox2.Items.Count - 1
+                If zh(ct1).IndexOf(b2TrgLng) = 0 And qt2 = -1 Then qt2 = ComboBox2.Items.Count - 1
             End If
         Next
-        If qt1 > -1 And qt1 < ComboBox1.Items.Count - 1 Then ComboBox1.SelectedIndex = qt1
-        If qt2 > -1 And qt2 < ComboBox2.Items.Count - 1 Then ComboBox2.SelectedIndex = qt2
+        If qt1 > -1 And qt1 < ComboBox1.Items.Count Then ComboBox1.SelectedIndex = qt1
+        If qt2 > -1 And qt2 < ComboBox2.Items.Count Then ComboBox2.SelectedIndex = qt2
     End Sub
 
     Sub busSetFocusToControl()
@@ -606,14 +606,18 @@ Partial Public Class busForm
         If TabControl1.SelectedIndex = e.Index Then
             TextColor = New SolidBrush(Me.BackColor)
             g.FillRectangle(TextColor, Rect)
+            TextColor.Dispose()
             TextColor = New SolidBrush(CurrentTab.ForeColor)
             g.DrawString(Label, TabControl1.Font, TextColor, rc, sf)
         Else
             TextColor = New SolidBrush(System.Drawing.Color.WhiteSmoke)
             g.FillRectangle(TextColor, Rect)
+            TextColor.Dispose()
             TextColor = New SolidBrush(Color.Black)
             g.DrawString(Label, TabControl1.Font, TextColor, rc, sf)
         End If
+        TextColor.Dispose()
+        sf.Dispose()
     End Sub
 
 End Class
