@@ -197,7 +197,7 @@ Partial Public Class busForm
         Dim tempLang As String
 
         If subDialog = "stopwords" Then
-            If WfMessageBox("Reset to default stopwords?", 0, "+Tools") = 1 Then
+            If WfMessageBox("Reset to default stopwords?", 1, "+Tools") = 1 Then
                 tempLang = flObject(fileChannel).bSourceLang
                 ' The position of tempString in the call selects which list comes back: second
                 ' argument for stopwords, third for abbreviations.
@@ -207,7 +207,7 @@ Partial Public Class busForm
         End If
 
         If subDialog = "abbreviations" Then
-            If WfMessageBox("Reset to default abbreviations?", 0, "+Tools") = 1 Then
+            If WfMessageBox("Reset to default abbreviations?", 1, "+Tools") = 1 Then
                 tempLang = flObject(fileChannel).bSourceLang
                 langResources(tempLang, "", tempString)
                 TextBox1.Text = tempString
@@ -221,7 +221,7 @@ Partial Public Class busForm
         Dim tempLang As String
 
         If subDialog = "stopwords" Then
-            If WfMessageBox("Reset stopwords to default?", 0, "+Tools") = 1 Then
+            If WfMessageBox("Reset stopwords to default?", 1, "+Tools") = 1 Then
                 tempLang = flObject(fileChannel).bTargetLang
                 langResources(tempLang, tempString, "")
                 TextBox2.Text = tempString
@@ -229,7 +229,7 @@ Partial Public Class busForm
         End If
 
         If subDialog = "abbreviations" Then
-            If WfMessageBox("Reset abbreviations to default?", 0, "+Tools") = 1 Then
+            If WfMessageBox("Reset abbreviations to default?", 1, "+Tools") = 1 Then
                 tempLang = flObject(fileChannel).bTargetLang
                 langResources(tempLang, "", tempString)
                 TextBox2.Text = tempString
@@ -304,6 +304,7 @@ Partial Public Class busForm
                     If ComboBox1.SelectedIndex <> ptFontSize Then
                         buildView()
                         reLoadUI = True
+                        doNotCloseForm = False
                         Close()
                     End If
                 End If
@@ -348,7 +349,7 @@ Partial Public Class busForm
                         ' separate the alternative words the recognizer may return for the same
                         ' key.
                         allCommands = "Prompt=stop|NextSegment=next|PreviousSegment=previous|CloseSegment=close,closed|DeleteTarget=delete,deletes|CopySource=copy|Placeable=place,plaice|Tag=tag,tagged|"
-                        allCommands &= "0=zero|1=one|2=two,to|3=three,3=tree|4=four,for|5=five|6=six,sex|7=seven|8=eight,height,ate,hate|9=nine|"
+                        allCommands &= "0=zero|1=one|2=two,to|3=three,tree|4=four,for|5=five|6=six,sex|7=seven|8=eight,height,ate,hate|9=nine|"
                         allCommands &= "comma=,|semicolon=;|"
                     Case 1
                         allCommands = "Prompt=stop|NextSegment=suivant|PreviousSegment=précédent|CloseSegment=fermer,fermé|DeleteTarget=supprimer,supprimé,supprimait|CopySource=source,sources|Placeable=place|Tag=tag,tague|"
@@ -690,7 +691,7 @@ Partial Public Class busForm
                 Exit Sub
 
             ' Slot 10 holds the expression under test. The tooltip appears when slot 12 differs
-            ' from TextBox1, pointing the user to the right-click swap.
+            ' from TextBox2, pointing the user to the right-click swap.
             Case "filter"
                 filterOffset = 10
                 filterOperator(filterOffset) = ComboBox4.SelectedIndex
@@ -698,7 +699,7 @@ Partial Public Class busForm
 
                 showFilterTest("test")
 
-                If filterOperande(filterOffset + 2) <> TextBox1.Text Then
+                If filterOperande(filterOffset + 2) <> TextBox2.Text Then
                     busTool.SetToolTip(TextBox2, "Right-Click to paste the last expression you tested.")
                     Refresh()
                 End If
