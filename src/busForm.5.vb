@@ -309,11 +309,11 @@ Partial Public Class busForm
         ' Samples shorter than 2 characters are ignored without any message.
         If TextBox3.Text.Length < 2 Then Exit Sub
         Solnorix.explainFilter()
+        Dim oldFilterOfs As Integer = filterOffset
         filterOffset = 0
         filterOperator(fileChannel + filterOffset) = ComboBox2.SelectedIndex
         filterOperande(fileChannel + filterOffset) = TextBox1.Text
         Dim lb1 As Boolean
-        Dim oldFilterOfs As Integer = filterOffset
         filterOperator(fileChannel + filterOffset + 7) = 0
         filterOperande(fileChannel + filterOffset + 1) = ""
         ' The flag is cleared before the run so that only errors from this test are reported.
@@ -410,6 +410,7 @@ Partial Public Class busForm
     Public Sub buildConcordanceSetup()
         If TextBox2.Visible Then theGeneralPrompt = TextBox2.Text
         If TextBox3.Visible Then thisPrompt = TextBox2.Text
+        findConcExact(fileChannel) = CheckBox1.Checked
         If TextBox1.Text.Length > 0 Then
             findConc(fileChannel) = TextBox1.Text.Trim
             ' The text is split on single spaces, so "red wine" gives two search terms.
@@ -421,7 +422,6 @@ Partial Public Class busForm
                 ReDim conc(0) : conc(0) = findConc(fileChannel)
             End If
         End If
-        findConcExact(fileChannel) = CheckBox1.Checked
         If CheckBox2.Checked Then concordanceIndex(fileChannel) = 0
         If CheckBox3.Checked Then concordanceIndex(fileChannel) = 1
         ' Ticking both boxes gives 2; ticking neither leaves the previous index.
