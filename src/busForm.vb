@@ -506,9 +506,9 @@ Partial Public Class busForm
             ' option, makes the whole text one term.
             conc = findConc(fileChannel).Split(New Char() {" "c})
             If conc(0).Length < 1 And findConc(fileChannel).IndexOf(" ") = -1 Then conc(0) = findConc(fileChannel)
-            ' findConcExact still holds the last stored value here, because CheckBox1 is copied
-            ' into it only below.
-            If findConc(fileChannel).IndexOf(w34) = 0 Or findConcExact(fileChannel) Then
+            ' The exact option is read from CheckBox1 here, because it is copied into
+            ' findConcExact only below.
+            If findConc(fileChannel).IndexOf(w34) = 0 Or CheckBox1.Checked Then
                 ReDim conc(0)
                 conc(0) = findConc(fileChannel)
             End If
@@ -525,10 +525,10 @@ Partial Public Class busForm
         ' A test sample under 2 characters is ignored without a message.
         If TextBox3.Text.Length < 2 Then Exit Sub
         Solnorix.explainFilter()
+        Dim x = filterOffset
         filterOffset = 0
         filterOperator(fileChannel + filterOffset) = ComboBox2.SelectedIndex
         filterOperande(fileChannel + filterOffset) = TextBox1.Text
-        Dim x = filterOffset
         ' Operator slot +7 and operand slot +1 are cleared before the test runs.
         filterOperator(fileChannel + filterOffset + 7) = 0
         filterOperande(fileChannel + filterOffset + 1) = ""
