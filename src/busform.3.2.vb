@@ -127,7 +127,7 @@ Partial Public Class busForm
         Dim txs2 As String
 
         If subDialog = "stopwords" Then
-            If M1.WfMessageBox("Reset to default stopwords?", 0, "+Tools") = 1 Then
+            If M1.WfMessageBox("Reset to default stopwords?", 1, "+Tools") = 1 Then
                 txs2 = ""
                 ' The position of txs1 in the call picks the list read back: second argument for
                 ' stopwords, third for abbreviations.
@@ -136,7 +136,7 @@ Partial Public Class busForm
             End If
         End If
         If subDialog = "abbreviations" Then
-            If M1.WfMessageBox("Reset to default abbreviations?", 0, "+Tools") = 1 Then
+            If M1.WfMessageBox("Reset to default abbreviations?", 1, "+Tools") = 1 Then
                 txs2 = ""
                 ' Here txs1 sits in the third position, so the abbreviations list is taken instead
                 ' of the stopwords.
@@ -149,14 +149,14 @@ Partial Public Class busForm
         Dim txs1 As String = ""
         Dim txs2 As String
         If subDialog = "stopwords" Then
-            If M1.WfMessageBox("Reset stopwords to default?", 0, "+Tools") = 1 Then
+            If M1.WfMessageBox("Reset stopwords to default?", 1, "+Tools") = 1 Then
                 txs2 = ""
                 M1.langResources(M1.flObject(M1.fileChannel).bTargetLang, txs1, txs2)
                 TextBox2.Text = txs1
             End If
         End If
         If subDialog = "abbreviations" Then
-            If M1.WfMessageBox("Reset abbreviations to default?", 0, "+Tools") = 1 Then
+            If M1.WfMessageBox("Reset abbreviations to default?", 1, "+Tools") = 1 Then
                 txs2 = ""
                 M1.langResources(M1.flObject(M1.fileChannel).bTargetLang, txs2, txs1)
                 TextBox2.Text = txs1
@@ -214,6 +214,7 @@ Partial Public Class busForm
                     If ComboBox1.SelectedIndex <> M1.ptFontSize Then
                         buildView()
                         M1.reLoadUI = True
+                        doNotCloseForm = False
                         Close()
                     End If
                 End If
@@ -253,7 +254,7 @@ Partial Public Class busForm
                         ' Each entry is "key=word,word|". Several spoken forms map to one key, to
                         ' catch homophones from the recogniser.
                         M1.allCommands = "Prompt=stop|NextSegment=next|PreviousSegment=previous|CloseSegment=close,closed|DeleteTarget=delete,deletes|CopySource=copy|Placeable=place,plaice|Tag=tag,tagged|"
-                        M1.allCommands &= "0=zero|1=one|2=two,to|3=three,3=tree|4=four,for|5=five|6=six,sex|7=seven|8=eight,height,ate,hate|9=nine|"
+                        M1.allCommands &= "0=zero|1=one|2=two,to|3=three,tree|4=four,for|5=five|6=six,sex|7=seven|8=eight,height,ate,hate|9=nine|"
                         M1.allCommands &= "comma=,|semicolon=;|"
                     Case 1
                         M1.allCommands = "Prompt=stop|NextSegment=suivant|PreviousSegment=précédent|CloseSegment=fermer,fermé|DeleteTarget=supprimer,supprimé,supprimait|CopySource=source,sources|Placeable=place|Tag=tag,tague|"
@@ -534,7 +535,7 @@ Partial Public Class busForm
                 M1.filterOperator(M1.filterOffset) = ComboBox4.SelectedIndex
                 M1.filterOperande(M1.filterOffset) = TextBox2.Text
                 M1.showFilterTest("test")
-                If M1.filterOperande(M1.filterOffset + 2) <> TextBox1.Text Then
+                If M1.filterOperande(M1.filterOffset + 2) <> TextBox2.Text Then
                     busTool.SetToolTip(TextBox2, "Right-Click to paste the last expression you tested.")
                     Me.Refresh()
                 End If
