@@ -106,11 +106,11 @@ Partial Public Module catTool
             tPos = theSegment.IndexOf(searchTerm, 0, StringComparison.OrdinalIgnoreCase) + 1
             If tPos > 0 Then endOfTerm = tPos + oneTerm.Length
         Else
-            ' A cheap rejection before scanning. With theCase = 1 only the segment is lower-cased,
-            ' and the pattern is compared as given.
+            ' A cheap rejection before scanning. With theCase = 1 both the segment and the pattern
+            ' are lower-cased.
             If wildCardPos > 0 Then
                 If theCase = 1 Then
-                    If Not theSegment.ToLower Like "*" & searchTerm & "*" Then
+                    If Not theSegment.ToLower Like "*" & searchTerm.ToLower & "*" Then
                         endOfTerm = 0
                         Return 0
                     End If
@@ -431,7 +431,7 @@ Partial Public Module catTool
         Dim multipleWords As Boolean
         If thisFuzziedTerm.Length < 1 Then
             zg = thisTerm.Split(" "c)
-            multipleWords = zh.Length > 2
+            multipleWords = zg.Length > 1
             For posWeb = 0 To zg.Length - 1
                 theReport = theReport & zg(posWeb) & " "
                 thisFuzziedTerm = thisFuzziedTerm & fuzzyUpTerm(zg(posWeb), multipleWords) & "* "
