@@ -11,7 +11,7 @@ Partial Public Module catTool
             theSeg = "" : strBuild3 = New StringBuilder("")
             For hri As Integer = 0 To strArr.Length - 1
                 restTagsAfterMT(strArr(hri))
-                strBuild3.Append(strArr(hri) & " <wbr")
+                strBuild3.Append(If(hri > 0, "wbr", "") & strArr(hri))
             Next
             theSeg = strBuild3.ToString.Replace("<wbrhr>", "<hr>")
         Else
@@ -139,15 +139,15 @@ Partial Public Module catTool
             dgv2Row = dgv2ItemCount
             ACcache &= " " & strU & w09
             If strU.IndexOf("<") = 0 Then
-                Solnorix.DataGridView2.Rows.Add((w09 & strU).Split(cTab))
+                dgv2Row = Solnorix.DataGridView2.Rows.Add((w09 & strU).Split(cTab))
             Else
                 js = strU.IndexOf(gloArrow)
                 If js > -1 Then
                     If strU.IndexOf(wMid(strU, js + 4, -1)) = 0 Then strU = wMid(strU, 1, js)
-                    Solnorix.DataGridView2.Rows.Add((w09 & strU).Split(cTab))
+                    dgv2Row = Solnorix.DataGridView2.Rows.Add((w09 & strU).Split(cTab))
                 Else
                     If acDoubleHeight = 3 And acListType = 1 Then
-                        If charsPerLineInPopup * 2 > strU.Length Then strU = wMid(strU, 1, CInt(charsPerLineInPopup * 2)) & "…"
+                        If strU.Length > charsPerLineInPopup * 2 Then strU = wMid(strU, 1, CInt(charsPerLineInPopup * 2)) & "…"
                     End If
                     ' From the tenth item on, entries fill extra columns of 10 rows. Example: item
                     ' 23 goes to row 3, column 3. A newly shown column gets width 48.
@@ -160,7 +160,7 @@ Partial Public Module catTool
                         End If
                         Solnorix.DataGridView2.Rows.Item(dgv2Row).Cells(dgv2ColIdx).Value = strU
                     Else
-                        Solnorix.DataGridView2.Rows.Add((w09 & strU).Split(cTab))
+                        dgv2Row = Solnorix.DataGridView2.Rows.Add((w09 & strU).Split(cTab))
                     End If
                 End If
             End If
@@ -463,7 +463,7 @@ Partial Public Module catTool
                 End If
                 autoCompleteRootWord = ""
             Else
-                rootLength = autoCompleteRootWord.Length
+                rootLength = Math.Min(autoCompleteRootWord.Length, textToBePasted.Length)
                 If autoCompleteRootWord.IndexOf(textToBePasted.Substring(0, rootLength), StringComparison.OrdinalIgnoreCase) = 0 Then
                     If textToBePasted <> "⚬" Then removeLastChar = True
                 End If
