@@ -139,14 +139,14 @@ Partial Public Module catTool
 
     Function getTUparams(theTU As String, withHeader As Boolean) As String
 
-        If theTU.IndexOf(w09) = -1 Then Return ""
-
         Dim ipth = theTU.IndexOf("<ph ", 0, StringComparison.OrdinalIgnoreCase) + 1
         If (theTU.IndexOf(w09) = -1) And (ipth > 0) And (ipth < 10) Then
             theTU = grabPairedTag(theTU, "<ph", 1, 1, True)
             htmlEntitiesToText(theTU)
             Return theTU
         End If
+
+        If theTU.IndexOf(w09) = -1 Then Return ""
 
 
         Dim listOfTUelements = (theTU & w09x12).Split(cTab)
@@ -248,7 +248,7 @@ Partial Public Module catTool
         '//Take back the sorted results
         iC = 0
         For i = 0 To zh.Length - 1
-            If zh(i).Length > 19 Then
+            If zh(i) IsNot Nothing AndAlso zh(i).Length > 19 Then
                 ' Substring(18) removes the 4-digit and 14-digit sort prefix built above.
                 tmTUs(iC) = zh(i).Substring(18)
                 iC = iC + 1
@@ -636,6 +636,7 @@ Partial Public Module catTool
 
         Catch ex As Exception
             debugReport("Error navigating webBrowser", theBrowser.Name)
+            blockEvents = False
         End Try
     End Sub
 
@@ -749,7 +750,7 @@ Partial Public Module catTool
             Dim i As Integer
             For i = 0 To listOfSegs.Length - 1
                 restTagsAfterMT(listOfSegs(i))
-                strBuild3.Append(listOfSegs(i) & " <wbr")
+                strBuild3.Append(If(i > 0, "wbr", "") & listOfSegs(i))
             Next
             theSeg = strBuild3.ToString.Replace("<wbrhr>", "<hr>")
         Else
