@@ -32,6 +32,9 @@ Partial Public Module catTool
             ' with CR.
             AppState.CatGloIndexCase(AppState.whichGlo) = AppState.wReplace(AppState.CatGloContent(AppState.whichGlo), AppState.w10, AppState.w13, 0, 0, 0) & AppState.w13
             AppState.CatGloIndex(AppState.whichGlo) = AppState.CatGloIndexCase(AppState.whichGlo).ToLower
+        Else
+            AppState.CatGloIndexCase(AppState.whichGlo) = ""
+            AppState.CatGloIndex(AppState.whichGlo) = ""
         End If
         If AppState.CatGloIndex(AppState.whichGlo).Length < 2 Then AppState.CatGloIndex(AppState.whichGlo) = "   "
 
@@ -387,7 +390,7 @@ Partial Public Module catTool
 
         AppState.zh = tmUnit.Split(AppState.cTab)
 
-        If AppState.zh.Length >= 6 AndAlso AppState.zh(4) IsNot Nothing Then
+        If AppState.zh.Length >= 7 AndAlso AppState.zh(4) IsNot Nothing Then
 
             segSource = AppState.zh(4).Trim(AppState.allWhite)
 
@@ -504,7 +507,7 @@ Partial Public Module catTool
                 If AppState.docSourceRawWithTags.IndexOf("&p") > -1 Then
                     ' penalize the paired tags that are missing in the TU
                     For ptr = 0 To 99
-                        If AppState.regularTags(ptr, 1).IndexOf("&p") > 1 Then ' &p only
+                        If AppState.regularTags(ptr, 1).IndexOf("&p") > -1 Then ' &p only
                             If oldtmUnit.IndexOf(AppState.regularTags(ptr, 0)) = -1 Then
                                 tempScore -= 1 ' penalize for 1 point
                             End If
@@ -535,12 +538,13 @@ Partial Public Module catTool
                             If AppState.docSourceToScore.IndexOf(AppState.wMid(segSource, segProp * 2, segProp), 0, System.StringComparison.OrdinalIgnoreCase) > -1 Then
                                 tempScore += 1
                             End If
+                            AppState.catScore = tempScore
                         End If
                     End If
                 End If
             End If ' If zh(6) IsNot Nothing Then
 
-        End If ' If zh.Length >= 6 Then
+        End If ' If zh.Length >= 7 Then
     End Sub
 
     ''' <summary>
@@ -585,7 +589,7 @@ Partial Public Module catTool
         ContigMemTraget = MemTarget
         flag = False
         i = 1
-        For Each c As Char In sSource
+        For Each c As Char In charX
             ic = 0
             ' At most 16 replacements per character keep the loop bounded.
             Do While MemTarget.IndexOf(c) > -1 And ic < 16 ' remove multiples up to 16 times
