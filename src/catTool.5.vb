@@ -9,6 +9,8 @@ Partial Public Module catTool
         Dim nestingDepth As Integer = 0
         Dim skipStuff As Boolean
         Dim originalSeg As String = theSeg
+        Dim shift As Integer = 0
+        Dim foundAt As Integer
 
         ' For Each reads theSeg once, so later replacements do not change this scan; ttCount stays
         ' a 1-based position in originalSeg, which the look-ahead below reads from.
@@ -27,11 +29,13 @@ Partial Public Module catTool
                         nestingDepth += 1
                     Next
                     trimWhiteSpaces(innerTag, "-.,:/", 0)
-                    If theSeg.IndexOf(innerTag) > -1 Then
+                    foundAt = theSeg.IndexOf(innerTag, ttCount - 1 + shift)
+                    If foundAt > -1 Then
                         ' Placeholders are lettered from character code 65 upward: the first
-                        ' number becomes "&pA;", the second "&pB;". Only the first occurrence is
-                        ' replaced.
-                        theSeg = wReplace(theSeg, innerTag, "&p" & Convert.ToChar(65 + tagCounter).ToString & ";", 0, 1, 0)
+                        ' number becomes "&pA;", the second "&pB;". Only the occurrence at this
+                        ' number's position is replaced.
+                        theSeg = theSeg.Substring(0, foundAt) & "&p" & Convert.ToChar(65 + tagCounter).ToString & ";" & theSeg.Substring(foundAt + innerTag.Length)
+                        shift += 4 - innerTag.Length
                         If recordTags Then
                             regularTags(tagCounter, rank + 1) = "&p" & Convert.ToChar(65 + tagCounter).ToString & ";"
                             regularTags(tagCounter, rank) = innerTag
@@ -110,7 +114,7 @@ Partial Public Module catTool
                 ' Only the first remote record is kept here.
                 If catRemoteInitialTU.Length < 1 Then catRemoteInitialTU = wMid(zh(z), 4, -1)
 
-                If zg.Length > 5 Then
+                If zg.Length > 6 Then
                     tmTUs(bk) = "RT " & wMid(zh(z), 1, 3) & convertWFCtagsToXLIFF(zg(6)) & w03 & wMid(zh(z), 4, -1)
                     bk += 1
                     catListOfRemoteTargets &= zg(6) & w09
@@ -274,7 +278,7 @@ Partial Public Module catTool
             If paragraphStyle.Length > 0 Then
                 fontSize = " style=""" & paragraphStyle & w34
             Else
-                fontSize = ""
+                fontSize = " style="""
             End If
             previewHTMLroot &= "<table id=""docTable""" & fontSize & " width:100%; "">"
             previewHTMLroot &= "<tr><td style=""border-spacing: 0; border-collapse: collapse; width:100%; padding: 8px,15px,0px,8px;"" id=sEgSoUrCe><hr></td></tr>"
@@ -610,6 +614,7 @@ Partial Public Module catTool
                     grabbedTarget = getTargetFromMtedTU(mtTUs(20))
                     If targetDocAfterMT.IndexOf(grabbedTarget & " ") = -1 Then targetDocAfterMT &= grabbedTarget & " "
                     If autoMode = 7 Then
+                        If catMinimalSetup Then catMinimalUsesMT = savedState Else catUsesMT = savedState
                         Exit Sub
                     ElseIf originalDocToMT.Length > 1 Or sourceChunkToMT.Length > 1 Then
                         MTstatus(20) = 1
