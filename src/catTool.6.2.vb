@@ -309,7 +309,7 @@ Partial Public Module catTool
         If tmUnit.IndexOf("&nbsp;") > -1 Then tmUnit = wReplace(tmUnit, "&nbsp;", w160, 0, 0, 0)
         tmSourceOrig = tmUnit
         zh = tmUnit.Split(cTab)
-        If zh.Length < 6 Then Return
+        If zh.Length < 7 Then Return
         If zh(4) Is Nothing Then Exit Sub
         firstSeg = zh(4).Trim(allWhite)
         If zh(6) Is Nothing Then Exit Sub
@@ -410,7 +410,7 @@ foundIt:
 
         If docSourceRawWithTags.IndexOf("&p") > -1 Then
             For tmp = 0 To 99
-                If regularTags(tmp, 1).IndexOf("&p") > 1 Then
+                If regularTags(tmp, 1).IndexOf("&p") > -1 Then
                     If tmSourceOrig.IndexOf(regularTags(tmp, 0)) = -1 Then Score -= 1
                 End If
             Next
@@ -439,6 +439,7 @@ foundIt:
                     If docSourceToScore.IndexOf(wMid(firstSeg, tmp * 2, tmp), 0,
                                                 StringComparison.OrdinalIgnoreCase) > -1 _
                         Then Score = Score + 1
+                    catScore = Score
                 End If
             End If
         End If
@@ -478,7 +479,7 @@ foundIt:
         tempMemTarget = MemTarget
         oPtr = False
         aPtr = 1
-        For Each aChar As Char In temp
+        For Each aChar As Char In punc
             windowsptr = 0
             Do Until MemTarget.IndexOf(aChar) < 0 Or windowsptr > 15
                 writeToString(MemTarget, MemTarget.IndexOf(aChar) + 1, 1, " ")
@@ -541,6 +542,8 @@ foundIt:
         Dim insideTag As Boolean
         Dim number As String = ""
         Dim origSeg As String = theSeg
+        Dim shift As Integer = 0
+        Dim foundAt As Integer
 
         For Each aChar As Char In theSeg
             If skipCount < 1 Then
@@ -560,8 +563,10 @@ foundIt:
                             skipCount += 1
                         Next
                         g.trimWhiteSpaces(number, "-.,:/", 0)
-                        If theSeg.IndexOf(number) > -1 Then
-                            theSeg = wReplace(theSeg, number, "&p" & Convert.ToChar(65 + tagCount).ToString & ";", 0, 1, 0)
+                        foundAt = theSeg.IndexOf(number, charPos - 1 + shift)
+                        If foundAt > -1 Then
+                            theSeg = theSeg.Substring(0, foundAt) & "&p" & Convert.ToChar(65 + tagCount).ToString & ";" & theSeg.Substring(foundAt + number.Length)
+                            shift += 4 - number.Length
                             ' Column rank keeps the number and column rank + 1 its placeholder,
                             ' lettered from "A".
                             If recordTags Then
@@ -642,7 +647,7 @@ foundIt:
                 aPtr = wIntVal(wMid(zh(i), 1, 3))
                 zg = wMid(zh(i), 4, -1).Split(cTab)
                 If catRemoteInitialTU.Length < 1 Then catRemoteInitialTU = wMid(zh(i), 4, -1)
-                If zg.Length > 5 Then
+                If zg.Length > 6 Then
                     tmTUs(tmp) = "RT " & wMid(zh(i), 1, 3) &
                                  convertWFCtagsToXLIFF(zg(6)) & w03 & wMid(zh(i), 4, -1)
                     tmp += 1
