@@ -29,7 +29,7 @@ Partial Public Module catTool
             If paragraphStyle.Length > 0 Then
                 zoomVal = " style=" & Chr(34) & paragraphStyle & w34
             Else
-                zoomVal = ""
+                zoomVal = " style=" & Chr(34)
             End If
             previewHTMLroot = previewHTMLroot & "<table id=" & Chr(34) & "docTable" & Chr(34) & zoomVal & " width:100%; " & Chr(34) & ">"
 
@@ -458,7 +458,14 @@ Partial Public Module catTool
                     If targetDocAfterMT.IndexOf(xmlTr & " ") = -1 Then
                         targetDocAfterMT = targetDocAfterMT & xmlTr & " "
                     End If
-                    If autoMode = 7 Then Exit Sub
+                    If autoMode = 7 Then
+                        If catMinimalSetup Then
+                            catMinimalUsesMT = srcXML
+                        Else
+                            catUsesMT = srcXML
+                        End If
+                        Exit Sub
+                    End If
                     ' Once both the remaining source and the current chunk are under two
                     ' characters, the whole backup is aligned with the collected target text and
                     ' the state is cleared.
