@@ -394,6 +394,10 @@ itsatape:
                 QAform.Label2.SendToBack()
 
             Else
+                QAform.FormBorderStyle = FormBorderStyle.Sizable
+                QAform.ControlBox = True
+                QAform.Label1.Visible = False
+                QAform.Label2.Visible = False
                 setGridColorsAndFont(QAform.dgvGlo)
                 locW.DefaultCellStyle.SelectionBackColor = gridBackColor
                 locW.DefaultCellStyle.SelectionForeColor = gridTextColor
@@ -402,6 +406,7 @@ itsatape:
                 locW.ScrollBars = ScrollBars.Both
 
                 QAform.Text = "QA report.       Click a segment number to reach it."
+                locW.Columns(0).Visible = True
                 locW.Columns(0).Width = 40
                 ' Column 1 takes the grid width minus 68: a 400-pixel grid gives 332.
                 locW.Columns(1).Width = locW.Width - 68
@@ -663,6 +668,7 @@ itsatape:
                     ' dictateRunCommand, so rows 1 to 7 must keep their order.
                     If dicCall.Length > 0 Then
                         dictateRunCommand(locC)
+                        Exit For
                     End If
                 Next
             End If
