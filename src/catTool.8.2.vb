@@ -233,7 +233,7 @@ Partial Public Module catTool
                         srcSegmentCopy = tagOpenXMLSegment_To_XLIFF(srcSegmentCopy)
 
                         If catSourceHeadTag.Length > 0 Then runStart &= w1310 & catSourceHeadTag
-                        If catSourceTailTag.Length > 0 Then endTag = w1310 & catSourceTailTag
+                        If catSourceTailTag.Length > 0 Then endTag &= w1310 & catSourceTailTag
                     Else
                         ' A segment without translatable text becomes an untranslatable unit and
                         ' ends the paragraph.
