@@ -166,7 +166,7 @@ Partial Public Module catTool
                     ' characters (a length of 10 gives "93"). The ascending sort below therefore
                     ' puts longer terms first, and Substring(2) further down strips exactly that
                     ' width.
-                    zh(multiTerm) = CStr(103 - thisTranslation.Length) & thisTranslation + w07 + cItem
+                    zh(multiTerm) = CStr(Math.Min(99, 103 - thisTranslation.Length)) & thisTranslation + w07 + cItem
                     If zh(multiTerm).IndexOf(" " + w09) > -1 Then
                         ReplaceIfFound(zh(multiTerm), " " + w09, w09, 0)
                     End If
@@ -200,7 +200,7 @@ Partial Public Module catTool
             Exit Sub
         End If
         If multiTerm > 0 Then
-            Array.Sort(zh, 0, multiTerm)
+            Array.Sort(zh, 0, multiTerm + 1)
         End If
 
         'reconstituting candidates
@@ -283,7 +283,7 @@ Partial Public Module catTool
         Next
         multiTerm -= 1
         If multiTerm > 0 Then
-            Array.Sort(zg, 0, multiTerm)
+            Array.Sort(zg, 0, multiTerm + 1)
         End If
         i2 = 0
         multiTerm = 0
@@ -490,7 +490,7 @@ Partial Public Module catTool
                     End If
                     ' {hColorN} is left as a literal token in the markup, and the title carries
                     ' the target term.
-                    targetPrefix = "<span id=""wf"" title=""" & TRGterm + """ style=""background-color: {hColor" & whichGlo & "};"">"
+                    targetPrefix = "<span id=""wf"" title=""" & System.Net.WebUtility.HtmlEncode(TRGterm) + """ style=""background-color: {hColor" & whichGlo & "};"">"
                     If i1 > 1 Then
                         sourceInBrowserHighlighted = wMid(sourceInBrowserHighlighted, 1, i1 - 1) + targetPrefix _
                             + wMid(sourceInBrowserHighlighted, i1, i2 - i1) + "</span>" + wMid(sourceInBrowserHighlighted, i2, -1)
@@ -544,7 +544,7 @@ Partial Public Module catTool
                     gloCandidates(whichGlo) += zg(0) + w03 + zg(1) + w07 + zh(i) + w05 + w04
                     m = sourceInBrowserHighlighted.IndexOf(zg(0), 0, StringComparison.OrdinalIgnoreCase) + 1
                     For k = m + zg(0).Length - 1 To sourceInBrowserHighlighted.Length - 1
-                        If LeftWordBorder.IndexOf(wMid(sourceInBrowserHighlighted, k, 1)) > 1 Then
+                        If LeftWordBorder.IndexOf(wMid(sourceInBrowserHighlighted, k, 1)) > -1 Then
                             Exit For
                         End If
                     Next
@@ -810,6 +810,7 @@ Partial Public Module catTool
         ' The tm and glo companions are not opened while the main window is maximized.
         If ",tmCompanion,gloCompanion,".IndexOf(dialogName) > -1 Then
             If Solnorix.WindowState = FormWindowState.Maximized Then
+                blockEvents = c1
                 Exit Sub
             End If
         End If
@@ -826,6 +827,8 @@ Partial Public Module catTool
                     If "reSegment,mtThisSegment,".IndexOf(busFormDialogName) > -1 Then
                         companionForm.ShowDialog()
                         companionForm.BringToFront()
+                        doNotCloseForm = False
+                        blockEvents = c1
                         Exit Sub
                     End If
                 End If
