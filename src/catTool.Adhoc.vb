@@ -101,6 +101,11 @@ Partial Public Module catTool
                     QAform.Label2.Visible = True
                     QAform.Label2.SendToBack()
                 Else
+                    QAform.FormBorderStyle = Windows.Forms.FormBorderStyle.Sizable
+                    QAform.ControlBox = True
+                    QAform.Label1.Visible = False
+                    QAform.Label2.Visible = False
+                    .Columns(0).Visible = True
                     setGridColorsAndFont(QAform.dgvGlo)
                     .DefaultCellStyle.SelectionBackColor = gridBackColor
                     .DefaultCellStyle.SelectionForeColor = gridTextColor
@@ -310,6 +315,7 @@ Partial Public Module catTool
                 ' Row 0's value is the trigger word that every command must follow, so commands
                 ' are read from row 1 and the scan stops at the first missing or empty value.
                 For nC2 = 1 To 50
+                    dicCall = ""
                     If dicCommands(nC2, 1) Is Nothing Then Exit For
                     If dicCommands(nC2, 1).Length < 1 Then Exit For
                     For Each reCall In dicCommands(nC2, 1).Split(","c)
