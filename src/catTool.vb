@@ -171,7 +171,7 @@ Partial Public Module catTool
                     ' Put a number based on the term length at the beginning
                     ' of the string found, so that we can sort the strings
                     ' found from longest to shortest
-                    zh(foundInGloLevel2) = 103 - (chk13.Length) & chk13 & w07 & gloEntry
+                    zh(foundInGloLevel2) = Math.Min(99, 103 - chk13.Length) & chk13 & w07 & gloEntry
                     ' Spaces around w09 are removed so that field boundaries compare exactly.
                     If zh(foundInGloLevel2).IndexOf(" " + w09) > -1 Then ReplaceIfFound(zh(foundInGloLevel2), " " + w09, w09, 0)
                     If zh(foundInGloLevel2).IndexOf(w09 + " ") > -1 Then ReplaceIfFound(zh(foundInGloLevel2), w09 + " ", w09, 0)
@@ -201,7 +201,7 @@ Partial Public Module catTool
         zh(foundInGloLevel2 + 1) = ""
         foundInGloLevel2 = foundInGloLevel2 - 1
         If foundInGloLevel2 < 0 Then Exit Sub
-        If foundInGloLevel2 > 0 Then Array.Sort(zh, 0, foundInGloLevel2) '' sort the candidates found from longest to shortest
+        If foundInGloLevel2 > 0 Then Array.Sort(zh, 0, foundInGloLevel2 + 1) '' sort the candidates found from longest to shortest
         If zg.Length < 900 Then ReDim zg(999)
         foundInGloLevel2 = 0
         foundInGloLevel1 = 0
@@ -282,7 +282,7 @@ Partial Public Module catTool
         foundInGloLevel2 = foundInGloLevel2 - 1
         If foundInGloLevel2 > 0 Then
             '' Sort the candidates found ..
-            Array.Sort(zg, 0, foundInGloLevel2)
+            Array.Sort(zg, 0, foundInGloLevel2 + 1)
         End If
         ' Here we can create a list with the maximum values found:
         foundInGloLevel2 = 0
@@ -464,6 +464,7 @@ Partial Public Module catTool
                         foundTerm = " "
                     End If
                     ' The title of the span shows the translation of the term
+                    foundTerm = foundTerm.Replace("&", "&amp;").Replace("""", "&quot;").Replace("<", "&lt;").Replace(">", "&gt;")
                     colorTag = "<span id=""wf"" title=""" + foundTerm + """ style=""background-color: {hColor" & whichGlo & "};"">"
                     If e > 1 Then
                         ' The same span is inserted into both strings at the same offsets, so
@@ -520,7 +521,7 @@ Partial Public Module catTool
                     ''
                     ' Find the begin and ending position of the term
                     For e = s + zg(0).Length - 1 To sourceInBrowserHighlighted.Length - 1
-                        If LeftWordBorder.IndexOf(wMid(sourceInBrowserHighlighted, e, 1)) > 1 Then Exit For
+                        If LeftWordBorder.IndexOf(wMid(sourceInBrowserHighlighted, e, 1)) > -1 Then Exit For
                     Next
                 End If
                 ' Only terms of three or more characters are highlighted.
@@ -774,6 +775,7 @@ Partial Public Module catTool
         ' This is a substring test on the list, so an empty dialogName also matches.
         If ",tmCompanion,gloCompanion,".IndexOf(dialogName) > -1 And Solnorix.WindowState = FormWindowState.Maximized Then
             ' Do not open companion form when the main window is maximized
+            blockEvents = currentBlockEvent
         Else
             busFormDialogName = dialogName
             doNotCloseForm = True
@@ -786,6 +788,8 @@ Partial Public Module catTool
                         ' asked for it stays usable for the next test, which refreshes it.
                         companionForm.ShowDialog()
                         companionForm.BringToFront()
+                        doNotCloseForm = False
+                        blockEvents = currentBlockEvent
                         Exit Sub
                     End If
                     companionForm.Show()
