@@ -16,6 +16,7 @@ Public Class filterTest
     Dim wasComboBox2 As String = "x"
     Dim wasComboChanged As Boolean
     Dim lastParallelCheck As Integer
+    Dim previewFont As Drawing.Font
     Private resourceCulture As CultureInfo
 
     ''' <summary>
@@ -77,9 +78,9 @@ Public Class filterTest
                             y = zg(0).IndexOf(wMid(theClipboard, i, 1)) + 1
                             If y > 0 Then
                                 zg(0) = wMid(zg(0), 1, y - 1)
-                                insertNewItemAt(index, y)
+                                insertNewItemAt(startAt, y)
+                                Exit For
                             End If
-                            Exit For
                         Next
                     End If
                     ListViewGlo.Items.Add(zg(0))
@@ -163,9 +164,9 @@ Public Class filterTest
         Dim x As Integer = zh(k).IndexOf(w09, cutAt - 1) + 1
         If x = 0 Then Exit Sub
 
-        ' ReDim takes an upper bound, so zh grows by three slots. The loop then moves every entry
+        ' ReDim takes an upper bound, so zh grows by one slot. The loop then moves every entry
         ' after k up by one.
-        ReDim Preserve zh(zh.Length + 2)
+        ReDim Preserve zh(zh.Length)
         For i = zh.Length - 1 To k + 1 Step -1
             zh(i) = zh(i - 1)
         Next
@@ -354,6 +355,8 @@ Public Class filterTest
                 thebox = wReplace(thebox, w13, "\n")
                 ListReplace(thebox, "[:&#91;,]:&#93;")
             End If
+            ' The JSON key and URL boxes get the same bracket escaping.
+            If "23".IndexOf(CStr(j)) > -1 Then ListReplace(thebox, "[:&#91;,]:&#93;")
             If thebox Is Nothing Then thebox = ""
             Select Case j
                 Case 1 : mtProperties(mtChannel).mtDef &= "[id=" & thebox & "]"
@@ -558,7 +561,7 @@ Public Class filterTest
                 setCtrl(Label2, l + 1, TextBox1.Left - 100, 90, 23, "Size:")
                 Label2.TextAlign = ContentAlignment.MiddleRight
                 ListViewGlo.MultiSelect = False
-                If j < l - 1 Then
+                If j < ListViewGlo.Items.Count Then
                     refreshFont()
                     ListViewGlo.Select()
                     ListViewGlo.SelectedItems.Clear()
@@ -1091,8 +1094,8 @@ Public Class filterTest
     Private Sub TextBox_KeyUp(sender As Object, e As KeyEventArgs) Handles TextBox3.KeyUp, TextBox4.KeyUp
         If filterDialog = "align" Then
             If TextBox6.Text.IndexOf("ALIGNED_") + 1 = 1 Then
-                flObject(fileChannel).bSourceLang = TextBox3.Text
-                flObject(fileChannel).bTargetLang = TextBox4.Text
+                flObject(fileChannel).bSourceLang = TextBox1.Text.Trim
+                flObject(fileChannel).bTargetLang = TextBox2.Text.Trim
                 makeShortLang()
             End If
 
@@ -1250,7 +1253,7 @@ Public Class filterTest
                         readFileIntoString(filename, s9)
                         ' An existing glossary is loaded only when it holds a w09 after its first
                         ' character.
-                        If s9.IndexOf(w09, 1) > -1 Then
+                        If s9.Length > 1 AndAlso s9.IndexOf(w09, 1) > -1 Then
                             TextBox1.Text = s9
                             filename = "A glossary already exists, and has been loaded. You can:<ul><li>Use it as it is, or edit it in the textbox, and/or add content to it.<br>&nbsp;"
                             filename &= "</li><li>Select it all (" & ctrlKey & "+A) and delete it, then paste new content to start anew.</ul></li>"
@@ -1287,7 +1290,10 @@ Public Class filterTest
             Dim s9 As String = "This is the font~012345!?~~Это шрифт~这是字体~यह फ़ॉन्ट है~~"
             ' Only the first 32 characters of tuFields(3) are previewed.
             If tuFields(3).Length > 2 Then s9 &= "- - - - - -~~" & wMid(tuFields(3), 1, 32) & " (...)"
-            Label1.Font = New Drawing.Font(ListViewGlo.SelectedItems(0).Text, 12)
+            Dim oldFont As Drawing.Font = previewFont
+            previewFont = New Drawing.Font(ListViewGlo.SelectedItems(0).Text, 12)
+            Label1.Font = previewFont
+            If oldFont IsNot Nothing Then oldFont.Dispose()
             Label1.Text = wReplace(s9, "~", w1310)
         End If
     End Sub
@@ -1450,7 +1456,7 @@ Public Class filterTest
 
     Private Sub TextBox6_KeyUp(sender As Object, e As KeyEventArgs) Handles TextBox6.KeyUp
         If filterDialog <> "setupMT" Then Exit Sub
-        If theBoxText.IndexOf("{prompt}", 0, System.StringComparison.OrdinalIgnoreCase) + 1 = 0 Then
+        If theBoxText IsNot Nothing AndAlso theBoxText.IndexOf("{prompt}", 0, System.StringComparison.OrdinalIgnoreCase) + 1 = 0 Then
             If TextBox6.Text.IndexOf("{prompt}", 0, System.StringComparison.OrdinalIgnoreCase) > -1 Then
                 WfMessageBox("Press ""OK"" and ""Edit"" again to edit the prompt.", 0, "+Tools")
             End If
