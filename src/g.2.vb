@@ -102,7 +102,7 @@ Partial Module g
                         dgvColumnCount(mtChannel) = 11
                     End If
                     For tempInteger = 0 To 6
-                        nCol(mtChannel, 0) = ""
+                        nCol(mtChannel, tempInteger) = ""
                     Next
                 End If
             End If
@@ -417,16 +417,16 @@ Partial Module g
                     ' This byte-pair count runs only for files with no BOM found.
                     If flObject(fileChannel).bUnicode = 1 Then
                         workOffset = 0
-                        For tempInteger = 2 To workOffset2 - 2 Step 2
+                        For tempInteger = 0 To workOffset2 - 2 Step 2
                             If byteArray(tempInteger) = 0 Then workOffset -= 1
                             If byteArray(tempInteger + 1) = 0 Then workOffset += 1
                         Next
-                        If workOffset > workOffset2 / 2 Then
+                        If workOffset >= workOffset2 / 2 Then
                             flObject(fileChannel).bUnicode = 2
                             flObject(fileChannel).bBomSize = 2
                         End If
                         workOffset2 = workOffset2 * -1
-                        If workOffset < workOffset2 / 2 Then
+                        If workOffset <= workOffset2 / 2 Then
                             flObject(fileChannel).bUnicode = -2
                             flObject(fileChannel).bBomSize = 2
                         End If
@@ -538,7 +538,7 @@ Partial Module g
         ' Rewinds so the decode reads the same bytes as byteArray1.
         flObject(fileChannel).bRead.BaseStream.Seek(theOffset, SeekOrigin.Begin)
         If flObject(fileChannel).bUnicode Mod 2 = 0 Then
-            theResult = Encoding.Unicode.GetString(flObject(fileChannel).bRead.ReadBytes(howManyCharacters))
+            theResult = If(flObject(fileChannel).bUnicode = -2, Encoding.BigEndianUnicode, Encoding.Unicode).GetString(flObject(fileChannel).bRead.ReadBytes(howManyCharacters))
         Else
             If flObject(fileChannel).bUnicode = 3 Then
                 flObject(fileChannel).bRead.BaseStream.Seek(theOffset, SeekOrigin.Begin)
