@@ -90,7 +90,7 @@ Partial Module g
         End If
         If mtConnection.IndexOf("worldlingo", 0, StringComparison.OrdinalIgnoreCase) > -1 Then
             ' Codes missing from this list get the "lwa_" prefix.
-            If ",de,en,es,fr,it,pt,ru,ja,zh,zh-tw,ko,el,nl,ar,sv,".IndexOf("," & da & ",", 0, StringComparison.OrdinalIgnoreCase) + 1 = 0 Then da = "lwa_" & da
+            If ",de,en,es,fr,it,pt,ru,ja,zh,zh-cn,zh-tw,ko,el,nl,ar,sv,".IndexOf("," & da & ",", 0, StringComparison.OrdinalIgnoreCase) + 1 = 0 Then da = "lwa_" & da
         End If
         ' This runs last, so earlier mappings are upper-cased too, e.g. "de" becomes "DE".
         If mtConnection.IndexOf("deepl", 0, StringComparison.OrdinalIgnoreCase) > -1 Then da = da.ToUpper
@@ -229,7 +229,7 @@ Partial Module g
             If thisResponse.IndexOf("\\\") > -1 Then thisResponse = wReplace(thisResponse, "\\\", "\", 0, 0, 0)
         End If
         If Not keepInlineHTMLinHTTPreply Then
-            ListReplace(thisResponse, "\r:,\n:,<p>:,</p>:,<br>:,<br/>:", 1)
+            ListReplace(thisResponse, "\r:,\n:" & w10 & ",<p>:,</p>:,<br>:,<br/>:", 1)
             If thisResponse.IndexOf("\u00A0", 0, StringComparison.OrdinalIgnoreCase) > -1 Then thisResponse = wReplace(thisResponse, "\u00A0", " ", 0, 0, 1)
         Else
             ReplaceIfFound(thisResponse, "\u00A0", "<br>", 1)
@@ -337,17 +337,17 @@ Partial Module g
             ListReplace(thisResponse, "&quot;:" & w34 & ",&amp;:&,&lt;:<,&gt;:>", 0)
         End If
         If Not keepInlineHTMLinHTTPreply Then
-            idx = thisResponse.IndexOf("\nNote") + 1
+            idx = thisResponse.IndexOf(w10 & "Note") + 1
             ' This applies only to Anthropic definitions, and only when "\nNote" lies past the
             ' middle, so a trailing note is cut while one near the start is kept.
             If idx > thisResponse.Length / 2 + 2 And mtProperties(mtChannel).mtDef.IndexOf("anthropic.com", 0, StringComparison.OrdinalIgnoreCase) > -1 Then thisResponse = wMid(thisResponse, 1, idx - 1)
-            If thisResponse.IndexOf("\n") > -1 Then thisResponse = wReplace(thisResponse, "\n", "", 0, 0, 0)
+            If thisResponse.IndexOf(w10) > -1 Then thisResponse = wReplace(thisResponse, w10, "", 0, 0, 0)
             thisResponse = catTool.restoreTagsAfterMT(thisResponse)
             trimWhiteSpaces(thisResponse, "", 0)
             convertXml2Text(thisResponse, True)
             If thisResponse.IndexOf(">", 0, StringComparison.OrdinalIgnoreCase) > -1 Then
-                ' Substring(0, 3) raises if mtTagPlaceHolder has fewer than three characters.
-                If thisResponse.IndexOf(mtProperties(mtChannel).mtTagPlaceHolder.Substring(0, 3), 0, StringComparison.OrdinalIgnoreCase) > -1 Or thisResponse.IndexOf("<b", 0, StringComparison.OrdinalIgnoreCase) > -1 Then thisResponse = convertHTML2Text(thisResponse)
+                ' Up to the first three characters of mtTagPlaceHolder are tested, and an empty one is skipped.
+                If (mtProperties(mtChannel).mtTagPlaceHolder.Length > 0 AndAlso thisResponse.IndexOf(wMid(mtProperties(mtChannel).mtTagPlaceHolder, 1, 3), 0, StringComparison.OrdinalIgnoreCase) > -1) Or thisResponse.IndexOf("<b", 0, StringComparison.OrdinalIgnoreCase) > -1 Then thisResponse = convertHTML2Text(thisResponse)
             End If
         End If
         ' An empty result becomes one space, which the length check below does not store.
@@ -403,7 +403,7 @@ Partial Module g
                 zh(idx) = wReplace(zh(idx), "_", "", 0, 0, 0)
                 jdx = theText.IndexOf(w34 & zh(idx) & w34 & ":", 0, StringComparison.OrdinalIgnoreCase) + 1
             End If
-            If jdx > 0 Then possibleKeys = wMid(theText, jdx + 1, -1) : truncateStr(possibleKeys, w34, 0, 0) : Return possibleKeys
+            If jdx > 0 Then possibleKeys = wMid(theText, jdx + zh(idx).Length + 4, -1) : truncateStr(possibleKeys, w34, 0, 0) : Return possibleKeys
         Next
         Return ""
     End Function
