@@ -188,7 +188,6 @@ Partial Public Module g
         doEncode = False
         ' When the text travels in the URL, the chunk is measured after URL encoding.
         If mtProperties(mtChannel).mtUrl.IndexOf("{ss}") > -1 Then doEncode = True
-        mtProperties(mtChannel).mtMaxLength = 2500
         If mtProperties(mtChannel).mtMaxLength = 0 Then Exit Sub
 
         j = mtProperties(mtChannel).mtMaxLength
@@ -215,7 +214,7 @@ Partial Public Module g
                 originalDocToMT = w09
                 Exit For
             End If
-            sourceChunkToMT = wMid(originalDocToMT, 1, j)
+            sourceChunkToMT = wMid(originalDocToMT, 1, j + tagLen - 1)
             If doEncode Then
                 i = WebUtility.UrlEncode(sourceChunkToMT).Length
             Else
@@ -338,7 +337,7 @@ Partial Public Module g
             ' xml wrapper is used only with catTagSetup 3 and a placeholder not starting with
             ' "<img" or "<wbr".
             If mtProperties(mtChannel).mtTagPlaceHolder.IndexOf("<") + 1 = 1 Then
-                thePost = " id='" & newline & "'>"
+                s = " id='" & newline & "'>"
                 j = -1
                 If catTagSetup = 3 Then
                     If "<img,<wbr,".IndexOf(wMid(mtProperties(mtChannel).mtTagPlaceHolder, 1, 4)) > -1 Then
@@ -349,9 +348,9 @@ Partial Public Module g
                 End If
                 ListReplace(srcPreppedForMT, w160 & ":&nbsp;," & w34 & ":&quot;", 0)
                 If catTagSetup = 0 Or j = 0 Then
-                    srcPreppedForMT = "<html" & thePost & "<body" & thePost & srcPreppedForMT & "</body></html>"
+                    srcPreppedForMT = "<html" & s & "<body" & s & srcPreppedForMT & "</body></html>"
                 Else
-                    srcPreppedForMT = "<?xml version='1.0'><body" & thePost & srcPreppedForMT & "</body></xml>"
+                    srcPreppedForMT = "<?xml version='1.0'?><body" & s & srcPreppedForMT & "</body>"
                 End If
             Else
                 srcPreppedForMT = srcPreppedForMT & "(Z" & "0" & newline & "Y)"
@@ -474,7 +473,7 @@ Partial Public Module g
             If dataBlock.IndexOf("<martifHeader>") > -1 Then t = "</martifHeader>"
             If dataBlock.IndexOf("</tbxHeader>") > -1 Then t = "</tbxHeader>"
             x = s.IndexOf(t) + 1
-            If x > 10 Then s = wMid(dataBlock, 1, x + t.Length)
+            If x > 10 Then s = wMid(dataBlock, 1, x + t.Length - 1)
         End If
         Return s
     End Function
