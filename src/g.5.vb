@@ -41,8 +41,8 @@ Partial Public Module g
             at = 0
             If at0 = 0 Then at0 = dataBlock.IndexOf(w13 & "20") + 1
             If at0 > 0 Then
-                at = dataBlock.IndexOf(w10 & "19", at0 - 1) + 1
-                If at = 0 Then at = dataBlock.IndexOf(w13 & "19", at0 - 1) + 1
+                at = dataBlock.IndexOf(w10 & "19") + 1
+                If at = 0 Then at = dataBlock.IndexOf(w13 & "19") + 1
             End If
             ' Of the two matches, the earlier one wins.
             If at > 0 And at < at0 Then at0 = at
@@ -76,7 +76,7 @@ Partial Public Module g
             zh(7) = "Solnorix Classic TM"
         Else
             writeFirstLine = "!"
-            zh(0) = writeFirstLine & "Solnorix Glossary"
+            zh(0) = "Solnorix Glossary"
         End If
         'these values are always the same...
         zh(0) = writeFirstLine & zh(0)
@@ -223,14 +223,14 @@ Partial Public Module g
                 Do
                     If startingAt < 0 Then startingAt = 0
                     If Not noCache Then If checkCache() Then Exit Sub
-                    uriCommand = fileBlockSize & "," & startingAt
+                    uriCommand = fileBlockSizeRB & "," & startingAt
                     dataBlock = postCommandWFR(eolPointer, uriCommand)
                     If startingAt > flObject(fileChannel).bFileLenChars - 15000L Then
                         'quick fix for the server messing up eol thing...
                         If countLinesIn(dataBlock, 11) < 1 Then dataBlock = "c".PadRight(22, "c"c)
                     End If
                     ' -1 =  not found.... This is the most common response even when the command works... because these commands are wrapped up so SHORT
-                    If dataBlock.IndexOf(w10) + dataBlock.IndexOf(w13) = -1 And startingAt > 500L Then
+                    If dataBlock.IndexOf(w10) = -1 And dataBlock.IndexOf(w13) = -1 And startingAt > 500L Then
                         If dataBlock.Length < 10 And dataBlock.IndexOf("Not connected", 0, StringComparison.OrdinalIgnoreCase) > -1 Then
                             If WfMessageBox("WFS replied 'not connected'", 1, "debugging") <> 1 Then
                                 mtChannel = getFileNumberToDisk()
@@ -269,6 +269,7 @@ Partial Public Module g
                     newOffset = startingAt + 1
                     flObject(fileChannel).bRead.BaseStream.Seek(newOffset * 2, SeekOrigin.Begin)
                 Else
+                    newOffset = startingAt
                     If flObject(fileChannel).bUnicode <> 3 Then flObject(fileChannel).bRead.BaseStream.Seek(newOffset, SeekOrigin.Begin) 'Unicode charset 3 = UTF-8 w/BOM and 5 = UTF-8 w/o BOM
                 End If
 
@@ -291,8 +292,8 @@ Partial Public Module g
                             newOffset += 1
                             startingAt += 1
                         Loop
-                        If xat > 1024 Then
-                            flObject(fileChannel).bRead.BaseStream.Seek(startingAt, SeekOrigin.Begin)
+                        If xat >= dataBlock.Length - 1 Then
+                            flObject(fileChannel).bRead.BaseStream.Seek(newOffset, SeekOrigin.Begin)
                             dataBlock = Encoding.Default.GetString(flObject(fileChannel).bRead.ReadBytes(32000))
                             xat = 1
                             Do While wAscW(wMid(dataBlock, xat, 1)) > 127 And xat < dataBlock.Length - 1
@@ -488,8 +489,8 @@ Partial Public Module g
             If te2 > 10 Then Exit Do
         Loop
         If te1 < te2 / 2 And te2 > 9 Then
+            ReplaceIfFound(theBlock, w1310, w10, 0)
             ReplaceIfFound(theBlock, w10, w1310, 0)
-            ReplaceIfFound(theBlock, w10 & w10, w10, 0)
         End If
     End Sub
 
@@ -546,10 +547,10 @@ Partial Public Module g
         If strT.Any(Function(c As Char) listOfQuotes.Contains(c)) Then
             listReplaceChars(strT, listOfQuotes, w34)
         End If
-        If strT.IndexOf(ChrW(150)) + strT.IndexOf(ChrW(151)) > -1 Then
+        If strT.IndexOf(ChrW(150)) > -1 Or strT.IndexOf(ChrW(151)) > -1 Then
             listReplaceChars(strT, ChrW(150) & ChrW(151), "-")
         End If
-        If strT.IndexOf(ChrW(146)) + strT.IndexOf(ChrW(96)) > -1 Then
+        If strT.IndexOf(ChrW(146)) > -1 Or strT.IndexOf(ChrW(96)) > -1 Then
             listReplaceChars(strT, ChrW(146) & ChrW(96), "'")
         End If
     End Sub
