@@ -82,6 +82,7 @@ Partial Public Module g
                 addedLen = theOffset + flObject(fileChannel).bBomSize
                 flObject(fileChannel).bWrite.BaseStream.Seek(addedLen, SeekOrigin.Begin)
                 flObject(fileChannel).bWrite.Write(byteArray1)
+                If theOffset + byteArray1.Length > flObject(fileChannel).bFileLenChars Then mustFlush = True
                 If updateOffsetToEnd Then theOffset += byteArray1.Length
             End If
 
@@ -340,9 +341,9 @@ Partial Public Module g
         listOfNumbers = "0123456789" & New String(" ", 50)
 
         i = 11
-        For k = 1632 To 1640
+        For k = 1632 To 1641
             writeToString(listOfNumbers, i, 2, ChrW(k).ToString & ChrW(k + 144).ToString)
-            i += 1
+            i += 2
         Next
         strEntity = listOfNumbers.Trim(allWhite)
         listOfNumbers = wReplace(strEntity, " ", "")
@@ -365,7 +366,7 @@ Partial Public Module g
             Next
 
             ' The two hyphens count as letters so hyphenated words stay whole.
-            listOfLetters = listOfLetters.TrimStart & "-－"
+            listOfLetters = listOfLetters.TrimEnd & "-－"
 
         End If
 
@@ -403,7 +404,7 @@ Partial Public Module g
                 iEnd = strT.IndexOf(Uend, iStart + 1 - 1, theStringComparison) + 1
                 If iStart > 0 And iEnd > iStart Then
                     If replaceChar > 0 Then
-                        writeToString(strT, iStart, iEnd - iStart + Uend.Length, replaceChar.ToString.PadRight(iEnd - iStart + Uend.Length, Convert.ToChar(replaceChar)))
+                        writeToString(strT, iStart, iEnd - iStart + Uend.Length, New String(ChrW(replaceChar), iEnd - iStart + Uend.Length))
                     Else
                         strT = wMid(strT, 1, iStart - 1) & wMid(strT, iEnd + Uend.Length)
                     End If
@@ -445,13 +446,13 @@ Partial Public Module g
             If hayStack.IndexOf(":") > -1 Then hayStack = hayStack.Replace(":", alternateCharsColon)
         End If
 
-        ' "^nnn" with a three-digit code from 1 to 255 becomes that character, for example "^009"
+        ' "^nnn" with a three-digit code from 0 to 255 becomes that character, for example "^009"
         ' becomes ChrW(9). The three spare slots are filled with w06 and removed afterwards. Codes
-        ' 000 and above 255 stay as literal text.
+        ' above 255 stay as literal text.
         i = paramList.IndexOf("^")
         Do While i > -1
             j = CInt(paramList.Substring(i + 1, 3))
-            If j > 0 And j < 256 Then
+            If j >= 0 And j < 256 Then
                 isConverted = True
                 writeToString(paramList, i + 1, 4, ChrW(j).ToString & w06.PadRight(4, CChar(w06)))
             End If
@@ -593,10 +594,10 @@ Partial Public Module g
         ad = 0 : ac = 1
         Do
             ab = theSeg.IndexOf(">", ac - 1) + 1
-            ' A ">" in the first position ends this pass.
-            If ab < 2 Then Exit Do
+            ' The pass ends when no ">" is left.
+            If ab < 1 Then Exit Do
             ' A ">" preceded by "-" is kept as is.
-            If wMid(theSeg, ab - 1, 1) <> "-" Then
+            If ab = 1 OrElse wMid(theSeg, ab - 1, 1) <> "-" Then
                 writeToString(theSeg, ab, 1, w05)
                 ad = 1
             End If
@@ -648,7 +649,7 @@ Partial Public Module g
                 theURL = " - " & theURL
             End If
         End If
-        tempText = x.ToString.PadRight(6, "0"c) & theURL & " - " & strT & w1310
+        tempText = x.ToString.PadLeft(6, "0"c) & theURL & " - " & strT & w1310
 
         Using sw As New StreamWriter(applicationDir & "debug.txt", True)
             ' Each log line is capped at 1010 characters. It is appended to debug.txt, so
