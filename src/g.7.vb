@@ -186,7 +186,7 @@ Partial Public Module g
 						Dim p As String = ""
 						If busFormNum > 0 Then p = wMid(fileURL, busFormNum + 2, -1)
 						truncateStr(p, "@", 0, 0)
-						theStatus = "Account " & p & " does not exist."
+						theStatus = "Account " & accountStr & " does not exist."
 					Case 23
 						theStatus = "Too many users connected."
 					Case 7
@@ -247,14 +247,14 @@ Partial Public Module g
             posEOL = dataBlock.IndexOf(w13) + 1
             Do While posEOL > 0
                 fnPtr(fileChannel, 7) += 1
-                posEOL = dataBlock.IndexOf(w13, posEOL + 3 - 1) + 1
+                posEOL = dataBlock.IndexOf(w13, Math.Min(posEOL + 3 - 1, dataBlock.Length)) + 1
                 moveCursorOverWhiteSpaces(posEOL, 1)
             Loop
         Else
             posEOL = dataBlock.IndexOf(w10) + 1
             Do While posEOL > 0
                 fnPtr(fileChannel, 7) += 1
-                posEOL = dataBlock.IndexOf(w10, posEOL + 3 - 1) + 1
+                posEOL = dataBlock.IndexOf(w10, Math.Min(posEOL + 3 - 1, dataBlock.Length)) + 1
                 moveCursorOverWhiteSpaces(posEOL, 1)
             Loop
         End If
@@ -304,7 +304,7 @@ Dim theCount As Integer
 			cmdStatus = ""
 			If fileURL.Length < 7 Then
 				Dim urlAccount As String = ""
-				fileURL = makeURL(urlAccount)
+				makeURL(urlAccount)
 			End If
 
 			' VALIDATE session and channel ID
@@ -346,7 +346,7 @@ Dim theCount As Integer
 					' was at "14:3" (14:37), a request at 14:41 ("14:4") triggers command 43.
 					If httpTimer.IndexOf(DateTime.Now.ToString("HH:mm").Substring(0, 4)) + 1 = 0 Then
 						httpTimer = DateTime.Now.ToString("HH:mm").Substring(0, 4)
-						requestHTTP(fileURL & nowTime & "&cmd=43", "From:" & fileSessionId, "", True)
+						requestHTTP(fileURL & nowTime & "&cmd=43", "From:" & fileSessionId, "", False)
 						dataReturn = flObject(mtChannel).bDataReturn
 						' The flags, including isPcom, are cleared first; otherwise the nested
 						' connect and disconnect commands would return "" straight away.
@@ -453,6 +453,7 @@ Dim theCount As Integer
 			If dataReturn Is Nothing Then dataReturn = ""
 		Catch er As Exception
 			debugSub(er)
+			isPcom = False
 		End Try
 		postCommandWFR = dataReturn
 	End Function
@@ -603,21 +604,29 @@ Public Sub openHttpClient()
 End Sub
 
 Public Async Sub requestHttpAsyncGET(theUrl As String)
-		Using response As HttpResponseMessage = Await flObject(mtChannel).bHttpClient.GetAsync(theUrl)
-			If response.IsSuccessStatusCode Then
-				Dim result = Await response.Content.ReadAsStringAsync()
-				debugReport("HTTP GET asynchronous response: " & result, "")
-			End If
-		End Using
+		Try
+			Using response As HttpResponseMessage = Await flObject(mtChannel).bHttpClient.GetAsync(theUrl)
+				If response.IsSuccessStatusCode Then
+					Dim result = Await response.Content.ReadAsStringAsync()
+					debugReport("HTTP GET asynchronous response: " & result, "")
+				End If
+			End Using
+		Catch ex As Exception
+			debugReport("Error in asynchronous HTTP request: " & theUrl, "")
+		End Try
 	End Sub
 
 	Public Async Sub requestHttpAsyncPOST(theUrl As String, content As StringContent)
-		Using response As HttpResponseMessage = Await flObject(mtChannel).bHttpClient.PostAsync(theUrl, content)
-			If response.IsSuccessStatusCode Then
-				Dim result = Await response.Content.ReadAsStringAsync()
-				debugReport("HTTP POST asynchronous response: " & result, "")
-			End If
-		End Using
+		Try
+			Using response As HttpResponseMessage = Await flObject(mtChannel).bHttpClient.PostAsync(theUrl, content)
+				If response.IsSuccessStatusCode Then
+					Dim result = Await response.Content.ReadAsStringAsync()
+					debugReport("HTTP POST asynchronous response: " & result, "")
+				End If
+			End Using
+		Catch ex As Exception
+			debugReport("Error in asynchronous HTTP request: " & theUrl, "")
+		End Try
 	End Sub
 
 	Public Sub httpHelp(theURL As String, theChannel As Integer)
