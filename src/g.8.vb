@@ -215,10 +215,10 @@ Partial Public Module g
         t3 = ""
         paragraphStyleList = ""
         t1 = grabTagIfHasAttribute(thisContent, "<w:pStyle", " w:val=""", True, 1)
-        t1 = t1 & grabTagIfHasAttribute(thisContent, "<w:rStyle", " w:val=""", True, 1)
+        If t1.Length = 0 Then t1 = grabTagIfHasAttribute(thisContent, "<w:rStyle", " w:val=""", True, 1)
         If t1.Length > 0 Then ' found paragraph style 
             t2 = ""
-            zg = catDocumentStyles.IndexOf("<" & t1) + 1
+            zg = catDocumentStyles.IndexOf("<" & t1 & " ") + 1
             If zg > 0 Then
                 ' Skips ' html="' (7 characters) to reach the CSS value.
                 zg = catDocumentStyles.IndexOf(" html=", zg - 1) + 1
@@ -270,7 +270,7 @@ Partial Public Module g
                 For zg = 0 To zh.Length - 1
                     M1.zg = (zh(zg) & ":").Split(":"c)
                     If M1.zg(0).Trim.Length > 2 And M1.zg(1).Trim.Length > 2 Then
-                        i = t3.IndexOf(M1.zg(0).Trim, StringComparison.OrdinalIgnoreCase) + 1
+                        i = findCssProperty(t3, M1.zg(0).Trim)
                         If i > 0 Then
                             j = t3.IndexOf(";", i - 1) + 1
                             ' Overwrites this property's earlier value in t3 up to, but not
@@ -284,6 +284,16 @@ Partial Public Module g
             paragraphStyle = paragraphStyle & t3
         End If
     End Sub
+
+    Private Function findCssProperty(ByVal theStyle As String, ByVal theName As String) As Integer
+        Dim p As Integer = theStyle.IndexOf(theName, StringComparison.OrdinalIgnoreCase)
+        Do While p > 0
+            Dim c As Char = theStyle(p - 1)
+            If Not (Char.IsLetterOrDigit(c) OrElse c = "-"c) Then Exit Do
+            p = theStyle.IndexOf(theName, p + 1, StringComparison.OrdinalIgnoreCase)
+        Loop
+        Return p + 1
+    End Function
 
     Public Sub initializeOpenXmlFormats()
         ' this sub collects translation-relevant openXML formatting tags into array prevFormats()
@@ -489,7 +499,7 @@ Partial Public Module g
             ' does not end in a run.
             If zg > 4 Or zg = 0 Then t3 = "<w:r><w:t>" & t3
             zg = t3.LastIndexOf("</w:r>") + 1
-            If zg = 0 Or zg < t3.Length - 4 Then t3 = t3 & "</w:t></w:r>"
+            If zg = 0 Or zg < t3.Length - 5 Then t3 = t3 & "</w:t></w:r>"
             zg = 1
             Do
                 zg = instrTag(zg, t3, "<w:r", 1, False)
@@ -631,7 +641,10 @@ Partial Public Module g
                 If t1 > 0 Then t2 = thisRun.IndexOf(">", t1 - 1) + 1
                 If t1 > 0 And t2 > t1 Then
                     If prevFormats(zg, 0).IndexOf("/>") > -1 Then ' if tag is single, add it to all paragraph 
-                        paragraphStyle = paragraphStyle & prevFormats(zg, 2)
+                        If paraOpeningTags.IndexOf(prevFormats(zg, 1)) + 1 = 0 Then
+                            paraOpeningTags = paraOpeningTags & prevFormats(zg, 1)
+                            paraClosingTags = paraClosingTags & prevFormats(zg, 2)
+                        End If
                         t1 = 0
                     End If
                     If t1 > 0 Then processComplexTagsInRun(wMid(thisRun, t1, t2 - t1 + 1), zg, paragraphStyle)
