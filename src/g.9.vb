@@ -41,7 +41,7 @@ Partial Public Module g
                     thisStyleTemp = M1.grabTagIfHasAttribute(thisRun, "<w:pStyle", " w:val=""", True, 1)
                 End If
                 If thisStyleTemp.Length > 0 Then
-                    ePos = M1.catDocumentStyles.IndexOf("<" & thisStyleTemp) + 1
+                    ePos = M1.catDocumentStyles.IndexOf("<" & thisStyleTemp & " ") + 1
                     If ePos > 0 Then
                         ePos = M1.catDocumentStyles.IndexOf(" html=", ePos - 1) + 1
                         If ePos > 0 Then
@@ -438,7 +438,7 @@ Partial Public Module g
                 M1.mtProperties(M1.mtChannel).mtDef = ""
             Next
             ' now go get back the defaults
-            For M1.mtChannel = 0 To 18
+            For M1.mtChannel = 0 To 19
                 M1.mtProperties(M1.mtChannel).mtName = ""
                 M1.mtProperties(M1.mtChannel).mtUrl = ""
                 M1.mtProperties(M1.mtChannel).mtTimeOut = ""
