@@ -68,11 +68,16 @@ Partial Public Module g
             If xI > 0 Then
                 pName = wMid(oName, 1, xI - 1) + "_" + flObject(fileChannel).b2TrgLng + wMid(oName, xI, -1)
                 copyFileOnDisk(oName, pName)
+                If Not fileExists(pName, False) Then
+                    WfMessageBox("There was an error creating the translated file!~~" & pName, 0, "+Tools")
+                    Return
+                End If
                 oName = pName
             Else
                 WfMessageBox("There was an error creating the translated file name!", 0, "+Tools")
                 Return
             End If
+            Dim savedChannel As Integer = fileChannel
             Try
                 Using archive = System.IO.Compression.ZipFile.Open(oName, System.IO.Compression.ZipArchiveMode.Update)
                     For x = 0 To 9
@@ -132,6 +137,11 @@ Partial Public Module g
                     archive.Dispose()
                 End Using
             Catch ex As Exception
+                If fileChannel <> savedChannel Then
+                    closeBinaryFile()
+                    fileChannel = savedChannel
+                End If
+                processFailedOrCancelled = True
                 WfMessageBox("There was an error accessing " + oName, 0, "+Tools")
             End Try
 
@@ -346,6 +356,7 @@ Partial Public Module g
     ' Extract files from zipped file archive to disk
     Public Sub getZippedArchiveText(ByRef fileContent As String, ByVal theArchive As String, ByVal tmpFile As String, ByVal archive As ZipArchive)
         Try
+            fileContent = ""
             Dim dstEntry As ZipArchiveEntry = archive.GetEntry(theArchive)
             If (dstEntry IsNot Nothing) Then
                 fileExists(tmpFile, True)
@@ -424,7 +435,7 @@ Partial Public Module g
         If (theFont.Length < 2) Then Return ""
         ' Take only first declared font
         If (theFont.IndexOf(" ") + 1 > 2) Then
-            cFam = "~" + wMid(theFont, 1, 1).ToUpper + wMid(theFont, 2, (theFont.IndexOf(" ") + 1)).ToLower + "~"
+            cFam = "~" + wMid(theFont, 1, 1).ToUpper + wMid(theFont, 2, (theFont.IndexOf(" ") - 1)).ToLower + "~"
         Else
             cFam = "~" + wMid(theFont, 1, 1).ToUpper + wMid(theFont, 2, -1).ToLower + "~"
         End If
@@ -591,9 +602,10 @@ Partial Public Module g
                         f.Dispose()
                     End Using
                 Catch ex As Exception
-                    debugReport("closeBinaryFile", "")
+                    debugReport("readFileIntoString could not read", theFileName)
+                    theString = ""
                 End Try
-                y = theString.IndexOf(w10, 3) + 1                                               ' VBuni  Give it a cushion so that it's not an MSDOS formatted file
+                y = If(theString.Length >= 3, theString.IndexOf(w10, 3) + 1, 0)                 ' VBuni  Give it a cushion so that it's not an MSDOS formatted file
                 z = 0
                 While (y > 0 And z < 4)                                                         ' Give the load operation a little chance just in case
                     If Not wMid(theString, y - 1, 1) = w13 Then                                 ' Non MS-DOS format (has some isolated LF characters but no CR)
@@ -635,6 +647,7 @@ Partial Public Module g
             wY = trgSeg.IndexOf(" " + wArray(wX) + " ", wBasetrg - 1) + 1                       ' VBuni
             ' Avoid punctuation at the word end. Key in last character as placeholder
             stuff = ""
+            oTxt = ""
             If wY = 0 Then                                                                      ' Avoid it if it's part of a word like "you," or "it." Otherwise it offsets placeholders
                 ' If it has punctuation at the end (beware of speciall quotes, etc.)
                 If (listOfNonLetters.IndexOf((wMid(wArray(wX), intLen, 1))) > -1) Then
