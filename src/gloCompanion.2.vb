@@ -74,7 +74,7 @@ Public Class gloCompanion
                 zg(0) = "<span id=""wf"" style=""background-color: {hColor" & fontStyle & "};"">" & System.Net.WebUtility.HtmlEncode(zg(0))
 
                 If zg.Length > 1 Then
-                    myString = htmlDocTable & "<tr><td style=""padding: 2px; color:black; background-color:" & htmlColor(editorSourceColorBack) & ";"">" & zg(0) & "</span></td>"
+                    myString &= If(myString = "", htmlDocTable, "") & "<tr><td style=""padding: 2px; color:black; background-color:" & htmlColor(editorSourceColorBack) & ";"">" & zg(0) & "</span></td>"
                     myString = myString & "<td style=""padding: 2px; color:black; background-color:" & htmlColor(editorTarget100ColorBack) & ";"">" & System.Net.WebUtility.HtmlEncode(zg(1)) & "</td></tr>"
                 End If
             Else
