@@ -78,7 +78,7 @@ Public Class gloCompanion
                 If foundEntries(n).IndexOf("1") = 0 Then q = 1 Else q = 0
                 zg(0) = "<span id=""wf"" style=""background-color: {hColor" & q & "};"">" & zg(0)
                 If zg.Length > 1 Then
-                    termFnd = htmlDocTable & "<tr><td style=""padding: 2px; " &
+                    termFnd = If(termFnd = "", htmlDocTable, termFnd) & "<tr><td style=""padding: 2px; " &
                         "color:black; background-color:" & htmlColor(editorSourceColorBack) & ";"">" &
                         zg(0) & "</span></td>"
                     termFnd = termFnd & "<td style=""padding: 2px; " &
