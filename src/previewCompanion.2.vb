@@ -15,10 +15,8 @@ Public Class previewCompanion
         Me.BackColor = selectedTabBackColor
         If previewFloat Then
             Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.SizableToolWindow
-            If companionsPos(14) = 0 And companionsPos(14) = 0 Then
-                companionsPos(14) = 600
-                companionsPos(15) = 250
-            End If
+            If companionsPos(14) = 0 Then companionsPos(14) = 600
+            If companionsPos(15) = 0 Then companionsPos(15) = 250
             sanitizeSizes(companionsPos(12), companionsPos(13), companionsPos(14), companionsPos(15), "previewCompanion")
             Me.Left = companionsPos(12)
             Me.Top = companionsPos(13)
