@@ -42,7 +42,7 @@ Public Class previewCompanion
         If (previewFloat) Then
             Me.FormBorderStyle = Windows.Forms.FormBorderStyle.SizableToolWindow
 
-            If (companionsPos(14) = 0 And companionsPos(14) = 0) Then
+            If (companionsPos(14) = 0 And companionsPos(15) = 0) Then
                 ' Default floating size is 600 x 250 when nothing is stored.
                 companionsPos(14) = 600
                 companionsPos(15) = 250
