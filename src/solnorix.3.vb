@@ -191,7 +191,7 @@ Partial Public Class Solnorix
                         zh = wMid(tmTUs(0), theFoundPosition + 1, -1).Split(cTab)
                     End If
                     ' zh(6) is read below, so at least seven tab-separated fields are required.
-                    If theFoundPosition > 0 And zh.Length > 5 Then
+                    If theFoundPosition > 0 And zh.Length > 6 Then
 
                         If zh.Length < 6 Then thisEntry = ""
                         If thisEntry Is Nothing Then thisEntry = ""
