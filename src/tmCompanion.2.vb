@@ -133,7 +133,7 @@ Public Class tmCompanion
                 M1.setCtrl(Button1, .Height + 10, Me.ClientSize.Width - M1.reZoom(160), -70, 32, "OK", "", -1)
                 M1.setCtrl(Button2, .Height + 10, Me.ClientSize.Width - M1.reZoom(80), -70, 32, "Cancel", "", -1)
                 M1.setCtrl(Button3, .Height + 10, Me.ClientSize.Width - M1.reZoom(240), -70, 32, "Help", "", -1)
-                M1.setCtrl(Label1, .Height + 10, 10, Button1.Left - 12, 50, "Add or remove line breaks (Add=Enter, Remove=Delete).", "", -1)
+                M1.setCtrl(Label1, .Height + 10, 10, Button3.Left - 12, 50, "Add or remove line breaks (Add=Enter, Remove=Delete).", "", -1)
                 mySeg = M1.docSourceRawNoTags
                 ' Each comma-separated item is a find:replace pair. Together they make the segment
                 ' editable, turn {pAr} markers into paragraph breaks, drop <br>, widen 49% to 100%
@@ -322,8 +322,11 @@ Public Class tmCompanion
                     If M1.wMid(separatedSegment, startTagPosH - 1, 1) = M1.w06 Then startTagPosH -= 1
                     If M1.wMid(separatedSegment, startTagPosH - 1, 1) = " " Then M1.writeToString(separatedSegment, startTagPosH - 1, 1, M1.w05)
                 End If
-                ' Moves past "<n>": 3 characters for one digit, 4 otherwise.
+                ' Moves to the last character of "<n>": 2 for one digit, 3 for two digits, 4 for three.
                 If x < 10 Then
+                    startTagPosV += 2
+                    startTagPosH += 2
+                ElseIf x < 100 Then
                     startTagPosV += 3
                     startTagPosH += 3
                 Else
