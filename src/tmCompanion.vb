@@ -139,7 +139,7 @@ Partial Public Class tmCompanion
                 setCtrl(Button1, .Height + 10, Me.ClientSize.Width - reZoom(160), -70, 32, "OK", "", -1)
                 setCtrl(Button2, .Height + 10, Me.ClientSize.Width - reZoom(80), -70, 32, "Cancel", "", -1)
                 setCtrl(Button3, .Height + 10, Me.ClientSize.Width - reZoom(240), -70, 32, "Help", "", -1)
-                setCtrl(Label1, .Height + 10, 10, Button1.Left - 12, 50, "Add or remove line breaks (Add=Enter, Remove=Delete).", "", -1)
+                setCtrl(Label1, .Height + 10, 10, Button3.Left - 12, 50, "Add or remove line breaks (Add=Enter, Remove=Delete).", "", -1)
                 HTML = docSourceRawNoTags
                 ' The list reads as from:to pairs. It makes the paragraph editable, turns {pAr}
                 ' into paragraph breaks, drops <br>, widens 49% to 100% and removes the key
@@ -309,10 +309,11 @@ Partial Public Class tmCompanion
                     If wMid(separatedSegment, st - 1, 1) = Space(1) Then _
                       writeToString(separatedSegment, st - 1, 1, w05) 'and the span start mark was inserted after the preceding space
                 End If
-                ' The position moves past the tag. Tags with two-digit numbers take one more
-                ' character.
-                ot = (ot + 3) : st = (st + 3)
+                ' The position moves to the tag's last character. Tags with two-digit numbers take
+                ' one more character, and three-digit numbers one more again.
+                ot = (ot + 2) : st = (st + 2)
                 If t > 9 Then ot = (ot + 1) : st = (st + 1)
+                If t > 99 Then ot = (ot + 1) : st = (st + 1)
                 If (Not wMid(originalSegment, ot + 1, 1) = Space(1)) And st < (separatedSegment.Length - 1) Then
                     If wMid(separatedSegment, st + 1, 1) = w07 Then st = st + 1 'the tag was followed by the inserted span end mark
                     If wMid(separatedSegment, st + 1, 1) = Space(1) Then _
