@@ -603,7 +603,7 @@ Partial Public Class Solnorix
                 CheckBox1.AutoSize = True
                 CheckBox1.Checked = catShowTMcompanion
                 CheckBox1.BackColor = selectedTabBackColor
-                CheckBox1.Left = CheckBox2.Left - reZoom(5) - CheckBox2.Width
+                CheckBox1.Left = CheckBox2.Left - reZoom(5) - CheckBox1.Width
 
                 setCtrl(CheckBox3, tpc, h, -30, -27, "  ", "WYSIWYG segment in a floating window. (Tap " & ctrlKey & " for in-segment WYSIWYG display)", -1)
                 ' When osType > 0 the preview toggle shows an image; when osType is 0 it shows a
