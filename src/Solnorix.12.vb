@@ -224,7 +224,7 @@ Partial Public Class Solnorix
 			ReplaceIfFound(thisEntry, fileEOL(fileChannel) & fileEOL(fileChannel), fileEOL(fileChannel), 0)
 			writeBinaryText(saveLng, thisEntry, False) ' Doing this directly because it will be shortly replaced by another PREP action
 		Else
-			ReplaceIfFound(thisEntry, fileEOL(fileChannel) & fileEOL(fileChannel), fileEOL(fileChannel), 0)
+			ReplaceIfFound(newEntry, fileEOL(fileChannel) & fileEOL(fileChannel), fileEOL(fileChannel), 0)
 			' Files over 20,000,000 characters, or a pointer under 10, get the entry appended at
 			' the end instead of shifting the tail. thePtr returns the position actually used.
 			If flObject(fileChannel).bFileLenChars > 20000000 Or thePtr < 10 Then
@@ -461,7 +461,7 @@ Partial Public Class Solnorix
 			i = gridHeight + maxH
 			' Drop top rows until the new row fits. At least one row is kept, and there are at
 			' most 50 passes. gridHeight shrinks with each removal.
-			Do While i >= gridMaxHeight - 2 And dgvRowCount > 1 And okFtnPtr < 50
+			Do While i >= gridMaxHeight - 2 And ResultsGrid.Rows.Count > 1 And okFtnPtr < 50
 				removeOneRowFromDGV(0)
 				i = gridHeight + maxH
 				okFtnPtr += 1
