@@ -56,7 +56,7 @@ Partial Public Class Solnorix
     suspendDisplay = True
     For RowIdx = 0 To ResultsGrid.Rows.Count - 1 Step 1
       ' Row indexes change after scrolling, so match on Tag text or on the start pointer.
-      If ResultsGrid.Rows(RowIdx).Tag.ToString = TagID$ Or lineptr(RowIdx, 0) = startLinePtr Then
+      If Convert.ToString(ResultsGrid.Rows(RowIdx).Tag) = TagID$ Or lineptr(RowIdx, 0) = startLinePtr Then
         fnPtr(fileChannel, 0) = RowIdx
         selectCell(False)
         If statusPrefix.IndexOf("Beginning ") > -1 And singleBlock.Length > 10 Then
@@ -180,8 +180,8 @@ NextLine:   Next
       If tuFields(tuTargetIdx).IndexOf("<") > -1 Then tuFields(tuTargetIdx) = tagXLIFFSegment_To_Display(tuFields(tuTargetIdx), 0, removeLeadingTags, False)
       If tuFields(tuSourceIdx).IndexOf(w160) > -1 Then tuFields(tuSourceIdx) = wReplace(tuFields(tuSourceIdx), w160, "⚬", 0, 0, 0)
       If tuFields(tuTargetIdx).IndexOf(w160) > -1 Then tuFields(tuTargetIdx) = wReplace(tuFields(tuTargetIdx), w160, "⚬", 0, 0, 0)
-      ' Entities are decoded in both fields only when the source contains "&".
-      If tuFields(tuSourceIdx).IndexOf("&") > -1 Then
+      ' Entities are decoded in both fields when either contains "&".
+      If tuFields(tuSourceIdx).IndexOf("&") > -1 Or tuFields(tuTargetIdx).IndexOf("&") > -1 Then
         ListReplace(tuFields(tuSourceIdx), "&nbsp;: ,&lt;:<,&gt;:>,&amp;:&", 0)
         ListReplace(tuFields(tuTargetIdx), "&nbsp;: ,&lt;:<,&gt;:>,&amp;:&", 0)
       End If
@@ -284,6 +284,7 @@ NextLine:   Next
         If stringLen > 4 Then strBuildFilter.Append(wMid(zh(idx), stringLen - 2, 3))
         If i > 1010 Then
           strBuildFilter.Append(w1310)
+          i = 0
         End If
         i += 3
       Next
@@ -333,7 +334,7 @@ NextLine:   Next
       If findFilter(fileChannel, 2).Length < 1 And typeOfFilter(fileChannel) = 7 Then findFilter(fileChannel, 2) = "Suspicious TUs"
       Dim filtText$ = "  FileCharacters=" + CStr(flObject(fileChannel).bFileLenChars) & _
                                                         "; Filter=" + findFilter(fileChannel, 2)
-      If findFilter(fileChannel, 2).IndexOf("Suspicious TU filter") > -1 Then findFilter(fileChannel, 2) = ""
+      If findFilter(fileChannel, 2).IndexOf("Suspicious TUs") > -1 Then findFilter(fileChannel, 2) = ""
       filtText += "    (" + String.Format("{0:#,##0}", linesInsingleBlock) + " lines);" + w09 & "%S=00" + w1310
       If singleBlock.Length > 10 Then singleBlock = filtText + singleBlock
       strBuild1 = New System.Text.StringBuilder("")
