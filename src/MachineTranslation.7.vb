@@ -333,7 +333,7 @@ Partial Public Module MachineTranslation
                     resPosit = dataBlock.IndexOf(w13) + 1
                     Do While resPosit > 0
                         fnPtr(fileChannel, 7) += 1
-                        resPosit = dataBlock.IndexOf(w13, resPosit + 3 - 1) + 1
+                        resPosit = dataBlock.IndexOf(w13, Math.Min(resPosit + 3 - 1, dataBlock.Length)) + 1
                         moveCursorOverWhiteSpaces(resPosit, 1)
                     Loop
                 Else
@@ -341,7 +341,7 @@ Partial Public Module MachineTranslation
                     resPosit = dataBlock.IndexOf(w10) + 1
                     Do While resPosit > 0
                         fnPtr(fileChannel, 7) += 1
-                        resPosit = dataBlock.IndexOf(w10, resPosit + 3 - 1) + 1
+                        resPosit = dataBlock.IndexOf(w10, Math.Min(resPosit + 3 - 1, dataBlock.Length)) + 1
                         moveCursorOverWhiteSpaces(resPosit, 1)
                     Loop
                 End If
@@ -399,7 +399,7 @@ Partial Public Module MachineTranslation
             ' Figure out the URL part without the Command number
             If fileURL.Length < 7 Then
                 Dim zh As String = ""
-                fileURL = makeURL(zh)
+                makeURL(zh)
             End If
             ' Builds an 8-character id: the first 16 characters of applicationDir (padded with
             ' spaces), plus the user id, hashed with MD5 and Base64-encoded, with non-letters
@@ -442,7 +442,7 @@ Partial Public Module MachineTranslation
                 If ACcache <> "X" And httpTimer.Length > 2 And httpTimer.IndexOf(
                           DateTime.Now.ToString("HH:mm").Substring(0, 4)) + 1 = 0 Then
                     httpTimer = DateTime.Now.ToString("HH:mm").Substring(0, 4)
-                    requestHTTP(fileURL & nowTime & "&cmd=43", "From:" & fileSessionId, "", True)
+                    requestHTTP(fileURL & nowTime & "&cmd=43", "From:" & fileSessionId, "", False)
                     myData = flObject(mtChannel).bDataReturn
                     ' Reconnects only when the reply does not start with code 1 and holds neither
                     ' "000" nor "[".
@@ -564,6 +564,7 @@ Partial Public Module MachineTranslation
 
         Catch ex As Exception
             debugSub(ex)
+            isPcom = False
         End Try
 
         Return myData

@@ -229,7 +229,8 @@ Public Class FilterJobsTests
     End Sub
 
     ''' <summary>F5 counts the units of an unfiltered file (job 1) and tells the user how many: the
-    ''' count outlasts popFileVariables(5) at the end of processFile in channel 5.</summary>
+    ''' count outlasts popFileVariables(5) at the end of processFile in channel 5. A glossary read in
+    ''' several blocks is counted to its end.</summary>
     <Fact>
     Public Sub CountingGivesTheNumberOfUnits()
         withTm("tm.txt", txtTm(),
@@ -237,6 +238,13 @@ Public Class FilterJobsTests
                 pressKey(Keys.F5)
                 Assert.Single(fx.Messages)
                 Assert.StartsWith("WfDialog: +Tools: Approximately 5 lines found.~~", fx.Messages(0))
+            End Sub)
+        withTm("glossary.txt", "!Solnorix Glossary" & vbTab & "!AB" & vbTab & "!S=0000000000" & vbTab & "!en-US" & vbTab & "!L=0000000000" & vbTab & "!fr-FR" & vbTab & "!M=0000000000" & vbCrLf &
+                               String.Concat(Enumerable.Range(1, 20000).Select(Function(i) "term " & i & vbTab & "terme " & i & vbCrLf)),
+            Sub(tmPath)
+                pressKey(Keys.F5)
+                Assert.Single(fx.Messages)
+                Assert.StartsWith("WfDialog: +Tools: Approximately 20,001 lines found.~~", fx.Messages(0))
             End Sub)
     End Sub
 
