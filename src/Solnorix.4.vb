@@ -240,7 +240,7 @@ Partial Public Class Solnorix
                         tmTUs(isvc + 23) = tmTUs(isvc)
                         tmTUs(isvc) = ""
                         MTstatus(isvc + 23) = MTstatus(isvc)
-                        MTstatus(isvc + 23) = -1
+                        MTstatus(isvc) = -1
                     Next isvc
                     DataGridView2.Rows.Clear()
                     catTool.leverageUnit()
@@ -554,13 +554,14 @@ Partial Public Class Solnorix
 
     ''' <summary>
     ''' Fields 0-5 are joined by w09 and followed by two more w09. If field 0 contains w13, the
-    ''' entry stays empty and only separators are added. tuFields must hold at least 6 entries.
+    ''' entry stays empty and nothing is added. tuFields must hold at least 6 entries.
     ''' </summary>
     Public Sub addTermsToGlossary()
         Dim OneLangEntry As String = ""
         If tuFields(0).IndexOf(w13) + 1 = 0 Then
             OneLangEntry = tuFields(0) & w09 & tuFields(1) & w09 & tuFields(2) & w09 & tuFields(3) & w09 & tuFields(4) & w09 & tuFields(5) & w09 & w09
         End If
+        If OneLangEntry.Length < 1 Then Exit Sub
         ' A glossary is written only when its file path is longer than 4 characters.
         If gloAddToCritical And catGlossaryFile(0).Length > 4 Then
             CatGloContent(0) += w1310 & OneLangEntry & w1310
@@ -623,6 +624,8 @@ Partial Public Class Solnorix
         thisEntry = thisEntry & "<p>&nbsp;Document: " & fileName(fileChannel, 0) & "<br>"
         thisEntry = thisEntry & "&nbsp;Translation Memory: " & fileName(mtFnnb, 0) & "</p>"
         thisEntry = thisEntry & "<table id=docTable cellpadding=8>"
+        Dim totalWords As Integer = analysisCounters(10, 1)
+        Dim totalChars As Integer = analysisCounters(10, 0)
         If analysisCounters(10, 1) < 1 Then
             analysisCounters(10, 1) = 1
         End If
@@ -662,8 +665,8 @@ Partial Public Class Solnorix
         thisEntry = thisEntry & strtext & "No match&nbsp;§" & CStr(analysisCounters(0, 6)) & "*" &
             CStr(analysisCounters(0, 1)) & "*" & CStr(analysisCounters(0, 0)) & "*" & CStr(pc) & "*" & CStr(analysisCounters(0, 2))
         thisEntry = thisEntry & "][Total§" & CStr(analysisCounters(10, 6)) & "*" &
-        CStr(analysisCounters(10, 1)) & "*" &
-        CStr(analysisCounters(10, 0)) & "*100*" & CStr(analysisCounters(10, 2))
+        CStr(totalWords) & "*" &
+        CStr(totalChars) & "*100*" & CStr(analysisCounters(10, 2))
         Dim pc1 As Single
 
         ' Chars per word is total chars divided by total words, for example 5400 / 1000 = 5.40. It
