@@ -160,8 +160,6 @@ Partial Public Class Solnorix
             ' replacement is not replaced again. For example, a find of length 1 at position 2
             ' with a replacement of length 2 resumes at position 4.
             foundPosition = foundPosition + FR_ReplaceText(fileChannel).Length
-            ' With an empty replacement the position would not move, so it advances by one.
-            If FR_ReplaceText(fileChannel).Length < 1 Then foundPosition = foundPosition + 1
             iCnt = iCnt + 1
             foundPosition = FoundText(theText, foundPosition, False)
         End While

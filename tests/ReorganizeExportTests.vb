@@ -350,15 +350,18 @@ Public Class ReorganizeExportTests
     End Sub
 
     ''' <summary>The replace options: match case skips other cases, whole words skips a word inside
-    ''' another, a regular expression replaces with its groups, in the whole unit.</summary>
+    ''' another, a regular expression replaces with its groups, in the whole unit; an empty
+    ''' replacement removes adjacent matches too.</summary>
     <Fact>
     Public Sub ReplaceHonoursCaseWholeWordsAndRegex()
-        withFile("tm.txt", {Header, unit("Cat and cat.", "Chat et chat."), unit("A catalog.", "Un catalogue.")},
+        withFile("tm.txt", {Header, unit("Cat and cat.", "Chat et chat."), unit("A catalog.", "Un catalogue."), unit("Buzz.", "Bzz.")},
             Sub(tmPath)
                 replace("cat", "dog", 5, True, True, False)
-                Assert.Equal({unit("Cat and dog.", "Chat et chat."), unit("A catalog.", "Un catalogue.")}, unitsOf(tmPath))
+                Assert.Equal({unit("Cat and dog.", "Chat et chat."), unit("A catalog.", "Un catalogue."), unit("Buzz.", "Bzz.")}, unitsOf(tmPath))
                 replace("(\w+) et (\w+)", "$2 & $1", 0, False, False, True)
-                Assert.Equal({unit("Cat and dog.", "chat & Chat."), unit("A catalog.", "Un catalogue.")}, unitsOf(tmPath))
+                Assert.Equal({unit("Cat and dog.", "chat & Chat."), unit("A catalog.", "Un catalogue."), unit("Buzz.", "Bzz.")}, unitsOf(tmPath))
+                replace("z", "", 0, False, False, False)
+                Assert.Equal({unit("Cat and dog.", "chat & Chat."), unit("A catalog.", "Un catalogue."), unit("Bu.", "B.")}, unitsOf(tmPath))
             End Sub)
     End Sub
 
