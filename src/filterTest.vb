@@ -70,7 +70,8 @@ Public Class filterTest
                 w10, "", 0, 0, 0),                         ' w10 = vblf
                 w1310, w13, 0, 0, 0),
                 w13 & w13, w13, 0, 0, 0).Split(w13)
-        For j = 0 To zh.Length - 1  ' for each line
+        j = 0
+        Do While j < zh.Length  ' for each line
             zg = zh(j).Split(ctab)
             If zg.Length > 1 AndAlso (zg(0).Length > 0 And zg(1).Length > 0) Then
                 If zg(0) Like "*[\,\;\:\|]*" Then
@@ -81,9 +82,10 @@ Public Class filterTest
                         zl3 = zg(0).IndexOf(wMid(commaVariants, jj, 1)) + 1
                         If zl3 > 0 Then
                             zg(0) = wMid(zg(0), 1, zl3 - 1)
-                            insertNewItemAt(newItemAt, zl3)
+                            insertNewItemAt(j, zl3)
+                            Exit Do
                         End If
-                        Exit Do
+                        jj += 1
                     Loop
                 End If
                 ListViewGlo.Items.Add(zg(0))
@@ -98,7 +100,8 @@ Public Class filterTest
                     Text = "Creating a preview " & CStr(zl1) & "%"
                 End If
             End If
-        Next j
+            j += 1
+        Loop
         Text = "Copy-paste a glossary from columned text"
     End Sub
 
@@ -148,13 +151,13 @@ Public Class filterTest
 
     ''' <summary>
     ''' Splits line k of zh at the 1-based position cutAt. Nothing changes unless a w09 follows the
-    ''' separator. The array grows by three slots, the entries after k shift up by one, and the
+    ''' separator. The array grows by one slot, the entries after k shift up by one, and the
     ''' trimmed text after the separator becomes line k + 1.
     ''' </summary>
     Sub insertNewItemAt(k As Int32, cutAt As Int32)
         Dim j As Int32
         If zh(k).IndexOf(w09, cutAt - 1) + 1 = 0 Then Exit Sub
-        ReDim Preserve zh(zh.Length + 2)
+        ReDim Preserve zh(zh.Length)
         For j = zh.Length - 1 To k + 1 Step -1 ' move zh<>glo fwd by 1
             zh(j) = zh(j - 1)
         Next
@@ -354,6 +357,7 @@ Public Class filterTest
                 ts = wReplace(ts, w13, "\n", 0, 0, 0)
                 ListReplace(ts, "[:&#91;,]:&#93;", 0)
             End If
+            If "23".IndexOf(CStr(j)) > -1 Then ListReplace(ts, "[:&#91;,]:&#93;", 0)
             If ts Is Nothing Then ts = ""
             Select Case j
                 Case 1
@@ -572,7 +576,7 @@ Public Class filterTest
                 setCtrl(Label2, vfls + 1, TextBox1.Left - 100, 90, 23, "Size:", "", -1)
                 Label2.TextAlign = ContentAlignment.MiddleRight
                 ListViewGlo.MultiSelect = False  ' single font selectable
-                If vpos < vfls - 1 Then
+                If vpos < ListViewGlo.Items.Count Then
                     refreshFont()
                     ListViewGlo.Select()
                     ListViewGlo.SelectedItems.Clear()
@@ -1273,7 +1277,7 @@ Public Class filterTest
                         readFileIntoString(zs, zq, "")
                         ' The file is loaded only when a w09 occurs after its first character, so
                         ' a file without columns is not put in the box.
-                        If zq.IndexOf(w09, 1) > -1 Then
+                        If zq.Length > 1 AndAlso zq.IndexOf(w09, 1) > -1 Then
                             TextBox1.Text = zq
                             zs = "A glossary already exists, and has been loaded. You can:<ul>" &
                                  "<li>Use it as it is, or edit it in the textbox, and/or add content to it.<br>&nbsp;"
