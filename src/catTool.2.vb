@@ -99,7 +99,7 @@ Partial Public Module catTool
       If starPos > 0 Then
         ' Quick rejection with Like before the positional search.
         If theCase = 1 Then 'unquoted
-          If Not theSegment.ToLower Like "*" & searchTerm & "*" Then
+          If Not theSegment.ToLower Like "*" & searchTerm.ToLower & "*" Then
             InstrWholeTerm = 0
             endOfTerm = 0
             Exit Function
@@ -381,7 +381,7 @@ Partial Public Module catTool
     ' in.
     If thisFuzziedTerm.Length < 1 Then
       zg = thisTerm.Split(" "c)
-      Dim multiword = zh.Length > 2
+      Dim multiword = zg.Length > 1
       For i = 0 To zg.Length - 1
         theReport &= zg(i) & " "
         thisFuzziedTerm &= fuzzyUpTerm(zg(i), multiword) & "* "
