@@ -524,7 +524,7 @@ Partial Public Module catTool
                         translateP = tagP
                         tagP = tagOpenXMLSegment_To_XLIFF(tagP)
                         If catSourceHeadTag.Length > 0 Then backP = backP & w1310 & catSourceHeadTag
-                        If catSourceTailTag.Length > 0 Then lastTagP = w1310 & catSourceTailTag
+                        If catSourceTailTag.Length > 0 Then lastTagP &= w1310 & catSourceTailTag
                     Else
                         isUntranslatable = True
                     End If
