@@ -158,7 +158,7 @@ Partial Public Module catTool
             ACcache = ACcache & " " & strU & w09
 
             If strU.IndexOf("<") = 0 Then
-                Solnorix.DataGridView2.Rows.Add((w09 & strU).Split(cTab))
+                idx0 = Solnorix.DataGridView2.Rows.Add((w09 & strU).Split(cTab))
             Else
                 idx = strU.IndexOf(gloArrow)
                 If idx > -1 Then
@@ -167,10 +167,10 @@ Partial Public Module catTool
                     If strU.IndexOf(wMid(strU, idx + 4, -1)) = 0 Then
                         strU = wMid(strU, 1, idx)
                     End If
-                    Solnorix.DataGridView2.Rows.Add((w09 & strU).Split(cTab))
+                    idx0 = Solnorix.DataGridView2.Rows.Add((w09 & strU).Split(cTab))
                 Else
                     If acDoubleHeight = 3 And acListType = 1 Then
-                        If charsPerLineInPopup * 2 > strU.Length Then
+                        If strU.Length > charsPerLineInPopup * 2 Then
                             strU = wMid(strU, 1, CInt(charsPerLineInPopup * 2)) & "…"
                         End If
                     End If
@@ -188,7 +188,7 @@ Partial Public Module catTool
                         Solnorix.DataGridView2.Rows(idx0).Cells(dgv2ColIdx).Value = strU
 
                     Else
-                        Solnorix.DataGridView2.Rows.Add((w09 & strU).Split(cTab))
+                        idx0 = Solnorix.DataGridView2.Rows.Add((w09 & strU).Split(cTab))
 
                     End If
                 End If
@@ -544,7 +544,7 @@ Partial Public Module catTool
                 End If
                 autoCompleteRootWord = ""
             Else ''if the source searched AC text is older than the target marked AC text (by typing or ongoing M-UP search), and if the source searched AC text is INCLUDED in the target marked AC text then the target marked AC text replaces the remaining characters of the source searched AC text.
-                theLen = autoCompleteRootWord.Length
+                theLen = Math.Min(autoCompleteRootWord.Length, textToBePasted.Length)
                 'The target marked text replaces (modulo its case) the corresponding searched source text, Except for ⚬ we don`t replace it, only add it
                 If autoCompleteRootWord.IndexOf(textToBePasted.Substring(0, theLen), StringComparison.OrdinalIgnoreCase) = 0 Then
                     If textToBePasted <> "⚬" Then fullPaste = True
@@ -676,9 +676,11 @@ Partial Public Module catTool
             ' serves case-insensitive lookups.
             CatGloIndexCase(whichGlo) = wReplace(CatGloContent(whichGlo), w10, w13, 0, 0, 0) & w13
             CatGloIndex(whichGlo) = CatGloIndexCase(whichGlo).ToLower
+        Else
+            CatGloIndexCase(whichGlo) = ""
+            CatGloIndex(whichGlo) = ""
         End If
-        ' With empty content the two lines above are skipped, so the index keeps its earlier
-        ' value; an index under two characters becomes three spaces.
+        ' An index under two characters becomes three spaces.
         If CatGloIndex(whichGlo).Length < 2 Then CatGloIndex(whichGlo) = "   "
 
     End Sub
