@@ -13,53 +13,53 @@ Partial Public Class Solnorix
         Dim entryString As String
         Dim renewCM As Integer = -1
         Dim returnCode As Integer
-        Dim currentChannel As Integer = M1.fileChannel
+        Dim currentChannel As Integer = AppState.fileChannel
         Dim newTMmidline, newGLOmidline As Boolean
         ' File type 5 on the current channel decides which questions are asked later. For a
         ' glossary, it asks critical or ancillary. For a TM, it asks whether to make it the active
         ' TM.
-        newTMmidline = (M1.fnPtr(M1.fileChannel, 3) = 5)
+        newTMmidline = (AppState.fnPtr(AppState.fileChannel, 3) = 5)
         ' createNewEntry runs while the current channel holds channel 22's field 6. The original
         ' value is kept in returnCode and put back straight after.
-        returnCode = M1.fnPtr(M1.fileChannel, 6)
-        M1.fnPtr(M1.fileChannel, 6) = M1.fnPtr(22, 6)
+        returnCode = AppState.fnPtr(AppState.fileChannel, 6)
+        AppState.fnPtr(AppState.fileChannel, 6) = AppState.fnPtr(22, 6)
 
         ' Channel 22 is the slot for the new file. Field 5 picks text (0) or XML, field 6 picks TM
         ' (0) or glossary (1), and field 3 is set to 1 for a TM text file, 2 for a glossary text
         ' file, 3 for TMX and 4 for TBX.
-        If M1.fnPtr(22, 5) = 0 Then
-            If M1.fnPtr(22, 6) = 1 Then
-                M1.fnPtr(22, 3) = 2
+        If AppState.fnPtr(22, 5) = 0 Then
+            If AppState.fnPtr(22, 6) = 1 Then
+                AppState.fnPtr(22, 3) = 2
                 templateName = "PlusTools_GLO.txt"
-                fileEnd = M1.makeTXTheader
+                fileEnd = AppState.makeTXTheader
             Else
-                M1.fnPtr(22, 3) = 1
+                AppState.fnPtr(22, 3) = 1
                 templateName = "PlusTools_TM.txt"
-                fileEnd = M1.makeTXTheader
+                fileEnd = AppState.makeTXTheader
             End If
             PWtypeTxt = "Solnorix Classic TXT file|*.txt"
         Else
-            If M1.fnPtr(22, 6) = 0 Then
-                M1.fnPtr(22, 3) = 3
-                fileEnd = M1.makeTMXheader
+            If AppState.fnPtr(22, 6) = 0 Then
+                AppState.fnPtr(22, 3) = 3
+                fileEnd = AppState.makeTMXheader
                 PWtypeTxt = "Oasis TMX|*.tmx"
                 templateName = "PlusTools_TM.tmx"
             Else
-                M1.fnPtr(22, 3) = 4
-                fileEnd = M1.makeTBXheader
+                AppState.fnPtr(22, 3) = 4
+                fileEnd = AppState.makeTBXheader
                 PWtypeTxt = "Oasis Term base|*.tbx"
                 templateName = "PlusTools_GLO.tbx"
             End If
         End If
 
-        entryString = createNewEntry(M1.fileUserInitials, "Edit source text (press Enter)", "Edit target text (press Enter)")
+        entryString = createNewEntry(AppState.fileUserInitials, "Edit source text (press Enter)", "Edit target text (press Enter)")
 
-        M1.fnPtr(M1.fileChannel, 6) = returnCode
-        fileEnd = fileEnd & M1.fileEOL(M1.fileChannel) & entryString & M1.fileEOL(M1.fileChannel)
-        If M1.fnPtr(22, 3) = 3 Then
-            fileEnd = fileEnd & "</body>" & M1.fileEOL(M1.fileChannel) & "</tmx>" & M1.fileEOL(M1.fileChannel)
-        ElseIf M1.fnPtr(22, 3) = 4 Then
-            fileEnd = fileEnd & "</body>" & M1.fileEOL(M1.fileChannel) & "</text>" & M1.fileEOL(M1.fileChannel) & "</tbx>" & M1.fileEOL(M1.fileChannel)
+        AppState.fnPtr(AppState.fileChannel, 6) = returnCode
+        fileEnd = fileEnd & AppState.fileEOL(AppState.fileChannel) & entryString & AppState.fileEOL(AppState.fileChannel)
+        If AppState.fnPtr(22, 3) = 3 Then
+            fileEnd = fileEnd & "</body>" & AppState.fileEOL(AppState.fileChannel) & "</tmx>" & AppState.fileEOL(AppState.fileChannel)
+        ElseIf AppState.fnPtr(22, 3) = 4 Then
+            fileEnd = fileEnd & "</body>" & AppState.fileEOL(AppState.fileChannel) & "</text>" & AppState.fileEOL(AppState.fileChannel) & "</tbx>" & AppState.fileEOL(AppState.fileChannel)
         End If
         templateName = saveFileAs(templateName, PWtypeTxt)
 
@@ -74,24 +74,24 @@ Partial Public Class Solnorix
         ' value.
         closeBinaryFile()
         returnCode = 22
-        M1.fileChannel = M1.mtFnnb
+        AppState.fileChannel = AppState.mtFnnb
         closeBinaryFile()
-        M1.fileChannel = returnCode
+        AppState.fileChannel = returnCode
         fileExists(templateName, True)
         ' Doubled extensions are collapsed, so "memo.tmx.tmx" becomes "memo.tmx".
         ListReplace(templateName, ".txt.txt:.txt,.tmx.tmx:.tmx,.tbx.tbx:.tbx", 1)
         EOL = templateName.LastIndexOf(".") + 1
-        folderPos = templateName.LastIndexOf(M1.folderSeparator) + 1
+        folderPos = templateName.LastIndexOf(AppState.folderSeparator) + 1
         ' The extension is only replaced when the last dot comes after the last folder separator,
         ' so a name with no dot, or with a dot only in a folder name, is kept as it is. An
         ' extension other than txt, tmx or tbx is swapped for the one matching the new file type.
         If EOL > 0 And EOL > folderPos Then
-            If ",.txt,.tmx,.tbx".IndexOf(M1.wMid(templateName, EOL, -1), 0, StringComparison.OrdinalIgnoreCase) + 1 = 0 Then
-                templateName = M1.wMid(templateName, 1, EOL - 1)
-                If M1.fnPtr(22, 5) = 0 Then
+            If ",.txt,.tmx,.tbx".IndexOf(AppState.wMid(templateName, EOL, -1), 0, StringComparison.OrdinalIgnoreCase) + 1 = 0 Then
+                templateName = AppState.wMid(templateName, 1, EOL - 1)
+                If AppState.fnPtr(22, 5) = 0 Then
                     templateName = templateName & ".txt"
                 Else
-                    If M1.fnPtr(22, 3) = 4 Then
+                    If AppState.fnPtr(22, 3) = 4 Then
                         templateName = templateName & ".tbx"
                     Else
                         templateName = templateName & ".tmx"
@@ -99,75 +99,75 @@ Partial Public Class Solnorix
                 End If
             End If
         End If
-        M1.fileName(22, 0) = templateName
+        AppState.fileName(22, 0) = templateName
         templateStr = "Make the new TM~~" & templateName
 
-        If M1.fnPtr(22, 6) = 1 Then
-            templateStr = M1.wReplace(templateStr, "TM", "glossary", 0, 0, 0)
+        If AppState.fnPtr(22, 6) = 1 Then
+            templateStr = AppState.wReplace(templateStr, "TM", "glossary", 0, 0, 0)
             If newTMmidline Then
                 EOL = 1
                 ' 6 is the Yes answer. If the user turns down the critical glossary, the ancillary
                 ' glossary is offered next.
-                If M1.WfMessageBox(templateStr & "~~the new active critical glossary?", 4, "+Tools") = 6 Then
-                    M1.whichGlo = 0
-                    M1.catGlossaryFile(M1.whichGlo) = M1.fileName(22, 0)
-                    M1.userUsesGlo1 = True
+                If AppState.WfMessageBox(templateStr & "~~the new active critical glossary?", 4, "+Tools") = 6 Then
+                    AppState.whichGlo = 0
+                    AppState.catGlossaryFile(AppState.whichGlo) = AppState.fileName(22, 0)
+                    AppState.userUsesGlo1 = True
                     newGLOmidline = True
                 Else
-                    If M1.WfMessageBox(templateStr & "~~the new active ancillary glossary?", 4, "+Tools") = 6 Then
-                        M1.whichGlo = 1
-                        M1.catGlossaryFile(M1.whichGlo) = M1.fileName(22, 0)
-                        M1.userUsesGlo2 = True
+                    If AppState.WfMessageBox(templateStr & "~~the new active ancillary glossary?", 4, "+Tools") = 6 Then
+                        AppState.whichGlo = 1
+                        AppState.catGlossaryFile(AppState.whichGlo) = AppState.fileName(22, 0)
+                        AppState.userUsesGlo2 = True
                         newGLOmidline = True
                     End If
                 End If
             Else
-                If M1.WfMessageBox(templateStr & M1.fileName(22, 0) & "~~the current TM?", 4, "+Tools") = 6 Then
+                If AppState.WfMessageBox(templateStr & AppState.fileName(22, 0) & "~~the current TM?", 4, "+Tools") = 6 Then
                     ' nbrTabs stops growing at its cap. At the cap, the new file takes over the
                     ' last tab's channel.
-                    If M1.nbrTabs < 5 Then M1.nbrTabs = M1.nbrTabs + 1
-                    renewCM = M1.nbrTabs - 1
+                    If AppState.nbrTabs < 5 Then AppState.nbrTabs = AppState.nbrTabs + 1
+                    renewCM = AppState.nbrTabs - 1
                     If renewCM < 0 Then renewCM = 0
-                    M1.fileChannel = renewCM
-                    M1.fileName(M1.fileChannel, 0) = templateName
-                    M1.userUsesGlo1 = True
+                    AppState.fileChannel = renewCM
+                    AppState.fileName(AppState.fileChannel, 0) = templateName
+                    AppState.userUsesGlo1 = True
                     newGLOmidline = True
                 End If
             End If
         Else
             If newTMmidline Then
                 ' Only a name without ".tmx" is offered as the active TM.
-                If M1.fileName(22, 0).IndexOf(".tmx", 0, StringComparison.OrdinalIgnoreCase) = -1 Then
-                    If M1.WfMessageBox(templateStr & "~~the active TM?", 4, "+Tools") = 6 Then
-                        M1.catTMfile = M1.fileName(22, 0)
+                If AppState.fileName(22, 0).IndexOf(".tmx", 0, StringComparison.OrdinalIgnoreCase) = -1 Then
+                    If AppState.WfMessageBox(templateStr & "~~the active TM?", 4, "+Tools") = 6 Then
+                        AppState.catTMfile = AppState.fileName(22, 0)
                         newGLOmidline = True
                     End If
                 End If
             Else
-                If M1.WfMessageBox(templateStr & M1.fileName(22, 0) & "~~the current file?", 4, "+Tools") = 6 Then
-                    If M1.nbrTabs < 5 Then M1.nbrTabs = M1.nbrTabs + 1
-                    renewCM = M1.nbrTabs - 1
+                If AppState.WfMessageBox(templateStr & AppState.fileName(22, 0) & "~~the current file?", 4, "+Tools") = 6 Then
+                    If AppState.nbrTabs < 5 Then AppState.nbrTabs = AppState.nbrTabs + 1
+                    renewCM = AppState.nbrTabs - 1
                     If renewCM < 0 Then renewCM = 0
-                    M1.fileChannel = renewCM
-                    M1.fileName(M1.fileChannel, 0) = templateName
-                    M1.userUsesTM = True
+                    AppState.fileChannel = renewCM
+                    AppState.fileName(AppState.fileChannel, 0) = templateName
+                    AppState.userUsesTM = True
                 End If
             End If
         End If
-        M1.fileName(22, 0) = templateName
+        AppState.fileName(22, 0) = templateName
 
-        If M1.fnPtr(22, 5) = 1 Then
-            M1.flObject(22).bUnicode = 3
+        If AppState.fnPtr(22, 5) = 1 Then
+            AppState.flObject(22).bUnicode = 3
         Else
-            M1.flObject(22).bUnicode = -2
+            AppState.flObject(22).bUnicode = -2
         End If
-        M1.fnPtr(22, 6) = 1
-        M1.fnPtr(22, 5) = 0
-        M1.fnPtr(22, 3) = 2
-        M1.flObject(22).bFileLenChars = fileEnd.Length
+        AppState.fnPtr(22, 6) = 1
+        AppState.fnPtr(22, 5) = 0
+        AppState.fnPtr(22, 3) = 2
+        AppState.flObject(22).bFileLenChars = fileEnd.Length
         ' The busFormDialogTab value is saved here. When a glossary or TM was made active, it is
         ' stored back with 100 added at the end.
-        EOL = M1.busFormDialogTab
+        EOL = AppState.busFormDialogTab
         openBinaryFile(True)
         writeBinaryText(0, fileEnd, False)
         closeBinaryFile()
@@ -176,12 +176,12 @@ Partial Public Class Solnorix
         returnCode = renewCM
 
         If returnCode > -1 Then
-            M1.fileChannel = returnCode
+            AppState.fileChannel = returnCode
             OpenAnyFile()
         Else
-            M1.fileChannel = currentChannel
+            AppState.fileChannel = currentChannel
         End If
-        If newGLOmidline Then M1.busFormDialogTab = EOL + 100
+        If newGLOmidline Then AppState.busFormDialogTab = EOL + 100
         createNewFile = True
     End Function
 
@@ -194,11 +194,11 @@ Partial Public Class Solnorix
         ' last, so the text stays readable on top of the bars.
         e.PaintBackground(e.CellBounds, True)
 
-        If findNextIcon.Visible = False Or M1.autoMode > 0 Or M1.dgvCellEditing <> 0 _
-                Or M1.findText(M1.fileChannel).Length < 1 Then
+        If findNextIcon.Visible = False Or AppState.autoMode > 0 Or AppState.dgvCellEditing <> 0 _
+                Or AppState.findText(AppState.fileChannel).Length < 1 Then
             e.PaintContent(e.CellBounds)
             e.Handled = True
-            M1.blockEvents = False
+            AppState.blockEvents = False
             Exit Sub
         End If
 
@@ -212,42 +212,42 @@ Partial Public Class Solnorix
         If dgvCellText Is Nothing = True Then
             Exit Sub
         End If
-        If dgvCellText.IndexOf(M1.findText(M1.fileChannel), 0, M1.findCase(M1.fileChannel)) > -1 Then
+        If dgvCellText.IndexOf(AppState.findText(AppState.fileChannel), 0, AppState.findCase(AppState.fileChannel)) > -1 Then
             highlightFound = 1
             ' The whole-word check is only applied when the find text has no space in it.
-            If M1.findWW(M1.fileChannel) And M1.findText(M1.fileChannel).IndexOf(" ") + 1 = 0 Then
-                If M1.instrWholeWord(1, dgvCellText, M1.findText(M1.fileChannel), M1.findCase(M1.fileChannel)) < 1 Then highlightFound = 0
+            If AppState.findWW(AppState.fileChannel) And AppState.findText(AppState.fileChannel).IndexOf(" ") + 1 = 0 Then
+                If AppState.instrWholeWord(1, dgvCellText, AppState.findText(AppState.fileChannel), AppState.findCase(AppState.fileChannel)) < 1 Then highlightFound = 0
             End If
         End If
 
         ' In concordance filtering, hits count only in the source column, the target column, or
         ' both, depending on concordanceIndex.
-        If M1.typeOfFilter(M1.fileChannel) = 2 Then
-            Select Case M1.concordanceIndex(M1.fileChannel)
+        If AppState.typeOfFilter(AppState.fileChannel) = 2 Then
+            Select Case AppState.concordanceIndex(AppState.fileChannel)
                 Case 0
-                    If e.ColumnIndex <> M1.gridSourceIdx Then highlightFound = 0
+                    If e.ColumnIndex <> AppState.gridSourceIdx Then highlightFound = 0
                 Case 1
-                    If e.ColumnIndex <> M1.gridTargetIdx Then highlightFound = 0
+                    If e.ColumnIndex <> AppState.gridTargetIdx Then highlightFound = 0
                 Case 2
-                    If e.ColumnIndex <> M1.gridSourceIdx And e.ColumnIndex <> M1.gridTargetIdx Then highlightFound = 0
+                    If e.ColumnIndex <> AppState.gridSourceIdx And e.ColumnIndex <> AppState.gridTargetIdx Then highlightFound = 0
             End Select
         End If
 
         ' Filter words are read up to the first Nothing or empty entry. The first word found in
         ' the cell decides the result.
-        If M1.FilterIsApplied(M1.fileChannel) > 0 And M1.typeOfFilter(M1.fileChannel) = 2 Then
-            If M1.searchWords Is Nothing Then createSearchWords()
-            For idx1 = 0 To M1.searchWords.Length - 1
-                If M1.searchWords(idx1) Is Nothing = True Then
+        If AppState.FilterIsApplied(AppState.fileChannel) > 0 And AppState.typeOfFilter(AppState.fileChannel) = 2 Then
+            If AppState.searchWords Is Nothing Then createSearchWords()
+            For idx1 = 0 To AppState.searchWords.Length - 1
+                If AppState.searchWords(idx1) Is Nothing = True Then
                     Exit For
                 End If
-                If M1.searchWords(idx1).Length < 1 Then
+                If AppState.searchWords(idx1).Length < 1 Then
                     Exit For
                 End If
-                If dgvCellText.IndexOf(M1.searchWords(idx1), 0, M1.findCase(M1.fileChannel)) > -1 Then
+                If dgvCellText.IndexOf(AppState.searchWords(idx1), 0, AppState.findCase(AppState.fileChannel)) > -1 Then
                     highlightFound = 1
-                    If M1.findWW(M1.fileChannel) Then
-                        If M1.instrWholeWord(1, dgvCellText, M1.searchWords(idx1), M1.findCase(M1.fileChannel)) < 1 Then highlightFound = 0
+                    If AppState.findWW(AppState.fileChannel) Then
+                        If AppState.instrWholeWord(1, dgvCellText, AppState.searchWords(idx1), AppState.findCase(AppState.fileChannel)) < 1 Then highlightFound = 0
                     End If
                     Exit For
                 End If
@@ -256,13 +256,13 @@ Partial Public Class Solnorix
 
         ' No highlighting is done while a modeless form, the progress bar or the busy form is up,
         ' or while vbBusy is set.
-        If M1.modelessFormRunning <> 0 Or M1.progressBarShown Or M1.busFormShown Or M1.vbBusy Then
+        If AppState.modelessFormRunning <> 0 Or AppState.progressBarShown Or AppState.busFormShown Or AppState.vbBusy Then
             highlightFound = 0
         End If
         If highlightFound = 0 Then
             e.PaintContent(e.CellBounds)
             e.Handled = True
-            M1.blockEvents = False
+            AppState.blockEvents = False
             Exit Sub
         End If
 
@@ -271,91 +271,91 @@ Partial Public Class Solnorix
             ' Header cells have negative indices and are left to the grid's default painting.
             Exit Sub
         End If
-        If M1.searchWords Is Nothing Then
+        If AppState.searchWords Is Nothing Then
             ' A single-element array makes the word loop below run at least once. When the filter
             ' type is not 2, only findText is used and the loop stops after its first pass.
-            M1.searchWords = "<]@#!".Split(" "c)
+            AppState.searchWords = "<]@#!".Split(" "c)
         End If
         Dim r1 As New Rectangle
         Dim dgvRowCelLeft As String
         Dim idx3 As Integer
         Dim thiscellheight As Integer
 
-        Dim paintBrush As New SolidBrush(M1.highlightedTextBackground)
+        Dim paintBrush As New SolidBrush(AppState.highlightedTextBackground)
         dgvCellLine = ""
         dgvRowCelLeft = ""
         Dim searchWordLoop As Integer
         Dim searchWord As String = ""
         Dim theGraphics As Graphics = e.Graphics
 
-        M1.blockEvents = True
+        AppState.blockEvents = True
 
-        If dgvCellText.IndexOf(M1.w1310) > -1 Then
-            dgvCellText = dgvCellText.Replace(M1.w1310, "")
+        If dgvCellText.IndexOf(AppState.w1310) > -1 Then
+            dgvCellText = dgvCellText.Replace(AppState.w1310, "")
         End If
-        If M1.fnPtr(M1.fileChannel, 4) = 1 Then
+        If AppState.fnPtr(AppState.fileChannel, 4) = 1 Then
             createArrayOfLines(dgvCellText, e.ColumnIndex, False)
         Else
-            M1.gridCellLines(0, 0) = dgvCellText
-            M1.gridCellLines(0, 1) = dgvCellText
-            M1.gridCellLines(1, 0) = ""
-            M1.gridCellLines(1, 1) = ""
+            AppState.gridCellLines(0, 0) = dgvCellText
+            AppState.gridCellLines(0, 1) = dgvCellText
+            AppState.gridCellLines(1, 0) = ""
+            AppState.gridCellLines(1, 1) = ""
         End If
 
-        For searchWordLoop = 0 To M1.searchWords.Length - 1
+        For searchWordLoop = 0 To AppState.searchWords.Length - 1
 
-            If M1.typeOfFilter(M1.fileChannel) <> 2 Then
-                searchWord = M1.findText(M1.fileChannel).Trim
+            If AppState.typeOfFilter(AppState.fileChannel) <> 2 Then
+                searchWord = AppState.findText(AppState.fileChannel).Trim
                 If searchWordLoop > 0 Then Exit For
             Else                                                                'Careful here
-                searchWord = M1.searchWords(searchWordLoop).Trim            'looping through an array of paint "things"
+                searchWord = AppState.searchWords(searchWordLoop).Trim            'looping through an array of paint "things"
             End If
 
             ' At most ten search words (indices 0 to 9) are highlighted.
             If searchWordLoop > 9 Then Exit For    'giving up at ten search words, because what are the chances.
             If searchWord.Length < 1 Then Exit For
 
-            If M1.findWW(M1.fileChannel) Then
-                idx2 = instrWholeWord(1, dgvCellText, searchWord, M1.findCase(M1.fileChannel))
+            If AppState.findWW(AppState.fileChannel) Then
+                idx2 = instrWholeWord(1, dgvCellText, searchWord, AppState.findCase(AppState.fileChannel))
             Else
                 ' Adding 1 makes this position 1-based, like instrWholeWord, so that 0 means "not
                 ' found" on both paths.
-                idx2 = dgvCellText.IndexOf(searchWord, 0, M1.findCase(M1.fileChannel)) + 1
+                idx2 = dgvCellText.IndexOf(searchWord, 0, AppState.findCase(AppState.fileChannel)) + 1
             End If
             idx1 = 0
-            M1.paintLeftOver = ""
+            AppState.paintLeftOver = ""
             Do While idx2 > 0
 
                 ' At most ten lines (0 to 9) are painted. An empty line ends the list.
-                If M1.gridCellLines(idx1, 0).Length < 1 Or idx1 > 9 Then
+                If AppState.gridCellLines(idx1, 0).Length < 1 Or idx1 > 9 Then
                     Exit Do
                 End If
                 dgvCellLine = ""
-                If M1.paintLeftOver.Length > 0 Then
-                    getTextXY(M1.paintLeftOver, dgvCellLine, dgvRowCelLeft, idx1)
-                    M1.paintLeftOver = ""
+                If AppState.paintLeftOver.Length > 0 Then
+                    getTextXY(AppState.paintLeftOver, dgvCellLine, dgvRowCelLeft, idx1)
+                    AppState.paintLeftOver = ""
                     removeTag = 0
                 Else
                     getTextXY(searchWord, dgvCellLine, dgvRowCelLeft, idx1)
                 End If
-                If idx1 > 0 And M1.fnPtr(M1.fileChannel, 4) = 0 Then Exit Do
+                If idx1 > 0 And AppState.fnPtr(AppState.fileChannel, 4) = 0 Then Exit Do
 
-                r1.Y = e.CellBounds.Y + M1.reZoom(5) + M1.dgvLineHeightPixels * idx1
-                r1.Height = M1.dgvLineHeightPixels - 3
-                thiscellheight = TextRenderer.MeasureText(theGraphics, dgvRowCelLeft, M1.gridFont, e.CellBounds.Size, TextFormatFlags.NoPrefix).Width
+                r1.Y = e.CellBounds.Y + AppState.reZoom(5) + AppState.dgvLineHeightPixels * idx1
+                r1.Height = AppState.dgvLineHeightPixels - 3
+                thiscellheight = TextRenderer.MeasureText(theGraphics, dgvRowCelLeft, AppState.gridFont, e.CellBounds.Size, TextFormatFlags.NoPrefix).Width
                 If searchWordLoop > 0 Then
-                    removeTag = TextRenderer.MeasureText(theGraphics, dgvCellLine, M1.gridFont, e.CellBounds.Size, TextFormatFlags.NoPrefix).Width
+                    removeTag = TextRenderer.MeasureText(theGraphics, dgvCellLine, AppState.gridFont, e.CellBounds.Size, TextFormatFlags.NoPrefix).Width
                 Else
                     ' The cached width is reused only for the first search word, and only when the
                     ' previously measured text starts with this line. Later search words are
                     ' always measured fresh.
-                    If M1.wasMeasuredText = dgvCellLine Then
-                        removeTag = M1.wasMeasuredlength
-                        M1.wasMeasuredText = dgvCellLine
+                    If AppState.wasMeasuredText = dgvCellLine Then
+                        removeTag = AppState.wasMeasuredlength
+                        AppState.wasMeasuredText = dgvCellLine
                     Else
-                        removeTag = TextRenderer.MeasureText(theGraphics, dgvCellLine, M1.gridFont, e.CellBounds.Size).Width
-                        M1.wasMeasuredText = dgvCellLine
-                        M1.wasMeasuredlength = removeTag
+                        removeTag = TextRenderer.MeasureText(theGraphics, dgvCellLine, AppState.gridFont, e.CellBounds.Size).Width
+                        AppState.wasMeasuredText = dgvCellLine
+                        AppState.wasMeasuredlength = removeTag
                     End If
                 End If
                 highlightFound = 1
@@ -364,7 +364,7 @@ Partial Public Class Solnorix
                 ' an 80 px hit, the overflow is 30 and the bar is 50 px wide. In single-line mode
                 ' the whole line band is filled instead.
                 If thiscellheight + removeTag > e.CellBounds.Width Then
-                    If M1.fnPtr(M1.fileChannel, 4) = 1 Then
+                    If AppState.fnPtr(AppState.fileChannel, 4) = 1 Then
                         idx3 = (thiscellheight + removeTag) - e.CellBounds.Width
                         removeTag = removeTag - idx3
                     Else
@@ -384,7 +384,7 @@ Partial Public Class Solnorix
                         r1.X = e.CellBounds.X + thiscellheight - 5
                         ' The bar is trimmed by 0.7 of the font size. A 60 px hit at font size 10
                         ' gives a 53 px bar.
-                        r1.Width = CInt(removeTag - M1.gridFontSize * 0.7)
+                        r1.Width = CInt(removeTag - AppState.gridFontSize * 0.7)
                     Else
                         r1.X = e.CellBounds.X + 5
                         r1.Width = removeTag - 6
@@ -398,13 +398,13 @@ Partial Public Class Solnorix
                 End If
                 ' The search only moves to the next hit when no wrapped remainder is pending.
                 ' Otherwise the next pass paints the remainder on the following line.
-                If M1.paintLeftOver.Length = 0 And idx2 > 0 Then
-                    If M1.findWW(M1.fileChannel) Then
-                        idx2 = instrWholeWord(idx2 + 1, dgvCellText, searchWord, M1.findCase(M1.fileChannel))
+                If AppState.paintLeftOver.Length = 0 And idx2 > 0 Then
+                    If AppState.findWW(AppState.fileChannel) Then
+                        idx2 = instrWholeWord(idx2 + 1, dgvCellText, searchWord, AppState.findCase(AppState.fileChannel))
                     Else
                         ' idx2 is the 1-based position of the last hit, so using it as a 0-based
                         ' start resumes one character past the start of that hit.
-                        idx2 = dgvCellText.IndexOf(searchWord, idx2 + 1 - 1, M1.findCase(M1.fileChannel)) + 1
+                        idx2 = dgvCellText.IndexOf(searchWord, idx2 + 1 - 1, AppState.findCase(AppState.fileChannel)) + 1
                     End If
                 End If
             Loop
@@ -413,7 +413,7 @@ Partial Public Class Solnorix
 
         e.PaintContent(e.CellBounds)
         e.Handled = True
-        M1.blockEvents = False
+        AppState.blockEvents = False
     End Sub
 
 #End Region
@@ -441,7 +441,7 @@ Partial Public Class Solnorix
         If isFormMouseDown = True Then
             Me.Left = MousePosition.X - mouseOffset.X
             Me.Top = MousePosition.Y - mouseOffset.Y
-            If M1.catShowPreviewCompanion And M1.previewFloat = False Then
+            If AppState.catShowPreviewCompanion And AppState.previewFloat = False Then
                 previewCompanion.Left = MousePosition.X - mouseOffPre.X
                 previewCompanion.Top = MousePosition.Y - mouseOffPre.Y
             End If
@@ -461,8 +461,8 @@ Partial Public Class Solnorix
     ''' </summary>
     Public Function finalizeCell(ByVal showMessage As Boolean) As Boolean
         Dim win1 As String
-        If M1.theJob <> 0 Then
-            If M1.busFormShown Then
+        If AppState.theJob <> 0 Then
+            If AppState.busFormShown Then
                 If busForm.IsHandleCreated Then
                     busForm.BringToFront()
                     waitMilliSeconds(1, True)
@@ -474,13 +474,13 @@ Partial Public Class Solnorix
         If WebBrowserTarget.Visible = False And gridEditBox.Visible = False Then
             Return False
         End If
-        If M1.uiFont Is Nothing Or M1.blockEvents Then
+        If AppState.uiFont Is Nothing Or AppState.blockEvents Then
             Return True
         End If
 
         win1 = ""
         If WebBrowserTarget.Visible Then
-            win1 = "A segment is opened. Please finalize and close it with " & M1.altKey & "+End (Save) or Escape (Cancel)."
+            win1 = "A segment is opened. Please finalize and close it with " & AppState.altKey & "+End (Save) or Escape (Cancel)."
             showHelp(27, "", win1, 0, "")
             ' The button stays yellow only while flashMessage runs.
             tButton5.BackColor = Color.Yellow
@@ -497,14 +497,14 @@ Partial Public Class Solnorix
     Public Function checkPreMT() As Boolean
         ' True is returned only when pretranslation is running and the answer is 7. For any other
         ' answer the pretranslation state is cleared.
-        If M1.preTranslationRunning <> 0 Then
+        If AppState.preTranslationRunning <> 0 Then
             If WfMessageBox("Document pretranslation is in progress, and this action would cancel it.~~" _
                             & "Do you want to cancel document pretranslation?", 4, "+Tools") = 7 Then
                 Return True
             End If
-            M1.preTranslationRunning = 0
-            M1.sourceChunkToMT = ""
-            M1.originalDocToMT = ""
+            AppState.preTranslationRunning = 0
+            AppState.sourceChunkToMT = ""
+            AppState.originalDocToMT = ""
         End If
         Return False
     End Function
@@ -517,7 +517,7 @@ Partial Public Class Solnorix
         If checkPreMT() Then
             Return
         End If
-        If M1.theJob <> 0 Then
+        If AppState.theJob <> 0 Then
             finalizeCell(False)
             Exit Sub
         End If
@@ -551,7 +551,7 @@ Partial Public Class Solnorix
         mouseMoved = 0
         ' Only file type 5 asks to finalize an open editor and to confirm the close. Answers 0 and
         ' 6 go ahead.
-        If M1.fnPtr(M1.fileChannel, 3) = 5 Then
+        If AppState.fnPtr(AppState.fileChannel, 3) = 5 Then
             If finalizeCell(True) Then
                 Exit Sub
             End If
@@ -567,27 +567,27 @@ Partial Public Class Solnorix
 
         ' The last index, or the "+" label, adds a tab instead of closing one. There are at most 5
         ' tabs.
-        If i = M1.nbrTabs Or myLabelText = "+" Then
+        If i = AppState.nbrTabs Or myLabelText = "+" Then
             If checkPreMT() Then
                 Exit Sub
             End If
-            If M1.nbrTabs >= 5 Then
+            If AppState.nbrTabs >= 5 Then
                 Exit Sub
             End If
 
             If i > 0 Then
                 ' A new tab is refused while the previous tab has a name shorter than 2
                 ' characters.
-                If M1.fileName(i - 1, 0).Length < 2 Then
+                If AppState.fileName(i - 1, 0).Length < 2 Then
                     WfMessageBox("Please use an empty tab before creating a new one.", 0, "Creating a New tab")
                     i = -1
                 End If
             End If
             If i > -1 Then
-                M1.nbrTabs = M1.nbrTabs + 1
+                AppState.nbrTabs = AppState.nbrTabs + 1
                 closeBinaryFile()
-                M1.fileChannel = i
-                M1.fileName(M1.fileChannel, 0) = "\\\"
+                AppState.fileChannel = i
+                AppState.fileName(AppState.fileChannel, 0) = "\\\"
                 countReorganizeTabs()
                 OpenAnyFile()
             End If
@@ -598,16 +598,16 @@ Partial Public Class Solnorix
         If i < 0 Or i > 4 Then
             i = 0
         End If
-        M1.fileChannel = i
+        AppState.fileChannel = i
         Me.Controls("tabLabel" & i).Text = ""
-        M1.fileName(M1.fileChannel, 0) = makeFileName("")
-        M1.fileName(M1.fileChannel, 0) = ""
-        M1.startEntryTag = ""
-        M1.fnPtr(M1.fileChannel, 3) = 0
+        AppState.fileName(AppState.fileChannel, 0) = makeFileName("")
+        AppState.fileName(AppState.fileChannel, 0) = ""
+        AppState.startEntryTag = ""
+        AppState.fnPtr(AppState.fileChannel, 3) = 0
         ' After a close, the previous tab becomes active, but never lower than tab 0.
-        M1.fileChannel = M1.fileChannel - 1
-        If M1.fileChannel < 0 Then
-            M1.fileChannel = 0
+        AppState.fileChannel = AppState.fileChannel - 1
+        If AppState.fileChannel < 0 Then
+            AppState.fileChannel = 0
         End If
         countReorganizeTabs()
         OpenAnyFile()
@@ -631,42 +631,42 @@ Partial Public Class Solnorix
     Private Sub tabLabel_MouseUp(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) _
         Handles tabLabel0.MouseUp, tabLabel1.MouseUp, tabLabel2.MouseUp, tabLabel3.MouseUp, tabLabel4.MouseUp
         Dim theTabNbr As Integer
-        Dim tempLocFilename As String = M1.fileName(M1.fileChannel, 6)
+        Dim tempLocFilename As String = AppState.fileName(AppState.fileChannel, 6)
 
         If e.Button = MouseButtons.Right Then
             If tempLocFilename = Nothing Then
                 tempLocFilename = ""
             End If
             If tempLocFilename.Length < 1 Then
-                tempLocFilename = M1.fileName(M1.fileChannel, 0)
+                tempLocFilename = AppState.fileName(AppState.fileChannel, 0)
             End If
             isFormMouseDown = False
             originalMouseOffset.X = -9999
             mouseMoved = 0
             ' On other OS types, the "Z:" drive prefix is removed and backslashes become slashes
             ' before the file is opened.
-            If M1.osType > 0 Then
-                tempLocFilename = M1.wReplace(tempLocFilename, "Z:", "", 0, 0, 1)
-                tempLocFilename = M1.wReplace(tempLocFilename, "\", "/", 0, 0, 0)
+            If AppState.osType > 0 Then
+                tempLocFilename = AppState.wReplace(tempLocFilename, "Z:", "", 0, 0, 1)
+                tempLocFilename = AppState.wReplace(tempLocFilename, "\", "/", 0, 0, 0)
             End If
             Dim xy1 As Integer
-            If M1.fileName(M1.fileChannel, 6).IndexOf(".docx", 0, StringComparison.OrdinalIgnoreCase) > -1 _
-                And M1.osType = 0 Then
+            If AppState.fileName(AppState.fileChannel, 6).IndexOf(".docx", 0, StringComparison.OrdinalIgnoreCase) > -1 _
+                And AppState.osType = 0 Then
 
                 ' For a .docx on Windows, the path is read from the text between "<!--WFP" and
                 ' "PFW-->" in dataBlock, up to 256 characters.
-                xy1 = M1.dataBlock.IndexOf("<!--WFP") + 1
+                xy1 = AppState.dataBlock.IndexOf("<!--WFP") + 1
                 If xy1 > 0 Then
-                    tempLocFilename = wMid(M1.dataBlock, xy1 + 7, 256)
+                    tempLocFilename = wMid(AppState.dataBlock, xy1 + 7, 256)
                     truncateStr(tempLocFilename, "PFW-->", 0, 0)
                 End If
                 openProcess(tempLocFilename)
             Else
-                openProcess(M1.fileName(M1.fileChannel, 0))
+                openProcess(AppState.fileName(AppState.fileChannel, 0))
             End If
             Exit Sub
         End If
-        If M1.theJob <> 0 Then
+        If AppState.theJob <> 0 Then
             finalizeCell(True)
             Exit Sub
         End If
@@ -697,7 +697,7 @@ Partial Public Class Solnorix
         HideModeless()
         ' For "tabLabel2", the text from character 9 on is "2".
         theTabNbr = wIntVal(wMid(sense1.Name, 9, -1))
-        If M1.fileChannel = theTabNbr Then
+        If AppState.fileChannel = theTabNbr Then
             Exit Sub
         End If
         tabIndexChange(theTabNbr)
@@ -716,7 +716,7 @@ Partial Public Class Solnorix
         Dim theBrowser As WebBrowser
 
         ' Any browser name not listed falls back to the target browser.
-        Select Case M1.whichBrowser
+        Select Case AppState.whichBrowser
             Case "Source"
                 theBrowser = WebBrowserSource
             Case "Concordance"
@@ -734,7 +734,7 @@ Partial Public Class Solnorix
 
         ' isDoingEvents is cleared again on every path out of this function, including the error
         ' path.
-        M1.isDoingEvents = True          ' Have to protect this potential infinite loop by: Windows processes more events even if I do nothing here
+        AppState.isDoingEvents = True          ' Have to protect this potential infinite loop by: Windows processes more events even if I do nothing here
         Dim args(1) As String
         args(0) = theParam
         args(1) = ""
@@ -746,7 +746,7 @@ Partial Public Class Solnorix
                 Else
                     htmlElement = theBrowser.Document.InvokeScript(scriptName)
                 End If
-                M1.isDoingEvents = False
+                AppState.isDoingEvents = False
                 If htmlElement Is Nothing Then
                     Return ""
                 Else
@@ -762,36 +762,36 @@ Partial Public Class Solnorix
                 Else
                     theBrowser.Document.InvokeScript(scriptName)
                 End If
-                M1.isDoingEvents = False
+                AppState.isDoingEvents = False
                 Return ""
             End If
         Catch ex As Exception
-            M1.isDoingEvents = False
-            If M1.isDebugger Then WfMessageBox("Error invoking javascript: " & scriptName, 0, "+Tools")
+            AppState.isDoingEvents = False
+            If AppState.isDebugger Then WfMessageBox("Error invoking javascript: " & scriptName, 0, "+Tools")
         End Try
-        M1.isDoingEvents = False
+        AppState.isDoingEvents = False
         Return ""
     End Function
 
     Public Function grabSelectedTerm() As String
         Dim savedBrowser As String
         Dim retStr As String = ""
-        savedBrowser = M1.whichBrowser
+        savedBrowser = AppState.whichBrowser
         If WebBrowserTarget Is Nothing Then Return ""
 
         waitMilliSeconds(1, False)
         ' The target selection is tried first, unless the source browser is the current one. The
         ' source selection is used when the target gives nothing. whichBrowser is restored
         ' afterwards.
-        If M1.whichBrowser <> "Source" Then
-            M1.whichBrowser = "Target"
+        If AppState.whichBrowser <> "Source" Then
+            AppState.whichBrowser = "Target"
             retStr = myInvokeScript("getSelTrg", True, "")
         End If
         If retStr.Length < 1 Then
-            M1.whichBrowser = "Source"
+            AppState.whichBrowser = "Source"
             retStr = myInvokeScript("getSelSrc", True, "")
         End If
-        M1.whichBrowser = savedBrowser
+        AppState.whichBrowser = savedBrowser
         trimWhiteSpaces(retStr, "", 0)
         Return retStr
     End Function
@@ -800,122 +800,122 @@ Partial Public Class Solnorix
         Dim savedMinimal As Boolean
         Dim theMT, returnCode, savePointForCATool As Integer
         Dim saveUrl As String
-        savedMinimal = M1.catMinimalSetup
-        savePointForCATool = M1.mtChannel
-        M1.catClipText = grabSelectedTerm()
+        savedMinimal = AppState.catMinimalSetup
+        savePointForCATool = AppState.mtChannel
+        AppState.catClipText = grabSelectedTerm()
         ' Less than 2 characters counts as no selection.
-        If M1.catClipText.Length < 2 Then
+        If AppState.catClipText.Length < 2 Then
             returnCode = showHelp(42, "AI support", "Nothing is selected in the source segment.~~" _
                                   & "Ask AI to translate and explain the *entire* source segment?~~" _
                                   & "(if there is selected text, only that text will be translated and explained)", 4, "")
             If returnCode = 7 Then
                 Exit Sub
             End If
-            M1.catClipText = removePlusToolsTags(sourceAsSeenInBrowser)
+            AppState.catClipText = removePlusToolsTags(sourceAsSeenInBrowser)
         End If
 
-        If M1.catMinimalSetup = False And M1.skipAIform = False And M1.theContext.Length > 1 Then
+        If AppState.catMinimalSetup = False And AppState.skipAIform = False And AppState.theContext.Length > 1 Then
             showBusForm("AIterminology")
-            If M1.busformReturn = 2 Then
+            If AppState.busformReturn = 2 Then
                 Exit Sub
             End If
         End If
 
         Do While True
             setThisPrompt(False)
-            M1.mtProperties(22).mtMaxLength = -1
+            AppState.mtProperties(22).mtMaxLength = -1
             For theMT = 0 To 13
-                If M1.mtProperties(theMT).mtDef.IndexOf("openai") > -1 Or M1.mtProperties(theMT).mtDef.IndexOf("anthropic") > -1 Then
+                If AppState.mtProperties(theMT).mtDef.IndexOf("openai") > -1 Or AppState.mtProperties(theMT).mtDef.IndexOf("anthropic") > -1 Then
                     ' Slot 22's mtMaxLength is used to remember the first AI slot found. If no
                     ' slot is marked active, that slot is used as the fallback.
-                    If M1.catMinimalSetup = False And M1.mtProperties(22).mtMaxLength = -1 Then M1.mtProperties(22).mtMaxLength = theMT 'Take the first one if none other is found
-                    If M1.mtProperties(theMT).mtDef.IndexOf("[active=yes") > -1 Or M1.catMinimalSetup Then
+                    If AppState.catMinimalSetup = False And AppState.mtProperties(22).mtMaxLength = -1 Then AppState.mtProperties(22).mtMaxLength = theMT 'Take the first one if none other is found
+                    If AppState.mtProperties(theMT).mtDef.IndexOf("[active=yes") > -1 Or AppState.catMinimalSetup Then
                         Exit For
                     End If
                 End If
             Next theMT
             ' theMT is past 13 only when the scan finished without finding an active AI slot.
             If theMT > 13 Then
-                If M1.catMinimalSetup Then
+                If AppState.catMinimalSetup Then
                     Exit Sub
                 End If
-                If M1.giveFreeAIterm = False Then
+                If AppState.giveFreeAIterm = False Then
                     If WfMessageBox("No AI provider was defined in Settings under ""Machine Translation"".~~" _
                                 & "Note: in the the ""No-hassle / minimalist"" setup, AI is provided for free.~~" _
                                 & "However, to try this feature for free now, click ""Yes"".", 4, "AI deep search") = 7 Then
                         Exit Sub
                     Else
-                        M1.giveFreeAIterm = True
+                        AppState.giveFreeAIterm = True
                     End If
                 End If
-                M1.catMinimalSetup = True
-                theMT = M1.mtProperties(22).mtMaxLength
+                AppState.catMinimalSetup = True
+                theMT = AppState.mtProperties(22).mtMaxLength
                 If theMT < 0 Then
-                    M1.catMinimalSetup = savedMinimal
+                    AppState.catMinimalSetup = savedMinimal
                     Exit Sub
                 End If
             End If
 
-            M1.mtChannel = theMT
-            M1.mtProperties(M1.mtChannel).mtUrl = ""
+            AppState.mtChannel = theMT
+            AppState.mtProperties(AppState.mtChannel).mtUrl = ""
             getMTparameters()
-            httpClientDispose(M1.mtChannel)
-            M1.MTstatus(M1.mtChannel) = 1
+            httpClientDispose(AppState.mtChannel)
+            AppState.MTstatus(AppState.mtChannel) = 1
 
-            M1.flObject(M1.mtChannel).bDataReturn = Nothing
-            M1.targetDocAfterMT = ""
+            AppState.flObject(AppState.mtChannel).bDataReturn = Nothing
+            AppState.targetDocAfterMT = ""
 
-            saveUrl = M1.mtTUs(M1.mtChannel)
-            updatePromptInPost(M1.mtProperties(M1.mtChannel).mtPost, M1.thisPrompt)
-            M1.keepInlineHTMLinHTTPreply = True
-            M1.srcPreppedForMT = prepareTagsForMT(M1.thisPrompt)
-            M1.MTstatus(M1.mtChannel) = 1
+            saveUrl = AppState.mtTUs(AppState.mtChannel)
+            updatePromptInPost(AppState.mtProperties(AppState.mtChannel).mtPost, AppState.thisPrompt)
+            AppState.keepInlineHTMLinHTTPreply = True
+            AppState.srcPreppedForMT = prepareTagsForMT(AppState.thisPrompt)
+            AppState.MTstatus(AppState.mtChannel) = 1
             sendMachineTranslate()
-            M1.modelessFormRunning = 810
-            M1.mtChannel = theMT
+            AppState.modelessFormRunning = 810
+            AppState.mtChannel = theMT
             showProgressBar("Sit tight, the good stuff is coming.")
-            M1.keepInlineHTMLinHTTPreply = False   'no need to protect it any more.
+            AppState.keepInlineHTMLinHTTPreply = False   'no need to protect it any more.
             waitMilliSeconds(100, False)
 
-            M1.mtChannel = theMT
-            If M1.mtTUs(M1.mtChannel).Length > 0 Then
-                M1.thisEntry = getTargetFromMtedTU(M1.mtTUs(M1.mtChannel))
-                M1.mtChannel = theMT
-                M1.thisEntry = M1.wReplace(M1.thisEntry, "\n", M1.w1310, 0, 0, 0)
-                M1.busformReturn = 5
+            AppState.mtChannel = theMT
+            If AppState.mtTUs(AppState.mtChannel).Length > 0 Then
+                AppState.thisEntry = getTargetFromMtedTU(AppState.mtTUs(AppState.mtChannel))
+                AppState.mtChannel = theMT
+                AppState.thisEntry = AppState.wReplace(AppState.thisEntry, "\n", AppState.w1310, 0, 0, 0)
+                AppState.busformReturn = 5
                 showFilterTest("AIterminology")
                 busFormClose()
 
                 ' Answer 7 sends the request again with a fresh prompt. Any other answer ends the
                 ' loop.
-                If M1.busformReturn = 7 Then
-                    M1.mtTUs(M1.mtChannel) = saveUrl
+                If AppState.busformReturn = 7 Then
+                    AppState.mtTUs(AppState.mtChannel) = saveUrl
                     Continue Do
                 End If
 
-                M1.whichBrowser = "Target"
-                If M1.busformReturn = 1 And M1.thisEntry.Length > 0 Then
+                AppState.whichBrowser = "Target"
+                If AppState.busformReturn = 1 And AppState.thisEntry.Length > 0 Then
                     setActiveControl(True)
-                    M1.autoCompleteRootWord = ""
-                    M1.acListType = 2   'just to avoid "term found event"
-                    pasteTextAtCursor(" " & M1.thisEntry & " ")
+                    AppState.autoCompleteRootWord = ""
+                    AppState.acListType = 2   'just to avoid "term found event"
+                    pasteTextAtCursor(" " & AppState.thisEntry & " ")
                 End If
             End If
             Exit Do
         Loop
-        If M1.progressBarShown Then
+        If AppState.progressBarShown Then
             closeForm(progressBar)
-            M1.progressBarShown = False
+            AppState.progressBarShown = False
         End If
         ' The saved TU, the MT parameters, the channel and the setup mode are restored, whatever
         ' the outcome.
-        M1.mtTUs(M1.mtChannel) = saveUrl
-        M1.mtProperties(M1.mtChannel).mtUrl = ""
+        AppState.mtTUs(AppState.mtChannel) = saveUrl
+        AppState.mtProperties(AppState.mtChannel).mtUrl = ""
         getMTparameters()
-        M1.mtChannel = savePointForCATool
-        M1.thisPrompt = ""
-        M1.catClipText = ""
-        M1.catMinimalSetup = savedMinimal
+        AppState.mtChannel = savePointForCATool
+        AppState.thisPrompt = ""
+        AppState.catClipText = ""
+        AppState.catMinimalSetup = savedMinimal
     End Sub
 
 #End Region

@@ -13,23 +13,23 @@ Partial Public Class busForm
     ''' </summary>
     Private Sub TabControl1_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles TabControl1.SelectedIndexChanged
         If Not TabControl1.Visible Then Exit Sub
-        If M1.busFormShown = False Or M1.blockEvents = True Then Exit Sub
+        If AppState.busFormShown = False Or AppState.blockEvents = True Then Exit Sub
 
-        M1.blockEvents = True
-        M1.busFormDialogTab = TabControl1.SelectedIndex
-        If M1.busFormDialogName = "filter" Then
+        AppState.blockEvents = True
+        AppState.busFormDialogTab = TabControl1.SelectedIndex
+        If AppState.busFormDialogName = "filter" Then
             ' A file name containing "://" allows only the concordance tab. The selection is
             ' forced back to tab 1, and lastBusFormTab is set to -1 so the next switch saves
             ' nothing.
-            If M1.fileName(M1.fileChannel, 0).IndexOf("://") > -1 Then
-                M1.busFormDialogTab = 1
-                M1.lastBusFormTab = -1
-                M1.blockEvents = True
+            If AppState.fileName(AppState.fileChannel, 0).IndexOf("://") > -1 Then
+                AppState.busFormDialogTab = 1
+                AppState.lastBusFormTab = -1
+                AppState.blockEvents = True
                 TabControl1.SelectedIndex = 1
-                M1.blockEvents = False
+                AppState.blockEvents = False
                 Exit Sub
             End If
-            Select Case M1.lastBusFormTab
+            Select Case AppState.lastBusFormTab
                 Case 0 : buildFilterSetup()
                 Case 1 : buildConcordanceSetup()
                 Case 2 : buildSuspicious()
@@ -37,7 +37,7 @@ Partial Public Class busForm
             End Select
         End If
 
-        If M1.busFormDialogName = "filter" Then
+        If AppState.busFormDialogName = "filter" Then
             Select Case TabControl1.SelectedIndex
                 Case 0 : subDialog = "filter"
                 Case 1 : subDialog = "concordance"
@@ -45,11 +45,11 @@ Partial Public Class busForm
                 Case 3 : subDialog = "redundants"
             End Select
         End If
-        If M1.busFormDialogName = "settings" Then
+        If AppState.busFormDialogName = "settings" Then
             ' A file pointer value of 5 selects the eight-tab layout. Any other value gives five
             ' tabs. Tab 7, "catAgents", has no build step on leaving.
-            If M1.fnPtr(M1.fileChannel, 3) = 5 Then
-                Select Case M1.lastBusFormTab
+            If AppState.fnPtr(AppState.fileChannel, 3) = 5 Then
+                Select Case AppState.lastBusFormTab
                     Case 0 : buildCATgeneral()
                     Case 1 : buildView()
                     Case 2 : buildCATMT()
@@ -69,7 +69,7 @@ Partial Public Class busForm
                     Case 7 : subDialog = "catAgents"
                 End Select
             Else
-                Select Case M1.lastBusFormTab
+                Select Case AppState.lastBusFormTab
                     Case 0 : buildSettings()
                     Case 1 : buildView()
                     Case 2 : buildStopWords()
@@ -85,15 +85,15 @@ Partial Public Class busForm
                 End Select
             End If
         End If
-        M1.blockEvents = False
+        AppState.blockEvents = False
         reDrawBusForm()
-        M1.blockEvents = False
+        AppState.blockEvents = False
         ' This must run last, so the next switch knows which tab's controls to save.
-        M1.lastBusFormTab = TabControl1.SelectedIndex
+        AppState.lastBusFormTab = TabControl1.SelectedIndex
     End Sub
     Private Sub TextBox_TextChanged(sender As Object, e As System.EventArgs) Handles TextBox1.TextChanged, TextBox2.TextChanged, TextBox3.TextChanged
         Dim ctrl As TextBox
-        If M1.blockEvents = True Then Exit Sub
+        If AppState.blockEvents = True Then Exit Sub
         Select Case subDialog
             Case "AIterminology"
                 ctrl = sender
@@ -101,12 +101,12 @@ Partial Public Class busForm
                 ' written to TextBox3 under blockEvents, so that write does not come back through
                 ' this handler.
                 If ctrl.Name.IndexOf("1") > -1 Then
-                    M1.catClipText = TextBox1.Text
-                    M1.theGeneralPrompt = TextBox2.Text
-                    M1.setThisPrompt(False)
-                    M1.blockEvents = True
-                    TextBox3.Text = M1.thisPrompt
-                    M1.blockEvents = False
+                    AppState.catClipText = TextBox1.Text
+                    AppState.theGeneralPrompt = TextBox2.Text
+                    AppState.setThisPrompt(False)
+                    AppState.blockEvents = True
+                    TextBox3.Text = AppState.thisPrompt
+                    AppState.blockEvents = False
                 End If
 
             Case "view" : buildView()
@@ -115,32 +115,32 @@ Partial Public Class busForm
         End Select
     End Sub
     Public Sub buildStopWords()
-        M1.iniSourceStopWords = TextBox1.Text
-        M1.iniTargetStopWords = TextBox2.Text
+        AppState.iniSourceStopWords = TextBox1.Text
+        AppState.iniTargetStopWords = TextBox2.Text
     End Sub
     Public Sub buildAbbreviations()
-        M1.iniAbbreviations(0) = TextBox1.Text
-        M1.iniAbbreviations(1) = TextBox2.Text
+        AppState.iniAbbreviations(0) = TextBox1.Text
+        AppState.iniAbbreviations(1) = TextBox2.Text
     End Sub
     Private Sub TextBox1_DoubleClick(sender As Object, e As EventArgs) Handles TextBox1.DoubleClick
         Dim txs1 As String = ""
         Dim txs2 As String
 
         If subDialog = "stopwords" Then
-            If M1.WfMessageBox("Reset to default stopwords?", 1, "+Tools") = 1 Then
+            If AppState.WfMessageBox("Reset to default stopwords?", 1, "+Tools") = 1 Then
                 txs2 = ""
                 ' The position of txs1 in the call picks the list read back: second argument for
                 ' stopwords, third for abbreviations.
-                M1.langResources(M1.flObject(M1.fileChannel).bSourceLang, txs1, txs2)
+                AppState.langResources(AppState.flObject(AppState.fileChannel).bSourceLang, txs1, txs2)
                 TextBox1.Text = txs1
             End If
         End If
         If subDialog = "abbreviations" Then
-            If M1.WfMessageBox("Reset to default abbreviations?", 1, "+Tools") = 1 Then
+            If AppState.WfMessageBox("Reset to default abbreviations?", 1, "+Tools") = 1 Then
                 txs2 = ""
                 ' Here txs1 sits in the third position, so the abbreviations list is taken instead
                 ' of the stopwords.
-                M1.langResources(M1.flObject(M1.fileChannel).bSourceLang, txs2, txs1)
+                AppState.langResources(AppState.flObject(AppState.fileChannel).bSourceLang, txs2, txs1)
                 TextBox1.Text = txs1
             End If
         End If
@@ -149,16 +149,16 @@ Partial Public Class busForm
         Dim txs1 As String = ""
         Dim txs2 As String
         If subDialog = "stopwords" Then
-            If M1.WfMessageBox("Reset stopwords to default?", 1, "+Tools") = 1 Then
+            If AppState.WfMessageBox("Reset stopwords to default?", 1, "+Tools") = 1 Then
                 txs2 = ""
-                M1.langResources(M1.flObject(M1.fileChannel).bTargetLang, txs1, txs2)
+                AppState.langResources(AppState.flObject(AppState.fileChannel).bTargetLang, txs1, txs2)
                 TextBox2.Text = txs1
             End If
         End If
         If subDialog = "abbreviations" Then
-            If M1.WfMessageBox("Reset abbreviations to default?", 1, "+Tools") = 1 Then
+            If AppState.WfMessageBox("Reset abbreviations to default?", 1, "+Tools") = 1 Then
                 txs2 = ""
-                M1.langResources(M1.flObject(M1.fileChannel).bTargetLang, txs2, txs1)
+                AppState.langResources(AppState.flObject(AppState.fileChannel).bTargetLang, txs2, txs1)
                 TextBox2.Text = txs1
             End If
         End If
@@ -170,7 +170,7 @@ Partial Public Class busForm
     Private Sub ComboBox_SelectedIndexChanged(sender As Object, e As EventArgs) Handles _
         ComboBox1.SelectedIndexChanged, ComboBox2.SelectedIndexChanged, ComboBox3.SelectedIndexChanged, ComboBox4.SelectedIndexChanged, ComboBox5.SelectedIndexChanged
 
-        If M1.blockEvents Then Exit Sub
+        If AppState.blockEvents Then Exit Sub
         Select Case subDialog
             Case "catQA"
                 Select Case ComboBox1.SelectedIndex
@@ -181,7 +181,7 @@ Partial Public Class busForm
                     Case 4 : Label2.Text = "The cool approach for low-pressure jobs!"
                         Label6.Text = "More info on eye health for translators"
                         Label6.ForeColor = Color.Blue
-                        Label6.Font = New Font(M1.gridFontName, M1.uiFont.Size, FontStyle.Underline)
+                        Label6.Font = New Font(AppState.gridFontName, AppState.uiFont.Size, FontStyle.Underline)
 
                     Case Else : Label2.Text = ""
                 End Select
@@ -189,8 +189,8 @@ Partial Public Class busForm
                 ' the plain label text, colour and font.
                 If ComboBox1.SelectedIndex <> 4 Then
                     Label6.Text = ""
-                    Label6.ForeColor = M1.UItextColor
-                    Label6.Font = M1.gridFont
+                    Label6.ForeColor = AppState.UItextColor
+                    Label6.Font = AppState.gridFont
                 End If
                 Label2.TextAlign = Drawing.ContentAlignment.BottomLeft
 
@@ -203,24 +203,24 @@ Partial Public Class busForm
                 ' A theme change needs a full UI reload, so the settings are stored and the form
                 ' closes with reLoadUI set. doNotCloseForm is cleared so Closing does not cancel
                 ' it.
-                If ComboBox2.SelectedIndex <> M1.currentTheme Then
+                If ComboBox2.SelectedIndex <> AppState.currentTheme Then
                     buildView()
-                    M1.reLoadUI = True
+                    AppState.reLoadUI = True
                     doNotCloseForm = False
                     Close()
                 End If
                 ' The font-size choice is compared here only when osType is 1 or 2.
-                If M1.osType = 1 Or M1.osType = 2 Then
-                    If ComboBox1.SelectedIndex <> M1.ptFontSize Then
+                If AppState.osType = 1 Or AppState.osType = 2 Then
+                    If ComboBox1.SelectedIndex <> AppState.ptFontSize Then
                         buildView()
-                        M1.reLoadUI = True
+                        AppState.reLoadUI = True
                         doNotCloseForm = False
                         Close()
                     End If
                 End If
 
             Case "CATconcordance"
-                M1.concordanceChoice = ComboBox1.SelectedIndex
+                AppState.concordanceChoice = ComboBox1.SelectedIndex
                 reDrawBusForm()
         End Select
 
@@ -235,31 +235,31 @@ Partial Public Class busForm
         ' back to True.
         doNotCloseForm = False
 
-        If M1.blockEvents Then Exit Sub
+        If AppState.blockEvents Then Exit Sub
         Select Case subDialog
             Case "fixtags"
-                M1.busformReturn = 5
+                AppState.busformReturn = 5
                 Close()
 
             Case "dictate"
                 ' IndexOf + 1 equals 1 only when the code starts with "en". For example, "en-US"
                 ' gives 0 + 1 = 1 and keeps the English sample. "fr-FR" gives -1 + 1 = 0, so
                 ' intResults becomes 1 and the French sample is used.
-                If M1.flObject(M1.fileChannel).bTargetLang.IndexOf("en", 0, StringComparison.OrdinalIgnoreCase) + 1 <> 1 Then
-                    M1.WfMessageBox("A sample is given for French. You may need to adapt it to your language.", 0, "+Tools")
+                If AppState.flObject(AppState.fileChannel).bTargetLang.IndexOf("en", 0, StringComparison.OrdinalIgnoreCase) + 1 <> 1 Then
+                    AppState.WfMessageBox("A sample is given for French. You may need to adapt it to your language.", 0, "+Tools")
                     intResults = 1
                 End If
                 Select Case intResults
                     Case 0
                         ' Each entry is "key=word,word|". Several spoken forms map to one key, to
                         ' catch homophones from the recogniser.
-                        M1.allCommands = "Prompt=stop|NextSegment=next|PreviousSegment=previous|CloseSegment=close,closed|DeleteTarget=delete,deletes|CopySource=copy|Placeable=place,plaice|Tag=tag,tagged|"
-                        M1.allCommands &= "0=zero|1=one|2=two,to|3=three,tree|4=four,for|5=five|6=six,sex|7=seven|8=eight,height,ate,hate|9=nine|"
-                        M1.allCommands &= "comma=,|semicolon=;|"
+                        AppState.allCommands = "Prompt=stop|NextSegment=next|PreviousSegment=previous|CloseSegment=close,closed|DeleteTarget=delete,deletes|CopySource=copy|Placeable=place,plaice|Tag=tag,tagged|"
+                        AppState.allCommands &= "0=zero|1=one|2=two,to|3=three,tree|4=four,for|5=five|6=six,sex|7=seven|8=eight,height,ate,hate|9=nine|"
+                        AppState.allCommands &= "comma=,|semicolon=;|"
                     Case 1
-                        M1.allCommands = "Prompt=stop|NextSegment=suivant|PreviousSegment=précédent|CloseSegment=fermer,fermé|DeleteTarget=supprimer,supprimé,supprimait|CopySource=source,sources|Placeable=place|Tag=tag,tague|"
-                        M1.allCommands &= "virgule=,|point-virgule=;|"
-                        M1.allCommands &= "0=zéro|1=un,hein|2=deux,d'eux|3=trois|4=quatre|5=cinq|6=six|7=sept,set,Sète|8=huit|9=neuf|" &
+                        AppState.allCommands = "Prompt=stop|NextSegment=suivant|PreviousSegment=précédent|CloseSegment=fermer,fermé|DeleteTarget=supprimer,supprimé,supprimait|CopySource=source,sources|Placeable=place|Tag=tag,tague|"
+                        AppState.allCommands &= "virgule=,|point-virgule=;|"
+                        AppState.allCommands &= "0=zéro|1=un,hein|2=deux,d'eux|3=trois|4=quatre|5=cinq|6=six|7=sept,set,Sète|8=huit|9=neuf|" &
                             "A=alpha,alfa|B=beta|C=charlie,charly|D=delta,|E=echo|F=foxtrot,fox-trot|G=golf,golfe|I=India|J=Juliet,juliette|" &
                             "K=kilo|l=lima|M=mike|N=november|O=Oscar|P=papa|Q=quebec|" &
                             "R=romeo|S=sierra|T=tango|U=uniform|V=victor|W=whisky|X=x-ray,xray|Z=zulu,zoulou"
@@ -269,8 +269,8 @@ Partial Public Class busForm
             Case "settings"
                 txsResults = Solnorix.browseOpenFile("All +Tools setup|*.ini;|All files|*.*", "txt", "")
                 If fileExists(txsResults) Then
-                    M1.iniPathFile = txsResults
-                    M1.reLoadUI = True
+                    AppState.iniPathFile = txsResults
+                    AppState.reLoadUI = True
                     Solnorix.loadConfig()
                     Close()
                 End If
@@ -278,80 +278,80 @@ Partial Public Class busForm
             Case "createTM", "createGLO"
                 buildCreate()
                 doNotCloseForm = False
-                M1.timerFunctionNumber = -17
-                M1.busformReturn = 1
+                AppState.timerFunctionNumber = -17
+                AppState.busformReturn = 1
                 Close()
 
             Case "catMT"
                 ' This is set before the early exit, so a missing selection keeps the dialog open.
                 doNotCloseForm = True
                 If ListView1.SelectedItems.Count < 1 Then
-                    M1.WfMessageBox("Please select a line to customize.", 0, "+Tools")
+                    AppState.WfMessageBox("Please select a line to customize.", 0, "+Tools")
                     Exit Sub
                 End If
-                M1.mtChannel = ListView1.SelectedItems(0).Index
+                AppState.mtChannel = ListView1.SelectedItems(0).Index
                 ' The engine channel is kept within 0 to 20. Any other index falls back to channel
                 ' 0.
-                If M1.mtChannel < 0 Or M1.mtChannel > 20 Then M1.mtChannel = 0
-                M1.thisListLine = M1.mtChannel
-                M1.showFilterTest("setupMT")
-                M1.filterDialog = ""
+                If AppState.mtChannel < 0 Or AppState.mtChannel > 20 Then AppState.mtChannel = 0
+                AppState.thisListLine = AppState.mtChannel
+                AppState.showFilterTest("setupMT")
+                AppState.filterDialog = ""
                 reDrawBusForm()
                 ' After the setup dialog and the redraw, the saved line is selected again. This
                 ' runs under blockEvents so the reselection fires no handlers, and the bounds
                 ' check covers a list that is now shorter.
-                M1.blockEvents = True
-                M1.mtChannel = M1.thisListLine
-                If M1.thisListLine > -1 And M1.thisListLine < ListView1.Items.Count Then ListView1.Items(M1.thisListLine).Selected = True
+                AppState.blockEvents = True
+                AppState.mtChannel = AppState.thisListLine
+                If AppState.thisListLine > -1 And AppState.thisListLine < ListView1.Items.Count Then ListView1.Items(AppState.thisListLine).Selected = True
                 ListView1.Select()
                 doNotCloseForm = True
-                M1.blockEvents = False
+                AppState.blockEvents = False
 
             Case "catAgents"
                 doNotCloseForm = True
                 If ListView1.SelectedItems.Count < 1 Then
-                    M1.WfMessageBox("Please select a line to customize.", 0, "+Tools")
+                    AppState.WfMessageBox("Please select a line to customize.", 0, "+Tools")
                     Exit Sub
                 End If
-                M1.agChannel = ListView1.SelectedItems(0).Index
-                M1.thisListLine = M1.agChannel
-                M1.showFilterTest("setupAgents")
-                M1.filterDialog = ""
-                M1.blockEvents = False
+                AppState.agChannel = ListView1.SelectedItems(0).Index
+                AppState.thisListLine = AppState.agChannel
+                AppState.showFilterTest("setupAgents")
+                AppState.filterDialog = ""
+                AppState.blockEvents = False
                 reDrawBusForm()
-                M1.blockEvents = True
-                M1.agChannel = M1.thisListLine
-                If M1.thisListLine > -1 And M1.thisListLine < ListView1.Items.Count Then ListView1.Items(M1.thisListLine).Selected = True
+                AppState.blockEvents = True
+                AppState.agChannel = AppState.thisListLine
+                If AppState.thisListLine > -1 And AppState.thisListLine < ListView1.Items.Count Then ListView1.Items(AppState.thisListLine).Selected = True
                 ListView1.Select()
                 doNotCloseForm = True
-                M1.blockEvents = False
+                AppState.blockEvents = False
 
             Case "anonymize"
                 txsResults = Solnorix.browseOpenFile("TM files|*.txt;*.tmx|All files|*.*", "txt", "")
                 ' Results of two characters or fewer are treated as no file chosen.
                 If txsResults.Length > 2 Then
-                    M1.fileOfAnonymous = txsResults
-                    readFileIntoString(M1.fileOfAnonymous, txs1)
+                    AppState.fileOfAnonymous = txsResults
+                    readFileIntoString(AppState.fileOfAnonymous, txs1)
                     ' Only the first 4096 characters are shown. wMid counts from 1.
                     TextBox1.Text = wMid(txs1, 1, 4096)
                 End If
 
             Case "find"
                 buildFindReplace()
-                M1.busFormDialogName = "find"
-                M1.showFilterTest("find")
-                TextBox1.Text = M1.FR_FindText(M1.fileChannel)
-                TextBox2.Text = M1.FR_ReplaceText(M1.fileChannel)
+                AppState.busFormDialogName = "find"
+                AppState.showFilterTest("find")
+                TextBox1.Text = AppState.FR_FindText(AppState.fileChannel)
+                TextBox2.Text = AppState.FR_ReplaceText(AppState.fileChannel)
 
             Case "suspicious"
-                M1.suspiciousMinimax = "5,2000"
-                M1.suspiciousSymbolRatioValue = 50
-                M1.suspiciousStopWordRatio = 15
-                M1.suspiciousLengthRatioValue = 50
+                AppState.suspiciousMinimax = "5,2000"
+                AppState.suspiciousSymbolRatioValue = 50
+                AppState.suspiciousStopWordRatio = 15
+                AppState.suspiciousLengthRatioValue = 50
                 reDrawBusForm()
 
             Case "confirm"
-                M1.busformReturn = 6
+                AppState.busformReturn = 6
                 Close()
 
             Case "wfserver"
@@ -361,107 +361,107 @@ Partial Public Class busForm
                 txsResults = wReplace(TextBox2.Text, "<TAB>", w09)
                 txs1 = txsResults
                 If intResults < 1 Or intResults > 99 Then
-                    M1.WfMessageBox("Please provide a valid command number", 0, "+Tools")
+                    AppState.WfMessageBox("Please provide a valid command number", 0, "+Tools")
                     Exit Sub
                 End If
                 txsResults = postCommandWFR(intResults, txs1)
                 ' The result area is laid out below Button3 and fills the rest of the client
                 ' height. Its size is recomputed on every run, so a resized form is followed.
                 intWidth = ClientSize.Width - 20
-                intResults = Button3.Top + Button3.Height + M1.reZoom(6)
+                intResults = Button3.Top + Button3.Height + AppState.reZoom(6)
                 If txsResults.Length > 0 Then txsResults = wReplace(txsResults, w13, w1310)
-                txs1 = "Command status (error code): " & CStr(M1.cmdStatus)
+                txs1 = "Command status (error code): " & CStr(AppState.cmdStatus)
                 If txsResults.Length > 0 Then txs1 &= "     Returned data: " & CStr(txsResults.Length) & " characters"
-                setCtrl(Label2, intResults + 2, -10, ClientSize.Width - M1.reZoom(20), -19, txs1)
-                intResults += M1.reZoom(30)
-                setCtrl(TextBox3, intResults + 2, -10, ClientSize.Width - M1.reZoom(20), ClientSize.Height - intResults - M1.reZoom(58), txsResults)
+                setCtrl(Label2, intResults + 2, -10, ClientSize.Width - AppState.reZoom(20), -19, txs1)
+                intResults += AppState.reZoom(30)
+                setCtrl(TextBox3, intResults + 2, -10, ClientSize.Width - AppState.reZoom(20), ClientSize.Height - intResults - AppState.reZoom(58), txsResults)
                 TextBox3.Multiline = True
                 TextBox3.WordWrap = False
                 TextBox3.ScrollBars = System.Windows.Forms.ScrollBars.Both
                 TextBox3.BackColor = Color.LightYellow
-                TextBox3.Font = New Font(gridFontName, CSng(M1.uiFont.Size * 0.9))
+                TextBox3.Font = New Font(gridFontName, CSng(AppState.uiFont.Size * 0.9))
                 ' Carriage returns become a visible return-arrow and line feeds are dropped. This
                 ' keeps the text on one line of at most 120 characters.
-                M1.tmTUs(21) = wReplace(M1.tmTUs(21), w13, " ⮠  ")
-                M1.tmTUs(21) = wReplace(M1.tmTUs(21), w10, "")
-                setCtrl(Label3, Button1.Top + 2, -10, ClientSize.Width - M1.reZoom(120), -19, wMid(M1.tmTUs(21), 1, 120))
+                AppState.tmTUs(21) = wReplace(AppState.tmTUs(21), w13, " ⮠  ")
+                AppState.tmTUs(21) = wReplace(AppState.tmTUs(21), w10, "")
+                setCtrl(Label3, Button1.Top + 2, -10, ClientSize.Width - AppState.reZoom(120), -19, wMid(AppState.tmTUs(21), 1, 120))
                 doNotCloseForm = True
                 Label3.ForeColor = BackColor
 
             Case "catTM"
-                txsResults = Solnorix.browseOpenFile("WFC TM files|*.txt;*.tmx|All files|*.*", "txt", M1.catTMfile)
+                txsResults = Solnorix.browseOpenFile("WFC TM files|*.txt;*.tmx|All files|*.*", "txt", AppState.catTMfile)
                 ' A cancelled browse may return Nothing. It is turned into "" so the Length tests
                 ' below hold.
                 If txsResults Is Nothing Then txsResults = ""
-                M1.blockEvents = False
+                AppState.blockEvents = False
                 If txsResults.Length > 0 Then
                     If thisFileType(txsResults) <> 2 Then
                         ' With style 4, an answer of 6 means the user chose to cancel, and the
                         ' import stops here.
-                        If M1.WfMessageBox("This does not look like a Solnorix TM file.~~Cancel this operation?", 4, "+Tools") = 6 Then Exit Sub
+                        If AppState.WfMessageBox("This does not look like a Solnorix TM file.~~Cancel this operation?", 4, "+Tools") = 6 Then Exit Sub
                     End If
                     intResults = txsResults.IndexOf(".tmx", 0, StringComparison.OrdinalIgnoreCase)
-                    Dim holdInitialFileChannel As Integer = M1.fileChannel
+                    Dim holdInitialFileChannel As Integer = AppState.fileChannel
                     ' ".tmx" counts as the extension only when it lies within the last five
                     ' characters. For example, "a.tmx" (length 5) has index 1 > -1, which passes.
                     ' "x.tmx.txt" (length 9) has index 1, and 1 > 3 fails.
                     If intResults > -1 And intResults > txsResults.Length - 6 Then
-                        M1.flObject(22).bSourceLang = M1.flObject(M1.fileChannel).bSourceLang
-                        M1.flObject(22).bTargetLang = M1.flObject(M1.fileChannel).bTargetLang
+                        AppState.flObject(22).bSourceLang = AppState.flObject(AppState.fileChannel).bSourceLang
+                        AppState.flObject(22).bTargetLang = AppState.flObject(AppState.fileChannel).bTargetLang
                         ' Channel 22 serves as a scratch channel for the conversion. It takes the
                         ' current languages, and fileChannel is restored right after.
-                        M1.fileChannel = 22
+                        AppState.fileChannel = 22
                         makeShortLang()
-                        M1.fileName(M1.fileChannel, 0) = M1.makeFileName(txsResults)
-                        M1.fnPtr(M1.fileChannel, 5) = 1                 'On File Handle 5, we load the TMX file
-                        M1.fnPtr(M1.fileChannel, 6) = 0                 'On file Handle 6, we write converted TMX into a Solnorix compatible file
-                        M1.fnPtr(M1.fileChannel, 3) = 3
+                        AppState.fileName(AppState.fileChannel, 0) = AppState.makeFileName(txsResults)
+                        AppState.fnPtr(AppState.fileChannel, 5) = 1                 'On File Handle 5, we load the TMX file
+                        AppState.fnPtr(AppState.fileChannel, 6) = 0                 'On file Handle 6, we write converted TMX into a Solnorix compatible file
+                        AppState.fnPtr(AppState.fileChannel, 3) = 3
                         openBinaryFile(False)
-                        M1.theJob = 9                          'We convert TMX to Solnorix format
+                        AppState.theJob = 9                          'We convert TMX to Solnorix format
                         Solnorix.processFile("Converting TMX to TXT")
                         ' The converted file's name is read from channel 9, not from channel 22.
-                        txsResults = M1.fileName(9, 0)
+                        txsResults = AppState.fileName(9, 0)
                     End If
-                    M1.fileChannel = holdInitialFileChannel
+                    AppState.fileChannel = holdInitialFileChannel
                     If txsResults.Length > 0 Then
-                        M1.catTMfile = txsResults
-                        M1.userUsesTM = True
+                        AppState.catTMfile = txsResults
+                        AppState.userUsesTM = True
                     End If
-                    M1.blockEvents = False
+                    AppState.blockEvents = False
                     ' The index entry is cleared so openTMloadIndex loads the index for the newly
                     ' chosen TM.
-                    M1.thisTMindex(0) = ""
+                    AppState.thisTMindex(0) = ""
                     openTMloadIndex()
                 Else
                     ' An empty choice with a TM already set is read as a request to disable that
                     ' TM, and the user must confirm it.
-                    If fileExists(M1.catTMfile) Then
-                        If M1.WfMessageBox("Disable this TM?", 4, "+Tools") = 6 Then
-                            M1.catTMfile = ""
-                            M1.userUsesTM = False
+                    If fileExists(AppState.catTMfile) Then
+                        If AppState.WfMessageBox("Disable this TM?", 4, "+Tools") = 6 Then
+                            AppState.catTMfile = ""
+                            AppState.userUsesTM = False
                         End If
                     End If
                 End If
                 ' This returns to the TM tab (3) of the settings dialog, whichever branch ran
                 ' above.
-                M1.busFormDialogName = "settings"
-                M1.busFormDialogTab = 3
+                AppState.busFormDialogName = "settings"
+                AppState.busFormDialogTab = 3
                 reDrawBusForm()
                 doNotCloseForm = True
                 Me.BringToFront()
 
             Case "AIterminology"
-                M1.catClipText = TextBox1.Text
+                AppState.catClipText = TextBox1.Text
                 ' Each reset is asked separately. Answers other than 6 keep the current text.
-                If M1.WfMessageBox("Reset the generic prompt?", 4, "+Tools") = 6 Then M1.theGeneralPrompt = ""
-                If M1.WfMessageBox("Reset the context?", 4, "+Tools") = 6 Then M1.theContext = ""
-                M1.setThisPrompt(True)
+                If AppState.WfMessageBox("Reset the generic prompt?", 4, "+Tools") = 6 Then AppState.theGeneralPrompt = ""
+                If AppState.WfMessageBox("Reset the context?", 4, "+Tools") = 6 Then AppState.theContext = ""
+                AppState.setThisPrompt(True)
                 ' The boxes are refilled under blockEvents so TextBox_TextChanged does not rebuild
                 ' the prompt again.
-                M1.blockEvents = True
-                TextBox2.Text = M1.theGeneralPrompt
-                TextBox3.Text = M1.thisPrompt
-                M1.blockEvents = False
+                AppState.blockEvents = True
+                TextBox2.Text = AppState.theGeneralPrompt
+                TextBox3.Text = AppState.thisPrompt
+                AppState.blockEvents = False
         End Select
     End Sub
 
@@ -469,73 +469,73 @@ Partial Public Class busForm
         Dim txsResults As String = ""
         doNotCloseForm = False
 
-        If M1.blockEvents Then Exit Sub
+        If AppState.blockEvents Then Exit Sub
         Select Case subDialog
             Case "WfMessageBox"
                 Try
-                    openProcess(M1.msgBoxHelpLink)
+                    openProcess(AppState.msgBoxHelpLink)
                 Catch ex As Exception
                 End Try
             Case "catTM"
-                M1.fnPtr(M1.fileChannel, 5) = 0
-                M1.busFormDialogName = "createTM"
+                AppState.fnPtr(AppState.fileChannel, 5) = 0
+                AppState.busFormDialogName = "createTM"
                 subDialog = ""
                 TabControl1.Visible = False
                 reDrawBusForm()
             Case "settings"
-                txsResults = Solnorix.saveFileAs(M1.applicationDir, "+Tools settings file|*.ini")
+                txsResults = Solnorix.saveFileAs(AppState.applicationDir, "+Tools settings file|*.ini")
                 If txsResults.Length > 0 Then
                     ' ".ini" is added only when no ".ini" appears anywhere in the name.
                     If txsResults.IndexOf(".ini", 0, StringComparison.OrdinalIgnoreCase) + 1 = 0 Then txsResults &= ".ini"
-                    M1.iniPathFile = txsResults
+                    AppState.iniPathFile = txsResults
                     ' The file channel is saved before buildSettings and saveConfig run and
                     ' restored after, so the dialog keeps working on the caller's file.
-                    Dim intResults As Integer = M1.fileChannel
+                    Dim intResults As Integer = AppState.fileChannel
                     buildSettings()
                     Solnorix.saveConfig()
-                    M1.fileChannel = intResults
+                    AppState.fileChannel = intResults
                     reDrawBusForm()
                 End If
 
             Case "CATconcordance"
-                M1.theGeneralPrompt = ""
-                M1.setThisPrompt(False)
+                AppState.theGeneralPrompt = ""
+                AppState.setThisPrompt(False)
                 reDrawBusForm()
 
             Case "???settings"
-                If M1.fnPtr(M1.fileChannel, 3) = 5 Then
-                    M1.showFilterTest("setupGlo")
+                If AppState.fnPtr(AppState.fileChannel, 3) = 5 Then
+                    AppState.showFilterTest("setupGlo")
                     reDrawBusForm()
-                    M1.blockEvents = False
+                    AppState.blockEvents = False
                 End If
 
             Case "catGlo"
                 ' Handle 5 is cleared and handle 6 set before the dialog switches to glossary
                 ' creation with the tabs hidden.
-                M1.fnPtr(M1.fileChannel, 5) = 0
-                M1.fnPtr(M1.fileChannel, 6) = 1
-                M1.busFormDialogName = "createGLO"
+                AppState.fnPtr(AppState.fileChannel, 5) = 0
+                AppState.fnPtr(AppState.fileChannel, 6) = 1
+                AppState.busFormDialogName = "createGLO"
                 subDialog = ""
                 TabControl1.Visible = False
                 reDrawBusForm()
 
             Case "catMT"
-                If M1.WfMessageBox("Reset all TM engines definitions?~~The API keys are preserved.", 1, "+Tools") = 1 Then
+                If AppState.WfMessageBox("Reset all TM engines definitions?~~The API keys are preserved.", 1, "+Tools") = 1 Then
                     resetMT("")
                     Solnorix.saveConfig()
                 End If
                 reDrawBusForm()
-                M1.blockEvents = False
+                AppState.blockEvents = False
                 doNotCloseForm = True
 
             Case "filter"
                 ' Slot 10 holds the expression under test. filterOperande(offset + 2) holds the
                 ' last one tested, and the right-click paste reads it.
-                M1.filterOffset = 10
-                M1.filterOperator(M1.filterOffset) = ComboBox4.SelectedIndex
-                M1.filterOperande(M1.filterOffset) = TextBox2.Text
-                M1.showFilterTest("test")
-                If M1.filterOperande(M1.filterOffset + 2) <> TextBox2.Text Then
+                AppState.filterOffset = 10
+                AppState.filterOperator(AppState.filterOffset) = ComboBox4.SelectedIndex
+                AppState.filterOperande(AppState.filterOffset) = TextBox2.Text
+                AppState.showFilterTest("test")
+                If AppState.filterOperande(AppState.filterOffset + 2) <> TextBox2.Text Then
                     busTool.SetToolTip(TextBox2, "Right-Click to paste the last expression you tested.")
                     Me.Refresh()
                 End If
@@ -550,14 +550,14 @@ Partial Public Class busForm
                     ' TextBox1 uses filter slots 0 and 2, and TextBox2 uses slots 10 and 12. A
                     ' right-click swaps between the current expression and the last one tested.
                     If ctrl.Name.IndexOf("2") > -1 Then col = 10
-                    M1.blockEvents = True
-                    If ctrl.Text = M1.filterOperande(col + 2) Then
-                        ctrl.Text = M1.filterOperande(col)
+                    AppState.blockEvents = True
+                    If ctrl.Text = AppState.filterOperande(col + 2) Then
+                        ctrl.Text = AppState.filterOperande(col)
                     Else
-                        ctrl.Text = M1.filterOperande(col + 2)
+                        ctrl.Text = AppState.filterOperande(col + 2)
                     End If
                     ctrl.ContextMenu = New ContextMenu                                              'Quick hack to display the TextBx contextmenu instead of mine
-                    M1.blockEvents = False
+                    AppState.blockEvents = False
                 End If
         End Select
     End Sub
@@ -570,7 +570,7 @@ Partial Public Class busForm
                     If ListView1.CheckedItems.Count < 5 Then wasResized = False
                 Else
                     If ListView1.CheckedItems.Count > 4 Then
-                        M1.WfMessageBox("Please check only 4 (four) items", 0, "+Tools")
+                        AppState.WfMessageBox("Please check only 4 (four) items", 0, "+Tools")
                         wasResized = True
                     End If
                 End If
@@ -582,9 +582,9 @@ Partial Public Class busForm
     ''' dialog open after actions that must not dismiss it.
     ''' </summary>
     Private Sub busForm_Closing(sender As Object, e As CancelEventArgs)
-        M1.currentFormFocus = ""
-        M1.busFormX = Left
-        M1.busFormY = Top
+        AppState.currentFormFocus = ""
+        AppState.busFormX = Left
+        AppState.busFormY = Top
         If doNotCloseForm Then e.Cancel = True
     End Sub
 

@@ -268,15 +268,15 @@ Partial Public Module g
             If paragraphStyle.Length > 0 Then
                 zh = paragraphStyle.Split(";"c)
                 For zg = 0 To zh.Length - 1
-                    M1.zg = (zh(zg) & ":").Split(":"c)
-                    If M1.zg(0).Trim.Length > 2 And M1.zg(1).Trim.Length > 2 Then
-                        i = findCssProperty(t3, M1.zg(0).Trim)
+                    AppState.zg = (zh(zg) & ":").Split(":"c)
+                    If AppState.zg(0).Trim.Length > 2 And AppState.zg(1).Trim.Length > 2 Then
+                        i = findCssProperty(t3, AppState.zg(0).Trim)
                         If i > 0 Then
                             j = t3.IndexOf(";", i - 1) + 1
                             ' Overwrites this property's earlier value in t3 up to, but not
                             ' including, its ";". This makes the paragraph-mark run properties
                             ' override the style-sheet value.
-                            t3 = wMid(t3, 1, i - 1) & M1.zg(0) & ":" & M1.zg(1) & wMid(t3, j, -1)
+                            t3 = wMid(t3, 1, i - 1) & AppState.zg(0) & ":" & AppState.zg(1) & wMid(t3, j, -1)
                         End If
                     End If
                 Next

@@ -22,7 +22,7 @@ Partial Public Module g
 
         Dim thisTagElement As String
         ' Positions are kept 1-based (IndexOf + 1), so 0 means not found. They are passed to
-        ' M1.wMid as they are, and turned back into 0-based start indexes with -1.
+        ' AppState.wMid as they are, and turned back into 0-based start indexes with -1.
         Dim mPos, ePos, e As Integer
         Dim openTags As String = vbNullString
         Dim closeTags As String = vbNullString
@@ -36,20 +36,20 @@ Partial Public Module g
             ' Handling <w:rStyle> + <w:pStyle>
             For e = 0 To 1
                 If e = 0 Then
-                    thisStyleTemp = M1.grabTagIfHasAttribute(thisRun, "<w:rStyle", " w:val=""", True, 1)
+                    thisStyleTemp = AppState.grabTagIfHasAttribute(thisRun, "<w:rStyle", " w:val=""", True, 1)
                 Else
-                    thisStyleTemp = M1.grabTagIfHasAttribute(thisRun, "<w:pStyle", " w:val=""", True, 1)
+                    thisStyleTemp = AppState.grabTagIfHasAttribute(thisRun, "<w:pStyle", " w:val=""", True, 1)
                 End If
                 If thisStyleTemp.Length > 0 Then
-                    ePos = M1.catDocumentStyles.IndexOf("<" & thisStyleTemp & " ") + 1
+                    ePos = AppState.catDocumentStyles.IndexOf("<" & thisStyleTemp & " ") + 1
                     If ePos > 0 Then
-                        ePos = M1.catDocumentStyles.IndexOf(" html=", ePos - 1) + 1
+                        ePos = AppState.catDocumentStyles.IndexOf(" html=", ePos - 1) + 1
                         If ePos > 0 Then
                             ' Skips the 6 characters of " html=" and the one after them, so ePos
                             ' lands on the first character of the style's HTML value.
                             ePos = ePos + 7
-                            mPos = M1.catDocumentStyles.IndexOf(M1.w34, ePos) + 1
-                            thisStyleTemp = M1.wMid(M1.catDocumentStyles, ePos, mPos - ePos)
+                            mPos = AppState.catDocumentStyles.IndexOf(AppState.w34, ePos) + 1
+                            thisStyleTemp = AppState.wMid(AppState.catDocumentStyles, ePos, mPos - ePos)
                         End If
                     End If
                     ' The pStyle pass runs second, so when both a run style and a paragraph style
@@ -59,85 +59,85 @@ Partial Public Module g
             Next
 
             ' generate opening and closing tags
-            For e = 0 To M1.endOfHTMLtags
+            For e = 0 To AppState.endOfHTMLtags
                 'cycle through the number of Opening html tag elements set in main configuration
-                If thisRun.IndexOf(M1.prevFormats(e, 0), 0, StringComparison.OrdinalIgnoreCase) > -1 Then
+                If thisRun.IndexOf(AppState.prevFormats(e, 0), 0, StringComparison.OrdinalIgnoreCase) > -1 Then
                     'if html open element tag is found in the run
-                    If openTags.IndexOf(M1.prevFormats(e, 1)) + 1 = 0 Then
+                    If openTags.IndexOf(AppState.prevFormats(e, 1)) + 1 = 0 Then
                         ' if the Open element is not already added then add it
-                        openTags = openTags & M1.prevFormats(e, 1)
-                        closeTags = closeTags & M1.prevFormats(e, 2)
+                        openTags = openTags & AppState.prevFormats(e, 1)
+                        closeTags = closeTags & AppState.prevFormats(e, 2)
                     End If
                 End If
             Next
-            For e = (M1.endOfHTMLtags + 1) To 20
+            For e = (AppState.endOfHTMLtags + 1) To 20
                 'Cycle through all the special tags configured for this project
-                If M1.prevFormats(e, 0) Is Nothing Then Exit For
-                ' Special rows must be contiguous after M1.endOfHTMLtags. The scan stops at the
+                If AppState.prevFormats(e, 0) Is Nothing Then Exit For
+                ' Special rows must be contiguous after AppState.endOfHTMLtags. The scan stops at the
                 ' first empty row or at a pattern of two characters or fewer, and never goes past
                 ' row 20.
-                If M1.prevFormats(e, 0).Length <= 2 Then Exit For
+                If AppState.prevFormats(e, 0).Length <= 2 Then Exit For
                 ' test whether the run actually has this tag
-                mPos = thisRun.IndexOf(M1.prevFormats(e, 0)) + 1
+                mPos = thisRun.IndexOf(AppState.prevFormats(e, 0)) + 1
                 If mPos > 0 Then ePos = thisRun.IndexOf(">", mPos - 1) + 1
                 If mPos > 0 And ePos > 0 Then
                     ' A pattern ending in "/>" works as an on/off flag that adds fixed tags.
                     ' Clearing mPos keeps it out of the complex-tag path below.
-                    If M1.prevFormats(e, 0).IndexOf("/>") > -1 Then
-                        openTags = openTags & M1.prevFormats(e, 1)
-                        closeTags = closeTags & M1.prevFormats(e, 2)
+                    If AppState.prevFormats(e, 0).IndexOf("/>") > -1 Then
+                        openTags = openTags & AppState.prevFormats(e, 1)
+                        closeTags = closeTags & AppState.prevFormats(e, 2)
                         mPos = 0
                     End If
                     If mPos > 0 Then
                         ' complex tag: add its value to the run style
-                        processComplexTagsInRun(M1.wMid(thisRun, mPos, ePos - mPos + 1), e, thisStyleRunTrace)
+                        processComplexTagsInRun(AppState.wMid(thisRun, mPos, ePos - mPos + 1), e, thisStyleRunTrace)
                     End If
                 End If
             Next e
 
             thisTagElement = thisRun
-            mPos = M1.instrTag(1, thisTagElement, "<w:t", 1, False)
-            If mPos = 0 Then mPos = M1.instrTag(1, thisTagElement, "<w:r", 1, False)
+            mPos = AppState.instrTag(1, thisTagElement, "<w:t", 1, False)
+            If mPos = 0 Then mPos = AppState.instrTag(1, thisTagElement, "<w:r", 1, False)
             If mPos > 0 Then mPos = thisTagElement.IndexOf(">", mPos - 1) + 1
             ePos = thisTagElement.IndexOf("</w:t>") + 1
             If ePos = 0 Then ePos = thisTagElement.IndexOf("</w:r>") + 1
             If ePos > mPos Then
-                thisTagElement = M1.wMid(thisTagElement, mPos + 1, ePos - mPos - 1)
+                thisTagElement = AppState.wMid(thisTagElement, mPos + 1, ePos - mPos - 1)
             End If
 
             ' Tags the paragraph already opens are removed from the run's lists so they are not
             ' doubled when the paragraph tags are put in front. Splitting on ">" leaves fragments
             ' such as "<sup", whose close tag "</sup>" is rebuilt by dropping the first character.
-            If openTags.Length > 1 And M1.paraOpeningTags.Length > 0 Then
-                M1.zh = openTags.Split(">")
-                For e = 0 To M1.zh.Length - 1
-                    If M1.zh(e).Trim.Length > 2 Then
-                        If M1.paraOpeningTags.IndexOf(M1.zh(e).Trim, 0, StringComparison.OrdinalIgnoreCase) > -1 Then
-                            openTags = M1.wReplace(openTags, M1.zh(e) & ">", "", 0, 0, 0)
-                            closeTags = M1.wReplace(closeTags, "</" & (M1.wMid(M1.zh(e), 2, -1)) & ">", "", 0, 0, 0)
+            If openTags.Length > 1 And AppState.paraOpeningTags.Length > 0 Then
+                AppState.zh = openTags.Split(">")
+                For e = 0 To AppState.zh.Length - 1
+                    If AppState.zh(e).Trim.Length > 2 Then
+                        If AppState.paraOpeningTags.IndexOf(AppState.zh(e).Trim, 0, StringComparison.OrdinalIgnoreCase) > -1 Then
+                            openTags = AppState.wReplace(openTags, AppState.zh(e) & ">", "", 0, 0, 0)
+                            closeTags = AppState.wReplace(closeTags, "</" & (AppState.wMid(AppState.zh(e), 2, -1)) & ">", "", 0, 0, 0)
                         End If
                     End If
                 Next
             End If
             ' Paragraph tags are prepended so they always wrap the run's own tags.
-            openTags = M1.paraOpeningTags & openTags
-            closeTags = M1.paraClosingTags & closeTags
+            openTags = AppState.paraOpeningTags & openTags
+            closeTags = AppState.paraClosingTags & closeTags
 
             ' Apply the Paragraph Style back to this open token elements
             ' Get document current paragraph style and compare to run style to give the priority to the run style
-            thisTagElement = M1.paragraphStyle
-            If thisStyleRunTrace.IndexOf(" ;") > -1 Then thisStyleRunTrace = M1.wReplace(thisStyleRunTrace, " ;", ";", 0, 0, 0)
+            thisTagElement = AppState.paragraphStyle
+            If thisStyleRunTrace.IndexOf(" ;") > -1 Then thisStyleRunTrace = AppState.wReplace(thisStyleRunTrace, " ;", ";", 0, 0, 0)
             ' Every paragraph property whose name occurs in the run style is removed, so the run's
             ' value wins. Example: paragraph "color: red;font-size: 12;" with run "color: blue;"
             ' gives "font-size: 12;color: blue;". The name test is a case-insensitive substring
             ' match.
             If thisStyleRunTrace.Length > 3 And thisTagElement.Length > 3 Then
-                M1.zh = thisTagElement.Split(";")
-                For e = 0 To M1.zh.Length - 1
-                    mPos = M1.zh(e).IndexOf(":") + 1
+                AppState.zh = thisTagElement.Split(";")
+                For e = 0 To AppState.zh.Length - 1
+                    mPos = AppState.zh(e).IndexOf(":") + 1
                     If mPos > 1 Then
-                        If thisStyleRunTrace.IndexOf(M1.wMid(M1.zh(e), 1, mPos - 1).Trim, 0, StringComparison.OrdinalIgnoreCase) > -1 Then
-                            thisTagElement = M1.wReplace(thisTagElement, M1.zh(e).Trim & ";", "", 0, 0, 1)
+                        If thisStyleRunTrace.IndexOf(AppState.wMid(AppState.zh(e), 1, mPos - 1).Trim, 0, StringComparison.OrdinalIgnoreCase) > -1 Then
+                            thisTagElement = AppState.wReplace(thisTagElement, AppState.zh(e).Trim & ";", "", 0, 0, 1)
                         End If
                     End If
                 Next e
@@ -148,10 +148,10 @@ Partial Public Module g
             ' included. With no size in docCSS, the fixed fallback below is used.
             If thisStyleRunTrace.IndexOf("font-size") = -1 Then
                 ' grab document default font size if the style doesn't contain the font-size property
-                mPos = M1.docCSS.IndexOf("font-size") + 1
-                If mPos > 0 Then ePos = M1.docCSS.IndexOf(";", mPos - 1) + 1 Else ePos = 0
+                mPos = AppState.docCSS.IndexOf("font-size") + 1
+                If mPos > 0 Then ePos = AppState.docCSS.IndexOf(";", mPos - 1) + 1 Else ePos = 0
                 If ePos > mPos Then
-                    thisStyleRunTrace = thisStyleRunTrace & M1.wMid(M1.docCSS, mPos, ePos - mPos + 1)
+                    thisStyleRunTrace = thisStyleRunTrace & AppState.wMid(AppState.docCSS, mPos, ePos - mPos + 1)
                 Else
                     thisStyleRunTrace = thisStyleRunTrace & "font-size: 19;"
                 End If
@@ -164,9 +164,9 @@ Partial Public Module g
             ' between them is the run's last text.
             If ePos > 0 Then mPos = thisRun.LastIndexOf(">", ePos - 1 - 1) + 1 Else mPos = 0
             If mPos > 0 And ePos > mPos Then
-                thisTagElement = M1.wMid(thisRun, mPos + 1, ePos - mPos - 1)
+                thisTagElement = AppState.wMid(thisRun, mPos + 1, ePos - mPos - 1)
             Else
-                thisTagElement = M1.convertHTML2Text(thisRun)
+                thisTagElement = AppState.convertHTML2Text(thisRun)
             End If
 
             ' A font-size is always added above, so the text is always wrapped in a span.
@@ -178,10 +178,10 @@ Partial Public Module g
             ' The run must appear verbatim in the preview. Otherwise the replacement below changes
             ' nothing, and a break is raised when debugging.
             If thisPreview.IndexOf(thisRun) = -1 Then
-                If M1.isDebugger Then Debugger.Break()
+                If AppState.isDebugger Then Debugger.Break()
             End If
             'The preview holds all the tokens, and it gets returned by reference
-            thisPreview = M1.wReplace(thisPreview, thisRun, thisTagElement, 0, 0, 0)
+            thisPreview = AppState.wReplace(thisPreview, thisRun, thisTagElement, 0, 0, 0)
 
         Catch ex As Exception
             ' thisPreview is assigned only as the last step, so any exception leaves it unchanged.
@@ -199,26 +199,26 @@ Partial Public Module g
 
         ' For special rows, column 0 is the tag pattern and column 2 is the property text written
         ' into theStyle. Column 1 names the attribute to read; when it is empty, the first value
-        ' between M1.w34 markers is taken.
-        If M1.prevFormats(i, 1).Length > 0 Then
+        ' between AppState.w34 markers is taken.
+        If AppState.prevFormats(i, 1).Length > 0 Then
             ' find the attribute to be extracted
-            mPos = thisCSS.IndexOf(M1.prevFormats(i, 0).Trim) + 1
+            mPos = thisCSS.IndexOf(AppState.prevFormats(i, 0).Trim) + 1
             If mPos < 1 Then mPos = 1
             ePos = thisCSS.IndexOf(">", mPos - 1) + 1
             If ePos = 0 Then ePos = thisCSS.Length
-            thisVal = M1.getAttributeByName(M1.wMid(thisCSS, mPos, ePos - mPos + 1), M1.prevFormats(i, 1).Trim)
+            thisVal = AppState.getAttributeByName(AppState.wMid(thisCSS, mPos, ePos - mPos + 1), AppState.prevFormats(i, 1).Trim)
         Else
             ' if there is no attribute required, then take the first quoted value of the tag
-            mPos = thisCSS.IndexOf(M1.w34) + 1
-            If mPos > 0 Then ePos = thisCSS.IndexOf(M1.w34, mPos) + 1
+            mPos = thisCSS.IndexOf(AppState.w34) + 1
+            If mPos > 0 Then ePos = thisCSS.IndexOf(AppState.w34, mPos) + 1
             If mPos > 0 And ePos > mPos Then
-                thisVal = M1.wMid(thisCSS, mPos + 1, ePos - mPos - 1)
+                thisVal = AppState.wMid(thisCSS, mPos + 1, ePos - mPos - 1)
             End If
         End If
 
-        ' Case numbers count from the first special row after M1.endOfHTMLtags. Offset 5, and any
+        ' Case numbers count from the first special row after AppState.endOfHTMLtags. Offset 5, and any
         ' offset above 6, use the value as read.
-        Select Case i - M1.endOfHTMLtags - 1
+        Select Case i - AppState.endOfHTMLtags - 1
             Case 0
                 ' Underline
                 thisVal = "underline"
@@ -235,7 +235,7 @@ Partial Public Module g
                 thisVal = fontFamilyCSS(thisVal)
             Case 4
                 ' Font-size: apply a -12% reduction to compensate
-                ePos = CInt(M1.wVal(thisVal, False) * 0.88)
+                ePos = CInt(AppState.wVal(thisVal, False) * 0.88)
                 thisVal = CStr(ePos)
             Case 6
                 'special cases: superscript and subscript
@@ -252,18 +252,18 @@ Partial Public Module g
             ' An existing property is cut from its name through its ";" and the new value is
             ' appended, so the complex tag's value overrides it. Example: removing "color:" from
             ' "color: red; font-size: 9; " leaves " font-size: 9; ".
-            If theStyle.IndexOf(M1.prevFormats(i, 2), 0, StringComparison.OrdinalIgnoreCase) > -1 Then
+            If theStyle.IndexOf(AppState.prevFormats(i, 2), 0, StringComparison.OrdinalIgnoreCase) > -1 Then
                 'special case: delete existing previous property to add an overriding complex property
-                ePos = theStyle.IndexOf(M1.prevFormats(i, 2)) + 1
+                ePos = theStyle.IndexOf(AppState.prevFormats(i, 2)) + 1
                 If ePos > 0 Then mPos = theStyle.IndexOf(";", ePos - 1) + 1
                 If mPos > ePos And ePos > 0 Then
-                    theStyle = M1.wMid(theStyle, 1, ePos - 1) & M1.wMid(theStyle, mPos + 1, -1)
+                    theStyle = AppState.wMid(theStyle, 1, ePos - 1) & AppState.wMid(theStyle, mPos + 1, -1)
                 End If
             End If
             ' The append happens only when the property is absent, so a property that could not be
             ' cut above is kept and the new value is dropped.
-            If theStyle.IndexOf(M1.prevFormats(i, 2)) + 1 = 0 Then
-                theStyle = theStyle & M1.prevFormats(i, 2) & " " & thisVal & "; "
+            If theStyle.IndexOf(AppState.prevFormats(i, 2)) + 1 = 0 Then
+                theStyle = theStyle & AppState.prevFormats(i, 2) & " " & thisVal & "; "
             End If
         End If
     End Sub
@@ -276,19 +276,19 @@ Partial Public Module g
         ' TAKES: mtChannel is a general publicly defined channel for all thread calls for MT connections
         '        aText to send via HTTP request to this MT connection
         ' keep the channel of this call to avoid cross-talk with other calls
-        Dim bChannel As Integer = M1.mtChannel
+        Dim bChannel As Integer = AppState.mtChannel
 
         Try
-            ' The channel is fixed before the first Await because M1.mtChannel can change while
+            ' The channel is fixed before the first Await because AppState.mtChannel can change while
             ' the request is pending. This is an Async Sub and cannot be awaited, so callers see
             ' the outcome only through bDataReturn and bStatus.
-            Using Response As Http.HttpResponseMessage = Await M1.flObject(bChannel).bHttpClient.GetAsync(aText)
+            Using Response As Http.HttpResponseMessage = Await AppState.flObject(bChannel).bHttpClient.GetAsync(aText)
                 If Not Response Is Nothing Then
                     ' The response is disposed when the Using block ends, so the body has to be
                     ' read inside it.
-                    M1.flObject(bChannel).bDataReturn = Response.Content.ReadAsStringAsync().Result
+                    AppState.flObject(bChannel).bDataReturn = Response.Content.ReadAsStringAsync().Result
                 Else
-                    M1.flObject(bChannel).bDataReturn = ""
+                    AppState.flObject(bChannel).bDataReturn = ""
                 End If
             End Using
 
@@ -296,10 +296,10 @@ Partial Public Module g
             ' On failure bDataReturn is Nothing and bStatus is -2, while a missing response gives
             ' "". Callers can therefore tell a failed request from an empty one. The channel's
             ' client is disposed here.
-            M1.flObject(bChannel).bStatus = -2
+            AppState.flObject(bChannel).bStatus = -2
             httpClientDispose(bChannel)
-            M1.flObject(bChannel).bDataReturn = Nothing
-            debugReport("Error in HTTP request: " & ex.StackTrace & M1.w1310 & ex.ToString, "")
+            AppState.flObject(bChannel).bDataReturn = Nothing
+            debugReport("Error in HTTP request: " & ex.StackTrace & AppState.w1310 & ex.ToString, "")
         End Try
 
     End Sub
@@ -308,26 +308,26 @@ Partial Public Module g
         ' WHAT IT DOES: Secure http POST request - Needs to be run as Async due to async in connection signature
         ' TAKES: mtChannel is a general publicly defined channel for all thread calls for MT connections
         ' keep the channel of this call to avoid cross-talk with other calls
-        Dim bChannel As Integer = M1.mtChannel
+        Dim bChannel As Integer = AppState.mtChannel
 
         Try
             Dim bReq As New Http.HttpRequestMessage(HttpMethod.Post, aUrl)
             bReq.Content = aContent
             ' Same contract as httpGETreq: bDataReturn ends as the body, as "", or as Nothing with
             ' bStatus -2.
-            Using Response As Http.HttpResponseMessage = Await M1.flObject(bChannel).bHttpClient.PostAsync(aUrl, aContent)
+            Using Response As Http.HttpResponseMessage = Await AppState.flObject(bChannel).bHttpClient.PostAsync(aUrl, aContent)
                 If Not Response Is Nothing Then
-                    M1.flObject(bChannel).bDataReturn = Response.Content.ReadAsStringAsync().Result
+                    AppState.flObject(bChannel).bDataReturn = Response.Content.ReadAsStringAsync().Result
                 Else
-                    M1.flObject(bChannel).bDataReturn = ""
+                    AppState.flObject(bChannel).bDataReturn = ""
                 End If
             End Using
 
         Catch ex As Exception
-            M1.flObject(bChannel).bStatus = -2
+            AppState.flObject(bChannel).bStatus = -2
             httpClientDispose(bChannel)
-            M1.flObject(bChannel).bDataReturn = Nothing
-            debugReport("Error in HTTP request: " & ex.StackTrace & M1.w1310 & ex.ToString, "")
+            AppState.flObject(bChannel).bDataReturn = Nothing
+            debugReport("Error in HTTP request: " & ex.StackTrace & AppState.w1310 & ex.ToString, "")
         End Try
 
     End Sub
@@ -345,113 +345,113 @@ Partial Public Module g
         ' argument therefore matches every block, and a partial one such as "deep" matches both
         ' "deepl" and "deepseek".
         If "google".IndexOf(whichOne) > -1 Then
-            M1.mtChannel = 0
+            AppState.mtChannel = 0
             ' The stored key is read before the definition is overwritten, so a user's key
             ' survives the reset. Channel 3 has no key field and keeps none.
-            theKey = findIniParam(M1.mtProperties(0).mtDef, "[key=", "]")
-            M1.mtProperties(0).mtDef = "[id=GT:Google][active=no][url=https://www.googleapis.com/language/translate/v2?key={apiKey}][json=translatedText][header=Content-Type: application/json\r\n][post={\n   ""source"": ""{sl}"", ""target"": ""{tl}"", ""format"": ""text"", ""q"": ""{ss}""\n}][key=" & theKey & "][tags=(Q#Q)][timeout=10s]"
+            theKey = findIniParam(AppState.mtProperties(0).mtDef, "[key=", "]")
+            AppState.mtProperties(0).mtDef = "[id=GT:Google][active=no][url=https://www.googleapis.com/language/translate/v2?key={apiKey}][json=translatedText][header=Content-Type: application/json\r\n][post={\n   ""source"": ""{sl}"", ""target"": ""{tl}"", ""format"": ""text"", ""q"": ""{ss}""\n}][key=" & theKey & "][tags=(Q#Q)][timeout=10s]"
         End If
 
         If "microsoft".IndexOf(whichOne) > -1 Then
-            M1.mtChannel = 1
-            theKey = findIniParam(M1.mtProperties(1).mtDef, "[key=", "]")
-            M1.mtProperties(1).mtDef = "[id=MS:Microsoft][active=no][url=https://api.cognitive.microsofttranslator.com/translate?api-version=3.0&from={sl}&to={tl}][json=text][header=Ocp-Apim-Subscription-Key: {apiKey}\r\nContent-Type: application/json\r\n][session=][post=&#91;{\n   ""textType"":""text"",""Text"":""{ss}""\n}&#93;][key=" & theKey & "][tags=(Q#Q)][timeout=10s]"
+            AppState.mtChannel = 1
+            theKey = findIniParam(AppState.mtProperties(1).mtDef, "[key=", "]")
+            AppState.mtProperties(1).mtDef = "[id=MS:Microsoft][active=no][url=https://api.cognitive.microsofttranslator.com/translate?api-version=3.0&from={sl}&to={tl}][json=text][header=Ocp-Apim-Subscription-Key: {apiKey}\r\nContent-Type: application/json\r\n][session=][post=&#91;{\n   ""textType"":""text"",""Text"":""{ss}""\n}&#93;][key=" & theKey & "][tags=(Q#Q)][timeout=10s]"
         End If
 
         If "deepl".IndexOf(whichOne) > -1 Then
-            M1.mtChannel = 2
-            theKey = findIniParam(M1.mtProperties(2).mtDef, "[key=", "]")
-            M1.mtProperties(2).mtDef = "[id=DL:deepL][url=https://api.deepl.com/v2/translate][post={""text"": &#91;""{ss}""&#93;, ""source_lang"": ""{SL}"", ""target_lang"": ""{TL}"", ""split_sentences"":""0"",""tag_handling"":""xml"",""tag_handling_version"":""v2""}][header=Authorization: DeepL-Auth-Key {apiKey}\r\nContent-Type: application/json][json=text][key=" & theKey & "][tags=<img src='#'>][timeout=10s]"
+            AppState.mtChannel = 2
+            theKey = findIniParam(AppState.mtProperties(2).mtDef, "[key=", "]")
+            AppState.mtProperties(2).mtDef = "[id=DL:deepL][url=https://api.deepl.com/v2/translate][post={""text"": &#91;""{ss}""&#93;, ""source_lang"": ""{SL}"", ""target_lang"": ""{TL}"", ""split_sentences"":""0"",""tag_handling"":""xml"",""tag_handling_version"":""v2""}][header=Authorization: DeepL-Auth-Key {apiKey}\r\nContent-Type: application/json][json=text][key=" & theKey & "][tags=<img src='#'>][timeout=10s]"
         End If
 
         If "worldlingo".IndexOf(whichOne) > -1 Then
-            M1.mtChannel = 3
-            M1.mtProperties(3).mtDef = "[id=WL:WorldLingo][active=no][url=https://www.worldlingo.com/api?wl_srclang={sl}&wl_trglang={tl}&wl_password=&wl_mimetype=text%2Fhtml&wl_data={ss}][tags=<img src='#'>][timeout=10s]"
+            AppState.mtChannel = 3
+            AppState.mtProperties(3).mtDef = "[id=WL:WorldLingo][active=no][url=https://www.worldlingo.com/api?wl_srclang={sl}&wl_trglang={tl}&wl_password=&wl_mimetype=text%2Fhtml&wl_data={ss}][tags=<img src='#'>][timeout=10s]"
         End If
 
         If "mymemory".IndexOf(whichOne) > -1 Then
-            M1.mtChannel = 4
-            theKey = findIniParam(M1.mtProperties(4).mtDef, "[key=", "]")
-            M1.mtProperties(4).mtDef = "[id=MY:MyMemory][active=no][url=https://mymemory.translated.net/api/get?de=your@address.com&mt=1&langpair={sl}|{tl}&of=json&q={ss}][json=translatedText][key=" & theKey & "][timeout=10s][tags=(Q#Q)]"
+            AppState.mtChannel = 4
+            theKey = findIniParam(AppState.mtProperties(4).mtDef, "[key=", "]")
+            AppState.mtProperties(4).mtDef = "[id=MY:MyMemory][active=no][url=https://mymemory.translated.net/api/get?de=your@address.com&mt=1&langpair={sl}|{tl}&of=json&q={ss}][json=translatedText][key=" & theKey & "][timeout=10s][tags=(Q#Q)]"
         End If
 
         If "modernmt".IndexOf(whichOne) > -1 Then
-            M1.mtChannel = 5
-            theKey = findIniParam(M1.mtProperties(5).mtDef, "[key=", "]")
-            M1.mtProperties(5).mtDef = "[id=MM:Modern MT][active=no][url=https://api.modernmt.eu/translate?source={sl}&target={tl}&q={ss}][header=MMT-ApiKey: {apiKey}][json=translation][key=" & theKey & "][timeout=10s][tags=(Q#Q)]"
+            AppState.mtChannel = 5
+            theKey = findIniParam(AppState.mtProperties(5).mtDef, "[key=", "]")
+            AppState.mtProperties(5).mtDef = "[id=MM:Modern MT][active=no][url=https://api.modernmt.eu/translate?source={sl}&target={tl}&q={ss}][header=MMT-ApiKey: {apiKey}][json=translation][key=" & theKey & "][timeout=10s][tags=(Q#Q)]"
         End If
 
         If "yandex".IndexOf(whichOne) > -1 Then
-            M1.mtChannel = 6
-            theKey = findIniParam(M1.mtProperties(6).mtDef, "[key=", "]")
-            M1.mtProperties(6).mtDef = "[id=YA:Yandex][active=no][url=https://translate.yandex.net/api/v1.5/tr/translate?lang={sl}-{tl}&key={apiKey}&text={ss}][json=text][key=" & theKey & "][timeout=10s][tags=(Q#Q)]"
+            AppState.mtChannel = 6
+            theKey = findIniParam(AppState.mtProperties(6).mtDef, "[key=", "]")
+            AppState.mtProperties(6).mtDef = "[id=YA:Yandex][active=no][url=https://translate.yandex.net/api/v1.5/tr/translate?lang={sl}-{tl}&key={apiKey}&text={ss}][json=text][key=" & theKey & "][timeout=10s][tags=(Q#Q)]"
         End If
 
         If "openai".IndexOf(whichOne) > -1 Then
             ' packed translation default prompt
-            M1.mtChannel = 7
-            theKey = findIniParam(M1.mtProperties(7).mtDef, "[key=", "]")
-            M1.mtProperties(7).mtDef = "[active=no][id=A1:ChatGPT][json=message,content][url=https://api.openai.com/v1/chat/completions] [session=][header=Content-Type:application/json\nAuthorization: Bearer {apiKey}][post={\n   ""model"": ""gpt-4o"", ""messages"":\n      &#91;{""role"": ""user"", ""content"": ""{prompt}""}&#93;\n}][key=" & theKey & "][timeout=20s][tags=<img src='#'>][prompt=" & transPromptDefault & "]"
+            AppState.mtChannel = 7
+            theKey = findIniParam(AppState.mtProperties(7).mtDef, "[key=", "]")
+            AppState.mtProperties(7).mtDef = "[active=no][id=A1:ChatGPT][json=message,content][url=https://api.openai.com/v1/chat/completions] [session=][header=Content-Type:application/json\nAuthorization: Bearer {apiKey}][post={\n   ""model"": ""gpt-4o"", ""messages"":\n      &#91;{""role"": ""user"", ""content"": ""{prompt}""}&#93;\n}][key=" & theKey & "][timeout=20s][tags=<img src='#'>][prompt=" & transPromptDefault & "]"
         End If
 
         If "openai".IndexOf(whichOne) > -1 Then
             ' gender neutral preset
-            M1.mtChannel = 8
+            AppState.mtChannel = 8
             ' The default prompt has a single colon, just before {ss}, so the preset text is
             ' inserted there, giving "... from {sl} to {tl}, using a gender-neutral speech ...:
             ' {ss}".
-            thisPrompt = M1.wReplace(transPromptDefault, ":", ", using a gender-neutral speech for diversity, equity, inclusiveness:", 0, 0, 0)
-            M1.mtProperties(8).mtDef = "[id=A2:GenderX][active=no][json=message,content][url=https://api.openai.com/v1/chat/completions] [session=][header=Content-Type:application/json\nAuthorization: Bearer {apiKey}][post={\n   ""model"": ""gpt-4o"", ""messages"":\n      &#91;{""role"": ""user"", ""content"": ""{prompt}""}&#93;\n}][key=" & theKey & "][timeout=20s][tags=<img src='#'>][prompt=" & thisPrompt & "]"
+            thisPrompt = AppState.wReplace(transPromptDefault, ":", ", using a gender-neutral speech for diversity, equity, inclusiveness:", 0, 0, 0)
+            AppState.mtProperties(8).mtDef = "[id=A2:GenderX][active=no][json=message,content][url=https://api.openai.com/v1/chat/completions] [session=][header=Content-Type:application/json\nAuthorization: Bearer {apiKey}][post={\n   ""model"": ""gpt-4o"", ""messages"":\n      &#91;{""role"": ""user"", ""content"": ""{prompt}""}&#93;\n}][key=" & theKey & "][timeout=20s][tags=<img src='#'>][prompt=" & thisPrompt & "]"
         End If
 
         If "openai".IndexOf(whichOne) > -1 Then
             ' casual speech preset
-            M1.mtChannel = 9
-            thisPrompt = M1.wReplace(transPromptDefault, ":", ", use casual speech:", 0, 0, 0)
-            M1.mtProperties(9).mtDef = "[id=A3:Casual][active=no][json=message,content][url=https://api.openai.com/v1/chat/completions] [session=][header=Content-Type:application/json\nAuthorization: Bearer {apiKey}][post={\n   ""model"": ""gpt-4o"", ""messages"":\n      &#91;{""role"": ""user"", ""content"": ""{prompt}""}&#93;\n}][key=" & theKey & "][timeout=20s][tags=<img src='#'>][prompt=" & thisPrompt & "]"
+            AppState.mtChannel = 9
+            thisPrompt = AppState.wReplace(transPromptDefault, ":", ", use casual speech:", 0, 0, 0)
+            AppState.mtProperties(9).mtDef = "[id=A3:Casual][active=no][json=message,content][url=https://api.openai.com/v1/chat/completions] [session=][header=Content-Type:application/json\nAuthorization: Bearer {apiKey}][post={\n   ""model"": ""gpt-4o"", ""messages"":\n      &#91;{""role"": ""user"", ""content"": ""{prompt}""}&#93;\n}][key=" & theKey & "][timeout=20s][tags=<img src='#'>][prompt=" & thisPrompt & "]"
         End If
 
         If "claude".IndexOf(whichOne) > -1 Then
-            M1.mtChannel = 10
-            theKey = findIniParam(M1.mtProperties(10).mtDef, "[key=", "]")
-            M1.mtProperties(10).mtDef = "[id=CL:Anthropic][active=no][json=text,text][url=https://api.anthropic.com/v1/messages][session=][header=x-api-key:{apiKey}\nContent-Type: application/json\nanthropic-version: 2023-06-01][post={\n   ""model"": ""claude-sonnet-5"", ""messages"":\n      &#91;{""role"": ""user"", ""content"": ""{prompt}""}&#93;,\n   ""max_tokens"":1024\n}][timeout=20s][tags=<img src='#'>][key=" & theKey & "][prompt=" & transPromptDefault & "]"
+            AppState.mtChannel = 10
+            theKey = findIniParam(AppState.mtProperties(10).mtDef, "[key=", "]")
+            AppState.mtProperties(10).mtDef = "[id=CL:Anthropic][active=no][json=text,text][url=https://api.anthropic.com/v1/messages][session=][header=x-api-key:{apiKey}\nContent-Type: application/json\nanthropic-version: 2023-06-01][post={\n   ""model"": ""claude-sonnet-5"", ""messages"":\n      &#91;{""role"": ""user"", ""content"": ""{prompt}""}&#93;,\n   ""max_tokens"":1024\n}][timeout=20s][tags=<img src='#'>][key=" & theKey & "][prompt=" & transPromptDefault & "]"
         End If
 
         If "grok".IndexOf(whichOne) > -1 Then
-            M1.mtChannel = 11
-            theKey = findIniParam(M1.mtProperties(11).mtDef, "[key=", "]")
-            M1.mtProperties(11).mtDef = "[id=GR:Grok][active=no][json=message,content][header=Content-Type: application/json\nAuthorization: Bearer {apiKey}\naccept: application/json][url=https://api.x.ai/v1/chat/completions] [post={\n   ""messages"":\n      &#91;{""role"": ""user"", ""content"": ""{prompt}""}&#93;,\n   ""model"": ""grok-3"", ""temperature"": 0.2, ""max_tokens"": -1\n}][key=" & theKey & "][timeout=10s][tags=<img src='#'>][prompt=" & transPromptDefault & "]"
+            AppState.mtChannel = 11
+            theKey = findIniParam(AppState.mtProperties(11).mtDef, "[key=", "]")
+            AppState.mtProperties(11).mtDef = "[id=GR:Grok][active=no][json=message,content][header=Content-Type: application/json\nAuthorization: Bearer {apiKey}\naccept: application/json][url=https://api.x.ai/v1/chat/completions] [post={\n   ""messages"":\n      &#91;{""role"": ""user"", ""content"": ""{prompt}""}&#93;,\n   ""model"": ""grok-3"", ""temperature"": 0.2, ""max_tokens"": -1\n}][key=" & theKey & "][timeout=10s][tags=<img src='#'>][prompt=" & transPromptDefault & "]"
         End If
 
         If "deepseek".IndexOf(whichOne) > -1 Then
-            M1.mtChannel = 12
-            theKey = findIniParam(M1.mtProperties(12).mtDef, "[key=", "]")
-            M1.mtProperties(12).mtDef = "[id=DS:DeepSeek][active=no][json=message,content][header=Content-Type: application/json\nAuthorization: Bearer {apiKey}\naccept: application/json][url=https://api.deepseek.com/chat/completions] [post={\n   ""messages"":\n      &#91;{""role"": ""user"", ""content"": ""{prompt}""}&#93;,\n   ""model"": ""deepseek-chat"", ""temperature"": 0.2, ""max_tokens"": -1\n}][key=" & theKey & "][timeout=20s][tags=<img src='#'>][prompt=" & transPromptDefault & "]"
+            AppState.mtChannel = 12
+            theKey = findIniParam(AppState.mtProperties(12).mtDef, "[key=", "]")
+            AppState.mtProperties(12).mtDef = "[id=DS:DeepSeek][active=no][json=message,content][header=Content-Type: application/json\nAuthorization: Bearer {apiKey}\naccept: application/json][url=https://api.deepseek.com/chat/completions] [post={\n   ""messages"":\n      &#91;{""role"": ""user"", ""content"": ""{prompt}""}&#93;,\n   ""model"": ""deepseek-chat"", ""temperature"": 0.2, ""max_tokens"": -1\n}][key=" & theKey & "][timeout=20s][tags=<img src='#'>][prompt=" & transPromptDefault & "]"
         End If
 
         ' Full reset: custom channels 13 to 19 lose their definitions, then each channel's parsed
-        ' fields are cleared and reloaded. M1.mtChannel is the loop counter, so it holds each
+        ' fields are cleared and reloaded. AppState.mtChannel is the loop counter, so it holds each
         ' channel number during its getMTparameters call.
         If whichOne.Length < 1 Then
             ' calling the sub with an empty name clears the custom channels
-            For M1.mtChannel = 13 To 19
-                M1.mtProperties(M1.mtChannel).mtDef = ""
+            For AppState.mtChannel = 13 To 19
+                AppState.mtProperties(AppState.mtChannel).mtDef = ""
             Next
             ' now go get back the defaults
-            For M1.mtChannel = 0 To 19
-                M1.mtProperties(M1.mtChannel).mtName = ""
-                M1.mtProperties(M1.mtChannel).mtUrl = ""
-                M1.mtProperties(M1.mtChannel).mtTimeOut = ""
-                M1.mtProperties(M1.mtChannel).mtHeader = ""
-                M1.mtProperties(M1.mtChannel).mtPost = ""
-                M1.mtProperties(M1.mtChannel).mtSession = ""
+            For AppState.mtChannel = 0 To 19
+                AppState.mtProperties(AppState.mtChannel).mtName = ""
+                AppState.mtProperties(AppState.mtChannel).mtUrl = ""
+                AppState.mtProperties(AppState.mtChannel).mtTimeOut = ""
+                AppState.mtProperties(AppState.mtChannel).mtHeader = ""
+                AppState.mtProperties(AppState.mtChannel).mtPost = ""
+                AppState.mtProperties(AppState.mtChannel).mtSession = ""
                 getMTparameters()
             Next
         Else
             ' Only the channel of the last matching block is reloaded here. With "deep", channels
             ' 2 and 12 both get new definitions, but only channel 12 has its URL cleared and its
             ' parameters read again.
-            M1.mtProperties(M1.mtChannel).mtUrl = ""
+            AppState.mtProperties(AppState.mtChannel).mtUrl = ""
             getMTparameters()
         End If
 

@@ -7,7 +7,7 @@ Public Class tmCompanion
     Public Sub resizetmCompanionBrowser(recordIt As Boolean)
         With WebBrowserTM
             If .Width <> Me.ClientSize.Width Then .Width = Me.ClientSize.Width
-            If M1.busFormDialogName = "reSegment" Or Button1.Visible = True Then
+            If AppState.busFormDialogName = "reSegment" Or Button1.Visible = True Then
                 .Height = Me.ClientSize.Height - 60
             Else
                 .Height = Me.ClientSize.Height - 8
@@ -22,39 +22,39 @@ Public Class tmCompanion
 
         ' Skipped during a refresh or while closing. blockEvents stops LocationChanged from
         ' storing the position while the form is moved here.
-        If M1.companionIsRefreshing = True Or M1.applicationIsClosing Then Return
-        M1.blockEvents = True
+        If AppState.companionIsRefreshing = True Or AppState.applicationIsClosing Then Return
+        AppState.blockEvents = True
 
-        If M1.busFormDialogName = "tmCompanion" Then
+        If AppState.busFormDialogName = "tmCompanion" Then
             ' Stored width and height both zero means no saved position. Default to the main
             ' window's left and width, top 0 and height 600.
-            If M1.companionsPos(2) = 0 And M1.companionsPos(3) = 0 Then
-                M1.companionsPos(0) = Solnorix.Left
-                M1.companionsPos(1) = 0
-                M1.companionsPos(2) = Solnorix.Width
-                M1.companionsPos(3) = 600
+            If AppState.companionsPos(2) = 0 And AppState.companionsPos(3) = 0 Then
+                AppState.companionsPos(0) = Solnorix.Left
+                AppState.companionsPos(1) = 0
+                AppState.companionsPos(2) = Solnorix.Width
+                AppState.companionsPos(3) = 600
             End If
             ' The stored values go through sanitizeSizes before they are applied to the form.
-            M1.sanitizeSizes(M1.companionsPos(0), M1.companionsPos(1), M1.companionsPos(2), M1.companionsPos(3), "tmCompanion")
-            Me.Left = M1.companionsPos(0)
-            Me.Top = M1.companionsPos(1)
-            Me.Width = M1.companionsPos(2)
-            Me.Height = M1.companionsPos(3)
+            AppState.sanitizeSizes(AppState.companionsPos(0), AppState.companionsPos(1), AppState.companionsPos(2), AppState.companionsPos(3), "tmCompanion")
+            Me.Left = AppState.companionsPos(0)
+            Me.Top = AppState.companionsPos(1)
+            Me.Width = AppState.companionsPos(2)
+            Me.Height = AppState.companionsPos(3)
             recordPos()
         End If
 
         resizetmCompanionBrowser(False)
 
         ' An empty or one-character dialog name skips the refresh.
-        If M1.busFormDialogName.Length > 1 Then
+        If AppState.busFormDialogName.Length > 1 Then
             tmFormRefresh()
             ' The name is searched for inside this comma-separated list.
-            If "reSegment,mtThisSegment,".IndexOf(M1.busFormDialogName) > -1 Then
+            If "reSegment,mtThisSegment,".IndexOf(AppState.busFormDialogName) > -1 Then
                 Me.BringToFront()
             End If
         End If
 
-        M1.blockEvents = False
+        AppState.blockEvents = False
 
     End Sub
 
@@ -63,7 +63,7 @@ Public Class tmCompanion
         tmCompanionShown()
         ' Closing is cancelled while doNotCloseForm is True. It is cleared only once the form has
         ' been shown.
-        M1.doNotCloseForm = False
+        AppState.doNotCloseForm = False
 
     End Sub
 
@@ -71,11 +71,11 @@ Public Class tmCompanion
 
         ' The resegment layout has a fixed size and place, so it is never stored. Moves made while
         ' events are blocked are not stored either.
-        If M1.busFormDialogName = "reSegment" Or M1.blockEvents = True Then Return
-        M1.companionsPos(0) = Me.Left
-        M1.companionsPos(1) = Me.Top
-        M1.companionsPos(2) = Me.Width
-        M1.companionsPos(3) = Me.Height
+        If AppState.busFormDialogName = "reSegment" Or AppState.blockEvents = True Then Return
+        AppState.companionsPos(0) = Me.Left
+        AppState.companionsPos(1) = Me.Top
+        AppState.companionsPos(2) = Me.Width
+        AppState.companionsPos(3) = Me.Height
 
     End Sub
 
@@ -91,30 +91,30 @@ Public Class tmCompanion
         Dim tmSourceTxt As String
 
         ' Guards against re-entry. Both flags are cleared again at the end of this method.
-        If M1.companionIsRefreshing = True Then Return
-        M1.companionIsRefreshing = True
-        M1.blockEvents = True
+        If AppState.companionIsRefreshing = True Then Return
+        AppState.companionIsRefreshing = True
+        AppState.blockEvents = True
 
         With WebBrowserTM
 
             If .Left <> 0 Then .Left = 0
 
-            If M1.busFormDialogName = "HTTP_Error" Then
+            If AppState.busFormDialogName = "HTTP_Error" Then
                 .Top = 0
                 ' In this entry "~" marks a line break.
-                M1.thisEntry = M1.wReplace(M1.thisEntry, "~", "<br>", 0, 0, 0)
+                AppState.thisEntry = AppState.wReplace(AppState.thisEntry, "~", "<br>", 0, 0, 0)
 
                 ' The title shows the id of the current MT channel, read from the "[id=...]" part
                 ' of its definition.
-                mySeg = g.findIniParam(M1.mtProperties(M1.mtChannel).mtDef, "[id=", "]")
+                mySeg = g.findIniParam(AppState.mtProperties(AppState.mtChannel).mtDef, "[id=", "]")
                 Me.Text = "Testing a connection with MT: " & mySeg
 
-                mySeg = M1.htmlDocTable & M1.thisEntry & "</div></body></html>"
+                mySeg = AppState.htmlDocTable & AppState.thisEntry & "</div></body></html>"
                 Me.Height = 600
                 .Height = Me.ClientSize.Height
             End If
 
-            If M1.busFormDialogName = "reSegment" Then
+            If AppState.busFormDialogName = "reSegment" Then
                 If .Top <> 0 Then
                     .Top = 0
                     .Height = Me.ClientSize.Height - 4
@@ -130,11 +130,11 @@ Public Class tmCompanion
                 .Width = Me.ClientSize.Width
                 ' Cancel sits rightmost, then OK, then Help, 80 zoomed pixels apart, 10 pixels
                 ' under the browser. The label fills the space left of OK.
-                M1.setCtrl(Button1, .Height + 10, Me.ClientSize.Width - M1.reZoom(160), -70, 32, "OK", "", -1)
-                M1.setCtrl(Button2, .Height + 10, Me.ClientSize.Width - M1.reZoom(80), -70, 32, "Cancel", "", -1)
-                M1.setCtrl(Button3, .Height + 10, Me.ClientSize.Width - M1.reZoom(240), -70, 32, "Help", "", -1)
-                M1.setCtrl(Label1, .Height + 10, 10, Button3.Left - 12, 50, "Add or remove line breaks (Add=Enter, Remove=Delete).", "", -1)
-                mySeg = M1.docSourceRawNoTags
+                AppState.setCtrl(Button1, .Height + 10, Me.ClientSize.Width - AppState.reZoom(160), -70, 32, "OK", "", -1)
+                AppState.setCtrl(Button2, .Height + 10, Me.ClientSize.Width - AppState.reZoom(80), -70, 32, "Cancel", "", -1)
+                AppState.setCtrl(Button3, .Height + 10, Me.ClientSize.Width - AppState.reZoom(240), -70, 32, "Help", "", -1)
+                AppState.setCtrl(Label1, .Height + 10, 10, Button3.Left - 12, 50, "Add or remove line breaks (Add=Enter, Remove=Delete).", "", -1)
+                mySeg = AppState.docSourceRawNoTags
                 ' Each comma-separated item is a find:replace pair. Together they make the segment
                 ' editable, turn {pAr} markers into paragraph breaks, drop <br>, widen 49% to 100%
                 ' and remove the key handler.
@@ -152,12 +152,12 @@ Public Class tmCompanion
                 catTool.waitUntilWebbrowserLoaded(WebBrowserTM)
             End If
 
-            If M1.busFormDialogName = "tmCompanion" Then
+            If AppState.busFormDialogName = "tmCompanion" Then
                 ' Top 8 marks the companion layout, so this styling runs only when switching in
                 ' from a layout whose Top is not 8.
                 If .Top <> 8 Then
                     .Top = 8
-                    Me.BackColor = M1.selectedTabBackColor
+                    Me.BackColor = AppState.selectedTabBackColor
                     Me.ControlBox = False
                     Me.Text = ""
                     Me.FormBorderStyle = Windows.Forms.FormBorderStyle.SizableToolWindow
@@ -167,8 +167,8 @@ Public Class tmCompanion
                 End If
 
 
-                M1.catClipText = ""
-                txt = g.escapeXML_HTML(M1.sourceAsSeenInBrowser)
+                AppState.catClipText = ""
+                txt = g.escapeXML_HTML(AppState.sourceAsSeenInBrowser)
                 originalTxt = txt
                 g.separatePtxTags(txt)
                 ' The TM source gets the same trimming and single-space padding, so both sides are
@@ -176,103 +176,103 @@ Public Class tmCompanion
                 txt = " " & txt.Trim & " "
                 noTags = txt
                 mySeg = ""
-                For x = 0 To M1.tmTUs.Length - 1
+                For x = 0 To AppState.tmTUs.Length - 1
                     ' Entries of 4 characters or fewer are not searched. w03 is a 1-based
                     ' position, and only a position above 5 counts as a TU.
-                    If M1.tmTUs(x).Length > 4 Then
-                        w03 = M1.tmTUs(x).IndexOf(M1.w03, 3) + 1
+                    If AppState.tmTUs(x).Length > 4 Then
+                        w03 = AppState.tmTUs(x).IndexOf(AppState.w03, 3) + 1
                     Else
                         w03 = 0
                     End If
                     If w03 > 5 Then
                         ' With no w02 after w03, the body runs to the end. For example, w03 at 10
                         ' with no w02 gives w02 = Length+1, and the body starts at 11.
-                        w02 = M1.tmTUs(x).IndexOf(M1.w02, w03 - 1) + 1
-                        If w02 <= w03 Then w02 = M1.tmTUs(x).Length + 1
+                        w02 = AppState.tmTUs(x).IndexOf(AppState.w02, w03 - 1) + 1
+                        If w02 <= w03 Then w02 = AppState.tmTUs(x).Length + 1
                         ' Padding w09 with tabs to 12 characters adds empty fields, so records
                         ' with few fields still have zg(4) and zg(6).
-                        txt = M1.wMid(M1.tmTUs(x), w03 + 1, w02 - w03 - 1) & M1.w09.PadRight(12, M1.cTab)
-                        M1.zg = txt.Split(M1.cTab)
+                        txt = AppState.wMid(AppState.tmTUs(x), w03 + 1, w02 - w03 - 1) & AppState.w09.PadRight(12, AppState.cTab)
+                        AppState.zg = txt.Split(AppState.cTab)
                         ' Source and target are both converted when either holds "&t". This
                         ' happens before escaping, so the converted tags are escaped too.
-                        If M1.zg(4).IndexOf("&" & "t") > -1 Or M1.zg(6).IndexOf("&" & "t") > -1 Then
-                            M1.zg(4) = catTool.convertWFCtagsToXLIFF(M1.zg(4))
-                            M1.zg(6) = catTool.convertWFCtagsToXLIFF(M1.zg(6))
+                        If AppState.zg(4).IndexOf("&" & "t") > -1 Or AppState.zg(6).IndexOf("&" & "t") > -1 Then
+                            AppState.zg(4) = catTool.convertWFCtagsToXLIFF(AppState.zg(4))
+                            AppState.zg(6) = catTool.convertWFCtagsToXLIFF(AppState.zg(6))
                         End If
-                        M1.zg(4) = g.escapeXML_HTML(M1.zg(4))
-                        M1.zg(6) = g.escapeXML_HTML(M1.zg(6))
+                        AppState.zg(4) = g.escapeXML_HTML(AppState.zg(4))
+                        AppState.zg(6) = g.escapeXML_HTML(AppState.zg(6))
                         ' The unseparated TM source is kept for restoreTagsAfterHighlight.
-                        tmSourceTxt = M1.zg(4)
+                        tmSourceTxt = AppState.zg(4)
 
-                        g.separatePtxTags(M1.zg(4))
-                        M1.zg(4) = " " & M1.zg(4).Trim & " "
+                        g.separatePtxTags(AppState.zg(4))
+                        AppState.zg(4) = " " & AppState.zg(4).Trim & " "
 
                         txt = noTags
                         ' Each side is marked against the other. txt is reset from noTags, so
                         ' marks never carry over between TUs.
-                        g.htmlFuzzyMark(txt, M1.zg(4))
-                        g.htmlFuzzyMark(M1.zg(4), txt)
+                        g.htmlFuzzyMark(txt, AppState.zg(4))
+                        g.htmlFuzzyMark(AppState.zg(4), txt)
                         restoreTagsAfterHighlight(originalTxt, txt)
-                        restoreTagsAfterHighlight(tmSourceTxt, M1.zg(4))
+                        restoreTagsAfterHighlight(tmSourceTxt, AppState.zg(4))
 
                         ' w06 and w07 are the start and end of a highlighted run.
-                        If txt.IndexOf(M1.w06) > -1 Then
-                            txt = M1.wReplace(txt, M1.w06, "<span style=" & """color:#010101; background-color: yellow;""" & ">", 0, 0, 0)
-                            txt = M1.wReplace(txt, M1.w07, "</span>", 0, 0, 0)
+                        If txt.IndexOf(AppState.w06) > -1 Then
+                            txt = AppState.wReplace(txt, AppState.w06, "<span style=" & """color:#010101; background-color: yellow;""" & ">", 0, 0, 0)
+                            txt = AppState.wReplace(txt, AppState.w07, "</span>", 0, 0, 0)
                         End If
                         txt = txt.Trim
-                        If M1.zg(4).IndexOf(M1.w06) > -1 Then
-                            M1.zg(4) = M1.wReplace(M1.zg(4), M1.w06, "<span style=" & """color:#010101; background-color: yellow;""" & ">", 0, 0, 0)
-                            M1.zg(4) = M1.wReplace(M1.zg(4), M1.w07, "</span>", 0, 0, 0)
+                        If AppState.zg(4).IndexOf(AppState.w06) > -1 Then
+                            AppState.zg(4) = AppState.wReplace(AppState.zg(4), AppState.w06, "<span style=" & """color:#010101; background-color: yellow;""" & ">", 0, 0, 0)
+                            AppState.zg(4) = AppState.wReplace(AppState.zg(4), AppState.w07, "</span>", 0, 0, 0)
                         End If
-                        M1.zg(4) = M1.zg(4).Trim
+                        AppState.zg(4) = AppState.zg(4).Trim
 
                         ' A "TM 100" match has no Document row.
-                        If M1.tmTUs(x).IndexOf("TM 100") = -1 Then
+                        If AppState.tmTUs(x).IndexOf("TM 100") = -1 Then
                             mySeg &= "<tr style=""color: black; background-color: #EBEBEB;"">"
                             mySeg &= "<td valign=""top"">Document:</td><td>" & txt & "</td></tr>"
                         End If
                         ' Target tags are converted only when the source holds a tag.
-                        If M1.zg(4).IndexOf(M1.lessThan) > -1 Then
-                            M1.zg(4) = g.convertXLIFFtagsToInputs(M1.zg(4))
-                            M1.zg(6) = g.convertXLIFFtagsToInputs(M1.zg(6))
+                        If AppState.zg(4).IndexOf(AppState.lessThan) > -1 Then
+                            AppState.zg(4) = g.convertXLIFFtagsToInputs(AppState.zg(4))
+                            AppState.zg(6) = g.convertXLIFFtagsToInputs(AppState.zg(6))
                         End If
 
                         ' The four characters from position 3 of the entry are shown as the match
                         ' percentage.
                         mySeg &= "<tr style=""background-color:white; color:#61696E;"">" & _
-                            "<td>TM Data:</td><td valign=top>" & M1.wMid(M1.tmTUs(x), 3, 4) & "% • " & _
-                            g.escapeXML_HTML(catTool.getTUparams(M1.wMid(M1.tmTUs(x), w03 + 1, w02 - w03 - 1), False)) & "</td></tr>"
+                            "<td>TM Data:</td><td valign=top>" & AppState.wMid(AppState.tmTUs(x), 3, 4) & "% • " & _
+                            g.escapeXML_HTML(catTool.getTUparams(AppState.wMid(AppState.tmTUs(x), w03 + 1, w02 - w03 - 1), False)) & "</td></tr>"
                         mySeg &= "<tr style=""color: black; background-color:" & _
-                            M1.htmlColor(M1.editorSourceColorBack) & ";"">" & _
-                            "<td valign=""top"" width=""8%"">TM&nbsp;source:</td><td width=""92%"">" & M1.zg(4) & "</td></tr>"
+                            AppState.htmlColor(AppState.editorSourceColorBack) & ";"">" & _
+                            "<td valign=""top"" width=""8%"">TM&nbsp;source:</td><td width=""92%"">" & AppState.zg(4) & "</td></tr>"
                         mySeg &= "<tr style=""color: black; background-color:" & _
-                            M1.htmlColor(M1.editorTarget100ColorBack) & ";"">" & _
-                            "<td valign=""top"" width=""8%"">TM&nbsp;target:</td><td width=""92%"">" & M1.zg(6) & "</td></tr>"
+                            AppState.htmlColor(AppState.editorTarget100ColorBack) & ";"">" & _
+                            "<td valign=""top"" width=""8%"">TM&nbsp;target:</td><td width=""92%"">" & AppState.zg(6) & "</td></tr>"
                     Else
                         ' Entries that are not TUs are skipped among the first three. After that,
                         ' the first one ends the list.
                         If x > 2 Then Exit For
                     End If
                     ' A spacer row is added only when the next entry also passes the TU test.
-                    If x < M1.tmTUs.Length - 1 AndAlso M1.tmTUs(x + 1).Length > 5 Then
-                        If M1.tmTUs(x + 1).IndexOf(M1.w03, 3) + 1 > 5 Then
+                    If x < AppState.tmTUs.Length - 1 AndAlso AppState.tmTUs(x + 1).Length > 5 Then
+                        If AppState.tmTUs(x + 1).IndexOf(AppState.w03, 3) + 1 > 5 Then
                             mySeg &= "<tr style=" & Chr(34) & "height:6px;" & Chr(34) & "><td colspan=" & Chr(34) & 2 & Chr(34) & " style=" & Chr(34) & "size:xx-small;" & Chr(34) & ">&nbsp;</td></tr>"
                         End If
                     End If
                 Next
                 If mySeg.Length > 1 Then
-                    mySeg = M1.htmlDocTable & mySeg
+                    mySeg = AppState.htmlDocTable & mySeg
                 Else
-                    mySeg = M1.htmlDocTable & "<tr style=" & Chr(34) & " color:" & M1.htmlColor(M1.concordanceGrayColor) & ";" & Chr(34) & _
+                    mySeg = AppState.htmlDocTable & "<tr style=" & Chr(34) & " color:" & AppState.htmlColor(AppState.concordanceGrayColor) & ";" & Chr(34) & _
                         "><td width=100%>"
                     If Solnorix.WebBrowserTarget.Visible = False Then
                         mySeg &= "Start a translation session to see matching TM units displayed here, if applicable."
                     Else
                         ' The full "no match" text is shown at most 8 times, then only the shrug.
-                        If M1.companionRec < 8 Then
+                        If AppState.companionRec < 8 Then
                             mySeg &= "Sorry, no Translation Memory unit matches your segment.<br><br>¯\_(ツ)_/¯"
-                            M1.companionRec += 1
+                            AppState.companionRec += 1
                         Else
                             mySeg &= "¯\_(ツ)_/¯"
                         End If
@@ -287,8 +287,8 @@ Public Class tmCompanion
                 Label1.Visible = False
             End If
 
-            If M1.busFormDialogName = "mtThisSegment" Then
-                mySeg = M1.htmlHeader & "</head>" & M1.bodyHTML & M1.thisEntry & "</body></html>"
+            If AppState.busFormDialogName = "mtThisSegment" Then
+                mySeg = AppState.htmlHeader & "</head>" & AppState.bodyHTML & AppState.thisEntry & "</body></html>"
                 Me.ControlBox = True
                 WebBrowserTM.Top = 0
             End If
@@ -299,8 +299,8 @@ Public Class tmCompanion
         End With
 
         resizetmCompanionBrowser(False)
-        M1.blockEvents = False
-        M1.companionIsRefreshing = False
+        AppState.blockEvents = False
+        AppState.companionIsRefreshing = False
 
     End Sub
 
@@ -315,12 +315,12 @@ Public Class tmCompanion
         Dim startTagPosV As Integer
         Dim startTagPosH As Integer
         For x As Integer = 1 To 254
-            startTagPosV = originalSegment.IndexOf(M1.lessThan & x & M1.moreThan) + 1
-            startTagPosH = separatedSegment.IndexOf(M1.lessThan & x & M1.moreThan) + 1
+            startTagPosV = originalSegment.IndexOf(AppState.lessThan & x & AppState.moreThan) + 1
+            startTagPosH = separatedSegment.IndexOf(AppState.lessThan & x & AppState.moreThan) + 1
             If startTagPosV > 2 And startTagPosH > 2 Then
-                If M1.wMid(originalSegment, startTagPosV - 1, 1) <> " " Then
-                    If M1.wMid(separatedSegment, startTagPosH - 1, 1) = M1.w06 Then startTagPosH -= 1
-                    If M1.wMid(separatedSegment, startTagPosH - 1, 1) = " " Then M1.writeToString(separatedSegment, startTagPosH - 1, 1, M1.w05)
+                If AppState.wMid(originalSegment, startTagPosV - 1, 1) <> " " Then
+                    If AppState.wMid(separatedSegment, startTagPosH - 1, 1) = AppState.w06 Then startTagPosH -= 1
+                    If AppState.wMid(separatedSegment, startTagPosH - 1, 1) = " " Then AppState.writeToString(separatedSegment, startTagPosH - 1, 1, AppState.w05)
                 End If
                 ' Moves to the last character of "<n>": 2 for one digit, 3 for two digits, 4 for three.
                 If x < 10 Then
@@ -333,18 +333,18 @@ Public Class tmCompanion
                     startTagPosV += 4
                     startTagPosH += 4
                 End If
-                If M1.wMid(originalSegment, startTagPosV + 1, 1) <> " " And startTagPosH < separatedSegment.Length - 1 Then
-                    If M1.wMid(separatedSegment, startTagPosH + 1, 1) = M1.w07 Then startTagPosH += 1
-                    If M1.wMid(separatedSegment, startTagPosH + 1, 1) = " " Then M1.writeToString(separatedSegment, startTagPosH + 1, 1, M1.w05)
+                If AppState.wMid(originalSegment, startTagPosV + 1, 1) <> " " And startTagPosH < separatedSegment.Length - 1 Then
+                    If AppState.wMid(separatedSegment, startTagPosH + 1, 1) = AppState.w07 Then startTagPosH += 1
+                    If AppState.wMid(separatedSegment, startTagPosH + 1, 1) = " " Then AppState.writeToString(separatedSegment, startTagPosH + 1, 1, AppState.w05)
                 End If
             End If
         Next
-        If separatedSegment.IndexOf(M1.w05) > -1 Then separatedSegment = M1.wReplace(separatedSegment, M1.w05, "", 0, 0, 0)
+        If separatedSegment.IndexOf(AppState.w05) > -1 Then separatedSegment = AppState.wReplace(separatedSegment, AppState.w05, "", 0, 0, 0)
 
     End Sub
 
     Private Sub tmCompanion_HandleDestroyed(sender As Object, e As EventArgs) Handles Me.HandleDestroyed
-        M1.currentFormFocus = ""
+        AppState.currentFormFocus = ""
     End Sub
 
     Private Sub tmCompanion_Load(sender As Object, e As EventArgs) Handles Me.Load
@@ -357,7 +357,7 @@ Public Class tmCompanion
         Dim Appricon As IntPtr = gloCompanion.Icon.Handle
         Me.Icon = System.Drawing.Icon.FromHandle(Appricon)
 
-        M1.resetControls(Me, True)
+        AppState.resetControls(Me, True)
     End Sub
 
     Private Sub tmCompanion_ResizeEnd(sender As Object, e As EventArgs) Handles Me.ResizeEnd
@@ -368,79 +368,79 @@ Public Class tmCompanion
 
     Private Sub tmCompanion_Closing(sender As Object, e As ComponentModel.CancelEventArgs) Handles Me.Closing
 
-        If M1.doNotCloseForm = True Then
+        If AppState.doNotCloseForm = True Then
             e.Cancel = True
             Return
         End If
 
-        M1.currentFormFocus = ""
+        AppState.currentFormFocus = ""
 
     End Sub
 
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
 
-        M1.blockEvents = True
-        M1.doNotCloseForm = False
+        AppState.blockEvents = True
+        AppState.doNotCloseForm = False
 
-        If M1.busFormDialogName = "reSegment" Then
+        If AppState.busFormDialogName = "reSegment" Then
             ' The edited paragraph is read back from the element with id "segment".
-            M1.docSourceRawNoTags = WebBrowserTM.Document.GetElementById("segment").InnerHtml
+            AppState.docSourceRawNoTags = WebBrowserTM.Document.GetElementById("segment").InnerHtml
         End If
-        M1.blockEvents = False
+        AppState.blockEvents = False
         Me.Close()
 
     End Sub
 
     Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
         ' "canCelled" in docSourceRawNoTags tells the caller the change was cancelled.
-        M1.docSourceRawNoTags = "canCelled"
-        M1.doNotCloseForm = False
+        AppState.docSourceRawNoTags = "canCelled"
+        AppState.doNotCloseForm = False
         Me.Close()
     End Sub
 
     Private Sub tmCompanion_GotFocus(sender As Object, e As EventArgs) Handles Me.GotFocus
 
-        M1.currentFormFocus = "tmCompanion"
-        M1.catClipText = ""
+        AppState.currentFormFocus = "tmCompanion"
+        AppState.catClipText = ""
     End Sub
 
     Private Sub WebBrowserTM_GotFocus(sender As Object, e As EventArgs) Handles WebBrowserTM.GotFocus
-        M1.currentFormFocus = "tmCompanion"
-        M1.catClipText = ""
+        AppState.currentFormFocus = "tmCompanion"
+        AppState.catClipText = ""
     End Sub
 
     Private Sub TextBox1_GotFocus(sender As Object, e As EventArgs) Handles TextBox1.GotFocus
-        M1.currentFormFocus = "tmCompanion"
+        AppState.currentFormFocus = "tmCompanion"
     End Sub
 
     Private Sub Button1_GotFocus(sender As Object, e As EventArgs) Handles Button1.GotFocus
-        M1.currentFormFocus = "tmCompanion"
+        AppState.currentFormFocus = "tmCompanion"
     End Sub
 
 
     Private Sub Button3_Click(sender As Object, e As EventArgs) Handles Button3.Click
 
-        If M1.busFormDialogName = "reSegment" Then
+        If AppState.busFormDialogName = "reSegment" Then
             Dim msg As String = "What you see is a whole paragraph in the original document." & _
                           "~~That paragraph may have multiple segments." & _
                           "~Segments in this display are rendered as lines." & _
                           "~~You can join lines (delete line breaks bewteen lines with Delete or Backspace), " & _
                           "or split lines (introduce a line break with Enter)." & _
                           " That will change segmentation."
-            M1.WfMessageBox(msg, 0, "+Tools")
+            AppState.WfMessageBox(msg, 0, "+Tools")
         End If
 
     End Sub
 
     Private Sub tmCompanion_LocationChanged(sender As Object, e As EventArgs) Handles Me.LocationChanged
-        If M1.blockEvents = False And M1.busFormDialogName = "tmCompanion" Then recordPos()
+        If AppState.blockEvents = False And AppState.busFormDialogName = "tmCompanion" Then recordPos()
     End Sub
 
     Private Sub tmCompanion_BackgroundImageLayoutChanged(sender As Object, e As EventArgs) Handles Me.BackgroundImageLayoutChanged
         tmCompanionShown()
-        M1.companionIsRefreshing = True
+        AppState.companionIsRefreshing = True
         tmFormRefresh()
-        M1.companionIsRefreshing = False
+        AppState.companionIsRefreshing = False
     End Sub
 
 
