@@ -167,11 +167,11 @@ Partial Public Class Solnorix
             If Date.Now.TimeOfDay.TotalSeconds > altTimerInSeconds + 0.01 And Date.Now.TimeOfDay.TotalSeconds < altTimerInSeconds + 0.5 Then
                 altTimerInSeconds = 0.0
                 If isWYSIWYG Then
-                    g.unShowPreviewInSegment()
+                    MachineTranslation.unShowPreviewInSegment()
                     catShowPreviewInSegment = False
                 Else
                     oldPreviewTargetBrowser = "./"
-                    g.showPreviewInSegment()
+                    MachineTranslation.showPreviewInSegment()
                     catShowPreviewInSegment = True
                 End If
             End If
@@ -190,10 +190,10 @@ Partial Public Class Solnorix
     Public Sub WebBrowserSource_MouseUp(ByVal sender As Object, ByVal e As HtmlElementEventArgs)
         If e.MouseButtonsPressed = MouseButtons.Right Then
             If isWYSIWYG Then
-                g.unShowPreviewInSegment()
+                MachineTranslation.unShowPreviewInSegment()
             Else
                 oldPreviewTargetBrowser = "./"
-                g.showPreviewInSegment()
+                MachineTranslation.showPreviewInSegment()
             End If
         Else
             whichBrowser = "Source"
@@ -222,14 +222,14 @@ Partial Public Class Solnorix
 
         If e.MouseButtonsPressed = MouseButtons.Right Then
             If isWYSIWYG Then
-                g.unShowPreviewInSegment()
+                MachineTranslation.unShowPreviewInSegment()
             Else
                 oldPreviewTargetBrowser = "./"
-                g.showPreviewInSegment()
+                MachineTranslation.showPreviewInSegment()
             End If
         Else
             If isWYSIWYG Then
-                g.unShowPreviewInSegment()
+                MachineTranslation.unShowPreviewInSegment()
             End If
             whichBrowser = "Target"
             ' The first click after a repair restarts the QA time from now.
@@ -439,7 +439,7 @@ lbl_Exit:
             End If
         End If
         If isWYSIWYG Then
-            g.unShowPreviewInSegment()
+            MachineTranslation.unShowPreviewInSegment()
             altTimerInSeconds = 0.0
         End If
 
@@ -449,7 +449,7 @@ lbl_Exit:
         If eKeyboardCode = 46 Then  ' Delete
             If myInvokeScript("isSelUndefined", True, "") = "X" Then
                 mySendKeys("{LEFT}", False)
-                g.waitMilliSeconds(10, False)
+                MachineTranslation.waitMilliSeconds(10, False)
             End If
             sCaret = wIntVal(myInvokeScript("getCaret", True, ""))
             If myInvokeScript("deleteKey", True, "") = "X" Then timerFunctionNumber = -23
@@ -463,7 +463,7 @@ lbl_Exit:
             eKeyboardCode = 0
             If myInvokeScript("isSelUndefined", True, "") = "X" Then
                 mySendKeys("{RIGHT}", False)
-                g.waitMilliSeconds(10, False)
+                MachineTranslation.waitMilliSeconds(10, False)
             End If
             sCaret = wIntVal(myInvokeScript("getCaret", True, ""))
             If myInvokeScript("backspaceKey", True, "") = "X" Then timerFunctionNumber = -23

@@ -24,7 +24,7 @@ Partial Public Class Solnorix
         ' Restarts the duplicate cache for this keystroke.
         ACcache = w09
 
-        g.trimWhiteSpaces(autoCompleteRootWord, "(<[{’'-–", -1)
+        MachineTranslation.trimWhiteSpaces(autoCompleteRootWord, "(<[{’'-–", -1)
 
         ' "ù" bypasses the root-word analysis and lists every placeable source word further down.
         If autoCompleteRootWord <> "ù" Then
@@ -40,8 +40,8 @@ Partial Public Class Solnorix
                 Else
                     xInsertedWords = wMid(textLeftOfCaret, L, 2)
                 End If
-                g.trimWhiteSpaces(xInsertedWords, LeftWordBorder, -1)
-                g.trimWhiteSpaces(xInsertedWords, RightWordBorder & "’'-–", 1)
+                MachineTranslation.trimWhiteSpaces(xInsertedWords, LeftWordBorder, -1)
+                MachineTranslation.trimWhiteSpaces(xInsertedWords, RightWordBorder & "’'-–", 1)
             Else
                 If DataGridView2.Visible = False Then
                     acListType = 1
@@ -182,7 +182,7 @@ Partial Public Class Solnorix
                     ' that begins an already listed one is dropped.
                     If bOK And (ACcache.IndexOf(" " & tempStr, 0, StringComparison.OrdinalIgnoreCase) = -1) Then
                         ACcache &= " " & tempStr & w09
-                        g.trimWhiteSpaces(tempStr, ",;:.!", 1)
+                        MachineTranslation.trimWhiteSpaces(tempStr, ",;:.!", 1)
                         ' The prefix orders candidates for Array.Sort, longest first. L is the
                         ' length plus 10, kept between 12 and 99. For example, "Windows" (7 chars) becomes
                         ' "94Windows", and any candidate of 89 chars or more gets "12". The text
@@ -214,7 +214,7 @@ Partial Public Class Solnorix
                                 L = Math.Min(99, tempStr.Length + 10)
                                 If ACcache.IndexOf(" " & tempStr, 0, StringComparison.OrdinalIgnoreCase) = -1 Then
                                     ACcache &= " " & tempStr & w09
-                                    g.trimWhiteSpaces(tempStr, ",;:.!", 1)
+                                    MachineTranslation.trimWhiteSpaces(tempStr, ",;:.!", 1)
                                     zh(j) = CStr(111 - L) & tempStr
                                     j += 1
                                 End If
@@ -614,7 +614,7 @@ killac:
                 End If
             End If
         Next
-        g.closeBinaryFile()
+        MachineTranslation.closeBinaryFile()
         oldFileType = fnPtr(fileChannel, 6)
         cbtl = fnPtr(fileChannel, 5)
         For i = 0 To 5
@@ -627,7 +627,7 @@ killac:
         flObject(9).b2TrgLng = flObject(fileChannel).b2TrgLng
         fileName(fileChannel, 0) = makeFileName(targetFile)
         flObject(fileChannel).bStatus = 0
-        g.openBinaryFile(False)
+        MachineTranslation.openBinaryFile(False)
         dataBlock = ""
         guessFileType()
         grabFileDetails()
@@ -689,7 +689,7 @@ killac:
             ' receiving file and fileChannel the appended one.
             m = fileChannel
             fileChannel = 9
-            g.makeShortLang()
+            MachineTranslation.makeShortLang()
             fileName(fileChannel, 0) = makeFileName(fileName2Append)
             fileChannel = m
             theJob = 11
@@ -698,7 +698,7 @@ killac:
         End If
         fileChannel = n
         fileName(fileChannel, 0) = makeFileName(fileName2Append)
-        g.closeBinaryFile()
+        MachineTranslation.closeBinaryFile()
         flObject(fileChannel).bStatus = 0
         countReorganizeTabs()
         OpenAnyFile()

@@ -158,13 +158,13 @@ Partial Public Class Solnorix
                     ' This scans up to 20 MT slots. Model buttons are tButton9 to tButton13, and
                     ' the loop stops after five.
                     For pos = 0 To 19
-                        If g.isMTactive(pos) Then
+                        If MachineTranslation.isMTactive(pos) Then
                             idx = mtProperties(pos).mtDef.IndexOf("[id=") + 1
                             ' Only definitions whose character at idx + 5 is one of 1 to 5 get a
                             ' button.
                             If "12345".IndexOf(wMid(mtProperties(pos).mtDef, idx + 5, 1)) > -1 Then
-                                modelId = g.findIniParam(mtProperties(pos).mtDef, "id=", "]")
-                                g.truncateStr(modelId, " (", 0, 0)
+                                modelId = MachineTranslation.findIniParam(mtProperties(pos).mtDef, "id=", "]")
+                                MachineTranslation.truncateStr(modelId, " (", 0, 0)
                                 With Panel1.Controls("tButton" & nr)
                                     .Text = wMid(modelId, 4, -1)
                                     .MinimumSize = New Size(24, 24)
@@ -189,7 +189,7 @@ Partial Public Class Solnorix
                     End If
                 End If
                 Panel1.Left = WebBrowserTarget.Left + 1
-                If Not catMinimalSetup And Not catUsesMT Or catMinimalSetup And Not catMinimalUsesMT And Not catPretranslateOnOpen Then g.listReplaceSpecial(buttonList, "µ7:", 0)
+                If Not catMinimalSetup And Not catUsesMT Or catMinimalSetup And Not catMinimalUsesMT And Not catPretranslateOnOpen Then MachineTranslation.listReplaceSpecial(buttonList, "µ7:", 0)
                 Panel1.Height = 26
                 leftPos = 1
                 For pos = 0 To 14

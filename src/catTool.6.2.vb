@@ -21,14 +21,14 @@ Partial Public Module catTool
         Else
             whichGloTmp = whichGlo
             ' We only create a glossary file as a service if no glossary file exists at all
-            If userUsesGlo1 And Not g.fileExists(catGlossaryFile(0), False) Then
+            If userUsesGlo1 And Not MachineTranslation.fileExists(catGlossaryFile(0), False) Then
                 ' A default file is made only for a path longer than 2 characters.
                 If Not oneGlo = -1 And catGlossaryFile(0).Length > 2 Then
                     whichGlo = 0
                     createDefaultGlo()
                 End If
             End If
-            If userUsesGlo2 And Not g.fileExists(catGlossaryFile(1), False) Then
+            If userUsesGlo2 And Not MachineTranslation.fileExists(catGlossaryFile(1), False) Then
                 If Not oneGlo = -1 And catGlossaryFile(1).Length > 2 Then
                     whichGlo = 1
                     createDefaultGlo()
@@ -98,18 +98,18 @@ Partial Public Module catTool
             flObject(mtFnnb).b2SrcLng = flObject(fileChannel).b2SrcLng
             flObject(mtFnnb).b2TrgLng = flObject(fileChannel).b2TrgLng
             fileChannel = mtFnnb
-            If g.fileExists(tmp, False) = False Then
+            If MachineTranslation.fileExists(tmp, False) = False Then
                 ' A missing TM in the minimal setup is created with only a header at offset 0.
                 If catMinimalSetup Then
                     fnPtr(fileChannel, 6) = 0
                     fileName(fileChannel, 0) = makeFileName(tmp)
 
-                    g.openBinaryFile(True)
+                    MachineTranslation.openBinaryFile(True)
 
                     tmp2 = makeTXTheader()
                     lenRead = 0
-                    g.writeBinaryText(lenRead, tmp2, False)
-                    g.closeBinaryFile()
+                    MachineTranslation.writeBinaryText(lenRead, tmp2, False)
+                    MachineTranslation.closeBinaryFile()
 
                 Else
                     userUsesTM = False
@@ -123,10 +123,10 @@ Partial Public Module catTool
             fileChannel = mtFnnb
 
             fileName(mtFnnb, 0) = makeFileName(tmp)
-            g.openBinaryFile(True)
+            MachineTranslation.openBinaryFile(True)
             If flObject(fileChannel).bSourceLang.Length < 1 Or flObject(fileChannel).bTargetLang.Length < 1 Then
                 lenRead = 0
-                g.readBinaryText(lenRead, True)
+                MachineTranslation.readBinaryText(lenRead, True)
                 getTXTheaderDetails()
                 If flObject(fileChannel).bSourceLang.Length < 1 Or flObject(fileChannel).bTargetLang.Length < 1 Then
                     fileAllLanguages = ""
@@ -136,7 +136,7 @@ Partial Public Module catTool
                     ' than 4 characters with its first two characters moved to the end: "xxLabel"
                     ' becomes "Label xx|".
                     If fileAllLanguages.Length > 0 Then fileAllLanguages &= "= = = = = = = = = = = |"
-                    tmp2 = g.getLanguageList()
+                    tmp2 = MachineTranslation.getLanguageList()
                     zh = tmp2.Split(","c)
                     For chan As Integer = 0 To zh.Length - 1
                         If zh(chan).Length > 4 Then
@@ -170,7 +170,7 @@ Partial Public Module catTool
                 fileName(7, 0) = tmp
             End If
 
-            If g.fileExists(fileName(7, 0), False) Then g.readFileIntoString(fileName(7, 0), thisTMindex(0), "")
+            If MachineTranslation.fileExists(fileName(7, 0), False) Then MachineTranslation.readFileIntoString(fileName(7, 0), thisTMindex(0), "")
             ' The padding keeps the 11-character read valid when the index is empty or short.
             lenRead = wVal(wMid(thisTMindex(0) & " ".PadRight(12, " "c), 1, 11), False)
             If lenRead > 1 And lenRead > flObject(mtFnnb).bFileLenChars - 6 And lenRead < flObject(mtFnnb).bFileLenChars + 6 _
@@ -185,7 +185,7 @@ Partial Public Module catTool
 
             fileChannel = mtFnnb
             fileName(mtFnnb, 0) = makeFileName(tmp)
-            g.openBinaryFile(True)
+            MachineTranslation.openBinaryFile(True)
             FilterIsApplied(fileChannel) = 0
             theJob = 7
             Solnorix.processEntireFile("Indexing the TM")
@@ -248,7 +248,7 @@ Partial Public Module catTool
             thisTMindex(0) = indexHeader & thisTMindex(0)
         End If
 
-        g.writeStringIntoFile(fileName(7, 0), thisTMindex(0))
+        MachineTranslation.writeStringIntoFile(fileName(7, 0), thisTMindex(0))
         fileName(7, 0) = ""
 
         fileChannel = tmp
@@ -509,9 +509,9 @@ foundIt:
                 If theSeg.Length < 1 Then Exit Sub
                 ' On a regex failure the segment continues without quote and dash normalisation.
                 Try
-                    If myRegexQAD.Match(theSeg).Success Then g.SimpleQuotesDashesApostrophes(theSeg)
+                    If myRegexQAD.Match(theSeg).Success Then MachineTranslation.SimpleQuotesDashesApostrophes(theSeg)
                 Catch ex As Exception
-                    g.debugReport("stripDownSegmentNoTagsNoNumbers() Regex error", "")
+                    MachineTranslation.debugReport("stripDownSegmentNoTagsNoNumbers() Regex error", "")
                 End Try
                 ' Segments over 1024 characters are cut to their first 512; 1000 characters stay
                 ' whole.
@@ -562,7 +562,7 @@ foundIt:
                             number &= CStr(nextChar)
                             skipCount += 1
                         Next
-                        g.trimWhiteSpaces(number, "-.,:/", 0)
+                        MachineTranslation.trimWhiteSpaces(number, "-.,:/", 0)
                         foundAt = theSeg.IndexOf(number, charPos - 1 + shift)
                         If foundAt > -1 Then
                             theSeg = theSeg.Substring(0, foundAt) & "&p" & Convert.ToChar(65 + tagCount).ToString & ";" & theSeg.Substring(foundAt + number.Length)
@@ -612,13 +612,13 @@ foundIt:
         Dim aString As String = ""
 
         If flObject(mtChannel).bStatus < -1 Then Exit Sub
-        If flObject(mtChannel).bHttpClient Is Nothing Then g.openWFSconnection()
+        If flObject(mtChannel).bHttpClient Is Nothing Then MachineTranslation.openWFSconnection()
         If flObject(mtChannel).bHttpClient Is Nothing Or flObject(mtChannel).bStatus < -1 Then
             fileBlockSize = 20_000_000
             Exit Sub
         End If
 
-        aString = g.postCommandWFR(5, docSourceWFCTags)
+        aString = MachineTranslation.postCommandWFR(5, docSourceWFCTags)
 
         ' Text after w16 goes back to the caller as glossary terms.
         tmp = aString.IndexOf(w16) + 1
@@ -676,7 +676,7 @@ foundIt:
         catSegLength = docSourceToScore.Length
         If docSourceToScore.IndexOf("⚬") > -1 Then docSourceToScore = wReplace(docSourceToScore, "⚬", " ", 0, 0, 0)
         Dim docSign As String
-        g.SegmentSignatureTM(docSourceToScore.ToLower, -1)
+        MachineTranslation.SegmentSignatureTM(docSourceToScore.ToLower, -1)
         docSign = strBuild3.ToString
         catSignatureLength = docSign.Length
         If catSignatureLength < 2 Then Exit Sub

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Text
 
-Partial Module g
+Partial Module MachineTranslation
 
     Public Sub openWFSconnection()
 

@@ -9,7 +9,7 @@ Imports System.Security.Cryptography
 Imports System.Net.Security
 Imports System.Security.Cryptography.X509Certificates
 
-Partial Module g
+Partial Module MachineTranslation
 
     ''' <summary>
     ''' Entries are ",code Name&lt;digit&gt;", and getLanguageModel reads the digit. Lookups match a

@@ -1,6 +1,6 @@
 Imports System.Net
 
-Partial Public Module g
+Partial Public Module MachineTranslation
 
     '*** read MT parameters
     Public Sub getMTparameters()

@@ -1,7 +1,7 @@
 Imports System.Text
 Imports System.IO
 
-Partial Public Module g
+Partial Public Module MachineTranslation
 
     'the last section of the updateTxtHeader subroutine that reconstructs the txt header would continuously and repeateadly rewrite the header values even if no TUs were translated. This was using time and was also flashing when using live preview every 250ms...
     Public Sub updateTxtHeader()

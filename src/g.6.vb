@@ -7,7 +7,7 @@ Imports System.IO
 Imports System.IO.Compression
 Imports System.Reflection
 
-Partial Public Module g
+Partial Public Module MachineTranslation
 
     ''' <summary>
     ''' Writes theString, or strBuild1 when writeBuilder is set for the channel, at theOffset in the

@@ -1,7 +1,7 @@
 Imports System.Text
 Imports System.Net
 Imports System.Net.Http
-Partial Public Module g
+Partial Public Module MachineTranslation
 
 	''' <summary>
 	''' Cuts theHay just before the earliest match of any comma-separated item, always ignoring case

@@ -1,4 +1,4 @@
-Partial Public Module g
+Partial Public Module MachineTranslation
 
     Public Function getCurrentParagraph(ByVal iNeighbors As Integer, ByVal whichSeg As Integer) As String
         Dim j, zg, t3, t4 As Integer

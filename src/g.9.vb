@@ -8,7 +8,7 @@ Imports System.Reflection
 Imports System.Threading
 Imports Microsoft.Office.Core
 
-Partial Public Module g
+Partial Public Module MachineTranslation
 
 #Region "Token extraction logic HTML to OOXML"
 

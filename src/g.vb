@@ -3,7 +3,7 @@ Imports System.Net
 Imports System.IO.Compression
 Imports System.Text
 
-Partial Public Module g
+Partial Public Module MachineTranslation
 
     Public sVar As String = ""                       ' Global Generic String Variable for a quick debugging check
 

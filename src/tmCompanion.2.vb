@@ -106,7 +106,7 @@ Public Class tmCompanion
 
                 ' The title shows the id of the current MT channel, read from the "[id=...]" part
                 ' of its definition.
-                mySeg = g.findIniParam(AppState.mtProperties(AppState.mtChannel).mtDef, "[id=", "]")
+                mySeg = MachineTranslation.findIniParam(AppState.mtProperties(AppState.mtChannel).mtDef, "[id=", "]")
                 Me.Text = "Testing a connection with MT: " & mySeg
 
                 mySeg = AppState.htmlDocTable & AppState.thisEntry & "</div></body></html>"
@@ -138,7 +138,7 @@ Public Class tmCompanion
                 ' Each comma-separated item is a find:replace pair. Together they make the segment
                 ' editable, turn {pAr} markers into paragraph breaks, drop <br>, widen 49% to 100%
                 ' and remove the key handler.
-                g.ListReplace(mySeg, _
+                MachineTranslation.ListReplace(mySeg, _
                         "contenteditable=""false"":contenteditable=""true""," & _
                         "{pAr}:</p><p>," & _
                         "<br>:," & _
@@ -168,9 +168,9 @@ Public Class tmCompanion
 
 
                 AppState.catClipText = ""
-                txt = g.escapeXML_HTML(AppState.sourceAsSeenInBrowser)
+                txt = MachineTranslation.escapeXML_HTML(AppState.sourceAsSeenInBrowser)
                 originalTxt = txt
-                g.separatePtxTags(txt)
+                MachineTranslation.separatePtxTags(txt)
                 ' The TM source gets the same trimming and single-space padding, so both sides are
                 ' compared in the same form. noTags keeps this copy so each TU starts from it.
                 txt = " " & txt.Trim & " "
@@ -199,19 +199,19 @@ Public Class tmCompanion
                             AppState.zg(4) = catTool.convertWFCtagsToXLIFF(AppState.zg(4))
                             AppState.zg(6) = catTool.convertWFCtagsToXLIFF(AppState.zg(6))
                         End If
-                        AppState.zg(4) = g.escapeXML_HTML(AppState.zg(4))
-                        AppState.zg(6) = g.escapeXML_HTML(AppState.zg(6))
+                        AppState.zg(4) = MachineTranslation.escapeXML_HTML(AppState.zg(4))
+                        AppState.zg(6) = MachineTranslation.escapeXML_HTML(AppState.zg(6))
                         ' The unseparated TM source is kept for restoreTagsAfterHighlight.
                         tmSourceTxt = AppState.zg(4)
 
-                        g.separatePtxTags(AppState.zg(4))
+                        MachineTranslation.separatePtxTags(AppState.zg(4))
                         AppState.zg(4) = " " & AppState.zg(4).Trim & " "
 
                         txt = noTags
                         ' Each side is marked against the other. txt is reset from noTags, so
                         ' marks never carry over between TUs.
-                        g.htmlFuzzyMark(txt, AppState.zg(4))
-                        g.htmlFuzzyMark(AppState.zg(4), txt)
+                        MachineTranslation.htmlFuzzyMark(txt, AppState.zg(4))
+                        MachineTranslation.htmlFuzzyMark(AppState.zg(4), txt)
                         restoreTagsAfterHighlight(originalTxt, txt)
                         restoreTagsAfterHighlight(tmSourceTxt, AppState.zg(4))
 
@@ -234,15 +234,15 @@ Public Class tmCompanion
                         End If
                         ' Target tags are converted only when the source holds a tag.
                         If AppState.zg(4).IndexOf(AppState.lessThan) > -1 Then
-                            AppState.zg(4) = g.convertXLIFFtagsToInputs(AppState.zg(4))
-                            AppState.zg(6) = g.convertXLIFFtagsToInputs(AppState.zg(6))
+                            AppState.zg(4) = MachineTranslation.convertXLIFFtagsToInputs(AppState.zg(4))
+                            AppState.zg(6) = MachineTranslation.convertXLIFFtagsToInputs(AppState.zg(6))
                         End If
 
                         ' The four characters from position 3 of the entry are shown as the match
                         ' percentage.
                         mySeg &= "<tr style=""background-color:white; color:#61696E;"">" & _
                             "<td>TM Data:</td><td valign=top>" & AppState.wMid(AppState.tmTUs(x), 3, 4) & "% • " & _
-                            g.escapeXML_HTML(catTool.getTUparams(AppState.wMid(AppState.tmTUs(x), w03 + 1, w02 - w03 - 1), False)) & "</td></tr>"
+                            MachineTranslation.escapeXML_HTML(catTool.getTUparams(AppState.wMid(AppState.tmTUs(x), w03 + 1, w02 - w03 - 1), False)) & "</td></tr>"
                         mySeg &= "<tr style=""color: black; background-color:" & _
                             AppState.htmlColor(AppState.editorSourceColorBack) & ";"">" & _
                             "<td valign=""top"" width=""8%"">TM&nbsp;source:</td><td width=""92%"">" & AppState.zg(4) & "</td></tr>"
