@@ -142,10 +142,8 @@ Partial Public Class Solnorix
                     ' The grid's current cell is cleared so keys go to the properties table.
                     ResultsGrid.CurrentCell = Nothing
                     .ClearSelection()
-                    isGridKeyDown = lastState
-                Else
-                    isGridKeyDown = lastState
                 End If
+                isGridKeyDown = lastState
             End If
         End With
     End Sub
