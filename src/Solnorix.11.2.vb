@@ -52,10 +52,10 @@ Partial Public Class Solnorix
                 ' example, a 5,000-character file with the pointer at 1,200 reads 3,800
                 ' characters.
                 readBinaryTextRaw(thePtr, oldPtr, savEntry)
-                newPtr = thePtr + ((newEntry).Length)
+                newPtr = thePtr + ((newEntry).Length) + diffUTF16toUTF8(newEntry)
                 ' The tail is written at its shifted position before the new entry is written at
-                ' thePtr. Swapping these two writes would overwrite the first newEntry.Length
-                ' characters of the old tail before they were moved.
+                ' thePtr (as far on as newEntry takes in the file: its UTF-8 bytes in a UTF-8 file).
+                ' Swapping these two writes would overwrite the start of the old tail before it was moved.
                 writeBinaryText(newPtr, savEntry, False)
                 newPtr = thePtr
                 writeBinaryText(thePtr, newEntry, False)

@@ -129,7 +129,7 @@ Partial Public Class Solnorix
 			If endPosInBlock > fnPtr(fileChannel, 9) + 2 Then
 				If w1310.IndexOf(dataBlock.Chars(endPosInBlock - 1)) > -1 Then
 					noEOLfound = 1
-					If fileEOL(fileChannel).Length > 1 And Not isOnlyLF(fileChannel) Then
+					If fileEOL(fileChannel).Length > 1 And Not isOnlyLF(fileChannel) And endPosInBlock < dataBlock.Length Then
 						If w1310.IndexOf(dataBlock.Chars(endPosInBlock)) > -1 Then
 							noEOLfound = 2
 						End If
@@ -232,11 +232,11 @@ Partial Public Class Solnorix
 				saveLng = thePtr
 				writeBinaryText(saveLng, newEntry, False)
 			Else
-				' The tail is read into saveTxt before any write. It is rewritten newEntry.Length
-				' further on, and then newEntry fills the gap at thePtr.
+				' The tail is read into saveTxt before any write. It is rewritten as far on as newEntry
+				' takes in the file (its UTF-8 bytes in a UTF-8 file), and newEntry fills the gap at thePtr.
 				saveLngUTF8Count = CInt(flObject(fileChannel).bFileLenChars - thePtr)
 				readBinaryTextRaw(thePtr, saveLngUTF8Count, saveTxt)
-				saveLng = thePtr + newEntry.Length
+				saveLng = thePtr + newEntry.Length + diffUTF16toUTF8(newEntry)
 				writeBinaryText(saveLng, saveTxt, False)
 				saveLng = thePtr
 				writeBinaryText(thePtr, newEntry, False)

@@ -222,6 +222,30 @@ Public Class GridJobsTests
                   End Sub)
     End Sub
 
+    ''' <summary>Insert on the third row of a UTF-8 TM, a source with accents typed, OK: the new
+    ''' entry stands before that row, and the row keeps its line whole (its date too).</summary>
+    <Fact>
+    Public Sub InsertedEntryWithAccentsKeepsTheNextLineOfAUtf8Tm()
+        inTempDir(Sub(dir)
+                      Dim tm As String = Path.Combine(dir, "tm.txt")
+                      File.WriteAllText(tm, tmText("AB", pairs), New UTF8Encoding(True))
+                      openAsUser(tm)
+                      fx.Answer = Function(f)
+                                      If Not TypeOf f Is WfDialog Then Return False
+                                      DialogsTests.findControl(Of TextBox)(f, "TextBox1").Text = "Crème brûlée à point"
+                                      DialogsTests.findControl(Of Button)(f, "ButtonOK").PerformClick()
+                                      Return True
+                                  End Function
+                      fx.Run(Sub()
+                                 clickCell(2, tuSourceIdx)
+                                 gridKey(Keys.Insert)
+                             End Sub)
+                      Dim units = File.ReadAllText(tm, Encoding.UTF8).Split({CrLf}, StringSplitOptions.None).Where(Function(l) l.Trim.Length > 0).ToArray
+                      Assert.Contains(vbTab & "Crème brûlée à point" & vbTab, units(3))
+                      Assert.Equal(tmLine("AB", "Good night.", "Bonne nuit."), units(4))
+                  End Sub)
+    End Sub
+
     ' ---- browse ----
 
     ''' <summary>Down on the last visible row of a 20,000-entry TM moves the page one line, the
