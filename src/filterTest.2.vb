@@ -53,8 +53,8 @@ Public Class filterTest
         ' This position is 1-based, and 0 means no w13 was found after index 3. The text must hold
         ' a w13 that is not within its last 10 characters, and at least one w09 after the first
         ' character.
-        startAt = TextBox1.Text.IndexOf(w13, 3) + 1
-        If startAt = 0 Or startAt > TextBox1.Text.Length - 10 Or TextBox1.Text.IndexOf(w09, 1) + 1 = 0 Then
+        startAt = TextBox1.Text.IndexOf(w13, Math.Min(3, TextBox1.Text.Length)) + 1
+        If startAt = 0 OrElse startAt > TextBox1.Text.Length - 10 OrElse TextBox1.Text.IndexOf(w09, 1) + 1 = 0 Then
             WfMessageBox("Please paste at least two lines of columned text!~~(each line should have at least a source term, a tabulator, a target term.)", 0, "+Tools")
             Exit Sub
         End If
@@ -365,6 +365,7 @@ Public Class filterTest
                     ' By this point mtDef already holds the new [id=...] from TextBox1, so the
                     ' custom test uses the edited name, not the saved one.
                     If thebox.IndexOf("http://", System.StringComparison.OrdinalIgnoreCase) + 1 = 0 _
+                    And thebox.IndexOf("https://", System.StringComparison.OrdinalIgnoreCase) + 1 = 0 _
                     And mtProperties(mtChannel).mtDef.IndexOf("XX:Custom", 0, System.StringComparison.OrdinalIgnoreCase) > -1 Then
                         thebox = "Use this line to set up a new custom MT engine"
                     End If

@@ -54,10 +54,10 @@ Public Class filterTest
         Dim newItemAt As Int32 = 0
         Dim zl1, zl2, zl3 As Integer
         Dim commaVariants As String = ",;:|"
-        j = TextBox1.Text.IndexOf(w13, 3) + 1                   ' is this a list of terms?
+        j = TextBox1.Text.IndexOf(w13, Math.Min(3, TextBox1.Text.Length)) + 1 ' is this a list of terms?
         ' At least two lines and one w09 are required. The first w13 must lie at index 3 or later,
         ' with at least 10 characters after it, and a w09 must occur at index 1 or later.
-        If j = 0 Or j > TextBox1.Text.Length - 10 Or TextBox1.Text.IndexOf(w09, 1) + 1 = 0 Then
+        If j = 0 OrElse j > TextBox1.Text.Length - 10 OrElse TextBox1.Text.IndexOf(w09, 1) + 1 = 0 Then
             WfMessageBox("Please paste at least two lines of columned text!~~" &
                     "(each line should have at least a source term, a tabulator, a target term.)", 0, "+Tools")
             Exit Sub
@@ -368,6 +368,7 @@ Public Class filterTest
                     ' By now mtDef already holds the id appended from TextBox1, so this XX:Custom
                     ' test sees the edited name, not the old one.
                     If ts.IndexOf("http://", 0, StringComparison.OrdinalIgnoreCase) + 1 = 0 _
+                        And ts.IndexOf("https://", 0, StringComparison.OrdinalIgnoreCase) + 1 = 0 _
                         And mtProperties(mtChannel).mtDef.IndexOf("XX:Custom", 0, StringComparison.OrdinalIgnoreCase) > -1 Then
                         ' when value is invalid, reset it to default, don't needlessly save (the placeholder will still hinder the MT service)
                         ts = "Use this line to set up a new custom MT engine"

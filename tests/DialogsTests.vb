@@ -355,6 +355,56 @@ Public Class DialogsTests
         Next
     End Sub
 
+    ''' <summary>The glossary paste dialog: two lines of columned text pasted with the mouse (which
+    ''' shows Preview), Preview, make two terms; the text deleted down to two characters, Preview
+    ''' asks for two lines of columned text.</summary>
+    <Fact>
+    Public Sub GlossaryPreviewOfAShortTextAsksForColumnedLines()
+        Dim terms As New List(Of String)
+        fx.Messages.Clear()
+        fx.Answer = Function(f)
+                        If Not TypeOf f Is filterTest Then Return False
+                        For Each pasted As String In {"cat" & vbTab & "chat" & vbCrLf & "dog" & vbTab & "chien" & vbCrLf, "ab"}
+                            findControl(Of TextBox)(f, "TextBox1").Text = pasted
+                            f.GetType().GetMethod("TextBox1_MouseUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(f, {findControl(Of TextBox)(f, "TextBox1"), New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0)})
+                            clickAnsweringMessages(findControl(Of Button)(f, "Button5"))
+                            If terms.Count = 0 Then terms.AddRange(findControl(Of ListView)(f, "ListViewGlo").Items.Cast(Of ListViewItem).Select(Function(i) i.Text & "=" & i.SubItems(1).Text))
+                        Next
+                        findControl(Of Button)(f, "Button2").PerformClick()
+                        Return True
+                    End Function
+        fx.Run(Sub() showFilterTest("glossary"))
+        Assert.Contains(fx.Messages, Function(m) m.Contains("Please paste at least two lines of columned text!"))
+        Assert.Equal({"cat=chat", "dog=chien"}, terms)
+    End Sub
+
+    ''' <summary>The setup of a custom MT engine (its id XX:Custom) keeps an https address typed
+    ''' in it, OK; a line that is no address gets the placeholder back.</summary>
+    <Fact>
+    Public Sub CustomEngineSetupKeepsAnHttpsUrl()
+        Dim saved As String = fx.Run(Function() mtProperties(1).mtDef)
+        Dim urls As New List(Of String)
+        Try
+            For Each typed As String In {"https://mt.example.com/translate?q={ss}", "no address"}
+                fx.Answer = Function(f)
+                                If Not TypeOf f Is filterTest Then Return False
+                                findControl(Of TextBox)(f, "TextBox1").Text = "XX:Custom engine"
+                                findControl(Of TextBox)(f, "TextBox3").Text = typed
+                                findControl(Of Button)(f, "Button1").PerformClick()
+                                Return True
+                            End Function
+                urls.Add(fx.Run(Function()
+                                    mtChannel = 1
+                                    showFilterTest("setupMT")
+                                    Return wMid(mtProperties(1).mtDef, mtProperties(1).mtDef.IndexOf("[url=") + 6, -1).Split("]"c)(0)
+                                End Function))
+            Next
+        Finally
+            fx.Run(Sub() mtProperties(1).mtDef = saved)
+        End Try
+        Assert.Equal({"https://mt.example.com/translate?q={ss}", "Use this line to set up a new custom MT engine"}, urls)
+    End Sub
+
     ''' <summary>The program's default instance of a form (My.Forms, Friend: read by reflection);
     ''' call on the form's thread.</summary>
     Private Shared Function defaultForm(ByVal formName As String) As Form
