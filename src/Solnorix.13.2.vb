@@ -26,7 +26,7 @@ Partial Public Class Solnorix
         If AppState.dgvRowCount < 1 Then
             wasEmpty = True
             ' A grid with no rows gets one placeholder row while widths are measured; it is
-            ' removed again at the end with events still blocked.
+            ' removed again at the end, and before the two-column exit, with events still blocked.
             ResultsGrid.Rows.Add("AA,AA".Split(","))
         End If
 
@@ -37,6 +37,7 @@ Partial Public Class Solnorix
             tWidth = ResultsGrid.Width
             ResultsGrid.Columns(AppState.gridSourceIdx).Width = tWidth * 0.499
             ResultsGrid.Columns(AppState.gridTargetIdx).Width = tWidth * 0.5
+            If wasEmpty Then ResultsGrid.Rows.Clear()
             AppState.blockEvents = vis
             AppState.isGridBusy = gW
             Exit Sub
@@ -177,7 +178,7 @@ Partial Public Class Solnorix
                     AppState.fnPtr(AppState.fileChannel, 0) = 0
                     If ResultsGrid.Rows(i).Tag.ToString.IndexOf(tempOldTag) > -1 Then Exit For
                 Next
-                If i < 5 Then
+                If i < 5 And i < AppState.dgvRowCount Then
                     AppState.fnPtr(AppState.fileChannel, 0) = i
                 Else
                     If AppState.isDebugger Then AppState.WfMessageBox("Sync problem after a ScrollLargeDown", 0, "+Tools")
@@ -458,10 +459,10 @@ Partial Public Class Solnorix
             AppState.fnPtr(AppState.fileChannel, 9) = AppState.fnPtr(AppState.fileChannel, 2)
             If AppState.fnPtr(AppState.fileChannel, 9) > 1 Then
                 l = AppState.fnPtr(AppState.fileChannel, 9)
-                k = moveLinesBackInBlock(howManyLines, AppState.fnPtr(AppState.fileChannel, 9))
+                l = moveLinesBackInBlock(howManyLines, AppState.fnPtr(AppState.fileChannel, 9))
             End If
-            If k < AppState.fnPtr(AppState.fileChannel, 9) And k > 1 Then
-                AppState.fnPtr(AppState.fileChannel, 9) = k
+            If l < AppState.fnPtr(AppState.fileChannel, 9) And l > 1 Then
+                AppState.fnPtr(AppState.fileChannel, 9) = l
                 If AppState.fnPtr(AppState.fileChannel, 2) > AppState.fnPtr(AppState.fileChannel, 9) Then AppState.fnPtr(AppState.fileChannel, 2) = AppState.fnPtr(AppState.fileChannel, 9)
                 Return True
             End If
@@ -549,11 +550,11 @@ Partial Public Class Solnorix
     Function abbreviatedFile(theFile As String, theWidth As Integer) As String
         Dim i As Integer
         If theFile.Length > theWidth Then
-            ' Keeps the first quarter of theWidth and the tail from three quarters of theWidth;
-            ' e.g. width 40 keeps 10 characters, " (...) ", then the text from position 30.
+            ' Keeps the first quarter of theWidth and, for the rest of theWidth, the end of the name;
+            ' e.g. width 40 keeps the first 10 characters, " (...) ", then the last 30.
             ' Assigning to an Integer rounds halves to even, so width 10 keeps 2.
             i = theWidth * 0.25
-            Return AppState.wMid(theFile, 1, i) & " (...) " & AppState.wMid(theFile, theWidth * 0.75, -1)
+            Return AppState.wMid(theFile, 1, i) & " (...) " & AppState.wRight(theFile, theWidth - i)
         End If
         Return theFile
     End Function
