@@ -552,6 +552,8 @@ Partial Public Class Solnorix
     End Sub
     Public Sub doNotOpenFile()
 
+        ' The tab given the refused name gets back the file it showed (its folder and name).
+        If fileName(fileChannel, 0).Length > 0 Then fileName(fileChannel, 0) = fileName(fileChannel, 2) & fileName(fileChannel, 1)
         ' nbrTabs is the class-level counter, not a local. The loop leaves it at the first empty
         ' tab slot, or at 5 when slots 0 to 4 are all in use, and that slot is then cleared.
         For nbrTabs = 0 To 4
